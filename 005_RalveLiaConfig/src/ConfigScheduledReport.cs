@@ -1,0 +1,33 @@
+using System;
+
+namespace RalveLia.Config {
+	#region ConfigScheduledReport Class
+	public class ConfigScheduledReport {
+
+		#region */ Enumerations /*
+		public enum EmailFormats : int {
+			HtmlPlusPlainText = 0,
+			PlainTextOnly = 1
+		}
+		#endregion
+
+		public ConfigScheduledReport.EmailFormats EmailFormat;
+		public Int32 Frequency=1;
+		public DateTime DateLastSentUTC=DateTime.MinValue;
+		public string ReportType="standard";
+		public string ReportID=String.Empty;
+		public bool ShowCharts=true;
+		public string ToAddress =""; 
+		public string CCAddress =""; 
+		public string SubjectOverride="";
+		public string Message="";
+		public string GUID="";
+		#region */ Initializer /*
+		public ConfigScheduledReport() {
+			this.GUID=System.Guid.NewGuid().ToString("N");
+		}
+		#endregion
+	}
+
+	#endregion
+}

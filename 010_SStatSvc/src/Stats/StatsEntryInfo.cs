@@ -1,0 +1,23 @@
+using SStatSvc.Config;
+using SStatSvc.Utility;
+using SStatSvc.LogFiles;
+using SStatSvc.LogFiles.Smarter;
+
+using EvbeDex.Compression.Zip;
+using EvbeDex.Web;
+using EvbeDex.BaseClasses;
+
+
+namespace SStatSvc.Stats
+{
+    // Per-entry flags used by the statistics items while processing a hit
+    public class StatsEntryInfo
+    {
+        /// <summary>
+        /// Set per hit by the caller before each stats item processes it.
+        /// </summary>
+        public bool IsFirstPageOfSession;
+        public bool IsNewSession;
+        public bool IsPageView;
+    }
+}

@@ -1,0 +1,21 @@
+namespace SSWeb.Client.Popups
+{
+    public partial class frmSeoKeyword
+    {
+        protected global::System.Web.UI.UpdatePanel UpdatePanel2;
+
+        protected global::EvbeDex.Web.Controls.ButtonBarIcon btnCancel;
+
+        protected global::EvbeDex.Web.Controls.ButtonBarIcon btnSave;
+
+        protected global::System.Web.UI.UpdatePanel UpdatePanel1;
+
+        protected global::EvbeDex.HyperControls.SettingsContainer tblAdd;
+
+        protected global::EvbeDex.HyperControls.TextSetting txtSearchPhrase;
+
+        protected global::EvbeDex.HyperControls.MultiLineTextSetting txtSearchPhraseAdd;
+
+        protected global::EvbeDex.HyperControls.CheckBoxSetting chkEnabled;
+    }
+}

@@ -1,0 +1,16 @@
+namespace SSWeb.Client
+{
+    public partial class frmUsers
+    {
+        protected global::EvbeDex.Web.WebControls.MenuBar menuItems;
+        protected global::EvbeDex.Web.WebControls.MenuItem btnAdd;
+        protected global::EvbeDex.Web.WebControls.MenuItem btnEdit;
+        protected global::EvbeDex.Web.WebControls.MenuItem btnDelete;
+        protected global::EvbeDex.Web.WebControls.MenuContext contextMenu;
+        protected global::System.Web.UI.UpdatePanel UpdatePanel5;
+        protected global::SSWeb.UserControls.SearchBar searchBar;
+        protected global::System.Web.UI.UpdatePanel UpdatePanel1;
+        protected global::System.Web.UI.WebControls.LinkButton lnkRefresh;
+        protected global::EvbeDex.HyperControls.HyperGrid HyperGrid1;
+    }
+}

@@ -1,0 +1,6 @@
+namespace SSWeb.HelperClasses.DnsLib
+{
+	public class TXTRecordLookup
+	{
+	}
+}

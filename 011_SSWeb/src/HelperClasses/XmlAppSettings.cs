@@ -1,0 +1,17 @@
+using System.Configuration;
+namespace SSWeb.HelperClasses;
+public static class XmlAppSettings
+{
+    public static int QueryTimeoutSeconds
+    {
+        get
+        {
+            // A missing or non-numeric setting falls back to 600 seconds (ten minutes).
+            if (!int.TryParse(ConfigurationManager.AppSettings["SSWeb.QueryTimeoutSeconds"], out var result))
+            {
+                return 600;
+            }
+            return result;
+        }
+    }
+}

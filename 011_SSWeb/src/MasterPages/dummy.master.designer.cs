@@ -1,0 +1,31 @@
+namespace SSWeb.MasterPages
+{
+    public partial class Dummy
+    {
+        protected global::System.Web.UI.HtmlControls.HtmlForm form1;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder Scripts;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder BPH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder BrPH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder BrPH2;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder SPH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder ShPH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder TPH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder NavPH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder FPH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder MPH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder M2PH;
+
+        protected global::System.Web.UI.WebControls.ContentPlaceHolder helpLink;
+    }
+}

@@ -1,0 +1,53 @@
+namespace SSWeb
+{
+    public partial class frmForgotPassword
+    {
+        protected global::System.Web.UI.UpdatePanel UpdatePanel2;
+
+        protected global::System.Web.UI.HtmlControls.HtmlGenericControl divNormalPage;
+
+        protected global::EvbeDex.Web.Controls.ButtonBarIcon btnSave;
+
+        protected global::EvbeDex.Web.Controls.ButtonBarIcon btnNext;
+
+        protected global::EvbeDex.Web.Controls.ButtonBarIcon btnBack;
+
+        protected global::System.Web.UI.UpdatePanel UpdatePanel1;
+
+        protected global::System.Web.UI.HtmlControls.HtmlGenericControl Div1;
+
+        protected global::System.Web.UI.WebControls.Literal LeftTextAreaPreface;
+
+        protected global::System.Web.UI.WebControls.Literal lblLeftTextArea;
+
+        protected global::System.Web.UI.UpdatePanel AjaxUpdatePnl;
+
+        protected global::System.Web.UI.WebControls.MultiView mvWizard;
+
+        protected global::System.Web.UI.WebControls.View ViewPasswordRecovery;
+
+        protected global::EvbeDex.HyperControls.SettingsContainer SettingsContainer1;
+
+        protected global::EvbeDex.HyperControls.SettingsHeader G9;
+
+        protected global::EvbeDex.HyperControls.TextSetting txtSiteID;
+
+        protected global::EvbeDex.HyperControls.TextSetting txtEmailAddress;
+
+        protected global::EvbeDex.HyperControls.SettingsContainer SettingsContainer3;
+
+        protected global::EvbeDex.HyperControls.SettingsHeader SettingsHeader2;
+
+        protected global::System.Web.UI.WebControls.Image imgCaptcha;
+
+        protected global::System.Web.UI.WebControls.TextBox txtCaptcha;
+
+        protected global::System.Web.UI.WebControls.View ViewDone;
+
+        protected global::EvbeDex.HyperControls.SettingsContainer SettingsContainer2;
+
+        protected global::EvbeDex.HyperControls.SettingsHeader SettingsHeader1;
+
+        protected global::EvbeDex.HyperControls.TextSetting txtDoneMsg;
+    }
+}
