@@ -42,7 +42,9 @@ namespace ALSARO.WebControls.Navigation
 		/// </summary>
 		ClassicHorizontal	= 0,
 		ClassicVertical		= 1,
-		FreeStyle			= 2
+		FreeStyle			= 2,
+		Default				= 3,
+		ClassBased			= 4
 	}
 
 	/// <summary>
