@@ -2875,11 +2875,11 @@ namespace ALSARO.WebControls.Navigation  {
 		{
 			string result = "";
 
-			// The physical path relative to the application root, split on '\\', gives one "../"
-			// per folder. Example: "sub\\dir\\page.aspx" has 3 parts, so depth is 2 and the result
-			// is "../../".
+			// The physical path relative to the application root, split on the directory separator,
+			// gives one "../" per folder. Example: "sub/dir/page.aspx" has 3 parts, so depth is 2 and
+			// the result is "../../".
 			string currentPath = Context.Request.PhysicalPath.Replace(Context.Request.PhysicalApplicationPath, "");
-			int depth = currentPath.Split(new char[] {'\\'}).Length-1;
+			int depth = currentPath.Split(new char[] {Path.DirectorySeparatorChar}).Length-1;
 			for(int i=0; i<depth; i++)
 				result += "../";
 

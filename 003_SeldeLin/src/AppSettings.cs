@@ -46,7 +46,7 @@ namespace SeldeLin
                 {
                     // A relative path resolves against the assembly's folder, not the working
                     // folder. With the assembly in C:\App\bin, "..\\MRS" becomes C:\App\MRS.
-                    return(Path.GetFullPath(Path.Combine(Path.GetDirectoryName(typeof(AppSettings).Assembly.Location), _applicationPath)));
+                    return(Path.GetFullPath(Path.Combine(Path.GetDirectoryName(typeof(AppSettings).Assembly.Location), _applicationPath.Replace('\\', Path.DirectorySeparatorChar))));
                 }
             }
             set { _applicationPath = value; }

@@ -56,7 +56,7 @@ namespace EvbeDex.Licensing
 			activationService.Url = ActivationServiceURL;
             logVals.Add("URL=" + activationService.Url);
 			// Generate an encryptor/decryptor object
-			Utility.CryptographyHelper encryptor = new Utility.CryptographyHelper(0); 
+			EvbeDex.Common.CryptographyHelper encryptor = new EvbeDex.Common.CryptographyHelper(0); 
 			encryptor.SetKey(this.Key, this.IV);
 
 			ArrayList queries = new ArrayList();
@@ -530,7 +530,7 @@ namespace EvbeDex.Licensing
 				}
 				catch
 				{
-					tmpDateTime = DateTime.MaxValue;
+					tmpDateTime = DateTime.MinValue;
 				}
 				return tmpDateTime;
 			}

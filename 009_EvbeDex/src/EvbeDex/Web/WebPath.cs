@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Text;
 using System.Globalization; 
 using System.Web;
@@ -106,9 +107,9 @@ namespace EvbeDex.Web
 				// Cached after the first call. This first call needs an active HttpContext,
 				// otherwise it throws.
 				if (physicalRootPath.Length == 0) {
-					physicalRootPath	= HttpContext.Current.Server.MapPath("~/").Replace('/', '\\');
-					if (!physicalRootPath.EndsWith("\\"))
-						physicalRootPath += "\\";
+					physicalRootPath	= HttpContext.Current.Server.MapPath("~/").Replace('/', Path.DirectorySeparatorChar);
+					if (!physicalRootPath.EndsWith(Path.DirectorySeparatorChar.ToString()))
+						physicalRootPath += Path.DirectorySeparatorChar;
 				}
 				return physicalRootPath; 
 			}
@@ -122,7 +123,7 @@ namespace EvbeDex.Web
 			get {
 				string	strPath				= PhysicalRootPath;
 				// A bare root "\" gives an empty string rather than a lone separator.
-				if (strPath == "\\")
+				if (strPath == Path.DirectorySeparatorChar.ToString())
 					return "";
 				return strPath.Substring(0, strPath.Length - 1);
 			}
@@ -135,9 +136,9 @@ namespace EvbeDex.Web
 		{
 			get {
 				if (physicalAppPath.Length == 0) {
-					physicalAppPath		= AppDomain.CurrentDomain.BaseDirectory.Replace('/', '\\');
-					if (!physicalAppPath.EndsWith("\\"))
-						physicalAppPath += "\\"; 
+					physicalAppPath		= AppDomain.CurrentDomain.BaseDirectory.Replace('/', Path.DirectorySeparatorChar);
+					if (!physicalAppPath.EndsWith(Path.DirectorySeparatorChar.ToString()))
+						physicalAppPath += Path.DirectorySeparatorChar; 
 				}
 				return physicalAppPath; 
 			}
@@ -150,7 +151,7 @@ namespace EvbeDex.Web
 		{
 			get {
 				string	strPath				= PhysicalAppPath;
-				if (strPath == "\\")
+				if (strPath == Path.DirectorySeparatorChar.ToString())
 					return "";
 				return strPath.Substring(0, strPath.Length - 1);
 			}
@@ -161,14 +162,14 @@ namespace EvbeDex.Web
         /// </summary>
         public static string PhysicalSpellPath
         {
-            get { return PhysicalAppPath + @"RadControls\Spell\TDF\"; }
+            get { return PhysicalAppPath + Path.Combine("RadControls", "Spell", "TDF") + Path.DirectorySeparatorChar; }
         }
 
 		/// <summary>
 		/// Returns the physical skin path to where images are pulled from
 		/// </summary>
 		public static string PhysicalSkinPath {
-			get { return PhysicalAppPath + @"App_Themes\"; }
+			get { return PhysicalAppPath + "App_Themes" + Path.DirectorySeparatorChar; }
 		}
 
 		/// <summary>
@@ -176,7 +177,7 @@ namespace EvbeDex.Web
 		/// </summary>
 		public static string PhysicalArchivesPath
 		{
-			get { return PhysicalAppPath + @"App_Data\Archives\"; }
+			get { return PhysicalAppPath + Path.Combine("App_Data", "Archives") + Path.DirectorySeparatorChar; }
 		}
 
 		/// <summary>
@@ -184,7 +185,7 @@ namespace EvbeDex.Web
 		/// </summary>
 		public static string PhysicalArchivesPathNS
 		{
-			get { return PhysicalAppPath + @"App_Data\Archives"; }
+			get { return PhysicalAppPath + Path.Combine("App_Data", "Archives"); }
 		}
 
 		/// <summary>
@@ -206,7 +207,7 @@ namespace EvbeDex.Web
 		/// </summary>
 		public static string physicalArchivePathNS
 		{
-			get { return PhysicalAppPath + @"App_Data\Archive"; }
+			get { return PhysicalAppPath + Path.Combine("App_Data", "Archive"); }
 		}
 
 		/// <summary>
@@ -214,7 +215,7 @@ namespace EvbeDex.Web
 		/// </summary>
 		public static string PhysicalAttachmentsPath
 		{
-			get { return PhysicalAppPath + @"App_Data\Attachments\"; }
+			get { return PhysicalAppPath + Path.Combine("App_Data", "Attachments") + Path.DirectorySeparatorChar; }
 		}
 
 		/// <summary>
@@ -222,7 +223,7 @@ namespace EvbeDex.Web
 		/// </summary>
 		public static string PhysicalAttachmentsPathNS
 		{
-			get { return PhysicalAppPath + @"App_Data\Attachments"; }
+			get { return PhysicalAppPath + Path.Combine("App_Data", "Attachments"); }
 		}
 
 		/// <summary>

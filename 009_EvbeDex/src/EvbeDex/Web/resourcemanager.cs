@@ -12,10 +12,10 @@ using System.Globalization;
 using System.Web;
 using System.Reflection;
 using System.Resources;
-using EvbeDex.Common;
+using EvbeDex.Web;
 #endregion Using
 
-namespace EvbeDex.Web
+namespace EvbeDex.Common
 {
 	/// <summary>
 	///  Adds functionality to .NET's ResourceManager
@@ -51,7 +51,7 @@ namespace EvbeDex.Web
 					{
 						// The file is overwritten each time, so it lists only the keys requested
 						// since this process started.
-						sw = new StreamWriter(WebPath.PhysicalAppPath + @"Skins\_languages\KeysRequestedSession.txt", false, Encoding.UTF8);
+						sw = new StreamWriter(WebPath.PhysicalAppPath + Path.Combine("Skins", "_languages", "KeysRequestedSession.txt"), false, Encoding.UTF8);
 						foreach (string s in keys)
 							sw.WriteLine("{0}", s);
 					}
@@ -84,7 +84,7 @@ namespace EvbeDex.Web
 						try
 						{
 							string line;
-							isr = new StreamReader(WebPath.PhysicalAppPath + @"Skins\_languages\KeysRequested.txt");
+							isr = new StreamReader(WebPath.PhysicalAppPath + Path.Combine("Skins", "_languages", "KeysRequested.txt"));
 							while ((line = isr.ReadLine()) != null)
 								htLogHitAll[line] = true;
 						}
@@ -105,7 +105,7 @@ namespace EvbeDex.Web
 					StreamWriter sw = null;
 					try
 					{
-						sw = new StreamWriter(WebPath.PhysicalAppPath + @"Skins\_languages\KeysRequested.txt", false, Encoding.UTF8);
+						sw = new StreamWriter(WebPath.PhysicalAppPath + Path.Combine("Skins", "_languages", "KeysRequested.txt"), false, Encoding.UTF8);
 						foreach (string s in keys)
 							sw.WriteLine("{0}", s);
 					}
@@ -171,7 +171,7 @@ namespace EvbeDex.Web
 						try
 						{
 							string line;
-							isr = new StreamReader(WebPath.PhysicalAppPath + @"Skins\_languages\KeysMissed.txt");
+							isr = new StreamReader(WebPath.PhysicalAppPath + Path.Combine("Skins", "_languages", "KeysMissed.txt"));
 							while ((line = isr.ReadLine()) != null)
 								htLogMiss[line] = true;
 						}
@@ -192,7 +192,7 @@ namespace EvbeDex.Web
 					StreamWriter sw = null;
 					try
 					{
-						sw = new StreamWriter(WebPath.PhysicalAppPath + @"Skins\_languages\KeysMissed.txt", false, Encoding.UTF8);
+						sw = new StreamWriter(WebPath.PhysicalAppPath + Path.Combine("Skins", "_languages", "KeysMissed.txt"), false, Encoding.UTF8);
 						foreach (string s in keys)
 							sw.WriteLine("{0}\r\n", s);
 					}
@@ -264,9 +264,17 @@ namespace EvbeDex.Web
 
 			return resource;
 		}
+		/// <summary>
+		/// The copyright line shown in page footers, reports and the about box, as HTML.
+		/// </summary>
+		public static string CopyrightHtml
+		{
+			get { return string.Format(CultureInfo.InvariantCulture, "&copy; 2003-{0} Example Vendor Inc.  All Rights Reserved.", DateTime.Now.Year); }
+		}
+
 		private static ResourceManager _mrm;
 		/// <summary>
-		/// EvbeDex.Web.ResourceManager 
+		/// EvbeDex.Common.ResourceManager 
 		/// </summary>
 		public static ResourceManager MRM
 		{
@@ -275,7 +283,7 @@ namespace EvbeDex.Web
 				// Built on first access from the site's Skins\_languages folder. The constructor
 				// is protected, so this is the entry point for callers.
 				if (_mrm == null)
-					_mrm = new ResourceManager(WebPath.PhysicalAppPath + @"Skins\_languages");
+					_mrm = new ResourceManager(WebPath.PhysicalAppPath + Path.Combine("Skins", "_languages"));
 				return _mrm;
 			}
 		}
