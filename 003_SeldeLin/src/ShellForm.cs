@@ -10,15 +10,13 @@ namespace SeldeLin
     public class ShellForm : Form
     {
         private WebServer _server;
-        private TextBox statusBox;
+        private Label statusLabel;
 
         public ShellForm()
         {
-            this.statusBox = new TextBox();
-            this.statusBox.Multiline = true;
-            this.statusBox.ReadOnly = true;
-            this.statusBox.Dock = DockStyle.Fill;
-            this.Controls.Add(this.statusBox);
+            this.statusLabel = new Label();
+            this.statusLabel.Dock = DockStyle.Fill;
+            this.Controls.Add(this.statusLabel);
             this.ClientSize = new Size(520, 100);
             this.Text = "RalveLia Web Server";
         }
@@ -32,11 +30,11 @@ namespace SeldeLin
             try
             {
                 _server.Start();
-                this.statusBox.Text = "Serving " + settings.Data.ApplicationPath + Environment.NewLine + "at " + _server.Url;
+                this.statusLabel.Text = "Serving " + settings.Data.ApplicationPath + Environment.NewLine + "at " + _server.Url;
             }
             catch (Exception ex)
             {
-                this.statusBox.Text = "Not serving: " + ex.Message;
+                this.statusLabel.Text = "Not serving: " + ex.Message;
             }
         }
 

@@ -10,7 +10,7 @@ namespace SeldeLin
     /// <summary>
     /// Lives in the web application's domain and runs requests through System.Web.
     /// </summary>
-    public class WebHost : MarshalByRefObject, IRegisteredObject
+    public class WebHost : MarshalByRefObject
     {
         public override object InitializeLifetimeService()
         {
@@ -24,9 +24,9 @@ namespace SeldeLin
             return worker.WaitForResponse();
         }
 
-        public void Stop(bool immediate)
+        public void Shutdown()
         {
-            HostingEnvironment.UnregisterObject(this);
+            HttpRuntime.UnloadAppDomain();
         }
     }
 
@@ -75,7 +75,7 @@ namespace SeldeLin
                 // the host fail from then on): wait for that, at most 30 s.
                 try
                 {
-                    ApplicationManager.GetApplicationManager().ShutdownApplication(_settings.ApplicationPath);
+                    _host.Shutdown();
                     for (int i = 0; i < 300; i++)
                     {
                         Thread.Sleep(100);
@@ -90,10 +90,8 @@ namespace SeldeLin
         }
 
         /// <summary>
-        /// Makes the application's domain (through ApplicationHost.CreateApplicationHost, which
-        /// also lets the application register objects that are stopped when it ends). System.Web
-        /// loads the host type there from the web root's bin folder, so this assembly is copied
-        /// there first.
+        /// Makes the application's domain. System.Web loads the host type there from the web
+        /// root's bin folder, so this assembly is copied there first.
         /// </summary>
         private WebHost CreateHost()
         {
@@ -106,7 +104,7 @@ namespace SeldeLin
                 File.Copy(exe, copy, true);
             }
             string virtualDir = _settings.VirtualPath == "/" ? "/" : _settings.VirtualPath.TrimEnd('/');
-            return (WebHost)ApplicationManager.GetApplicationManager().CreateObject(_settings.ApplicationPath, typeof(WebHost), virtualDir, _settings.ApplicationPath, false);
+            return (WebHost)ApplicationHost.CreateApplicationHost(typeof(WebHost), virtualDir, _settings.ApplicationPath);
         }
 
         private void Listen(object listener)

@@ -47,7 +47,8 @@ namespace SeldeLin
         private readonly WebResponseData _response = new WebResponseData();
         private readonly MemoryStream _body = new MemoryStream();
         private readonly ManualResetEvent _done = new ManualResetEvent(false);
-        private readonly string _path;
+        private static readonly string[] DefaultPages = { "Default.aspx", "default.aspx", "index.html", "index.htm" };
+        private string _path;
         private readonly string _query;
         private readonly string _filePath;
         private readonly string _pathInfo;
@@ -58,6 +59,10 @@ namespace SeldeLin
             int q = request.RawUrl.IndexOf('?');
             _path = Uri.UnescapeDataString(q < 0 ? request.RawUrl : request.RawUrl.Substring(0, q));
             _query = q < 0 ? "" : request.RawUrl.Substring(q + 1);
+
+            // A folder is served by its default page, as IIS does.
+            string page = _path.EndsWith("/") ? Array.Find(DefaultPages, p => File.Exists(Path.Combine(MapPath(_path), p))) : null;
+            _path += page;
 
             // "/svc.asmx/Method" is the file "/svc.asmx" with path info "/Method".
             int dot = _path.LastIndexOf('.');

@@ -7,7 +7,12 @@ namespace RalveLia.Config {
 		#region */ Enumerations /*
 		public enum EmailFormats : int {
 			HtmlPlusPlainText = 0,
-			PlainTextOnly = 1
+			PlainTextOnly = 1,
+			Pdf = 2,
+			Csv = 3,
+			HTML = HtmlPlusPlainText,
+			Html = HtmlPlusPlainText,
+			PlainText = PlainTextOnly
 		}
 		#endregion
 
@@ -22,6 +27,13 @@ namespace RalveLia.Config {
 		public string SubjectOverride="";
 		public string Message="";
 		public string GUID="";
+		public string LanguageOverride="";
+		/// <summary>
+		/// 2.x: the day the report is next sent, the report's name, and whether it is a custom report.
+		/// </summary>
+		public DateTime Day=DateTime.Today;
+		public string SubReportName="";
+		public bool Custom=false;
 		#region */ Initializer /*
 		public ConfigScheduledReport() {
 			this.GUID=System.Guid.NewGuid().ToString("N");

@@ -1,4 +1,3 @@
-using RalveLia.Config.Files;
 
 namespace RalveLia.Config {
 	#region TimeZoneList Class

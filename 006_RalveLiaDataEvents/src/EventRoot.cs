@@ -122,6 +122,14 @@ namespace RalveLia.Data.Events
 			eventManager.HookEvent(hook);
 		}
 
+		/// <summary>
+		/// The hooks of an owner: "" for the system, a site id, or a user name.
+		/// </summary>
+		public static List<EventHook> GetEventHooksByOwner(string owner)
+		{
+			return eventManager.GetHooksByOwner(owner);
+		}
+
 		public static List<EventHook> GetEventHooksByOwner(Int32? owner)
 		{
 			// A null owner is passed as an empty string.
@@ -142,6 +150,21 @@ namespace RalveLia.Data.Events
 			{ }
 
 			return categories;
+		}
+
+		public static List<string> GetSystemEventCategories()
+		{
+			return GetEventCategories(true);
+		}
+
+		public static List<string> GetSiteEventCategories()
+		{
+			return GetEventCategories(false);
+		}
+
+		public static List<string> GetUserEventCategories()
+		{
+			return GetEventCategories(false);
 		}
 
 		public static EventHook GetEventHookByGuid(string guid)

@@ -41,6 +41,15 @@ namespace EvbeDex.HyperControls
             }
         }
 
+        /// <summary>
+        /// The label's text, for a label that is not a resource
+        /// </summary>
+        public string LabelText
+        {
+            get { return colLabel.Text; }
+            set { colLabel.Text = value; }
+        }
+
         private string _validationGroup;
         [Bindable(true)]
         [Category("Behavior")]

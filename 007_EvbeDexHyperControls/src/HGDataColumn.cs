@@ -3,6 +3,7 @@ using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using EvbeDex.Common;
+using EvbeDex.Common.Utilities.Text;
 using System.Web.Compilation;
 using System.Web.UI.HtmlControls;
 

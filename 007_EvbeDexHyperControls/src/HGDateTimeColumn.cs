@@ -1,7 +1,7 @@
 using System;
 using System.Web.UI.WebControls;
 using System.Web.UI;
-using EvbeDex.Common.TimeZone;
+using EvbeDex.Common.Utilities.TimeZone;
 
 namespace EvbeDex.HyperControls
 {
@@ -17,7 +17,7 @@ namespace EvbeDex.HyperControls
         /// <summary>
         /// If set, the dates' time will be corrected to this timezone before being output
         /// </summary>
-    public EvbeDex.Common.TimeZone.TimeZoneInfo TimeZone = null;
+    public EvbeDex.Common.Utilities.TimeZone.TimeZoneInfo TimeZone = null;
 
     public HGDateTimeColumn()
     {

@@ -3,6 +3,7 @@ using System.Text;
 using System.Web;
 using System.Web.UI;
 using EvbeDex.Common;
+using EvbeDex.Common.Utilities.Text;
 
 namespace EvbeDex.HyperControls
 {

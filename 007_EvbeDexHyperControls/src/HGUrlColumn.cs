@@ -4,6 +4,7 @@ using System.Web;
 using System.Collections.Generic;
 using System.Threading;
 using EvbeDex.Common;
+using EvbeDex.Common.Utilities.Text;
 
 namespace EvbeDex.HyperControls
 {

@@ -7,6 +7,7 @@ using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using EvbeDex.Common;
+using EvbeDex.Common.Utilities.Text;
 
 namespace EvbeDex.HyperControls
 {
@@ -52,6 +53,11 @@ public delegate void DragDropEventHandler(object sender, DragDropEventArgs args)
 /// <param name="sender"></param>
 /// <param name="args"></param>
 public delegate void RefreshFunctionDelegate(object sender, EventArgs args);
+/// <summary>
+/// Event handlers for moving a row up or down (HGSortColumn); the argument is the row's id
+/// </summary>
+public delegate void MoveItemUp(object id);
+public delegate void MoveItemDown(object id);
 
 #endregion
 
@@ -269,6 +275,12 @@ protected override void OnLoad(EventArgs e)
         else if (reqkey.StartsWith(this.ClientID + "_CB_") && this.Page.Request.Form[reqkey] == "on")
             CheckedRows.Add(reqkey.Substring((this.ClientID + "_CB_").Length));
     }
+    // HGSortColumn writes "up:id" or "down:id" into the move field before posting back.
+    string move = this.Page.Request.Form[this.ClientID + "_HiddenMove"];
+    if (!string.IsNullOrEmpty(move) && move.StartsWith("up:") && OnMoveItemUp != null)
+        OnMoveItemUp(move.Substring(3));
+    else if (!string.IsNullOrEmpty(move) && move.StartsWith("down:") && OnMoveItemDown != null)
+        OnMoveItemDown(move.Substring(5));
     base.OnLoad(e);
 }
 
@@ -535,6 +547,7 @@ protected virtual void DoMultiRender(MultiRenderer mr)
     mr.NewLineForced();
     mr.Write("<input type=\"hidden\" name=\"{0}_HiddenInput\" id=\"{0}_HiddenInput\" value=\"\" />", ClientID);
     mr.Write("<input type=\"hidden\" name=\"{0}_HiddenLSR\" id=\"{0}_HiddenLSR\" value=\"\" />", ClientID);
+    mr.Write("<input type=\"hidden\" name=\"{0}_HiddenMove\" id=\"{0}_HiddenMove\" value=\"\" />", ClientID);
     mr.NewLineForced();
     mr.Write("</div>");
     mr.NewLineForced();
@@ -764,7 +777,7 @@ protected override void PerformDataBinding(IEnumerable retrievedData)
     }
 }
 
-private string GenerateJavascriptConstructor()
+protected virtual string GenerateJavascriptConstructor()
 {
 string singleClick = "";
 if (SingleClickUrlColumn != null) singleClick = SingleClickUrlColumn.UrlName;
@@ -793,7 +806,7 @@ if (CheckedRows.Count > 0 && checkedItemsFromPostBack)
     _selectedIndex = -1;
 // Callback names are inserted as bare JavaScript identifiers, and "null" means no callback. Only
 // DragMultipleText is escaped before it is quoted.
-return string.Format("{0} = new HyperGrid('{0}', true, '{1}', '{2}', '{3}', {4}, {5}, {6}, {7}, {8}, {9}, {10}, '{11}');",
+return string.Format("{0} = new HyperGrid('{0}', true, '{1}', '{2}', '{3}', {4}, {5}, {6}, {7}, {8}, {9}, {10}, '{11}', {12});",
 ClientID, 
 		singleClick,
 		doubleClick,
@@ -806,7 +819,7 @@ ClientID,
         DragDropEnabled.ToString().ToLowerInvariant(),
         DragDropColumn,
         TextHelper.EscapeString(DragMultipleText),
-        this.FastRender);
+        this.FastRender.ToString().ToLowerInvariant());
 }
 private string GenerateJavascriptPre()
 {
@@ -1021,6 +1034,11 @@ protected virtual void OnGridSetup()
 /// Fired when grid items have been dropped onto a folder
 /// </summary>
 public event DragDropEventHandler DragDropped;
+/// <summary>
+/// Fired on load when an HGSortColumn arrow was clicked
+/// </summary>
+public event MoveItemUp OnMoveItemUp;
+public event MoveItemDown OnMoveItemDown;
 public class DragDropEventArgs : EventArgs
 {
     private string _folder;

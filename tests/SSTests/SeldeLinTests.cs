@@ -5,6 +5,7 @@ using System.Net;
 using System.Net.Http;
 using System.Net.Sockets;
 using System.Text.RegularExpressions;
+using System.Threading.Tasks;
 using SeldeLin;
 using Xunit;
 
@@ -20,7 +21,7 @@ void Send_Click(object sender, EventArgs e) { Result.Text = ""Hello "" + Name.Te
 <form runat=""server""><asp:TextBox id=""Name"" runat=""server""/><asp:Button id=""Send"" runat=""server"" Text=""Send"" OnClick=""Send_Click""/><asp:Label id=""Result"" runat=""server""/></form>";
 
         [Fact]
-        public void ServesPagePostBackCookieAndStaticFile()
+        public async Task ServesPagePostBackCookieAndStaticFile()
         {
             string root = Path.Combine(Path.GetTempPath(), "seldelin-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(root);
@@ -36,16 +37,16 @@ void Send_Click(object sender, EventArgs e) { Result.Text = ""Hello "" + Name.Te
             try
             {
                 HttpClient client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = new Uri("http://127.0.0.1:" + port + "/") };
-                Assert.Equal("static file", client.GetStringAsync("hello.txt").Result);
+                Assert.Equal("static file", await client.GetStringAsync("hello.txt"));
 
-                string page = client.GetStringAsync("Default.aspx").Result;
+                string page = await client.GetStringAsync("Default.aspx");
                 Dictionary<string, string> form = new Dictionary<string, string> { { "Name", "Ann" }, { "Send", "Send" } };
                 foreach (Match m in Regex.Matches(page, "name=\"(__\\w+)\" id=\"\\w+\" value=\"([^\"]*)\""))
                 {
                     form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
                 }
-                HttpResponseMessage posted = client.PostAsync("Default.aspx", new FormUrlEncodedContent(form)).Result;
-                Assert.Contains("Hello Ann cookie-value", posted.Content.ReadAsStringAsync().Result);
+                HttpResponseMessage posted = await client.PostAsync("Default.aspx", new FormUrlEncodedContent(form));
+                Assert.Contains("Hello Ann cookie-value", await posted.Content.ReadAsStringAsync());
             }
             finally
             {

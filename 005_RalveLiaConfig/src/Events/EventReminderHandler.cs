@@ -4,12 +4,12 @@ using System.IO;
 using System.Threading;
 using System.Web;
 using System.Xml;
-using EvbeDex.Web;
+using EvbeDex.Common.ExtensionMethods;
 
 namespace RalveLia.Config.Events {
 	/// <summary>
 	/// Keeps event reminders in memory keyed by GUID and persists them to
-	/// App_Data\Config\Events\EventReminders.xml on background threads.
+	/// Events/EventReminders.xml in the config path (App_Data/Config) on background threads.
 	/// </summary>
 	public class EventReminderHandler {
 		/// <summary>
@@ -18,18 +18,17 @@ namespace RalveLia.Config.Events {
 		/// </summary>
 		private static string StoragePath {
 			get {
-				string path = WebPath.PhysicalAppPath + "App_Data";
-				if (!Directory.Exists(path + "\\Config")) {
-					Directory.CreateDirectory(path + "\\Config");
+				string path = AppConfigFile.ConfigPath;
+				if (!Directory.Exists(path)) {
+					Directory.CreateDirectory(path);
 				}
-				path = path + "\\Config";
 
-				if (!Directory.Exists(path + "\\Events")) {
-					Directory.CreateDirectory(path + "\\Events");
+				if (!Directory.Exists(Path.Combine(path, "Events"))) {
+					Directory.CreateDirectory(Path.Combine(path, "Events"));
 				}
-				path = path + "\\Events";
+				path = Path.Combine(path, "Events");
 
-				string fullPath = path + "\\EventReminders.xml";
+				string fullPath = Path.Combine(path, "EventReminders.xml");
 				if (!File.Exists(fullPath)) {
 					XmlTextWriter writer = new XmlTextWriter(fullPath, null);
 					writer.WriteStartDocument();
@@ -45,6 +44,10 @@ namespace RalveLia.Config.Events {
 
 		private static Dictionary<string, EventReminderEntity> EventRemindersCollection = new Dictionary<string, EventReminderEntity>();
 		private static object evtLocker = new object();
+
+		static EventReminderHandler() {
+			LoadFromFile();
+		}
 
 		public static void Save(EventReminderEntity reminder, bool writeToFile) {
 			lock (evtLocker) {
@@ -148,6 +151,38 @@ namespace RalveLia.Config.Events {
 				exists = EventRemindersCollection.ContainsKey(guid);
 			}
 			return exists;
+		}
+
+		public static void Delete(ConfigUser user, EventEntityBase.AccessLevelType level, string guid) {
+			EventReminderEntity reminder = Get(user, level, guid);
+			if (reminder != null) {
+				Delete(reminder.GUID, true);
+			}
+		}
+
+		/// <summary>
+		/// Deletes the owner's snoozed reminders, or the ones not snoozed.
+		/// </summary>
+		public static void DeleteAll(ConfigUser user, EventEntityBase.AccessLevelType level, bool snoozed) {
+			foreach (EventReminderEntity reminder in GetAll(user, level)) {
+				if (reminder.IsSnoozed == snoozed) {
+					Delete(reminder.GUID, false);
+				}
+			}
+			Commit();
+		}
+
+		public static int GetCount(ConfigUser user, EventEntityBase.AccessLevelType level) {
+			return GetCount(EventEntityBase.GetOwnerKey(user, level));
+		}
+
+		public static EventReminderEntity Get(ConfigUser user, EventEntityBase.AccessLevelType level, string guid) {
+			EventReminderEntity reminder = Get(guid);
+			return reminder != null && reminder.Username == EventEntityBase.GetOwnerKey(user, level) ? reminder : null;
+		}
+
+		public static List<EventReminderEntity> GetAll(ConfigUser user, EventEntityBase.AccessLevelType level) {
+			return GetAll(EventEntityBase.GetOwnerKey(user, level));
 		}
 
 		public static void Commit() {

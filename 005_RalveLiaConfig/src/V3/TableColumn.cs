@@ -32,6 +32,17 @@ namespace RalveLia.Config.V3 {
 		public string HeaderResourceID="";
 		public string SortString="";
 		public string RenderEngine="TEXT";
+		public string Units="";
+
+		/// <summary>
+		/// The render engines by name; RenderEngine holds one of them (in any case).
+		/// </summary>
+		public enum ColumnTypes {
+			TEXT, STRING, NUMBER, COUNTER, COUNTER_NO_PERCENTS, COUNTER_NUMPAGEVIEWS, PERCENTAGE, SIZE, DURATION, GROUP,
+			DATE, DATETIME, COLUMN_DATE, DATE_MONTH, DATE_DATE, DATE_HOUROFDAY, DATE_DAYOFWEEK, DATE_FULL,
+			STAT, STATCLICKABLE, PAGE, HOST, URL, URL_POPUP, URL_MINABLE, RESPONSE_CODES, RESULT_CODE, IPADDRESS, IP_NUMBER, IP_ADDRESS,
+			SEO_RANK, REFERERRALHOST, DATA_SITETUNINGISSUETYPE, DATA_SITETUNINGISSUEPRIORITY
+		}
 
 		/// <summary>
 		/// Returns a .NET date format for date render engines, e.g. DATE_MONTH gives "MMMM, yyyy";
@@ -94,6 +105,9 @@ namespace RalveLia.Config.V3 {
 			}
 			if(reader["renderEngine"]!=null && reader["renderEngine"]!="") {
 				this.RenderEngine=reader["renderEngine"];
+			}
+			if(reader["units"]!=null) {
+				this.Units=reader["units"];
 			}
 		}
 		/// <summary>

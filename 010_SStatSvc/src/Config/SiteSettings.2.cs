@@ -5,7 +5,7 @@ using System.Web;
 using System.Globalization;
 using System.IO;
 using System.Text;
-using EvbeDex.Common.TimeZone;
+using EvbeDex.Common.Utilities.TimeZone;
 
 namespace SStatSvc.Config
 {
@@ -40,7 +40,7 @@ namespace SStatSvc.Config
 		public bool IgnoreCase = true;					//IgnoreCase
 		public String ExtensionPagesString = "";		//ExtensionPages
 		public int TimezoneIndex = RalveLia.Config.TimeZoneList.GetDefaultID(); //TimezoneIndex
-		public EvbeDex.Common.TimeZone.TimeZoneInfo tz;	// Timezone object
+		public EvbeDex.Common.Utilities.TimeZone.TimeZoneInfo tz;	// Timezone object
 		public bool StripAfterSemicolon;                // StripAfterSemicolon
 
 		//FTP Settings

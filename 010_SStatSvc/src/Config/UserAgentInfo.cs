@@ -1,6 +1,5 @@
 using System;
 using System.Text.RegularExpressions;
-using EvbeDex.Common.DataRecord;
 
 namespace SStatSvc.Config
 {

@@ -6,8 +6,6 @@ using SStatSvc.Communication;
 using SStatSvc.Stats;
 
 using EvbeDex.Web;
-using EvbeDex.BaseClasses;
-using EvbeDex.Exceptions;
 
 using RalveLia.Interface;
 

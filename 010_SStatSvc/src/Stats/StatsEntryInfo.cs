@@ -5,7 +5,6 @@ using SStatSvc.LogFiles.Smarter;
 
 using EvbeDex.Compression.Zip;
 using EvbeDex.Web;
-using EvbeDex.BaseClasses;
 
 
 namespace SStatSvc.Stats

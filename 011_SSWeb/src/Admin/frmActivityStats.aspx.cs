@@ -45,7 +45,7 @@ namespace SSWeb.Admin
             cal.ImagesPath = Global.SelectedSkinVPath + "Images/Calendar/";
             // Day headers come from one comma-separated resource string, split into one label per
             // weekday.
-            cal.DayHeaders = EvbeDex.Web.ResourceManager.GetGlobalResourceString("@DaysOfWeek").Split(',');
+            cal.DayHeaders = EvbeDex.Common.ResourceManager.GetGlobalResourceString("@DaysOfWeek").Split(',');
         }
 
         protected override void OnInit(EventArgs e)

@@ -11,7 +11,8 @@ using EvbeDex.HyperControls;
 using EvbeDex.Web.Controls;
 using SSWeb.HelperClasses;
 using RalveLia.Config;
-using EvbeDex.Common.TimeZone;
+using EvbeDex.Common.Utilities.TimeZone;
+using TimeZoneInfo = EvbeDex.Common.Utilities.TimeZone.TimeZoneInfo;
 
 namespace SSWeb.Admin
 {

@@ -11,7 +11,6 @@ using System.Web.Services.Protocols;
 using RalveLia.Data;
 using SSWeb.HelperClasses;
 using RalveLia.Config;
-using EvbeDex.Stats.Services.Client;
 using EvbeDex.Web;
 using EvbeDex.Web.Controls;
 

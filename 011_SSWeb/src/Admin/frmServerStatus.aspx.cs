@@ -11,7 +11,6 @@ namespace SSWeb.Admin
 	using RalveLia.Config.ConfigFiles;
 	using RalveLia.Config.Remoting.POCO;
 
-	using EvbeDex.Common.Extensions.StringExtensions;
 	using EvbeDex.Common.IO.Logging;
 	using EvbeDex.HyperControls;
 	using EvbeDex.Web.WebControls;

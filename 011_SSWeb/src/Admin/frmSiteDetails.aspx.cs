@@ -12,7 +12,6 @@ namespace SSWeb.Admin
 	using RalveLia.Config.Remoting.POCO;
 	using RalveLia.Config.Utility.Logging;
 
-	using EvbeDex.Common.Extensions.StringExtensions;
 	using EvbeDex.Common.IO.Logging;
 	using EvbeDex.Common.Utilities.TimeZone;
 	using EvbeDex.MasterPages.V5;

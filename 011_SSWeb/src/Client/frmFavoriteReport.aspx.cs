@@ -830,7 +830,7 @@ namespace SSWeb.Client
             {
                 var site = SiteSeoSettings.EnabledCompetitors.Where(c => c.id == Collection.siteId).ToArray();
                 if (site.Length > 0)
-                    lstSeoCompetitor.Items.Add(new ListItem(EvbeDex.Common.TextHelper.SizeDownString(System.Web.HttpUtility.HtmlEncode(site[0].name), 18), site[0].id.ToString()));
+                    lstSeoCompetitor.Items.Add(new ListItem(EvbeDex.Common.Utilities.Text.TextHelper.SizeDownString(System.Web.HttpUtility.HtmlEncode(site[0].name), 18), site[0].id.ToString()));
             }
 
             var enabledCompetitors = SiteSeoSettings.EnabledCompetitors

@@ -11,7 +11,7 @@ using System.Linq;
 using System.Reflection;
 using System.Web;
 using System.Web.UI;
-using EvbeDex.Common.TimeZone;
+using EvbeDex.Common.Utilities.TimeZone;
 namespace SSWeb.HelperClasses
 {
 	/// <summary>

@@ -12,7 +12,6 @@ using System.Threading;
 
 using RalveLia.Data;
 using RalveLia.Interface;
-using EvbeDex.Stats.Services.Client;
 using RalveLia.Config;
 
 namespace SSWeb.HelperClasses

@@ -1,6 +1,5 @@
 using RalveLia.Config.Events;
 using System.Collections.Generic;
-using EvbeDex.Common.Extensions;
 using System.Web;
 
 namespace SSWeb.HelperClasses

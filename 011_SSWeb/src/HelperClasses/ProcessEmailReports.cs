@@ -2,7 +2,7 @@ using System.Collections;
 using System;
 using System.Collections.Generic;
 using EvbeDex.Common;
-using EvbeDex.Common.TimeZone;
+using EvbeDex.Common.Utilities.TimeZone;
 using System.Threading;
 using System.Web.Services.Protocols;
 using RalveLia.Config;
@@ -16,7 +16,7 @@ using shortcuts=RalveLia.Data.Dac.shortcuts;
 using System.Web;
 using System.Web.UI;
 using SSWeb.HelperClasses.Utility;
-using TimeZoneInfo = EvbeDex.Common.TimeZone.TimeZoneInfo;
+using TimeZoneInfo = EvbeDex.Common.Utilities.TimeZone.TimeZoneInfo;
 
 namespace SSWeb.HelperClasses
 {

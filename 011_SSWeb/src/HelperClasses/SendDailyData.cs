@@ -14,9 +14,7 @@ using RalveLia.Config.Extensions;
 using RalveLia.Config.V3;
 using SSWeb.HelperClasses.Licensing;
 using EvbeDex.Common;
-using EvbeDex.Common.Diagnostics;
 using EvbeDex.Common.Text;
-using EvbeDex.Configuration;
 using EvbeDex.Web.WebServices;
 
 namespace SSWeb.HelperClasses

@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using System.Web;
 using System.Web.UI;
-using EvbeDex.Common.SystemInformation;
 using EvbeDex.Web;
 using System.Diagnostics;
 using RalveLia.Config;

@@ -16,7 +16,6 @@ using RalveLia.Config.ConfigFiles;
 using SSWeb.HelperClasses;
 using SSWeb.Data;
 using EvbeDex.Web;
-using EvbeDex.Util;
 
 using EvbeDex.Common.ExtensionMethods;
 

@@ -1,5 +1,4 @@
 using System;
-using EvbeDex.Common.Tools;
 using SSWeb.HelperClasses;
 using SSWeb.UserControls;
 

@@ -5,7 +5,6 @@ using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.Remoting.Interfaces;
 using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common.IO.Logging;
-using EvbeDex.Common.Tools;
 using EvbeDex.HyperControls;
 using SSWeb.HelperClasses;
 

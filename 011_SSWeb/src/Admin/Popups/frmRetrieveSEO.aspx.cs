@@ -1,5 +1,4 @@
 using RalveLia.Config.SEO;
-using EvbeDex.Common.Extensions;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Strings;
 using System;

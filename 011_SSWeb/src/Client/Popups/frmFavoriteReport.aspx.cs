@@ -16,6 +16,7 @@ namespace SSWeb.Client.Popups
     using SSWeb.HelperClasses;
     using SSWeb.HelperClasses.Utility;
     using EvbeDex.Common;
+    using EvbeDex.Common.Utilities.Text;
 
     public partial class frmFavoriteReport : CustomPage
     {

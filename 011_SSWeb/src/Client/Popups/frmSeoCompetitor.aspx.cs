@@ -7,7 +7,6 @@ using System.Web.UI.WebControls;
 using RalveLia.Config.SEO;
 using SSWeb.HelperClasses;
 using EvbeDex.HyperControls.Modules;
-using EvbeDex.Menu;
 using SSWeb.HelperClasses;
 
 namespace SSWeb.Client.Popups

@@ -8,7 +8,6 @@ using System.Web.UI.WebControls;
 using EvbeDex.Web.Controls;
 using RalveLia.Config.SEO;
 using EvbeDex.HyperControls.Modules;
-using EvbeDex.Menu;
 using SSWeb.HelperClasses;
 using EvbeDex.HyperControls;
 using SSWeb.HelperClasses.Seo;

@@ -7,7 +7,6 @@ using System.Web.UI.WebControls;
 using System.Web.Services;
 using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.SEO;
-using EvbeDex.Common.Extensions;
 using EvbeDex.HyperControls;
 using EvbeDex.Web.Controls;
 using SSWeb.HelperClasses;

@@ -2,7 +2,6 @@ using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.Utility;
 using RalveLia.Config.Utility.Logging;
 using EvbeDex.Common;
-using EvbeDex.Common.Extensions;
 using EvbeDex.Common.Licensing.Models;
 using EvbeDex.Common.Logging;
 using EvbeDex.Common.Utilities.TimeZone;

@@ -6,6 +6,7 @@ using Nevron.GraphicsCore;
 using Nevron.NChart;
 using Nevron.Standard;
 using EvbeDex.Common;
+using EvbeDex.Common.Utilities.Text;
 using EvbeDex.Common.Graphics;
 
 namespace SSWeb.HelperClasses.ChartRendering

@@ -1,7 +1,6 @@
 using System.Configuration;
 using EvbeDex.Common;
 using EvbeDex.Common.IO;
-using EvbeDex.Common.LocalTime;
 using EvbeDex.Web;
 using EvbeDex.Compression;
 

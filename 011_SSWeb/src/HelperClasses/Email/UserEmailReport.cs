@@ -7,7 +7,6 @@ using System.Web.UI.WebControls;
 using System.Web.UI.WebControls.WebParts;
 using RalveLia.Config;
 using RalveLia.Interface;
-using EvbeDex.Email;
 using SSWeb.HelperClasses.Reports;
 using SSWeb.HelperClasses.ServerReporting;
 

@@ -2,7 +2,6 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.Globalization;
-using EvbeDex.Common.Configuration;
 using EvbeDex.Web;
 using SSWeb.Properties;
 

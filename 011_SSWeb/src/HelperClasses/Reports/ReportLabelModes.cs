@@ -2,8 +2,6 @@ using System;
 using System.Linq;
 using SSConfigLib;
 using System.Resources;
-using EvbeDex.Common.Localization;
-using EvbeDex.Common.Localization.Languages;
 
 namespace SSWeb.HelperClasses.Reports
 {

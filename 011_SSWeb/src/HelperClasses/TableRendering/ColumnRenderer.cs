@@ -9,7 +9,6 @@ using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.V3;
 using SSWeb.HelperClasses.Reports;
 using EvbeDex.Common;
-using EvbeDex.Common.Diagnostics;
 using SSWeb.HelperClasses.TableRendering;
 
 namespace SSWeb.HelperClasses.TableRendering

@@ -1,7 +1,5 @@
 using System;
 using System.Resources;
-using EvbeDex.Common.Localization;
-using EvbeDex.Common.Localization.Languages;
 
 namespace SSWeb.HelperClasses.TableRendering
 {

@@ -100,7 +100,7 @@ namespace SSWeb.UserControls.Common
 
             // The startup script calls RegisterViewerEvents only when the page defines it, and
             // stops dropdown menu links from navigating.
-            EvbeDex.Web.ClientScriptProxy.Current.RegisterStartupScript(this, this.GetType(), "RegisterViewerEvents", "$(document).ready(function() { if (typeof RegisterViewerEvents==='function') { RegisterViewerEvents(); } $(\".dropmenu a\").click(function(e) { e.preventDefault(); }); });", true);
+            EvbeDex.Common.ClientScriptProxy.Current.RegisterStartupScript(this, this.GetType(), "RegisterViewerEvents", "$(document).ready(function() { if (typeof RegisterViewerEvents==='function') { RegisterViewerEvents(); } $(\".dropmenu a\").click(function(e) { e.preventDefault(); }); });", true);
 
         }
     }

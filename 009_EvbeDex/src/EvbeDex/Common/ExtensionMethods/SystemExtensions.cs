@@ -16,6 +16,11 @@ namespace System
 			return !string.IsNullOrEmpty(s);
 		}
 
+		public static bool IsNullOrEmpty(this string s)
+		{
+			return string.IsNullOrEmpty(s);
+		}
+
 		public static bool HasValueTrimmed(this string s)
 		{
 			return s != null && s.Trim().Length > 0;

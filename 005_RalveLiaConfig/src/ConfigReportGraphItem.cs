@@ -1,0 +1,4 @@
+namespace RalveLia.Config {
+	public class ConfigReportGraphItem {
+	}
+}

@@ -1,0 +1,7 @@
+namespace RalveLia.Config.Remoting.POCO {
+	public enum LogFileExportFormat {
+		AccelerateLog,
+		IIS,
+		CommonLogCombined
+	}
+}

@@ -1,0 +1,52 @@
+using System;
+using System.ComponentModel;
+using System.Web.UI;
+using System.Web.UI.WebControls;
+
+namespace EvbeDex.HyperControls
+{
+    /// <summary>
+    /// The table that holds setting rows. The label column switches are handed to each setting
+    /// row before it renders.
+    /// </summary>
+    [ToolboxData("<{0}:SettingsContainer runat=\"server\"></{0}:SettingsContainer>")]
+    public class SettingsContainer : Table
+    {
+        [Bindable(true), DefaultValue(true), Category("Behavior")]
+        public bool ShowLabelColumn
+        {
+            get { return (bool)(ViewState["ShowLabelColumn"] ?? true); }
+            set { ViewState["ShowLabelColumn"] = value; }
+        }
+
+        [Bindable(true), DefaultValue(false), Category("Behavior")]
+        public bool ShortLabelColumn
+        {
+            get { return (bool)(ViewState["ShortLabelColumn"] ?? false); }
+            set { ViewState["ShortLabelColumn"] = value; }
+        }
+
+        protected override void OnInit(EventArgs e)
+        {
+            if (string.IsNullOrEmpty(CssClass))
+                CssClass = "SettingsContainer";
+            base.OnInit(e);
+        }
+
+        protected override void OnPreRender(EventArgs e)
+        {
+            foreach (TableRow row in Rows)
+            {
+                BaseSetting setting = row as BaseSetting;
+                if (setting != null)
+                {
+                    setting.ShowLabelColumn = ShowLabelColumn;
+                    setting.ShortLabelColumn = ShortLabelColumn;
+                }
+                else if (row is SettingsHeader)
+                    ((SettingsHeader)row).ShowLabelColumn = ShowLabelColumn;
+            }
+            base.OnPreRender(e);
+        }
+    }
+}
