@@ -93,5 +93,14 @@ namespace RalveLia.Config {
 			return ConfigSite.GetAllForServer(ID);
 		}
 	}
+
+	/// <summary>
+	/// Orders servers by ID.
+	/// </summary>
+	public class ServerIDComparer : IComparer {
+		public int Compare(object x, object y) {
+			return ((ConfigServer)x).ID.CompareTo(((ConfigServer)y).ID);
+		}
+	}
 	#endregion
 }

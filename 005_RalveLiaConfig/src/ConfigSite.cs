@@ -132,5 +132,14 @@ namespace RalveLia.Config {
 			return ConfigUser.GetAllForSite(ID);
 		}
 	}
+
+	/// <summary>
+	/// Orders sites by ID.
+	/// </summary>
+	public class SiteIDComparer : System.Collections.IComparer {
+		public int Compare(object x, object y) {
+			return ((ConfigSite)x).ID.CompareTo(((ConfigSite)y).ID);
+		}
+	}
 	#endregion
 }

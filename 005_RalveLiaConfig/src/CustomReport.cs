@@ -1,10 +1,12 @@
 using System;
+using System.Xml.Serialization;
 
 namespace RalveLia.Config {
 	/// <summary>
 	/// A user's report made of several report items, each a CustomReportRequest.
 	/// </summary>
 	[Serializable]
+	[XmlInclude(typeof(ConfigReport))]
 	public class CustomReport {
 		public string guid=Guid.NewGuid().ToString("N");
 		public string name="";

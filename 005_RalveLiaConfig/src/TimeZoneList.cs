@@ -1,4 +1,8 @@
 
+using System;
+using System.Collections.Generic;
+using EvbeDex.Common.Utilities.TimeZone;
+
 namespace RalveLia.Config {
 	#region TimeZoneList Class
 	public class TimeZoneList {
@@ -9,6 +13,27 @@ namespace RalveLia.Config {
 		/// 0.
 		/// </summary>
 		public static int GetDefaultID() { return 85; }
+
+		/// <summary>
+		/// Every zone of the time zone list, with its current offset (daylight saving included).
+		/// </summary>
+		public static TimeZoneEntry[] GetAll() {
+			List<TimeZoneEntry> list=new List<TimeZoneEntry>();
+			foreach(EvbeDex.Common.Utilities.TimeZone.TimeZoneInfo tz in TimeZoneImporter.ImportDefaults()) {
+				int offset=tz.CurrentMinuteOffset;
+				string gmt=string.Format("GMT{0}{1:00}:{2:00}", offset<0 ? "-" : "+", Math.Abs(offset)/60, Math.Abs(offset)%60);
+				list.Add(new TimeZoneEntry(tz.Index, offset, gmt, tz.DisplayName));
+			}
+			return list.ToArray();
+		}
+
+		/// <summary>
+		/// The zone with the ID, else the default zone.
+		/// </summary>
+		public static TimeZoneEntry GetOne(int id) {
+			TimeZoneEntry[] all=GetAll();
+			return Array.Find(all, delegate(TimeZoneEntry e) { return e.ID==id; }) ?? Array.Find(all, delegate(TimeZoneEntry e) { return e.ID==GetDefaultID(); });
+		}
 
 		/// <summary>
 		/// Maps a UTC offset in minutes to a zone ID. Only whole-table offsets match; any other

@@ -775,8 +775,8 @@ namespace SStatSvc
 				try
 				{
 					string URL = string.Format( "tcp://{0}:50003/SSQuery", computerBox.Text.Trim() );
-					RalveLia.Interface.IQuery Query = (RalveLia.Interface.IQuery)Activator.GetObject(
-						typeof(RalveLia.Interface.IQuery), URL );
+					RalveLia.Config.Remoting.Interfaces.IQuery Query = (RalveLia.Config.Remoting.Interfaces.IQuery)Activator.GetObject(
+						typeof(RalveLia.Config.Remoting.Interfaces.IQuery), URL );
 					dt = Query.ExecuteReturnDataTable( QueryBox.Text, new string[0] );
 					if( dt == null )
 						Utility.Log.Trace( "No Data Returned" );

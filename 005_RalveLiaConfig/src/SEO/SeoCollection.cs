@@ -11,5 +11,15 @@ namespace RalveLia.Config.SEO {
 		public int siteId;
 		public int[] keywordIds=new int[0];
 		public int[] competitorIds=new int[0];
+		public SeoCollectionKeywordItem[] keywords=new SeoCollectionKeywordItem[0];
+	}
+
+	/// <summary>
+	/// A keyword of a collection and whether it is switched on there.
+	/// </summary>
+	[Serializable]
+	public class SeoCollectionKeywordItem {
+		public int keywordId;
+		public bool enabled=true;
 	}
 }

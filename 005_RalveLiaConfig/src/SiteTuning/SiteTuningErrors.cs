@@ -1,6 +1,23 @@
 using System;
+using System.Collections.Generic;
 
 namespace RalveLia.Config.SiteTuning {
+	public enum ErrorType {
+		PageTitleMissing,
+		MetaDescriptionTooLong,
+		HighBrokenLinkFrequency,
+		LowValueInternalLinkFrequency,
+		OnlyAvailableOverHTTPS,
+		PageRequiresAuthentication,
+		ExternalResourceCSS,
+		ExternalResourceJavaScript,
+		ExternalResourceOther,
+		UnminifiedCSS,
+		UnminifiedJavaScript,
+		HighNestedDivStructures,
+		LargePageFileSize
+	}
+
 	public enum ErrorPriority {
 		Low,
 		Medium,
@@ -15,7 +32,7 @@ namespace RalveLia.Config.SiteTuning {
 	public class SiteTuningError {
 		public int id;
 		public string url="";
-		public string errorType="";
+		public ErrorType errorType;
 		public ErrorPriority errorPriority;
 		public string[] errorParams=new string[0];
 		public bool isDismissed;
@@ -26,7 +43,7 @@ namespace RalveLia.Config.SiteTuning {
 	/// </summary>
 	[Serializable]
 	public class SiteTuningErrors {
-		public SiteTuningError[] collections=new SiteTuningError[0];
+		public List<SiteTuningError> collections=new List<SiteTuningError>();
 
 		public int High {
 			get { return Count(ErrorPriority.High); }
@@ -41,7 +58,7 @@ namespace RalveLia.Config.SiteTuning {
 		}
 
 		protected int Count(ErrorPriority priority) {
-			return Array.FindAll(collections, delegate(SiteTuningError e) { return !e.isDismissed && e.errorPriority==priority; }).Length;
+			return collections.FindAll(delegate(SiteTuningError e) { return !e.isDismissed && e.errorPriority==priority; }).Count;
 		}
 	}
 

@@ -7,7 +7,7 @@ using System.Collections;
 using SStatSvc;
 using SStatSvc.Config;
 using SStatSvc.Utility;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common;
 
 namespace SStatSvc.Communication

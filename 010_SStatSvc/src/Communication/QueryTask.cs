@@ -45,7 +45,7 @@ namespace SStatSvc.Communication
 				// execution throws.
 				Interlocked.Increment(ref TaskManager.RunningQueries);
 				SStatSvc.SQL.SQLQuery parsedQuery = SStatSvc.SQL.SQLQuery.Parse(query);
-				RalveLia.Interface.QueryDataReturn queryData = SStatSvc.SQL.QueryTable.ExecuteQuery(parsedQuery, this);
+				RalveLia.Config.Remoting.POCO.QueryDataReturn queryData = SStatSvc.SQL.QueryTable.ExecuteQuery(parsedQuery, this);
 				resultSet = new DataSet("Results");
 				resultSet.Tables.Add(queryData.TableData);
 				results = resultSet;

@@ -4,7 +4,7 @@ namespace SStatSvc.Communication
   using System.Threading;
   using System.Collections;
   using System.Data;
-  using RalveLia.Interface;
+  using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
   using System.Collections.Generic;
   using RalveLia.Data;
 

@@ -1,6 +1,6 @@
 using System;
 using System.Collections;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Config;
 using SStatSvc.Control;
 using System.Data.SqlClient;

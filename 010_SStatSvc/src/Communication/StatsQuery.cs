@@ -3,11 +3,10 @@ using System.Collections;
 using System.Collections.Specialized;
 
 using RalveLia.Data;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 
 using SStatSvc.Config;
 using SStatSvc.Control;
-using SStatSvc.Data;
 using SStatSvc.Stats;
 using SStatSvc.SQL;
 
@@ -68,10 +67,10 @@ namespace SStatSvc.Communication
 			this.dateStart = dateStartIn;
 			this.dateEnd = dateEndIn;
 			this.topCount = topCountIn;
-			QueryDataReturn returndata = default(QueryDataReturn);
+			QueryDataReturn returndata = new QueryDataReturn();
 
 			// The table name is lowercased before matching, so callers may send it in any case. A
-			// name with no case here leaves returndata at its default value, and no handler runs.
+			// name with no case here leaves returndata empty, and no handler runs.
 			switch(qi.TableName.ToLower())
 			{
 				case "activity":

@@ -10,7 +10,7 @@ using System.Text;
 using SStatSvc.Utility;
 using EvbeDex.Compression.Zip;
 using EvbeDex.Common;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Communication;
 using System.Threading;
 using RalveLia.Config;

@@ -2,8 +2,8 @@ using System;
 
 using SStatSvc.LogFiles;
 using System.IO;
-using EvbeDex.Compression.Zip;
-using EvbeDex.Compression;
+using ICSharpCode.SharpZipLib.Zip;
+using ICSharpCode.SharpZipLib;
 using System.Threading;
 using System.Globalization;
 using SStatSvc.LogFiles.Smarter;

@@ -12,7 +12,7 @@ using System.Threading;
 using EvbeDex.Common.Geographics;
 using RalveLia.Config;
 using RalveLia.Data;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Communication;
 using SStatSvc.Config;
 using SStatSvc.LogFiles;

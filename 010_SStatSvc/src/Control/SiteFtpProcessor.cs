@@ -170,17 +170,7 @@ namespace SStatSvc.Control
       settings.password = ftpSettings.Password;
       settings.usePassiveMode = usePassiveMode;
       ftpClient = new EvbeDex.Ftp.FtpControlSession(settings);
-      ftpClient.evtCommandSent += new dlgFtpClientCommandSent(ftp_evtCommandSent);
-      ftpClient.evtLog += new dlgFtpLog(ftp_evtLog);
-      ftpClient.evtReplyReceived += new dlgFtpClientReplyReceived(ftp_evtReplyReceived);
-      ftpClient.evtSessionClosed += new dlgFtpClientSessionClosed(ftp_evtSessionClosed);
-      ftpClient.evtConnected += new dlgFtpClientConnectionCompleted(ftp_evtConnected);
-      ftpClient.evtLoggedIn += new dlgFtpClientLoginCompleted(ftp_evtLoggedIn);
-      ftpClient.evtListReceived += new dlgFtpClientListCompleted(ftp_evtListReceived);
-      ftpClient.evtRetrCompleted += new dlgFtpClientRetrCompleted(ftp_evtRetrCompleted);
-      ftpClient.evtDirectoryChanged += new dlgFtpClientChangeDirectoryCompleted(ftp_evtDirectoryChanged);
-      ftpClient.evtCommandFailed += new dlgFtpClientCommandFailed(ftpClient_evtCommandFailed);
-      ftpClient.evtConnectionFailed += new dlgFtpClientConnectionFailed(ftpClient_evtConnectionFailed);
+      AttachHandlers();
       
       // The polling loops call CheckTimeOut and close the session once a command has been
       // outstanding past this limit.
@@ -193,6 +183,21 @@ namespace SStatSvc.Control
       TaskManager.CurrentOperationData[siteId] = ftpSettings.Server;
 
       ftpClient.Connect();
+    }
+
+    private void AttachHandlers()
+    {
+      ftpClient.evtCommandSent += new dlgFtpClientCommandSent(ftp_evtCommandSent);
+      ftpClient.evtLog += new dlgFtpLog(ftp_evtLog);
+      ftpClient.evtReplyReceived += new dlgFtpClientReplyReceived(ftp_evtReplyReceived);
+      ftpClient.evtSessionClosed += new dlgFtpClientSessionClosed(ftp_evtSessionClosed);
+      ftpClient.evtConnected += new dlgFtpClientConnectionCompleted(ftp_evtConnected);
+      ftpClient.evtLoggedIn += new dlgFtpClientLoginCompleted(ftp_evtLoggedIn);
+      ftpClient.evtListReceived += new dlgFtpClientListCompleted(ftp_evtListReceived);
+      ftpClient.evtRetrCompleted += new dlgFtpClientRetrCompleted(ftp_evtRetrCompleted);
+      ftpClient.evtDirectoryChanged += new dlgFtpClientChangeDirectoryCompleted(ftp_evtDirectoryChanged);
+      ftpClient.evtCommandFailed += new dlgFtpClientCommandFailed(ftpClient_evtCommandFailed);
+      ftpClient.evtConnectionFailed += new dlgFtpClientConnectionFailed(ftpClient_evtConnectionFailed);
     }
 
     /// <summary>
@@ -403,6 +408,7 @@ namespace SStatSvc.Control
         settings.password = ftpSettings.Password;
         settings.usePassiveMode = usePassiveMode;
         ftpClient = new EvbeDex.Ftp.FtpControlSession(settings);
+        AttachHandlers();
         ftpClient.Connect();
         return;
       }

@@ -5,7 +5,7 @@ namespace SStatSvc.Control
 	using System.Collections.Generic;
 	using System.Threading;
 
-    using RalveLia.Interface;
+    using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 
 	using SStatSvc.Utility;
 

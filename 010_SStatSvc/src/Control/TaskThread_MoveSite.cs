@@ -39,7 +39,7 @@ namespace SStatSvc.Control
                         throw new Exception("Statistics actions have been paused through an automatic or administrative action.  Please refer to the logs files.");
 
                     Log.Trace("MOVING: " + CurrentAssignment.DomainName + " to " + CurrentAssignment.MoveServerID);
-                    MovePath(CurrentAssignment.FullSmarterLogPath, Path.Combine(CurrentAssignment.MoveSmarterLogPath, "WebLogs\\" + CurrentAssignment.SiteID), CurrentAssignment.MoveDestIP);
+                    MovePath(CurrentAssignment.FullSmarterLogPath, Path.Combine(CurrentAssignment.MoveSmarterLogPath, "WebLogs" + Path.DirectorySeparatorChar + CurrentAssignment.SiteID), CurrentAssignment.MoveDestIP);
                     if (!ShouldAbort)
                     {
                         Log.Trace("MOVING: " + CurrentAssignment.DomainName + " DONE");

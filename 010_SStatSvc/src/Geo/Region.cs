@@ -1,7 +1,7 @@
 using EvbeDex.Common;
 
 using RalveLia.Data;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 
 using SStatSvc.Config;
 using SStatSvc.Stats;

@@ -3,7 +3,7 @@ using System.Data;
 
 using EvbeDex.Common;
 
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 
 using SStatSvc.Communication;
 using SStatSvc.Config;

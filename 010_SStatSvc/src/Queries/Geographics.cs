@@ -30,7 +30,7 @@ namespace SStatSvc.Queries
         /// <summary>
         /// Manual look up of Country Based on IP address
         /// </summary>
-        public static void fGeographicCountryLookup(StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+        public static void fGeographicCountryLookup(StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
         {
             DataTable dt = new DataTable("results");
             dt.Columns.Add("IP");
@@ -86,7 +86,7 @@ namespace SStatSvc.Queries
         /// Geographic stats broken down into the segments of Country by City
         /// </summary>
         /// <param name="query">Query Parameters</param>
-        public static void fGeographicCountryByCity(StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+        public static void fGeographicCountryByCity(StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
         {
             var items = new Dictionary<string, GeoByCityItem>();
             ClientIPStatsItem stats = new ClientIPStatsItem(query.details);
@@ -228,7 +228,7 @@ namespace SStatSvc.Queries
 		/// Geographic stats broken down into the segment of Country
 		/// </summary>
 		/// <param name="query">Query Parameters</param>
-		public static void fGeographicCountry(StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+		public static void fGeographicCountry(StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
 		{
 			ClientIPStatsItem stats = new ClientIPStatsItem(query.details);
 			DateTime day;
@@ -348,7 +348,7 @@ namespace SStatSvc.Queries
 		/// Geographic stats broken down into the segments of Region (state) and Country
 		/// </summary>
 		/// <param name="query">Query Parameters</param>
-		public static void fGeographicRegion(StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+		public static void fGeographicRegion(StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
 		{
 			ClientIPStatsItem stats = new ClientIPStatsItem(query.details);
 			DateTime day;
@@ -467,7 +467,7 @@ namespace SStatSvc.Queries
 		/// Geographic stats broken down into the segments of Region (state), Country, and City
 		/// </summary>
 		/// <param name="query">Query Parameters</param>
-        public static void fGeographicRegionByCity(StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+        public static void fGeographicRegionByCity(StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
         {
             ClientIPStatsItem stats = new ClientIPStatsItem(query.details);
             DateTime day;
@@ -586,7 +586,7 @@ namespace SStatSvc.Queries
 		/// Geographic stats broken down into world regions, countries and then states
 		/// </summary>
 		/// <param name="query">Query Parameters</param>
-		public static void fGeographicWorldRegion(StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+		public static void fGeographicWorldRegion(StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
 		{
 			ClientIPStatsItem stats = new ClientIPStatsItem(query.details);
 			DateTime day;
@@ -689,7 +689,7 @@ namespace SStatSvc.Queries
 		/// Geographic stats broken down into ISPs
 		/// </summary>
 		/// <param name="query">Query Parameters</param>
-		public static void fISP(StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+		public static void fISP(StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
 		{
 			ClientIPStatsItem stats = new ClientIPStatsItem(query.details);
 			DateTime day;
@@ -779,7 +779,7 @@ namespace SStatSvc.Queries
 		/// Geographic stats broken down into organizations
 		/// </summary>
 		/// <param name="query">Query Parameters</param>
-		public static void fOrganization(StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+		public static void fOrganization(StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
 		{
 			ClientIPStatsItem stats = new ClientIPStatsItem(query.details);
 			DateTime day;

@@ -4,7 +4,6 @@ using SStatSvc.LogFiles.Smarter;
 using SStatSvc.LogFiles.Smarter.Lookups;
 using SStatSvc.Stats;
 using SStatSvc.Communication;
-using SStatSvc.LogFiles.Smarter.Configuration;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data;
@@ -14,8 +13,7 @@ using System.Net;
 using System.Reflection;
 using System.Text;
 using SStatSvc.Geo;
-using RalveLia.Interface;
-using RalveLia.Interface.Queries.Types;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Utility;
 
 namespace SStatSvc.Queries

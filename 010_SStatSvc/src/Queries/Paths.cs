@@ -16,7 +16,7 @@ namespace SStatSvc.Queries
         /// </summary>
         /// <param name="query"></param>
         /// <param name="ret"></param>
-        public static void fTopEntryFiles(Communication.StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+        public static void fTopEntryFiles(Communication.StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
         {
             // All four reports follow the same steps: load the text stats, filter into a hashtable
             // keyed by the column, convert to a table, then sort and limit it. That last step also
@@ -37,7 +37,7 @@ namespace SStatSvc.Queries
         /// </summary>
         /// <param name="query"></param>
         /// <param name="ret"></param>
-        public static void fTopEntryPages(Communication.StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+        public static void fTopEntryPages(Communication.StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
         {
             Stats.EntryPagesStatsItem statsItem = new SStatSvc.Stats.EntryPagesStatsItem(query.details);
             CommonQueryFunctions footerData = new CommonQueryFunctions();
@@ -53,7 +53,7 @@ namespace SStatSvc.Queries
         /// </summary>
         /// <param name="query"></param>
         /// <param name="ret"></param>
-        public static void fTopExitPages(Communication.StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+        public static void fTopExitPages(Communication.StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
         {
             Stats.ExitPagesStatsItem statsItem = new SStatSvc.Stats.ExitPagesStatsItem(query.details);
             CommonQueryFunctions footerData = new CommonQueryFunctions();
@@ -69,7 +69,7 @@ namespace SStatSvc.Queries
         /// </summary>
         /// <param name="query"></param>
         /// <param name="ret"></param>
-        public static void fTopPaths(Communication.StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+        public static void fTopPaths(Communication.StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
         {
             Stats.PathsStatsItem statsItem = new SStatSvc.Stats.PathsStatsItem(query.details);
             CommonQueryFunctions footerData = new CommonQueryFunctions();

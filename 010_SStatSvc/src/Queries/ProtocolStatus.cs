@@ -3,7 +3,7 @@ using System.Collections;
 using System.Collections.Specialized;
 
 using EvbeDex.Common;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 
 using SStatSvc.Communication;
 
@@ -39,7 +39,7 @@ namespace SStatSvc.Queries
         /// </summary>
         /// <param name="query"></param>
         /// <param name="ret"></param>
-        public static void fProtocolStatusURIs(SStatSvc.Communication.StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret, short statusCode)
+        public static void fProtocolStatusURIs(SStatSvc.Communication.StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret, short statusCode)
         {
             Stats.ProtocolStatusDetailStatsItem statsItem = new SStatSvc.Stats.ProtocolStatusDetailStatsItem(query.details);
             DateTime d;
@@ -123,7 +123,7 @@ namespace SStatSvc.Queries
         /// This method mirrors fProtocolStatusURIs but reads the spider detail stats. Any change to
         /// the filtering or row building should be made in both.
         /// </summary>
-        public static void fProtocolStatusURIs_Spider(SStatSvc.Communication.StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret, short statusCode)
+        public static void fProtocolStatusURIs_Spider(SStatSvc.Communication.StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret, short statusCode)
         {
             Stats.ProtocolStatusDetailStatsItem_Spider statsItem = new SStatSvc.Stats.ProtocolStatusDetailStatsItem_Spider(query.details);
             DateTime d;
@@ -197,7 +197,7 @@ namespace SStatSvc.Queries
         /// </summary>
         /// <param name="query"></param>
         /// <param name="ret"></param>
-        public static void fProtocolStatus(SStatSvc.Communication.StatsQuery query, ref RalveLia.Interface.QueryDataReturn ret)
+        public static void fProtocolStatus(SStatSvc.Communication.StatsQuery query, ref RalveLia.Config.Remoting.POCO.QueryDataReturn ret)
         {
             SStatSvc.Stats.ProtocolStatusStatsItem statsItem = new SStatSvc.Stats.ProtocolStatusStatsItem(query.details);
             DateTime d;

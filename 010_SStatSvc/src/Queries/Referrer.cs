@@ -4,7 +4,7 @@ using System.Collections.Specialized;
 using System.Data;
 using System.Web;
 
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Stats;
 using SStatSvc.Communication;
 using SStatSvc.Config;

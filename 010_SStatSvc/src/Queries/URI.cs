@@ -8,7 +8,7 @@ using SStatSvc;
 using SStatSvc.Communication;
 using SStatSvc.Config;
 using SStatSvc.Stats;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.LogFiles.Smarter.Lookups;
 using SStatSvc.LogFiles.Smarter;
 using System.Data.SqlClient;

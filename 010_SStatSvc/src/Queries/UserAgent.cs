@@ -2,7 +2,7 @@ using System;
 using System.Data;
 using System.Collections;
 using SStatSvc.Communication;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Stats;
 using SStatSvc.Config;
 using System.Data.OleDb;

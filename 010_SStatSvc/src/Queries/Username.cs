@@ -7,7 +7,7 @@ using SStatSvc.Stats;
 
 using EvbeDex.Web;
 
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 
 namespace SStatSvc.Queries
 {

@@ -1,10 +1,9 @@
 using System;
 using System.Collections;
 using System.Data;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Communication;
 using SStatSvc.Stats;
-using RalveLia.Interface.Handlers;
 
 namespace SStatSvc.Queries
 {

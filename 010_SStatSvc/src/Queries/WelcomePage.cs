@@ -8,7 +8,7 @@ using System.Security.Principal;
 using SStatSvc.Config;
 using SStatSvc.Stats;
 using SStatSvc.SQL;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common;
 using SStatSvc.LogFiles.Smarter;
 

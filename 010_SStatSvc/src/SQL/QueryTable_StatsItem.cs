@@ -4,7 +4,7 @@ using SStatSvc.Config;
 using SStatSvc.Stats;
 using SStatSvc.Control;
 using SStatSvc.Communication;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common;
 
 namespace SStatSvc.SQL

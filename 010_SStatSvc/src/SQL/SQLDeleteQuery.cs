@@ -1,7 +1,6 @@
 using System;
 using System.Text;
 using EvbeDex;
-using SStatSvc.Data;
 
 namespace SStatSvc.SQL
 {

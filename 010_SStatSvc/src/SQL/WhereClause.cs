@@ -1,7 +1,6 @@
 using System;
 
 using SStatSvc.LogFiles.Smarter.Lookups;
-using SStatSvc.LogFiles.W3C;
 
 namespace SStatSvc.SQL
 {

@@ -1,7 +1,7 @@
 using System.IO;
 using SStatSvc.Config;
 using SStatSvc.LogFiles.Smarter;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 
 namespace SStatSvc.Stats
 {

@@ -9,7 +9,7 @@ using SStatSvc.Communication;
 using System.Data;
 using SStatSvc.LogFiles.Smarter.Lookups;
 using SStatSvc.SQL;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using System.IO;
 
 namespace SStatSvc.Stats

@@ -7,7 +7,7 @@ using SStatSvc.LogFiles.Smarter;
 using SStatSvc.LogFiles.Smarter.Lookups;
 using SStatSvc.SQL;
 using SStatSvc.Utility;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using System.Diagnostics;
 
 namespace SStatSvc.Stats

@@ -15,7 +15,8 @@ namespace EvbeDex.Web.Controls
     /// checks it and opens a menu whose entries do what the given ButtonBarIcons do. A menu
     /// control given among the items contributes one entry per item of its Items (Text and
     /// Value), each posting back to that control with the item's Value, so its own Clicked
-    /// handler runs; clickHandler is that handler as the page wires it on the menu.
+    /// handler runs; clickHandler, the same handler as the page wires it on that menu, is
+    /// therefore not called again here.
     /// </summary>
     [ToolboxData("<{0}:HyperContextMenu runat=server />")]
     public class HyperContextMenu : WebControl
@@ -27,15 +28,12 @@ namespace EvbeDex.Web.Controls
         {
         }
 
-        public Delegate ClickHandler { get; private set; }
-
         /// <summary>
         /// Attaches the menu to grid; called on every request.
         /// </summary>
         public void CreateHyperMenu(Control grid, Delegate clickHandler, params object[] items)
         {
             _grid = grid;
-            ClickHandler = clickHandler;
             _items.Clear();
             _items.AddRange(items);
         }

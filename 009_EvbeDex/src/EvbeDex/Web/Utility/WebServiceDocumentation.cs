@@ -20,7 +20,17 @@ namespace EvbeDex.Web.Utility
     {
         private static IEnumerable<Type> Services(Assembly assembly)
         {
-            return assembly.GetTypes()
+            Type[] types;
+            try
+            {
+                types = assembly.GetTypes();
+            }
+            catch (ReflectionTypeLoadException e)
+            {
+                // Types whose dependencies cannot be loaded are left out; the others are documented.
+                types = e.Types.Where(t => t != null).ToArray();
+            }
+            return types
                 .Where(t => t.IsPublic && typeof(WebService).IsAssignableFrom(t) && t.IsDefined(typeof(WebServiceAttribute), false) && !t.IsDefined(typeof(WebServiceNoDocumentAttribute), true))
                 .OrderBy(t => t.Name, StringComparer.OrdinalIgnoreCase);
         }

@@ -1,4 +1,0 @@
-namespace RalveLia.Config {
-	public class ConfigReportTableItem {
-	}
-}
