@@ -6,8 +6,8 @@ using System.Web.UI.WebControls;
 namespace EvbeDex.HyperControls
 {
     /// <summary>
-    /// The table that holds setting rows. The label column switches are handed to each setting
-    /// row before it renders.
+    /// The table that holds setting rows. Its label column switches are handed to the setting
+    /// rows before they render.
     /// </summary>
     [ToolboxData("<{0}:SettingsContainer runat=\"server\"></{0}:SettingsContainer>")]
     public class SettingsContainer : Table
@@ -38,13 +38,14 @@ namespace EvbeDex.HyperControls
             foreach (TableRow row in Rows)
             {
                 BaseSetting setting = row as BaseSetting;
-                if (setting != null)
-                {
-                    setting.ShowLabelColumn = ShowLabelColumn;
-                    setting.ShortLabelColumn = ShortLabelColumn;
-                }
-                else if (row is SettingsHeader)
-                    ((SettingsHeader)row).ShowLabelColumn = ShowLabelColumn;
+                // Only a switch turned away from its default is handed on, so a row's own setting
+                // stands otherwise.
+                if (setting != null && !ShowLabelColumn)
+                    setting.ShowLabelColumn = false;
+                if (setting != null && ShortLabelColumn)
+                    setting.ShortLabelColumn = true;
+                if (row is SettingsHeader && !ShowLabelColumn)
+                    ((SettingsHeader)row).ShowLabelColumn = false;
             }
             base.OnPreRender(e);
         }

@@ -11,8 +11,7 @@ using RalveLia.Config.ConfigFiles;
 
 namespace RalveLia.Config {
 	/// <summary>
-	/// Holds the process-wide configuration in static fields, loaded from AppConfig.xml in
-	/// ConfigPath on first use and again whenever the file changes; constructing an instance sets
+	/// Holds the process-wide configuration in static fields; constructing an instance sets
 	/// nothing.
 	/// </summary>
 	public class AppConfigFile {
@@ -27,7 +26,8 @@ namespace RalveLia.Config {
 		#endregion
 		#region public properties
 		/// <summary>
-		/// The shared settings object; assigning it saves AppConfig.xml.
+		/// Read from AppConfig.xml in ConfigPath on first use and whenever the file changes;
+		/// assigning it saves the file.
 		/// </summary>
 		public static ConfigSettings Settings {
 			get { lock(Locker) { EnsureLoaded(); return settings; } }

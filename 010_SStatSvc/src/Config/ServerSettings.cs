@@ -8,7 +8,7 @@ using System.Data;
 using System.Globalization;
 using System.Text;
 using SStatSvc.Utility;
-using EvbeDex.Compression.Zip;
+using ICSharpCode.SharpZipLib.Zip;
 using EvbeDex.Common;
 using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Communication;

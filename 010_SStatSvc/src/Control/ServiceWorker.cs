@@ -16,7 +16,6 @@ using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SStatSvc.Communication;
 using SStatSvc.Config;
 using SStatSvc.LogFiles;
-using SStatSvc.Sites;
 using SStatSvc.SQL;
 using SStatSvc.Utility;
 

@@ -159,7 +159,7 @@ namespace SStatSvc.Control
 					SStatSvc.Config.LastErrorLog.SetError(CurrentAssignment.SiteID,SStatSvc.Config.LastErrorLog.Categories.Import,te.Message);
 					// Pausing errors are recorded for the site but not traced again.
 					if(te.ToString().IndexOf("been paused through an automatic")==-1)SStatSvc.Utility.Log.Trace(te);
-				}catch(EvbeDex.Compression.ZipException ze){
+				}catch(ICSharpCode.SharpZipLib.ZipException ze){
 					// we can't process this -- data corruption
 
 					SStatSvc.Config.LastErrorLog.SetError(CurrentAssignment.SiteID,SStatSvc.Config.LastErrorLog.Categories.Import,"A data file has been corrupted in this site's statistics.  As a precaution, the site will not process any more files until a backup can be restored.");
@@ -413,7 +413,7 @@ namespace SStatSvc.Control
 					}
 
 					SStatSvc.Config.LastErrorLog.SetError(CurrentAssignment.SiteID,SStatSvc.Config.LastErrorLog.Categories.Import,"");
-				}catch(EvbeDex.Compression.ZipException ze){
+				}catch(ICSharpCode.SharpZipLib.ZipException ze){
 					// we can't process this -- data corruption
 					SStatSvc.Config.LastErrorLog.SetError(CurrentAssignment.SiteID,SStatSvc.Config.LastErrorLog.Categories.Import,"A data file has been corrupted in this site's statistics.  As a precaution, the site will not process any more files until a backup can be restored.");
 					throw ze;

@@ -125,6 +125,7 @@ namespace SStatSvc.Queries
                                 }
 
                                 hmDaily.Hits += irCur.Hits;
+                                hmDaily.PageViews += irCur.PageViews;
                                 hmDaily.Sessions += irCur.Sessions;
                                 hmDaily.Bandwidth += irCur.Bandwidth;
                             }
@@ -541,6 +542,7 @@ namespace SStatSvc.Queries
                             }
 
                             hmDaily.Hits += irCur.Hits;
+                            hmDaily.PageViews += irCur.PageViews;
                             hmDaily.Sessions += irCur.Sessions;
                             hmDaily.Bandwidth += irCur.Bandwidth;
                         }

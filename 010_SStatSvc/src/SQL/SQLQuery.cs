@@ -11,7 +11,7 @@ namespace SStatSvc.SQL
 
 		public QueryTypes QueryType;
 		public string QueryText;
-		public string TableName;
+		public string TableName = "";
 		public string[] otherVariables = new string[0];
 
 		public static SQLQuery Parse(string queryText)

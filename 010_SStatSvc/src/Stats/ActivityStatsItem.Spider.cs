@@ -1,7 +1,7 @@
 using System;
 using System.IO;
 using System.Text;
-using EvbeDex.Compression.Zip;
+using ICSharpCode.SharpZipLib.Zip;
 using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
 using SStatSvc.Constants;

@@ -2,7 +2,7 @@ using System;
 using System.IO;
 using System.Text;
 using RalveLia.Data.SmarterLogs;
-using EvbeDex.Compression.Zip;
+using ICSharpCode.SharpZipLib.Zip;
 using SStatSvc.Config;
 using SStatSvc.Utility;
 using SStatSvc.LogFiles;

@@ -1,4 +1,4 @@
-using EvbeDex.Compression.GZip;
+using ICSharpCode.SharpZipLib.GZip;
 using System.IO;
 using SStatSvc.LogFiles;
 using SStatSvc.LogFiles.Smarter;

@@ -1,9 +1,9 @@
 using System;
 using System.Collections;
 using System.IO;
-using EvbeDex.Compression.Zip;
-using EvbeDex.Compression.Zip.Compression;
-using EvbeDex.Compression.Zip.Compression.Streams;
+using ICSharpCode.SharpZipLib.Zip;
+using ICSharpCode.SharpZipLib.Zip.Compression;
+using ICSharpCode.SharpZipLib.Zip.Compression.Streams;
 using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
 using SStatSvc.LogFiles;

@@ -3,7 +3,7 @@ using SStatSvc.Utility;
 using SStatSvc.LogFiles;
 using SStatSvc.LogFiles.Smarter;
 
-using EvbeDex.Compression.Zip;
+using ICSharpCode.SharpZipLib.Zip;
 using EvbeDex.Web;
 
 

@@ -1,7 +1,7 @@
 using System;
-using EvbeDex.Compression.Zip;
-using EvbeDex.Compression.Zip.Compression;
-using EvbeDex.Compression.Zip.Compression.Streams;
+using ICSharpCode.SharpZipLib.Zip;
+using ICSharpCode.SharpZipLib.Zip.Compression;
+using ICSharpCode.SharpZipLib.Zip.Compression.Streams;
 using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
 using SStatSvc.LogFiles;

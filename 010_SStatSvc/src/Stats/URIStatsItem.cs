@@ -10,7 +10,7 @@ using SStatSvc.SQL;
 using SStatSvc.LogFiles.Smarter;
 using SStatSvc.LogFiles.Smarter.Lookups;
 
-using EvbeDex.Compression;
+using ICSharpCode.SharpZipLib;
 
 namespace SStatSvc.Stats
 {

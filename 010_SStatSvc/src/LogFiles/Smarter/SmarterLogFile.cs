@@ -12,7 +12,7 @@ using SStatSvc.LogFiles.W3C;
 using SStatSvc.Utility;
 
 using EvbeDex.Web;
-using EvbeDex.Compression.Zip;
+using ICSharpCode.SharpZipLib.Zip;
 
 namespace SStatSvc.LogFiles.Smarter
 {

@@ -1,5 +1,5 @@
 using System.IO;
-using EvbeDex.Compression.Zip;
+using ICSharpCode.SharpZipLib.Zip;
 using SStatSvc.Utility;
 using SStatSvc.Config;
 

@@ -4,7 +4,7 @@ using System.Collections.Specialized;
 using System.Globalization;
 using System.IO;
 using System.Threading;
-using EvbeDex.Compression.Zip;
+using ICSharpCode.SharpZipLib.Zip;
 using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
 using SStatSvc.Utility;

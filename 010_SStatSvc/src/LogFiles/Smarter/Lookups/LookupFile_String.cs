@@ -10,7 +10,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 	using SStatSvc.Config;
 	using SStatSvc.Utility;
 
-    using EvbeDex.Compression.Zip;
+    using ICSharpCode.SharpZipLib.Zip;
 
 	/// <summary>
 	/// Maps text values to numeric ids in both directions and saves them as one compressed entry

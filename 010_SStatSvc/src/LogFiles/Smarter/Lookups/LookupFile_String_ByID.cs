@@ -30,7 +30,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
             BinaryReader reader = null;
             String filename;
             Stream entryStream = null;
-            EvbeDex.Compression.Zip.ZipFile bufferFile = null;
+            ICSharpCode.SharpZipLib.Zip.ZipFile bufferFile = null;
 
             // The table is cleared first, so a missing file or a failed read leaves it empty or
             // partly filled, never holding the previous contents.
@@ -50,8 +50,8 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
                 {
                     lock (LookupLocker)
                     {
-                        bufferFile = new EvbeDex.Compression.Zip.ZipFile(Utility.FileHelper.SafeOpenFile(filename, FileMode.Open, FileAccess.Read));
-                        EvbeDex.Compression.Zip.ZipEntry entry = bufferFile.GetEntry("LookupFile");
+                        bufferFile = new ICSharpCode.SharpZipLib.Zip.ZipFile(Utility.FileHelper.SafeOpenFile(filename, FileMode.Open, FileAccess.Read));
+                        ICSharpCode.SharpZipLib.Zip.ZipEntry entry = bufferFile.GetEntry("LookupFile");
 
                         entryStream = bufferFile.GetInputStream(entry);
                         reader = new BinaryReader(entryStream, Encoding.ASCII);

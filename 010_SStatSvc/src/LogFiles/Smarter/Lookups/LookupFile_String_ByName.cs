@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Threading;
 using System.IO;
-using EvbeDex.Compression.Zip;
+using ICSharpCode.SharpZipLib.Zip;
 using SStatSvc.Utility;
 
 namespace SStatSvc.LogFiles.Smarter.Lookups
