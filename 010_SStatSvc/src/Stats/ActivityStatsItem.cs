@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Text;
-using RalveLia.Data.SmarterLogs;
 using ICSharpCode.SharpZipLib.Zip;
 using SStatSvc.Config;
 using SStatSvc.Utility;

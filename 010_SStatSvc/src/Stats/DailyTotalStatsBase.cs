@@ -4,7 +4,6 @@ using System.IO;
 using ICSharpCode.SharpZipLib.Zip;
 using ICSharpCode.SharpZipLib.Zip.Compression;
 using ICSharpCode.SharpZipLib.Zip.Compression.Streams;
-using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
 using SStatSvc.LogFiles;
 using SStatSvc.LogFiles.Smarter;

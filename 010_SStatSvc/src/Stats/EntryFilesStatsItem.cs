@@ -3,7 +3,6 @@ using SStatSvc.Config;
 using SStatSvc.LogFiles.Smarter;
 using SStatSvc.LogFiles.Smarter.Lookups;
 using System.IO;
-using ExFileStream;
 
 namespace SStatSvc.Stats
 {

@@ -1,5 +1,4 @@
 using System.IO;
-using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
 using SStatSvc.LogFiles.Smarter;
 using SStatSvc.LogFiles.Smarter.Lookups;

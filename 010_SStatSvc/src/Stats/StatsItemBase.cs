@@ -2,7 +2,6 @@ using System;
 using ICSharpCode.SharpZipLib.Zip;
 using ICSharpCode.SharpZipLib.Zip.Compression;
 using ICSharpCode.SharpZipLib.Zip.Compression.Streams;
-using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
 using SStatSvc.LogFiles;
 using SStatSvc.LogFiles.Smarter;

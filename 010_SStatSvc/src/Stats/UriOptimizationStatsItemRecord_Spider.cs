@@ -1,8 +1,6 @@
 using System;
 using System.IO;
-using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
-using SStatSvc.Database;
 using SStatSvc.LogFiles;
 using SStatSvc.Utility;
 using SStatSvc.LogFiles.Smarter;

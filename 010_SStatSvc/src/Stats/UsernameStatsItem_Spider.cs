@@ -4,7 +4,6 @@ using SStatSvc.LogFiles;
 using SStatSvc.LogFiles.Smarter;
 using SStatSvc.LogFiles.Smarter.Lookups;
 using System.IO;
-using ExFileStream;
 
 namespace SStatSvc.Stats
 {

@@ -261,7 +261,7 @@ namespace SStatSvc.Utility
 	}
 
 	#region Standards
-	public class StandardHeader {
+	public partial class StandardHeader {
 		// File Header
 		public string FileType;
 		public int Version;

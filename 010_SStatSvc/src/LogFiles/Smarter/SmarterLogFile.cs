@@ -8,7 +8,6 @@ using System.Diagnostics;
 
 using SStatSvc.Config;
 using SStatSvc.LogFiles;
-using SStatSvc.LogFiles.W3C;
 using SStatSvc.Utility;
 
 using EvbeDex.Web;

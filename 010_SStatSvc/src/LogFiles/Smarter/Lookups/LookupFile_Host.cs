@@ -5,7 +5,6 @@ using System.Globalization;
 using System.IO;
 using System.Threading;
 using ICSharpCode.SharpZipLib.Zip;
-using RalveLia.Data.SmarterLogs;
 using SStatSvc.Config;
 using SStatSvc.Utility;
 
