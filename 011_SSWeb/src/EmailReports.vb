@@ -30,7 +30,7 @@ Public Class BackgroundTasks
 
                 abortThread = False
 
-                ' This path has no trailing backslash. cleanUP does nothing while the folder does
+                ' This path has no trailing path separator. cleanUP does nothing while the folder does
                 ' not exist.
                 strImagesPath = WebSiteConstants.PhysicalChartImagesPathNS
 

@@ -4,10 +4,7 @@ Imports EvbeDex.WebControls
 Imports EvbeDex.Licensing
 Imports System.Threading
 Imports RalveLia.Config
-Imports RalveLia.Config.Reports
-Imports RalveLia.Config.Enumerations
 
-Imports SSInterfaces
 
 Namespace SSWeb
 

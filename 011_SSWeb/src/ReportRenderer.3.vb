@@ -4,7 +4,6 @@ Imports System.Text
 Imports System.Web
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
-Imports SSWebImageGenerator.ImageGenerator
 Imports System.IO
 Imports SSWeb.Utility
 Imports System.Drawing.Imaging
@@ -453,7 +452,7 @@ Partial Public Class ReportRenderer
             Catch ex As Exception
                 ' The full MIME text is logged with the error so the failed message can be
                 ' inspected. The function then returns False.
-                Log.Trace("Email report error: " & ex.ToString & vbCrLf & m1.GetMimeText, "SSLog.log", 1, "", -1)
+                Utility.Log.Trace("Email report error: " & ex.ToString & vbCrLf & m1.GetMimeText, "SSLog.log", 1, "", -1)
                 errVal = True
             Finally
                 ' This cleanup runs whether or not sending succeeded. It releases the last
@@ -471,7 +470,7 @@ Partial Public Class ReportRenderer
                 Return False
             End If
         Else
-            Log.Trace("!!!!!ERROR: Email report for site: " & user.SiteID & " User Name: " & user.UserName & " not sent", "EmailReportExceptions.log", 1, "", -1)
+            Utility.Log.Trace("!!!!!ERROR: Email report for site: " & user.SiteID & " User Name: " & user.UserName & " not sent", "EmailReportExceptions.log", 1, "", -1)
             Return False
         End If
         Return True

@@ -1,5 +1,4 @@
 Imports RalveLia.Config
-Imports RalveLia.Library
 Imports EvbeDex.Common
 Imports SSWeb.Utility
 Imports nsoftware.IPWorks
@@ -7,11 +6,7 @@ Imports System.Text
 Imports System.IO
 Imports System.Drawing.Imaging
 Imports Nevron.NChartServer
-Imports Nevron.Gdip
-Imports Nevron.GraphicsContext
 Imports Nevron.GraphicsCore
-Imports Nevron.NChartCore
-Imports Nevron.NChartCore.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Drawing

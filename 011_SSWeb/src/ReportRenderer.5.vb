@@ -3,11 +3,9 @@ Imports System.IO
 Imports System.Web
 Imports System.Web.Mail
 Imports System.Web.UI
-Imports ASPnetMenuComp
 
 Imports System.Data.SqlClient
 
-Imports EvbeDex.Common.Globalization
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Drawing.Drawing2D
@@ -87,7 +85,7 @@ Partial Public Class ReportRenderer
 		Dim sDataItem As String = mapname.Split("-")(1)
 
 
-		sConfigFile = WebSiteConstants.PhysicalConfigPath & "Maps\" & mapname.Split("-")(0) & "Config.xml"
+		sConfigFile = WebSiteConstants.PhysicalConfigPath & "Maps" & IO.Path.DirectorySeparatorChar & mapname.Split("-")(0) & "Config.xml"
 		' US and Canada maps add each row to both its region bucket and its country bucket.
 		If mapname.Split("-")(0).ToUpper = "CANADA" Or mapname.Split("-")(0).ToUpper = "US" Then
 			iFound = True
@@ -115,7 +113,7 @@ Partial Public Class ReportRenderer
 
 				ConfigDT = ConfigDS.Tables("Image")
 				If Not ConfigDT Is Nothing AndAlso ConfigDT.Rows.Count > 0 Then
-					sFile = WebSiteConstants.PhysicalConfigPath & "Maps\" & ConfigDT.Rows(0)("File")
+					sFile = WebSiteConstants.PhysicalConfigPath & "Maps" & IO.Path.DirectorySeparatorChar & ConfigDT.Rows(0)("File")
 				End If
 
 				ConfigDT = ConfigDS.Tables("ColorMap")

@@ -7,14 +7,12 @@ Imports System.Web.UI.WebControls
 Imports System.Data
 Imports System.Web
 Imports System.Drawing
-Imports RalveLia.Resources
 Imports RalveLia.Config
 Imports EvbeDex.Licensing
 Imports EvbeDex.Common
 Imports Nevron
 Imports Nevron.NChartServer
 Imports SSWeb.Utility
-Imports SSInterfaces.utility
 
 Namespace SSWeb
 	Partial Public Class ReportRenderer

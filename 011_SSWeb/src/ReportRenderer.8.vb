@@ -1,6 +1,5 @@
 Imports RalveLia.Config
 Imports System.Text
-Imports EvbeDex.Common.CommonFunctions
 Imports Nevron.GraphicsCore
 Imports System.Web
 

@@ -2,16 +2,12 @@ Imports System.Windows.Forms
 Imports System.Web
 Imports System.Math
 Imports EvbeDex.WebControls
-Imports EvbeDex.WebControls.TreeData
 Imports System.Text
 Imports System.Web.UI.WebControls
 Imports System.Web.UI
-Imports RalveLia.Core
 Imports System.Data.Odbc
 Imports RalveLia.Config
 Imports System.Data.OleDb
-Imports EvbeDex.Common.Format
-Imports RalveLia.Extensions
 
 Namespace SSWeb
 Partial Public Class ReportRenderer

@@ -1079,7 +1079,7 @@ Namespace SSWeb
                 Licensing.ProductLicense.CustomerEmail = UserName
                 Licensing.ProductLicense.LicenseKey = Licensing.CurrentLicenseKey
                 Licensing.ProductLicense.ProductID = 3
-                strResponse = Licensing.ProductLicense.Activate("http://www.examplesoft.example/Billing/Services/Activation.asmx", Password)
+                strResponse = Licensing.ProductLicense.Activate(EvbeDex.Common.Licensing.License.GetActivationUrl(True, Nothing) & "Activation.asmx", Password)
                 Licensing.CurrentActivationKey = Licensing.ProductLicense.ActivationString
 
                 If strResponse.Length = 0 Then

@@ -1,4 +1,4 @@
-Imports EvbeDex.RalveLia.SSInterfaces
+Imports RalveLia.Config.Remoting.Interfaces, RalveLia.Config.Remoting.POCO
 Imports System.Threading
 Imports System.Runtime.Remoting
 Imports System.Runtime.Remoting.Channels
@@ -78,7 +78,7 @@ Public Class ServiceCommunication
         dim timeQuery as datetime
         dim del as RemoteAsyncQueryStatusForAllSites
         dim del2 as RemoteAsyncFullSiteUpdate
-        dim site_query_status as EvbeDex.RalveLia.SSInterfaces.QueryStatusReturn
+        dim site_query_status as QueryStatusReturn
         dim ConfigSite As RalveLia.Config.ConfigSite
         dim ConfigSiteSettings as RalveLia.Config.ConfigSiteSettings
         dim iex as exception
@@ -188,7 +188,7 @@ Public Class ServiceCommunication
                             Next
                         End If
                     Catch iex
-                        utility.Log.Trace("Exception caught** Server " & server.name & " -  Site " & configSite.ID() & " - " & iex.ToString(), "SSLog.log", 1, "", -1)
+                        utility.Log.Trace("Exception caught** Server " & server.name & " -  Site " & configSite.ID & " - " & iex.ToString(), "SSLog.log", 1, "", -1)
                     End Try
                 Next
 
@@ -780,7 +780,7 @@ Public Class ServiceCommunication
     Public Delegate Sub RemoteAsyncDelegateTaskAbort(ByVal Ticket As String)
     Public Delegate Function RemoteAsyncDelegateTaskResults(ByVal Ticket As String) As DataSet
     Public Delegate Sub RemoteAsyncFullSiteUpdate(ByVal AuthString As String, ByVal SiteDefaults As String, ByVal SiteDetails As String)
-    Public Delegate Function RemoteAsyncQueryStatusForAllSites(ByVal AuthString As String) As EvbeDex.RalveLia.SSInterfaces.QueryStatusReturn()
+    Public Delegate Function RemoteAsyncQueryStatusForAllSites(ByVal AuthString As String) As QueryStatusReturn()
 
 End Class
 End Namespace

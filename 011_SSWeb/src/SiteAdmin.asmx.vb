@@ -1305,7 +1305,7 @@ Public Class SiteAdmin
             ' The destination path is MoveSmarterLogPath + "\WebLogs\" + siteID, with single
             ' quotes doubled so it stays one SQL string literal. For example, C:\Stats and site 12
             ' give 'C:\Stats\WebLogs\12', followed by the size the source check reported.
-            dt = ServiceCommunication.ExecuteQuery(d.IP, "select * from move_destination_check('" & Replace(MoveSmarterLogPath, "'", "''") & "\WebLogs\" & siteID.ToString & "', " & Required.ToString & ")", Utility.WebSiteConstants.QueryTimeout * 60 * 1000)
+            dt = ServiceCommunication.ExecuteQuery(d.IP, "select * from move_destination_check('" & Replace(MoveSmarterLogPath, "'", "''") & IO.Path.DirectorySeparatorChar & "WebLogs" & IO.Path.DirectorySeparatorChar & siteID.ToString & "', " & Required.ToString & ")", Utility.WebSiteConstants.QueryTimeout * 60 * 1000)
             If dt.Rows(0)("Status") <> "OK" Then
                 result = CStr(dt.Rows(0)("Status"))
                 Return result

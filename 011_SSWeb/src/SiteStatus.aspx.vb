@@ -3,7 +3,7 @@
 Imports System.Drawing
 Imports System.Web.UI.WebControls
 Imports RalveLia.Config
-Imports EvbeDex.RalveLia.SSInterfaces
+Imports RalveLia.Config.Remoting.Interfaces, RalveLia.Config.Remoting.POCO
 
 #End Region
 
@@ -64,7 +64,7 @@ Public Class frmSiteStatus
         SetStatus()
 
         ' This is repeated here because SetStatus can exit before Refresh applies the same rule.
-        If Licensing.Functionality = EvbeDex.Licensing.FunctionalityKeyType.Professional Then
+        If Licensing.Functionality = FunctionalityKeyType.Professional Then
             btnSendReports.Visible = False
             btnMove2.Visible = False
         End If
@@ -222,7 +222,7 @@ Public Class frmSiteStatus
         End Select
 
         ' The Professional license hides these buttons whatever the site state.
-        If Licensing.Functionality = EvbeDex.Licensing.FunctionalityKeyType.Professional Then
+        If Licensing.Functionality = FunctionalityKeyType.Professional Then
             btnSendReports.Visible = False
             btnMove2.Visible = False
         End If
@@ -273,9 +273,9 @@ Public Class frmSiteStatus
 
             Dim o As ISiteList
             o = CType(Activator.GetObject( _
-                GetType(EvbeDex.RalveLia.SSInterfaces.ISiteList), _
+                GetType(ISiteList), _
                String.Format("tcp://{0}:50003/SiteList", m_server.IP)), _
-                EvbeDex.RalveLia.SSInterfaces.ISiteList)
+                ISiteList)
             Try
                 Dim results As QueryStatusReturn = o.QueryStatusForSite(m_server.ServiceKey, m_siteSettings.SiteID)
                 ' Only a reply for this same site ID is applied; any other reply leaves the stored
@@ -318,9 +318,9 @@ Public Class frmSiteStatus
 
             Dim o As ISiteList
             o = CType(Activator.GetObject( _
-                GetType(EvbeDex.RalveLia.SSInterfaces.ISiteList), _
+                GetType(ISiteList), _
                String.Format("tcp://{0}:50003/SiteList", m_server.IP)), _
-                EvbeDex.RalveLia.SSInterfaces.ISiteList)
+                ISiteList)
             Try
                 Dim results As QueryStatusReturn = o.QueryStatusForSite(m_server.ServiceKey, m_siteSettings.SiteID)
                 If results.SiteID = m_siteSettings.SiteID Then

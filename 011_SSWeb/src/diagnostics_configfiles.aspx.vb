@@ -1,7 +1,6 @@
 Imports System.Threading
 Imports System.Text
 Imports RalveLia.Config
-Imports RalveLia.BusinessLayer
 
 Namespace SSWeb
 Partial Public Class frmDiagnosticsConfigFiles

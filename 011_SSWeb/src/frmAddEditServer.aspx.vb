@@ -3,7 +3,7 @@ Option Explicit On
 Imports System.Text
 
 Imports RalveLia
-Imports EvbeDex.RalveLia.SSInterfaces
+Imports RalveLia.Config.Remoting.Interfaces, RalveLia.Config.Remoting.POCO
 Imports EvbeDex.Web
 
 Namespace SSWeb

@@ -868,9 +868,9 @@ Public Class frmAddEditSite
                 If SmarterLogBrowse.Text = "" Then
                     blnNotValid = True
                     sbErrorNotValid.Append("Smarter Log File Location" & "<br>")
-                ElseIf SmarterLogBrowse.Text.IndexOf(Chr(92)) = -1 Then
+                ElseIf SmarterLogBrowse.Text.IndexOf(IO.Path.DirectorySeparatorChar) = -1 Then
                     blnNotValid = True
-                    sbErrorNotValid.Append("Smarter Log File Location must contain a backslash (""\"")" & "<br>")
+                    sbErrorNotValid.Append("Smarter Log File Location must contain a path separator (""" & IO.Path.DirectorySeparatorChar & """)" & "<br>")
                 End If
 
             Case 4 'Log Files
@@ -892,9 +892,9 @@ Public Class frmAddEditSite
                     If LogFileBrowse.Text = "" Then
                         blnNotValid = True
                         sbErrorNotValid.Append("Log File Location" & "<br>")
-                    ElseIf LogFileBrowse.Text.IndexOf(Chr(92)) = -1 Then
+                    ElseIf LogFileBrowse.Text.IndexOf(IO.Path.DirectorySeparatorChar) = -1 Then
                         blnNotValid = True
-                        sbErrorNotValid.Append("Log File Location must contain a backslash (""\"")" & "<br>")
+                        sbErrorNotValid.Append("Log File Location must contain a path separator (""" & IO.Path.DirectorySeparatorChar & """)" & "<br>")
                     End If
                 Else
 

@@ -6,8 +6,6 @@ Imports System.Web.UI.WebControls
 Imports RalveLia.Config
 Imports EvbeDex.Common
 
-Imports Nevron.Chart.Web
-Imports Nevron.Chart
 
 Namespace SSWeb
 ''' <summary>

@@ -172,7 +172,7 @@ Public Class frmLicensing
             ProductLicense.CustomerEmail = txtEAddress.Text.Trim
             ProductLicense.LicenseKey = CurrentLicenseKey
             ProductLicense.ProductID = 3
-            returnStatus = ProductLicense.Activate("http://www.evbedex.com/Billing/Services/Activation.asmx", txtPassword.Text)
+            returnStatus = ProductLicense.Activate(EvbeDex.Common.Licensing.License.GetActivationUrl(True, Nothing) & "Activation.asmx", txtPassword.Text)
             CurrentActivationKey = ProductLicense.ActivationString
             If IsLicenseActivated And Functionality = FunctionalityKeyType.Professional Then RalveLia.Config.ConfigServer.AddLocalHost()
             If returnStatus.Length > 0 Or Not IsLicenseActivated Then

@@ -1,5 +1,4 @@
 Imports EvbeDex.Common
-Imports EvbeDex.WebControls.ButtonControl
 Imports ALSARO.WebControls.Navigation
 Imports System.Web.UI.WebControls
 

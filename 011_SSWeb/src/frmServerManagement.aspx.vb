@@ -3,7 +3,6 @@ Imports System.Web.UI.WebControls
 Imports RalveLia
 
 Imports ALSARO.WebControls.Navigation
-Imports EvbeDex.DataLayer
 Imports EvbeDex.WebControls
 
 Namespace SSWeb

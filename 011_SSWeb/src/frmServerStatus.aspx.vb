@@ -1,7 +1,6 @@
 Imports System.Web.UI.WebControls
 Imports RalveLia
 Imports ALSARO.WebControls.Navigation
-Imports EvbeDex.DataLayer
 Imports EvbeDex.WebControls
 
 Imports EvbeDex.Licensing

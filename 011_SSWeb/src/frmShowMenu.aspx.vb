@@ -27,7 +27,7 @@ Public Class frmShowMenu
 
     Function LoadMenuItem(ByVal menu As String) As String
         Dim sb As New System.Text.StringBuilder
-        sb.Append(ASPnetMenu.MenuConfig.RenderFromFile("Config/MenuClient.xml", Me, menu))
+        sb.Append(MenuConfig.RenderFromFile("Config/MenuClient.xml", Me, menu))
         Return sb.ToString
     End Function
 

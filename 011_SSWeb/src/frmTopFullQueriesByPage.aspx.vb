@@ -213,7 +213,7 @@ Public Class frmTopFullQueriesByPage
         Dim dv As New DataView
         Dim dv2 As New DataView
         Dim i As Integer = 0
-        Dim tmpbuff As New Text.StringBuilder
+        Dim tmpbuff As New System.Text.StringBuilder
         Dim tmpResults As String
 
         ErrorText = ""
@@ -272,7 +272,7 @@ Public Class frmTopFullQueriesByPage
         Dim ii As Integer
         Dim tmpCol As DataColumn
 
-        Dim tmpBuff As New Text.StringBuilder
+        Dim tmpBuff As New System.Text.StringBuilder
 
         Dim tmpDt As New DataTable("Default")
         tmpCol = New DataColumn
@@ -346,7 +346,7 @@ Public Class frmTopFullQueriesByPage
 
         numRows = lstRows.SelectedItem.Value
 
-        Dim tmpbuff As New Text.StringBuilder
+        Dim tmpbuff As New System.Text.StringBuilder
 
         tmpDt.Columns.Add("Rank", GetType(String))
         tmpDt.Columns.Add("QueryItem", GetType(String))

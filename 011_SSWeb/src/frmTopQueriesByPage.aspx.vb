@@ -311,7 +311,7 @@ Public Class frmTopQueriesByPage
             strHTML.Append("<tr><td align=center class=datatable>" & tRow("Rank") & "</td>") 'rank column
             ' Query text is URL-decoded before it is HTML-encoded, then split at 52 characters so
             ' long queries wrap inside the 600-pixel table.
-            strHTML.Append("<td align=Left class=datatable>" & Gen_Functions.splitString(Web.HttpUtility.HtmlEncode(Web.HttpUtility.UrlDecode(CStr(tRow("QueryItem")))), maxlength) & "</td>") 'Query column
+            strHTML.Append("<td align=Left class=datatable>" & Gen_Functions.splitString(System.Web.HttpUtility.HtmlEncode(System.Web.HttpUtility.UrlDecode(CStr(tRow("QueryItem")))), maxlength) & "</td>") 'Query column
             strHTML.Append("<td align=center class=datatable>" & tRow("Visits") & "</td>") 'Visits column
             strHTML.Append("<td align=center class=datatable>" & tRow("%") & "</td></tr>") 'Percentage column
         Next

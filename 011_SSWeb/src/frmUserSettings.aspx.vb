@@ -271,7 +271,7 @@ Public Class frmMySettings
         Dim action As String
         Dim s As LoggedInUserInfo
         Dim ErrorOccured As Boolean
-        Dim errorInfo As New Text.StringBuilder
+        Dim errorInfo As New System.Text.StringBuilder
 
         s = [Global].CurrentUser
 

@@ -1,11 +1,8 @@
 Imports Nevron.GraphicsCore
-Imports Nevron.Utility
-Imports Nevron.GraphicsCore.CollectionsEx
 Imports System.Runtime.CompilerServices
 Imports System.Web.UI.HtmlControls
 Imports RalveLia.Config
 Imports SSWeb.Utility
-Imports EvbeDex.WebControls.ColorPicker
 Imports System.Threading
 Imports System.IO
 Imports System.Data.Common

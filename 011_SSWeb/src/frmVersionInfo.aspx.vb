@@ -1,5 +1,4 @@
 Imports System.Data
-Imports RalveLia.WebControls
 
 
 Namespace SSWeb

@@ -33,7 +33,7 @@ Namespace SSWeb.Utility
         ''' </summary>
         Private Shared _PhysicalRootPath As String = ""
         ''' <summary>
-        ''' This includes a trailing \
+        ''' This includes a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalRootPath() As String
             Get
@@ -41,21 +41,21 @@ Namespace SSWeb.Utility
                     ' The first read needs HttpContext.Current, so it must happen during a
                     ' request. Later reads use the cache. For example, "C:\wwwroot" becomes
                     ' "C:\wwwroot\".
-                    _PhysicalRootPath = HttpContext.Current.Server.MapPath("/").Replace("/"c, "\"c)
-                    If Not _PhysicalRootPath.EndsWith("\") Then _PhysicalRootPath = _PhysicalRootPath + "\"
+                    _PhysicalRootPath = HttpContext.Current.Server.MapPath("/").Replace("/"c, IO.Path.DirectorySeparatorChar)
+                    If Not _PhysicalRootPath.EndsWith(IO.Path.DirectorySeparatorChar) Then _PhysicalRootPath = _PhysicalRootPath + IO.Path.DirectorySeparatorChar
                 End If
                 Return _PhysicalRootPath
             End Get
         End Property
         ''' <summary>
-        ''' This does NOT include a trailing \
+        ''' This does NOT include a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalRootPathNS() As String
             Get
                 Dim tmpString As String = PhysicalRootPath
                 ' Removes the last character, e.g. "C:\Site\" gives "C:\Site". A lone "\" gives
                 ' "".
-                If tmpString = "\" Then
+                If tmpString = IO.Path.DirectorySeparatorChar Then
                     Return ""
                 Else
                     Return tmpString.Substring(0, tmpString.Length - 1)
@@ -65,25 +65,25 @@ Namespace SSWeb.Utility
 
         Private Shared _PhysicalAppPath As String = ""
         ''' <summary>
-        ''' The path to the running application.  Includes trailing \
+        ''' The path to the running application.  Includes trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalAppPath() As String
             Get
                 If _PhysicalAppPath = "" Then
                     ' BaseDirectory needs no HttpContext, so this works from background threads.
-                    _PhysicalAppPath = AppDomain.CurrentDomain.BaseDirectory.Replace("/"c, "\"c)
-                    If Not _PhysicalAppPath.EndsWith("\") Then _PhysicalAppPath = _PhysicalAppPath + "\"
+                    _PhysicalAppPath = AppDomain.CurrentDomain.BaseDirectory.Replace("/"c, IO.Path.DirectorySeparatorChar)
+                    If Not _PhysicalAppPath.EndsWith(IO.Path.DirectorySeparatorChar) Then _PhysicalAppPath = _PhysicalAppPath + IO.Path.DirectorySeparatorChar
                 End If
                 Return _PhysicalAppPath
             End Get
         End Property
         ''' <summary>
-        ''' This does NOT include a trailing \
+        ''' This does NOT include a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalAppPathNS() As String
             Get
                 Dim tmpString As String = PhysicalAppPath
-                If tmpString = "\" Then
+                If tmpString = IO.Path.DirectorySeparatorChar Then
                     Return ""
                 Else
                     Return tmpString.Substring(0, tmpString.Length - 1)
@@ -106,7 +106,7 @@ Namespace SSWeb.Utility
                         If PhysicalAppPath.Length = PhysicalRootPath.Length Then
                             _VirtualAppPath = "/"
                         Else
-                            _VirtualAppPath = PhysicalAppPath.Substring(PhysicalRootPath.Length).Replace("\"c, "/"c)
+                            _VirtualAppPath = PhysicalAppPath.Substring(PhysicalRootPath.Length).Replace(IO.Path.DirectorySeparatorChar, "/"c)
                             If Not _VirtualAppPath.StartsWith("/") Then _VirtualAppPath = "/" + _VirtualAppPath
                             If Not _VirtualAppPath.EndsWith("/") Then _VirtualAppPath = _VirtualAppPath + "/"
                         End If
@@ -147,24 +147,24 @@ Namespace SSWeb.Utility
 
         Private Shared _PhysicalConfigPath As String = ""
         ''' <summary>
-        ''' The path to the Config directory. This includes a trailing \
+        ''' The path to the Config directory. This includes a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalConfigPath() As String
             Get
                 If _PhysicalConfigPath = "" Then
                     ' Built from PhysicalAppPath, so "C:\App\" gives "C:\App\Config\".
-                    _PhysicalConfigPath = PhysicalAppPath + "Config\"
+                    _PhysicalConfigPath = PhysicalAppPath + "Config" + IO.Path.DirectorySeparatorChar
                 End If
                 Return _PhysicalConfigPath
             End Get
         End Property
         ''' <summary>
-        ''' The path to the Config directory. This does NOT include a trailing \
+        ''' The path to the Config directory. This does NOT include a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalConfigPathNS() As String
             Get
                 Dim tmpString As String = PhysicalConfigPath
-                If tmpString = "\" Then
+                If tmpString = IO.Path.DirectorySeparatorChar Then
                     Return ""
                 Else
                     Return tmpString.Substring(0, tmpString.Length - 1)
@@ -175,23 +175,23 @@ Namespace SSWeb.Utility
 
         Private Shared _PhysicalUpdatesPath As String = ""
         ''' <summary>
-        ''' The path to the Updates directory. This includes a trailing \
+        ''' The path to the Updates directory. This includes a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalUpdatesPath() As String
             Get
                 If _PhysicalUpdatesPath = "" Then
-                    _PhysicalUpdatesPath = PhysicalAppPath + "Updates\"
+                    _PhysicalUpdatesPath = PhysicalAppPath + "Updates" + IO.Path.DirectorySeparatorChar
                 End If
                 Return _PhysicalUpdatesPath
             End Get
         End Property
         ''' <summary>
-        ''' The path to the Updates directory. This does NOT include a trailing \
+        ''' The path to the Updates directory. This does NOT include a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalUpdatesPathNS() As String
             Get
                 Dim tmpString As String = PhysicalUpdatesPath
-                If tmpString = "\" Then
+                If tmpString = IO.Path.DirectorySeparatorChar Then
                     Return ""
                 Else
                     Return tmpString.Substring(0, tmpString.Length - 1)
@@ -201,23 +201,23 @@ Namespace SSWeb.Utility
 
         Private Shared _PhysicalChartImagesPath As String = ""
         ''' <summary>
-        ''' The path to the ChartImages directory. This includes a trailing \
+        ''' The path to the ChartImages directory. This includes a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalChartImagesPath() As String
             Get
                 If _PhysicalChartImagesPath = "" Then
-                    _PhysicalChartImagesPath = PhysicalAppPath + "ChartImages\"
+                    _PhysicalChartImagesPath = PhysicalAppPath + "ChartImages" + IO.Path.DirectorySeparatorChar
                 End If
                 Return _PhysicalChartImagesPath
             End Get
         End Property
         ''' <summary>
-        ''' This does NOT include a trailing \
+        ''' This does NOT include a trailing path separator
         ''' </summary>
         Public Shared ReadOnly Property PhysicalChartImagesPathNS() As String
             Get
                 Dim tmpString As String = PhysicalChartImagesPath
-                If tmpString = "\" Then
+                If tmpString = IO.Path.DirectorySeparatorChar Then
                     Return ""
                 Else
                     Return tmpString.Substring(0, tmpString.Length - 1)

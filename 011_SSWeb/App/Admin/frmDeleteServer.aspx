@@ -1,0 +1,25 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.frmDeleteServer" %>
+<%@ Register TagPrefix="alsaro" Namespace="ALSARO.WebControls.Navigation" Assembly="ALSARO.WebControls.Navigation" %>
+<!DOCTYPE html>
+<html>
+<head><title><%= ApplicationTitleString %></title>
+</head>
+<body>
+<form id="Form1" runat="server">
+<div class="titletext"><%= Title %></div>
+<div class="tiptext"><%= TipText %></div>
+<div class="tiptextsuccess"><%= ResultSuccess %></div>
+<div class="tiptextfailure"><%= ResultFailure %></div>
+<div class="errortext"><%= ErrorText %></div>
+<div><asp:Label id="lblUserName" runat="server" /></div>
+<div><asp:Label id="Label6" runat="server" /></div>
+<div><asp:Label id="lblFName" runat="server" /></div>
+<div><asp:Label id="lblServerID" runat="server" /></div>
+<div><asp:Label id="lblServerIP" runat="server" /></div>
+<div><asp:Label id="lblServerName" runat="server" /></div>
+<div><asp:LinkButton id="btnYes" runat="server" Text="Yes" /></div>
+<div><asp:LinkButton id="btnNo" runat="server" Text="No" /></div>
+<div><alsaro:ASPnetMenu id="WinXpMenu" runat="server" /></div>
+</form>
+</body>
+</html>

@@ -1,0 +1,37 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.frmMoveSite" %>
+<%@ Register TagPrefix="alsaro" Namespace="ALSARO.WebControls.Navigation" Assembly="ALSARO.WebControls.Navigation" %>
+<!DOCTYPE html>
+<html>
+<head><title><%= ApplicationTitleString %></title>
+</head>
+<body>
+<form id="Form1" runat="server">
+<div class="titletext"><%= Title %></div>
+<div class="tiptext"><%= TipText %></div>
+<div class="tiptextsuccess"><%= ResultSuccess %></div>
+<div class="tiptextfailure"><%= ResultFailure %></div>
+<div class="errortext"><%= ErrorText %></div>
+<div><alsaro:ASPnetMenu id="WinXpMenu" runat="server" /></div>
+<div><asp:ImageButton id="btnDelete" runat="server" AlternateText="Delete" /></div>
+<div><asp:Label id="Label1" runat="server" /></div>
+<div><asp:Label id="lblSiteName" runat="server" /></div>
+<div><asp:Label id="Label3" runat="server" /></div>
+<div><asp:Label id="lblSiteID" runat="server" /></div>
+<div><asp:Label id="Label2" runat="server" /></div>
+<div><asp:Label id="lblServerCurrent" runat="server" /></div>
+<div><asp:Label id="Label4" runat="server" /></div>
+<div><asp:Label id="Label5" runat="server" /></div>
+<div><asp:TextBox id="SmarterLogPath" runat="server" /></div>
+<div><asp:Label id="Label6" runat="server" /></div>
+<div><asp:TextBox id="LogPath" runat="server" /></div>
+<div><asp:Label id="Label7" runat="server" /></div>
+<div><asp:TextBox id="LogExportPath" runat="server" /></div>
+<div><asp:TextBox id="LogExportURL" runat="server" /></div>
+<div><asp:Label id="Label8" runat="server" /></div>
+<div><asp:LinkButton id="btnYes" runat="server" Text="Yes" /></div>
+<div><asp:LinkButton id="btnNo" runat="server" Text="No" /></div>
+<div><asp:Panel id="pnlMain" runat="server" /></div>
+<div><asp:DropDownList id="lstDestinationServer" runat="server" /></div>
+</form>
+</body>
+</html>

@@ -1,0 +1,28 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.frmSiteManagement" %>
+<%@ Register TagPrefix="alsaro" Namespace="ALSARO.WebControls.Navigation" Assembly="ALSARO.WebControls.Navigation" %>
+<!DOCTYPE html>
+<html>
+<head><title><%= ApplicationTitleString %></title>
+</head>
+<body>
+<form id="Form1" runat="server">
+<div class="titletext"><%= Title %></div>
+<div class="tiptext"><%= TipText %></div>
+<div class="tiptextsuccess"><%= ResultSuccess %></div>
+<div class="tiptextfailure"><%= ResultFailure %></div>
+<div class="errortext"><%= ErrorText %></div>
+<div><alsaro:ASPnetMenu id="WinXpMenu" runat="server" /></div>
+<div><asp:DropDownList id="lstServers" runat="server" /></div>
+<div><asp:Label id="Label2" runat="server" /></div>
+<div><asp:TextBox id="txtSearch" runat="server" /></div>
+<div><asp:Label id="Label3" runat="server" /></div>
+<div><asp:DropDownList id="lstRows" runat="server" AutoPostBack="true" /></div>
+<div><asp:DataGrid id="dgResults" runat="server" /></div>
+<div><asp:Label id="lblRowCount" runat="server" /></div>
+<div><asp:Label id="ServerLabel" runat="server" /></div>
+<div><asp:LinkButton id="btnGo" runat="server" Text="Go" /></div>
+<div><asp:ImageButton id="DefaultButton" runat="server" AlternateText="Default Button" /></div>
+<div><asp:Panel id="pnlFooter" runat="server" /></div>
+</form>
+</body>
+</html>

@@ -1,0 +1,26 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.frmTopReferrersTo404File" %>
+<%@ Register TagPrefix="alsaro" Namespace="ALSARO.WebControls.Navigation" Assembly="ALSARO.WebControls.Navigation" %>
+<!DOCTYPE html>
+<html>
+<head><title><%= ApplicationTitleString %></title>
+</head>
+<body>
+<form id="Form1" runat="server">
+<div class="titletext"><%= Title %></div>
+<div class="tiptext"><%= TipText %></div>
+<div class="tiptextsuccess"><%= ResultSuccess %></div>
+<div class="tiptextfailure"><%= ResultFailure %></div>
+<div class="errortext"><%= ErrorText %></div>
+<div><alsaro:ASPnetMenu id="WinXpMenu" runat="server" /></div>
+<div><asp:Label id="lblAltMenu" runat="server" /></div>
+<div><asp:DropDownList id="lstMonth" runat="server" AutoPostBack="true" /></div>
+<div><asp:DropDownList id="lstYear" runat="server" AutoPostBack="true" /></div>
+<div><asp:DropDownList id="lstRows" runat="server" /></div>
+<div><asp:DropDownList id="lstFiles" runat="server" /></div>
+<div><asp:LinkButton id="btnGetReport" runat="server" Text="Get Report" /></div>
+<div><asp:Label id="lblResultsTable" runat="server" /></div>
+<div><asp:Label id="lblHiddenErrorNum" runat="server" /></div>
+<div><asp:Label id="lblHiddenType" runat="server" /></div>
+</form>
+</body>
+</html>

@@ -1,0 +1,26 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.BrowseForm" %>
+<!DOCTYPE html>
+<html>
+<head><title>BrowseForm</title>
+<script type="text/javascript">
+// formloc names the opener's field as "FormName.FieldName".
+function set_opener(value) {
+  var loc = (new URLSearchParams(window.location.search).get("formloc") || "").split(".");
+  if (window.opener && loc.length == 2) { var f = window.opener.document.forms[loc[0]]; if (f && f.elements[loc[1]]) f.elements[loc[1]].value = value; }
+  window.close();
+}
+function close_form_ok(value) { set_opener(value); }
+function close_calendar(value) { set_opener(value); }
+function close_form_cancel() { window.close(); }
+</script>
+</head>
+<body>
+<form id="Form1" runat="server">
+<div><asp:ListBox id="ListBox1" runat="server" AutoPostBack="true" /></div>
+<div><asp:LinkButton id="DoneButton" runat="server" Text="Done Button" /></div>
+<div><asp:LinkButton id="TheCancelButton" runat="server" Text="The Cancel Button" /></div>
+<div><asp:Label id="FullPathLabel" runat="server" /></div>
+<div><asp:Label id="BottomButtons" runat="server" /></div>
+</form>
+</body>
+</html>

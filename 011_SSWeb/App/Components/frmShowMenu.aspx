@@ -1,0 +1,16 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.frmShowMenu" %>
+<!DOCTYPE html>
+<html>
+<head><title><%= ApplicationTitleString %></title>
+</head>
+<body>
+<form id="Form1" runat="server">
+<div class="titletext"><%= Title %></div>
+<div class="tiptext"><%= TipText %></div>
+<div class="tiptextsuccess"><%= ResultSuccess %></div>
+<div class="tiptextfailure"><%= ResultFailure %></div>
+<div class="errortext"><%= ErrorText %></div>
+<div><asp:Label id="lblResults" runat="server" /></div>
+</form>
+</body>
+</html>
