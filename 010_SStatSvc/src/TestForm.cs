@@ -704,7 +704,6 @@ namespace SStatSvc
 			this.Controls.Add(this.splitter2);
 			this.Controls.Add(this.Panel1);
 			this.Controls.Add(this.StatusBar1);
-			this.Icon = ((System.Drawing.Icon)(resources.GetObject("$this.Icon")));
 			this.Name = "TestForm";
 			this.Text = "TestForm";
 			this.WindowState = System.Windows.Forms.FormWindowState.Minimized;

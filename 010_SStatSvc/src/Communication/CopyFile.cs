@@ -71,7 +71,7 @@ namespace SStatSvc.Communication
 					typeof(ICopyFile), 
 					remoteObject);
 				IDictionary dict = ChannelServices.GetChannelSinkProperties(MyRemotedObject);
-				dict["timeout"] = 900000;
+				try { dict["timeout"] = 900000; } catch (NotSupportedException) { } // Mono's channel sink properties are read-only
 
 				// Remote the data to the service
 				MyRemotedObject.SaveFileTo(authentication, remoteFilename, creationDate, lastWriteDate, fileData);

@@ -17,7 +17,7 @@ namespace SStatSvc.Communication
 	/// One query run on its own thread; the result stays in the shared table under ticket until the
 	/// expiry timer removes it.
 	/// </summary>
-	public class QueryTask : IDisposable
+	public partial class QueryTask : IDisposable
 	{
 		public string ticket;
 		public Thread thdWork;

@@ -7,6 +7,7 @@ namespace SStatSvc.Communication
   using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
   using System.Collections.Generic;
   using RalveLia.Data;
+  using Newtonsoft.Json;
 
   /// <summary>
   /// Remoting entry point. Queries are either tracked by ticket in htTasks, or run synchronously
@@ -156,6 +157,86 @@ namespace SStatSvc.Communication
         throw ex;
       }
       return returnVal;
-    }  
+    }
+
+    public string EnqueueQuery(string functionName, string inputsJson)
+    {
+      if (!QueryTask.Functions.ContainsKey(functionName))
+        throw new ArgumentException("Unknown query function: " + functionName);
+      QueryTask thisQuery = new QueryTask();
+      thisQuery.ticket = Guid.NewGuid().ToString("N");
+      thisQuery.TaskStatus.CurrentAction = "Starting";
+      thisQuery.functionName = functionName;
+      thisQuery.inputs = JsonConvert.DeserializeObject<QueryFunctionInputs>(inputsJson);
+      thisQuery.htTasksPtr = htTasks;
+      thisQuery.dtExpires = DateTime.MaxValue;
+      thisQuery.thdWork = new Thread(new ThreadStart(thisQuery.GoFunction));
+      thisQuery.thdWork.IsBackground = true;
+      thisQuery.thdWork.Name = "Query_" + thisQuery.ticket;
+      lock (htTasks.SyncRoot)
+      {
+        htTasks.Add(thisQuery.ticket, thisQuery);
+      }
+      thisQuery.thdWork.Start();
+      return thisQuery.ticket;
+    }
+
+    /// <summary>
+    /// A QueryResult (JSON) without rows, Completed once the function has run; an unknown or expired
+    /// ticket throws.
+    /// </summary>
+    public string GetQueryStatus(string ticket)
+    {
+      return JsonConvert.SerializeObject(new QueryResult { Completed = GetFunctionTask(ticket).finished });
+    }
+
+    public string GetQueryResults(string ticket)
+    {
+      QueryTask thisQuery = GetFunctionTask(ticket);
+      string json = JsonConvert.SerializeObject(thisQuery.finished ? thisQuery.functionResult : new QueryResult());
+      if (thisQuery.finished)
+        thisQuery.Dispose();
+      return json;
+    }
+
+    public void AbortQuery(string ticket)
+    {
+      AbortTask(ticket);
+    }
+
+    public string ExecuteAndWait(string functionName, string inputsJson)
+    {
+      QueryFunctionInputs inputs = JsonConvert.DeserializeObject<QueryFunctionInputs>(inputsJson);
+      Interlocked.Increment(ref Control.TaskManager.RunningQueries);
+      try
+      {
+        return JsonConvert.SerializeObject(new QueryResult { Completed = true, TableData = QueryTask.RunFunction(functionName, inputs, null) });
+      }
+      finally
+      {
+        Interlocked.Decrement(ref Control.TaskManager.RunningQueries);
+      }
+    }
+
+    public List<string> GetAvailableQueries()
+    {
+      return new List<string>(QueryTask.Functions.Keys);
+    }
+
+    public List<AvailableQueryResult> GetAvailableQueriesWithInputs()
+    {
+      List<AvailableQueryResult> list = new List<AvailableQueryResult>();
+      foreach (KeyValuePair<string, string[]> function in QueryTask.Functions)
+        list.Add(new AvailableQueryResult { QueryName = function.Key, Inputs = new List<string>(function.Value) });
+      return list;
+    }
+
+    private static QueryTask GetFunctionTask(string ticket)
+    {
+      QueryTask thisQuery = (QueryTask)htTasks[ticket];
+      if (thisQuery == null || thisQuery.functionName == null)
+        throw new ArgumentException("Unknown query ticket: " + ticket);
+      return thisQuery;
+    }
   }
 }

@@ -386,6 +386,32 @@ namespace SStatSvc.Communication
         }
 
         /// <summary>
+        /// Takes the site list, then keeps each site's SEO and site tuning settings (given in the
+        /// order of the sites) for the SettingsController.
+        /// </summary>
+        public void FullSiteUpdate(string AuthString, string SiteDefaults, string SiteDetails, RalveLia.Config.ConfigSeoSettings[] SeoSettings, RalveLia.Config.ConfigFiles.ConfigSiteTuning[] TuningSettings)
+        {
+            FullSiteUpdate(AuthString, SiteDefaults, SiteDetails);
+            SettingsController.StoreSiteSettings(SeoSettings, TuningSettings);
+        }
+
+        public void SiteUpdate(string AuthString, string SiteDefaults, string SiteDetails, RalveLia.Config.ConfigSeoSettings SeoSettings, RalveLia.Config.ConfigFiles.ConfigSiteTuning TuningSettings)
+        {
+            SiteUpdate(AuthString, SiteDefaults, SiteDetails);
+            SettingsController.StoreSiteSettings(new RalveLia.Config.ConfigSeoSettings[] { SeoSettings }, new RalveLia.Config.ConfigFiles.ConfigSiteTuning[] { TuningSettings });
+        }
+
+        /// <summary>
+        /// Stops a site's reprocessing (or reimport) and sets it back in the queue.
+        /// </summary>
+        public void AbortSiteReprocess(string AuthString, int SiteID)
+        {
+            VerifyAuthString(AuthString);
+            ServiceWorker.tasks.StopProcessingSite(SiteID);
+            ServiceWorker.SetSiteStatus(SiteID, "");
+        }
+
+        /// <summary>
         /// Queries the status for a specific site
         /// </summary>
         /// <param name="AuthString">authentication string</param>

@@ -193,7 +193,7 @@ namespace SStatSvc.Config
         /// Retrieve the search engines from the XML file.
         /// </summary>
         /// <returns></returns>
-        private SearchEngineInfo[] GetSearchEngines()
+        public SearchEngineInfo[] GetSearchEngines()
         {
             if (cachedSearchEngineInfo != null)
             {

@@ -109,7 +109,7 @@ namespace SStatSvc.Config
 		/// </summary>
 		public static string MainFileName {
 			get {
-				return Constants.AssemblyDirectory + @"\ServerSettings.xml";
+				return Path.Combine(Constants.AssemblyDirectory, "ServerSettings.xml");
 			}
 		}
 
@@ -535,7 +535,7 @@ namespace SStatSvc.Config
 
 			if (siteID == 0)
 			{
-				Hashtable ht = LastErrorLog.GetErrors();
+				SortedList ht = LastErrorLog.GetErrors();
 				foreach(DictionaryEntry de in ht)
 				{
 					DataRow dr = dt.NewRow();
@@ -601,7 +601,7 @@ namespace SStatSvc.Config
 						she.FileName = fi.Name;
 						she.Archived = false;
 						she.LastFieldDefinition = "";
-						if (File.Exists(Path.Combine(ss.FullSmarterLogPath, "20" + fi.Name.Substring(2, 2) + "-" + fi.Name.Substring(4, 2) + "\\requests-" + fi.Name.Substring(6, 2) + ".dat")))
+						if (File.Exists(Path.Combine(ss.FullSmarterLogPath, "20" + fi.Name.Substring(2, 2) + "-" + fi.Name.Substring(4, 2), "requests-" + fi.Name.Substring(6, 2) + ".dat")))
 						{
 							she.LastFilePosition = fi.Length;
 							she.LastTimeStamp = fi.LastWriteTime;
@@ -681,7 +681,7 @@ namespace SStatSvc.Config
 									she.FileName = fi.Name;
 									she.Archived = false;
 									she.LastFieldDefinition = "";
-									if (File.Exists(Path.Combine(ass.FullSmarterLogPath, "20" + fi.Name.Substring(2, 2) + "-" + fi.Name.Substring(4, 2) + "\\requests-" + fi.Name.Substring(6, 2) + ".dat")))
+									if (File.Exists(Path.Combine(ass.FullSmarterLogPath, "20" + fi.Name.Substring(2, 2) + "-" + fi.Name.Substring(4, 2), "requests-" + fi.Name.Substring(6, 2) + ".dat")))
 									{
 										she.LastFilePosition = fi.Length;
 										she.LastTimeStamp = fi.LastWriteTime;
@@ -812,7 +812,7 @@ namespace SStatSvc.Config
 				if (string.Compare(recKey, Settings.ServiceKey, true) != 0 && Settings.ServiceKey.Length > 0)
 					throw new Exception("MRS Not Authorized");
                 
-				string path = qi.paramValues[1].ToString();
+				string path = qi.paramValuesRaw[1].ToString();
 				path = path.Replace("?", " ");
 				DirectoryInfo di = new DirectoryInfo(path);
 				
@@ -890,9 +890,9 @@ namespace SStatSvc.Config
 				if (string.Compare(recKey, Settings.ServiceKey, true) != 0)
 					throw new Exception("MRS Not Authorized");
 
-				string path = qi.paramValues[1].ToString();
+				string path = qi.paramValuesRaw[1].ToString();
 				path = path.Replace("?", " ");
-				string newDir = qi.paramValues[2].ToString().Replace("?", " ");
+				string newDir = qi.paramValuesRaw[2].ToString().Replace("?", " ");
                 System.IO.Directory.CreateDirectory(System.IO.Path.Combine(path, newDir));
                 DataRow dr = dt.NewRow();
                 dt.Rows.Add(dr);
@@ -923,7 +923,7 @@ namespace SStatSvc.Config
 				if (string.Compare(recKey, Settings.ServiceKey, true) != 0 && Settings.ServiceKey.Length > 0)
 					throw new Exception("MRS Not Authorized");
 
-				string path = qi.paramValues[1].ToString();
+				string path = qi.paramValuesRaw[1].ToString();
 				path = path.Replace("?", " ");
 				
 				DirectoryInfo di = new DirectoryInfo(path);
@@ -1085,7 +1085,7 @@ namespace SStatSvc.Config
 				}
 				catch(Exception e)
 				{
-					if (e.Message.IndexOf("central directory not found") >= 0)
+					if (e is ZipException)
 					{
 						DataRow dr = dt.NewRow();
 						dr["siteID"] = ss.SiteID;
@@ -1328,8 +1328,8 @@ namespace SStatSvc.Config
 			string fileType = "";
 			try
 			{
-				path = qi.paramValues[0].ToString();
-				fileType = qi.paramValues[1].ToString();
+				path = qi.paramValuesRaw[0].ToString();
+				fileType = qi.paramValuesRaw[1].ToString();
 			}
 			catch{}
 
@@ -1358,8 +1358,8 @@ namespace SStatSvc.Config
 			string fileType = "";
 			try
 			{
-				path = qi.paramValues[0].ToString();
-				fileType = qi.paramValues[1].ToString();
+				path = qi.paramValuesRaw[0].ToString();
+				fileType = qi.paramValuesRaw[1].ToString();
 			}
 			catch{}
 
@@ -1412,8 +1412,8 @@ namespace SStatSvc.Config
 			string fileType = "";
 			try
 			{
-				path = qi.paramValues[0].ToString();
-				fileType = qi.paramValues[1].ToString();
+				path = qi.paramValuesRaw[0].ToString();
+				fileType = qi.paramValuesRaw[1].ToString();
 			}
 			catch{}
 
@@ -1576,7 +1576,7 @@ namespace SStatSvc.Config
 				reader.Close();
 				dataStream.Close();
 				
-				string baseDestPath = Path.Combine(Constants.AssemblyDirectory, "Temp") + @"\";
+				string baseDestPath = Path.Combine(Constants.AssemblyDirectory, "Temp") + Path.DirectorySeparatorChar;
 				if (Directory.Exists(baseDestPath))
 					Directory.Delete(baseDestPath, true);
 				Directory.CreateDirectory(baseDestPath);
@@ -1686,7 +1686,7 @@ namespace SStatSvc.Config
 			DataRow dr;
 			string searchDate = (string)qi.paramValues[0];
             string searchString = (string)qi.paramValues[1];
-            string searchType = (string)qi.paramValues[2];
+            string searchType = (string)qi.paramValuesRaw[2];
 
 			dt = new DataTable("results");
 			dt.Columns.Add("data");
@@ -2022,7 +2022,7 @@ namespace SStatSvc.Config
 		{
 			DataTable dt = null;
 			
-			string path = (string)qi.paramValues[0];
+			string path = (string)qi.paramValuesRaw[0];
 			ulong freeSpace = ulong.Parse((string)qi.paramValues[1]);
 			ulong freeSpaceHere = 0;
 			

@@ -117,7 +117,7 @@ namespace SStatSvc.Config
 		{
 			get
 			{
-				return System.IO.Path.Combine(_SmarterLogPath, @"WebLogs\" + SiteID.ToString());
+				return System.IO.Path.Combine(_SmarterLogPath, "WebLogs", SiteID.ToString());
 			}
 		}
 
@@ -436,7 +436,7 @@ namespace SStatSvc.Config
         /// folder.
         /// </summary>
         public String GetFtpDirectory() {
-            return Path.Combine(SmarterLogPath, @"WebLogs_FTP\" + SiteID.ToString());
+            return Path.Combine(SmarterLogPath, "WebLogs_FTP", SiteID.ToString());
         }
 
         public String GetTempFile() {

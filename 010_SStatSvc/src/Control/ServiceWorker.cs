@@ -274,6 +274,8 @@ namespace SStatSvc.Control
 			try
 			{
 				RemotingConfiguration.RegisterWellKnownServiceType(typeof(CopyFile), "CopyFile", WellKnownObjectMode.Singleton);
+				RemotingConfiguration.RegisterWellKnownServiceType(typeof(ServiceOperations), "ServiceOperations", WellKnownObjectMode.Singleton);
+				RemotingConfiguration.RegisterWellKnownServiceType(typeof(SettingsController), "SettingsController", WellKnownObjectMode.Singleton);
 			}
 			catch (Exception err)
 			{

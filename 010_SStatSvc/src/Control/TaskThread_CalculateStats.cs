@@ -179,7 +179,7 @@ namespace SStatSvc.Control
 							break;
 						TaskManager.CurrentOperation[CurrentAssignment.SiteID] = "REPROCESS2_PROCESSINGDATE";
 						TaskManager.CurrentOperationData[CurrentAssignment.SiteID] = dt.ToString("yyyy-MM-dd");
-						string strFileName = Path.Combine(CurrentAssignment.FullSmarterLogPath,(string.Format("{0:yyyy-MM}\\requests-{0:dd}.dat",dt)));
+						string strFileName = Path.Combine(CurrentAssignment.FullSmarterLogPath,dt.ToString("yyyy-MM"),string.Format("requests-{0:dd}.dat",dt));
 						if(File.Exists(strFileName))
 						{
 							string strFileStamp = string.Format("{0:yyyy-MM-dd}",dt);

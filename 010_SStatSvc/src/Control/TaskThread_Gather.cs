@@ -56,13 +56,13 @@ namespace SStatSvc.Control
 				SStatSvc.LogFiles.Smarter.Lookups.LookupSupport Lookups = new SStatSvc.LogFiles.Smarter.Lookups.LookupSupport(CurrentAssignment);
 
 				switch(CurrentAssignment.LogFileFormat.ToLower()){
-					case "clf":
+					case "clf": case "apacheclf": case "iplanetclf":
 						Log=new SStatSvc.LogFiles.CLFLogFile(CurrentAssignment);
 						break;
 					case "iis":
 						Log=new SStatSvc.LogFiles.IISLogFile(CurrentAssignment);
 						break;
-					case "ncsa":
+					case "ncsa": case "apachencsaex":
 						Log=new SStatSvc.LogFiles.NCSALogFile(CurrentAssignment);
 						break;
 					default:
@@ -159,7 +159,7 @@ namespace SStatSvc.Control
 					SStatSvc.Config.LastErrorLog.SetError(CurrentAssignment.SiteID,SStatSvc.Config.LastErrorLog.Categories.Import,te.Message);
 					// Pausing errors are recorded for the site but not traced again.
 					if(te.ToString().IndexOf("been paused through an automatic")==-1)SStatSvc.Utility.Log.Trace(te);
-				}catch(ICSharpCode.SharpZipLib.ZipException ze){
+				}catch(ICSharpCode.SharpZipLib.Zip.ZipException ze){
 					// we can't process this -- data corruption
 
 					SStatSvc.Config.LastErrorLog.SetError(CurrentAssignment.SiteID,SStatSvc.Config.LastErrorLog.Categories.Import,"A data file has been corrupted in this site's statistics.  As a precaution, the site will not process any more files until a backup can be restored.");
@@ -195,10 +195,8 @@ namespace SStatSvc.Control
 					TaskManager.CurrentOperation[CurrentAssignment.SiteID]="GATHER_CLOSING";
 					TaskManager.CurrentOperationData[CurrentAssignment.SiteID]="";
 
-					// Log and Log2 are null here if the failure came before they were created,
-					// which makes these calls throw into the outer catch.
-					Log.Dispose();
-					Log2.Dispose();
+					if(Log!=null)Log.Dispose();
+					if(Log2!=null)Log2.Dispose();
 					CurrentAssignment.Status=SStatSvc.Config.StatusType.InQueue;
 					Log=null;
 					Log2=null;
@@ -264,13 +262,13 @@ namespace SStatSvc.Control
 					TaskManager.CurrentFile[this.CurrentAssignment.SiteID]=filename;
 					
 					switch(CurrentAssignment.LogFileFormat.ToLower()){
-						case "clf":
+						case "clf": case "apacheclf": case "iplanetclf":
 							((SStatSvc.LogFiles.CLFLogFile)Log).Open(System.IO.Path.Combine(CurrentAssignment.LogFilePath,filename),System.IO.FileAccess.Read);
 							break;
 						case "iis":
 							((SStatSvc.LogFiles.IISLogFile)Log).Open(System.IO.Path.Combine(CurrentAssignment.LogFilePath,filename),System.IO.FileAccess.Read);
 							break;
-						case "ncsa":
+						case "ncsa": case "apachencsaex":
 							((SStatSvc.LogFiles.NCSALogFile)Log).Open(System.IO.Path.Combine(CurrentAssignment.LogFilePath,filename),System.IO.FileAccess.Read);
 							break;
 						default:
@@ -282,13 +280,13 @@ namespace SStatSvc.Control
 					// the last stored record.
 					if(historyEntry.LastFilePosition>-1){
 						switch(CurrentAssignment.LogFileFormat.ToLower()){
-							case "clf":
+							case "clf": case "apacheclf": case "iplanetclf":
 								((SStatSvc.LogFiles.CLFLogFile)Log).Seek(historyEntry.LastFilePosition);
 								break;
 							case "iis":
 								((SStatSvc.LogFiles.IISLogFile)Log).Seek(historyEntry.LastFilePosition);
 								break;
-							case "ncsa":
+							case "ncsa": case "apachencsaex":
 								((SStatSvc.LogFiles.NCSALogFile)Log).Seek(historyEntry.LastFilePosition);
 								break;
 							default:
@@ -310,13 +308,13 @@ namespace SStatSvc.Control
 							switch(CurrentAssignment.LogFileFormat.ToLower()){
 								// The position is taken before reading, so the stored position
 								// points at the start of the last written record.
-								case "clf":
+								case "clf": case "apacheclf": case "iplanetclf":
 									lastPosition=((SStatSvc.LogFiles.CLFLogFile)Log).Position;
 									break;
 								case "iis":
 									lastPosition=((SStatSvc.LogFiles.IISLogFile)Log).Position;
 									break;
-								case "ncsa":
+								case "ncsa": case "apachencsaex":
 									lastPosition=((SStatSvc.LogFiles.NCSALogFile)Log).Position;
 									break;
 								default:
@@ -392,9 +390,9 @@ namespace SStatSvc.Control
 						}
 			
 						switch(CurrentAssignment.LogFileFormat.ToLower()){
-							case "clf":
+							case "clf": case "apacheclf": case "iplanetclf":
 							case "iis":
-							case "ncsa":
+							case "ncsa": case "apachencsaex":
 								break;
 							default:
 								historyEntry.LastFieldDefinition=((SStatSvc.LogFiles.W3CLogFile)Log).LastFieldDefinition;
@@ -413,7 +411,7 @@ namespace SStatSvc.Control
 					}
 
 					SStatSvc.Config.LastErrorLog.SetError(CurrentAssignment.SiteID,SStatSvc.Config.LastErrorLog.Categories.Import,"");
-				}catch(ICSharpCode.SharpZipLib.ZipException ze){
+				}catch(ICSharpCode.SharpZipLib.Zip.ZipException ze){
 					// we can't process this -- data corruption
 					SStatSvc.Config.LastErrorLog.SetError(CurrentAssignment.SiteID,SStatSvc.Config.LastErrorLog.Categories.Import,"A data file has been corrupted in this site's statistics.  As a precaution, the site will not process any more files until a backup can be restored.");
 					throw ze;
@@ -462,7 +460,7 @@ namespace SStatSvc.Control
 			try{
 				TaskManager.CurrentSiteName=CurrentAssignment.DomainName;
 				TaskManager.CurrentSiteID=CurrentAssignment.SiteID;
-				if(SStatSvc.Control.SSCollect.Started){
+				if(SStatSvc.SSCollect.Started){
 					//update the currently allocated memory value
 					try{
 						if(thisProcessPointer==null)thisProcessPointer=System.Diagnostics.Process.GetCurrentProcess();

@@ -36,7 +36,7 @@ namespace SStatSvc.LogFiles
 			else
 				fs=SStatSvc.Utility.FileHelper.SafeOpenFile(path,FileMode.Create,access);
 			if((access&FileAccess.Read)>0){
-				sr=new StreamReader(fs);
+				sr=new LogLineReader(fs);
 			}
 			if((access&FileAccess.Write)>0){
 				sw=new StreamWriter(fs);
@@ -87,10 +87,8 @@ namespace SStatSvc.LogFiles
 					line+="\r\n"+newline;
 				}
 
-				// The position counts characters plus two for a CRLF ending, so it only matches
-				// the byte offset for single-byte text with CRLF line ends; Seek relies on this
-				// value when a file is resumed.
-				this.CurrentPosition+=line.Length+2;
+				// The byte offset after the line, which Seek takes when a file is resumed.
+				this.CurrentPosition=sr.BaseStream.Position;
 				this.LineOffset++;
 
 				string [] parts=CleanAndSplitLine(line);
@@ -356,6 +354,12 @@ namespace SStatSvc.LogFiles
 						break;
 					case 6:
 						entry.BytesSent=SimpleParseInt32(cleanPart);
+						break;
+					case 7: //combined format: referrer and user agent
+						entry.Referrer=cleanPart;
+						break;
+					case 8:
+						entry.UserAgent=cleanPart;
 						break;
 					default:
 						break;

@@ -51,7 +51,7 @@ namespace SStatSvc.LogFiles
             }
             if (access == FileAccess.Read || access == FileAccess.ReadWrite)
             {
-                sr = new StreamReader(fs);
+                sr = new LogLineReader(fs);
             }
             if (access == FileAccess.Write || access == FileAccess.ReadWrite)
             {
@@ -105,9 +105,8 @@ namespace SStatSvc.LogFiles
                     line = line + "\r\n" + tempLine;
                 }
 
-                // The position counts characters plus 2 for CRLF. It matches byte offsets for Seek
-                // only with single-byte text and CRLF line endings.
-                CurrentPosition += line.Length + 2;
+                // The byte offset after the line, which Seek takes when a file is resumed.
+                CurrentPosition = sr.BaseStream.Position;
                 LineOffset++;
                 string[] lineParts = CleanAndSplitLine(line);
                 if (lineParts != null && lineParts.Length > 0)
@@ -172,7 +171,7 @@ namespace SStatSvc.LogFiles
             StringBuilder sb = new StringBuilder();
             // The field order must match the indexes in ParseLogLine. Fields 4 and 5 are always
             // written as "-".
-            sb.AppendFormat("{0}, {1}, {2:M/d/yy}, {2:HH:mm:ss}, -, -, {3}, {4}, {5}, {6}, {7}, {8}, {9}, {10}, {11}"
+            sb.AppendFormat("{0}, {1}, {2:M/d/yy}, {2:HH:mm:ss}, -, -, {3}, {4}, {5}, {6}, {7}, {8}, {9}, {10}, {11},"
                 , Clean(entry.ClientIP)
                 , Clean(entry.Host)
                 , entry.LogTime

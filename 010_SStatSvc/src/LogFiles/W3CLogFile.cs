@@ -208,7 +208,7 @@ namespace SStatSvc.LogFiles
 				Clean(entry.ServerIP),
 				ProtocolMethodToString(entry.Method),
 				Clean(entry.URIStem),
-				CleanQuery(entry.URIQuery),
+				Clean(CleanQuery(entry.URIQuery)),
 				entry.ServerPort,
 				Clean(entry.UserName),
 				Clean(entry.ClientIP),

@@ -68,9 +68,9 @@ namespace SStatSvc.Queries
                 lookupPath.Day = qs.Day;
                 DataRow row = dt.NewRow();
                 row[0] = lookupClientIP.GetValue(item.ClientIPID);
-                // Stored times are shifted by the site's offset in minutes.
-                row[1] = item.SessionBegin.AddMinutes(details.TimezoneOffset);
-                row[2] = item.SessionEnd.AddMinutes(details.TimezoneOffset);
+                // Stored times are UTC; the site's time zone gives the times shown.
+                row[1] = details.StatTime(item.SessionBegin);
+                row[2] = details.StatTime(item.SessionEnd);
                 row[3] = item.URIStemPath.Count;
                 row[4] = item.TotalPageViews(lookupPath, details);
                 row[5] = item.EntryPage(lookupPath, details);

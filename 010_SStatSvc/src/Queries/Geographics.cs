@@ -124,7 +124,7 @@ namespace SStatSvc.Queries
             {
                 stats.Load(day);
 
-                foreach (var nextRecord in stats.WrapperLookup.Values)
+                foreach (ClientIPStatsItemRecord nextRecord in stats.WrapperLookup.Values)
                 {
                     // Only a newly created bucket can be added to the dictionary. An existing
                     // bucket is updated in place through the reference held by the dictionary.

@@ -311,7 +311,7 @@ namespace SStatSvc.Stats
         /// </summary>
 		public override void Commit()
 		{
-			FileHelper.CopyFileWithBackup(tempname, filename, FileHelper.CopyFileValidation.OriginalRecords, false);
+			FileHelper.CopyFileWithBackup(tempname, filename, FileHelper.CopyFileValidation.Zip, false);
 		}
 
 		string filename;

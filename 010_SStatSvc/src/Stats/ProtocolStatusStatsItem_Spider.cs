@@ -16,7 +16,7 @@ namespace SStatSvc.Stats
 	
 		public override void Process(LogFileEntry logEntry, StatsEntryInfo statsEntry, Hit theHit, SessionItemRecord theSession, SiteSettings details) 
 		{
-			string key = logEntry.ProtocolStatus;
+			int key = logEntry.ProtocolStatus;
 			int spiderID = theHit.SpiderID;
 
 			IntStatsItemRecord_Spider theValue = GetOrAddIntItem_Spider(key,spiderID);

@@ -116,12 +116,11 @@ namespace SStatSvc.Utility
 		public static string GetSaveFileByMonth(string filename,string statsPath,DateTime month,bool isStatFile) {			
 			string statFile;
 			if(isStatFile) {
-				// Uses the backslash separator directly, so this path is Windows-only; "hits" in
-				// March 2024 gives stats\2024-03\hits.stat.
-				statFile=String.Format("{0}\\{1:yyyy-MM}\\{2}.stat",statsPath,month,filename);
+				// "hits" in March 2024 gives stats/2024-03/hits.stat.
+				statFile=Path.Combine(statsPath,month.ToString("yyyy-MM"),filename+".stat");
 			}
 			else {
-				statFile=String.Format("{0}\\{1:yyyy-MM}\\{2}.dat",statsPath,month,filename);
+				statFile=Path.Combine(statsPath,month.ToString("yyyy-MM"),filename+".dat");
 			}
 			
 			return statFile;
@@ -130,10 +129,10 @@ namespace SStatSvc.Utility
 		public static string GetSaveFileByDay(string filename,string statsPath,DateTime day,bool isStatFile) {			
 			string statFile;
 			if(isStatFile) {
-				statFile=String.Format("{0}\\{1:yyyy-MM}\\{2}-{1:dd}.stat",statsPath,day,filename);
+				statFile=Path.Combine(statsPath,day.ToString("yyyy-MM"),String.Format("{0}-{1:dd}.stat",filename,day));
 			}
 			else {
-				statFile=String.Format("{0}\\{1:yyyy-MM}\\{2}-{1:dd}.dat",statsPath,day,filename);
+				statFile=Path.Combine(statsPath,day.ToString("yyyy-MM"),String.Format("{0}-{1:dd}.dat",filename,day));
 			}
 			
 			return statFile;

@@ -64,6 +64,11 @@ namespace SStatSvc.Utility
 			Trace(message, level);
 		}
 
+		public static void TraceBC(string message, int level, string category, int indent)
+		{
+			Trace(message, level, category, indent);
+		}
+
 		public static void Trace(string message, int level, string category, int indent, string file)
 		{
 			string text = new string('\t', Math.Max(indent, 0)) + (category.Length > 0 ? category + ": " : "") + message;

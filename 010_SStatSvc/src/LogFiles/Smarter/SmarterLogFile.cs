@@ -210,6 +210,11 @@ namespace SStatSvc.LogFiles.Smarter
         /// </summary>
         public override void Close()
         {
+            // Sessions ended by closing the day reach the stats collectors before these save.
+            if (SessionManagerWriter != null)
+                SessionManagerWriter.Close();
+            SessionManagerWriter = null;
+
             #region Stat Collection Cleanup
             if (statsCollector != null)
             {
@@ -257,11 +262,7 @@ namespace SStatSvc.LogFiles.Smarter
 
                 // The temp file replaces the day file only after the zip stream is fully closed,
                 // and the copy is checked as a zip.
-                FileHelper.CopyFileWithBackup(tempZipFileName, thisFileName, FileHelper.CopyFileValidation.ZipFile, false);
-
-                if (SessionManagerWriter != null)
-                    SessionManagerWriter.Close();
-                SessionManagerWriter = null;
+                FileHelper.CopyFileWithBackup(tempZipFileName, thisFileName, FileHelper.CopyFileValidation.Zip, false);
             }
 
             if (zFile != null)

@@ -143,7 +143,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
                 {
                     // For example, a log path of "D:\Logs\Site1" gives
                     // "D:\Logs\Site1\hosts.sitedat".
-                    path = string.Format(CultureInfo.InvariantCulture, "{0}\\{1}.sitedat", this.details.FullSmarterLogPath, FileNameId);
+                    path = Path.Combine(this.details.FullSmarterLogPath, FileNameId + ".sitedat");
                     FileHelper.SafeCreateDirectory(Path.GetDirectoryName(path));
 
                     //Save the file
@@ -173,12 +173,12 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
                             if (this.storeMode == LookupFileStoreMethod.Daily)
                             {
                                 //Header is based in the day section
-                                FileHelper.GetDailyHeaderDates(ref this.Header.DateStart, ref this.Header.DateEnd, this.Day);
+                                Stats.StatsItemQuery.GetDailyHeaderDates(ref this.Header.DateStart, ref this.Header.DateEnd, this.Day);
                             }
                             else
                             {
                                 //Header is based in the month section
-                                FileHelper.GetMonthlyHeaderDates(ref this.Header.DateStart, ref this.Header.DateEnd, this.Day);
+                                Stats.StatsItemQuery.GetMonthlyHeaderDates(ref this.Header.DateStart, ref this.Header.DateEnd, this.Day);
                             }
 
                             //Write the header info to the file
@@ -204,7 +204,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
                             zipOutputStream.Close();
 
                             //Copy our newly created file over the old, if any
-                            FileHelper.CopyFileWithBackup(tempFile, path, false);
+                            FileHelper.CopyFileWithBackup(tempFile, path, FileHelper.CopyFileValidation.Zip, false);
                         }
 
                         //Reset the change flag
@@ -238,7 +238,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
             try
             {
                 //Load the file containing the hostname definitions.
-                path = string.Format(CultureInfo.InvariantCulture, "{0}\\{1}.sitedat", this.details.FullSmarterLogPath, FileNameId);
+                path = Path.Combine(this.details.FullSmarterLogPath, FileNameId + ".sitedat");
 
                 //If a file exists to load...
                 if (File.Exists(path))

@@ -73,7 +73,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 		//=======================
 		public string GetFilename()
 		{
-			return( string.Format(CultureInfo.InvariantCulture, "{0}\\{1}.txt", details.FullSmarterLogPath, FileNameId));
+			return( Path.Combine(details.FullSmarterLogPath, FileNameId + ".txt"));
 		}
 		//=======================
 		protected override void Save()
@@ -82,7 +82,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 			{
 				lock (LookupLocker)
 				{
-					string fileName = string.Format(CultureInfo.InvariantCulture, "{0}\\{1}.txt", details.FullSmarterLogPath, FileNameId);
+					string fileName = Path.Combine(details.FullSmarterLogPath, FileNameId + ".txt");
 					FileHelper.SafeCreateDirectory(Path.GetDirectoryName(fileName));
 					StreamWriter writer = null;
 					try
@@ -106,7 +106,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 								writer.WriteLine(str);
 							}
 							writer.Close();
-							FileHelper.CopyFileWithBackup(tempFileName, fileName, FileHelper.CopyFileValidation.Length, false);
+							FileHelper.CopyFileWithBackup(tempFileName, fileName, FileHelper.CopyFileValidation.None, false);
 						}
 						// Only cleared when the write succeeded; after an exception the table
 						// stays dirty and the next Save tries again.
@@ -131,7 +131,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 			Clear();
 			try
 			{
-				string fileName = string.Format(CultureInfo.InvariantCulture, "{0}\\{1}.txt", details.FullSmarterLogPath, FileNameId);
+				string fileName = Path.Combine(details.FullSmarterLogPath, FileNameId + ".txt");
 				if (File.Exists(fileName))
 				{
 					lock (LookupLocker)

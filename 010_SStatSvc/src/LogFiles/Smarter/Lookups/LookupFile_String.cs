@@ -175,11 +175,11 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 														 
 						if (storeMode == LookupFileStoreMethod.Daily)
 						{
-							FileHelper.GetDailyHeaderDates(ref Header.DateStart, ref Header.DateEnd, Day);
+							Stats.StatsItemQuery.GetDailyHeaderDates(ref Header.DateStart, ref Header.DateEnd, Day);
 						}
 						else
 						{
-							FileHelper.GetMonthlyHeaderDates(ref Header.DateStart, ref Header.DateEnd, Day);
+							Stats.StatsItemQuery.GetMonthlyHeaderDates(ref Header.DateStart, ref Header.DateEnd, Day);
 						}
 						// Version 101 writes each id before its value. Load then reads the id back
 						// instead of taking it from the record's position.
@@ -196,7 +196,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 						s.CloseEntry();
 						s.Finish();
 						s.Close();
-						FileHelper.CopyFileWithBackup(tempFile, savefile, FileHelper.CopyFileValidation.TestZip, false);
+						FileHelper.CopyFileWithBackup(tempFile, savefile, FileHelper.CopyFileValidation.Zip, false);
 					}
 					finally
 					{

@@ -37,7 +37,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
             Clear();
             try
             {
-                if (storeMode == LookupFileStoreMethod.byDay)
+                if (storeMode == LookupFileStoreMethod.Daily)
                 {
                     filename = Utility.FileHelper.GetSaveFileByDay(FileNameId, details.FullSmarterLogPath, Day, false);
                 }

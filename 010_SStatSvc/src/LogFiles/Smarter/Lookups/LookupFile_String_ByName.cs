@@ -140,9 +140,9 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 
                             writer = new BinaryWriter(stream, System.Text.Encoding.ASCII);
                             if (storeMode == LookupFileStoreMethod.Daily)
-                                FileHelper.GetDailyHeaderDates(ref Header.DateStart, ref Header.DateEnd, Day);
+                                Stats.StatsItemQuery.GetDailyHeaderDates(ref Header.DateStart, ref Header.DateEnd, Day);
                             else
-                                FileHelper.GetMonthlyHeaderDates(ref Header.DateStart, ref Header.DateEnd, Day);
+                                Stats.StatsItemQuery.GetMonthlyHeaderDates(ref Header.DateStart, ref Header.DateEnd, Day);
                             // Saves always use version 101, which stores each id beside its text;
                             // version 100 files are read but never written.
                             Header.Version = 101;
@@ -167,7 +167,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
                             stream.Finish();
                             stream.Close();
 
-                            FileHelper.CopyFileWithBackup(safeFile, fileName, FileHelper.CopyFileValidation.ZipOutputStream, false);
+                            FileHelper.CopyFileWithBackup(safeFile, fileName, FileHelper.CopyFileValidation.Zip, false);
                         }
 
                         // Cleared only on success; after an exception HasChanged stays true, so
