@@ -331,7 +331,7 @@ Public Class MenuConfig
                                 ' 0 become links. Nested ones, and hidden top-level ones, are
                                 ' still counted so their end tags keep the count balanced.
                                 If displayEnabled AndAlso currReportId = 0 Then
-                                    sbBuffer.AppendFormat("<td><a class='popupmainmenuitem' href='#' onClick=""ShowMenu('{0}'); return true;"">{1}</a></td>", WebSiteConstants.VirtualAppPath & "components/frmShowMenu.aspx?MenuItem=" & HttpUtility.UrlEncode(tr.GetAttribute("Text")), tr.GetAttribute("Text"))
+                                    sbBuffer.AppendFormat("<td><a class='popupmainmenuitem' href='#' onClick=""ShowMenu('{0}'); return true;"">{1}</a></td>", WebSiteConstants.VirtualAppPath & "Components/frmShowMenu.aspx?MenuItem=" & HttpUtility.UrlEncode(tr.GetAttribute("Text")), tr.GetAttribute("Text"))
                                 End If
                                 currReportId = currReportId + 1
 

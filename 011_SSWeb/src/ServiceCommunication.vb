@@ -461,7 +461,7 @@ Public Class ServiceCommunication
         ' The channel sink timeout makes the remoting call give up on its own. The polling loop
         ' below enforces the same limit on this side.
         rcsp = ChannelServices.GetChannelSinkProperties(taskObj)
-        rcsp("timeout") = timeoutMS
+        Try : rcsp("timeout") = timeoutMS : Catch ex As NotSupportedException : End Try
 
         Try
             t.StartTiming()
@@ -527,7 +527,7 @@ Public Class ServiceCommunication
 
         taskObj = CType(Activator.GetObject(GetType(ITask), taskServer), ITask)
         rcsp = ChannelServices.GetChannelSinkProperties(taskObj)
-        rcsp("timeout") = timeoutMS
+        Try : rcsp("timeout") = timeoutMS : Catch ex As NotSupportedException : End Try
 
         Try
             t.StartTiming()
@@ -582,7 +582,7 @@ Public Class ServiceCommunication
 
         taskObj = CType(Activator.GetObject(GetType(ITask), taskServer), ITask)
         rcsp = ChannelServices.GetChannelSinkProperties(taskObj)
-        rcsp("timeout") = timeoutMS
+        Try : rcsp("timeout") = timeoutMS : Catch ex As NotSupportedException : End Try
 
         Try
             t.StartTiming()
@@ -636,7 +636,7 @@ Public Class ServiceCommunication
 
         taskObj = CType(Activator.GetObject(GetType(ITask), taskServer), ITask)
         rcsp = ChannelServices.GetChannelSinkProperties(taskObj)
-        rcsp("timeout") = timeoutMS
+        Try : rcsp("timeout") = timeoutMS : Catch ex As NotSupportedException : End Try
 
         Try
             t.StartTiming()
@@ -687,7 +687,7 @@ Public Class ServiceCommunication
         Dim queryServer As String = String.Format("tcp://{0}:50003/SSQuery", ServerIPOrName)
         queryObj = CType(Activator.GetObject(GetType(IQuery), queryServer), IQuery)
         rcsp = ChannelServices.GetChannelSinkProperties(queryObj)
-        rcsp("timeout") = timeoutMS
+        Try : rcsp("timeout") = timeoutMS : Catch ex As NotSupportedException : End Try
 
         Try
             t.StartTiming()

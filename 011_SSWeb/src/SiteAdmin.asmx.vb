@@ -363,6 +363,9 @@ Public Class SiteAdmin
                     End Try
                     Try
                         ServiceCommunication.ExecuteQueryOnSite(SiteID, "delete from config_sites_no_delete where siteID=" & SiteID)
+                    Catch
+                    End Try
+                    Try
                         ConfigSite.Delete(SiteID)
                     Catch
                     End Try
@@ -374,6 +377,9 @@ Public Class SiteAdmin
             Catch ex As Exception
                 Try
                     ServiceCommunication.ExecuteQueryOnSite(SiteID, "delete from config_sites_no_delete where siteID=" & SiteID)
+                Catch
+                End Try
+                Try
                     ConfigSite.Delete(SiteID)
                 Catch
                 End Try
@@ -418,6 +424,9 @@ Public Class SiteAdmin
                     End Try
                     Try
                         ServiceCommunication.ExecuteQueryOnSite(SiteID, "delete from config_sites_no_delete where siteID=" & SiteID)
+                    Catch
+                    End Try
+                    Try
                         ConfigSite.Delete(SiteID)
                     Catch
                     End Try
@@ -468,6 +477,9 @@ Public Class SiteAdmin
                 End Try
                 Try
                     ServiceCommunication.ExecuteQueryOnSite(SiteID, "delete from config_sites_no_delete where siteID=" & SiteID)
+                Catch
+                End Try
+                Try
                     ConfigSite.Delete(SiteID)
                 Catch
                 End Try
@@ -595,6 +607,9 @@ Public Class SiteAdmin
                     End Try
                     Try
                         ServiceCommunication.ExecuteQueryOnSite(SiteID, "delete from config_sites_no_delete where siteID=" & SiteID)
+                    Catch
+                    End Try
+                    Try
                         ConfigSite.Delete(SiteID)
                     Catch
                     End Try
@@ -606,6 +621,9 @@ Public Class SiteAdmin
             Catch ex As Exception
                 Try
                     ServiceCommunication.ExecuteQueryOnSite(SiteID, "delete from config_sites_no_delete where siteID=" & SiteID)
+                Catch
+                End Try
+                Try
                     ConfigSite.Delete(SiteID)
                 Catch
                 End Try
@@ -648,6 +666,9 @@ Public Class SiteAdmin
                     End Try
                     Try
                         ServiceCommunication.ExecuteQueryOnSite(SiteID, "delete from config_sites_no_delete where siteID=" & SiteID)
+                    Catch
+                    End Try
+                    Try
                         ConfigSite.Delete(SiteID)
                     Catch
                     End Try
@@ -699,6 +720,9 @@ Public Class SiteAdmin
                 End Try
                 Try
                     ServiceCommunication.ExecuteQueryOnSite(SiteID, "delete from config_sites_no_delete where siteID=" & SiteID)
+                Catch
+                End Try
+                Try
                     ConfigSite.Delete(SiteID)
                 Catch
                 End Try

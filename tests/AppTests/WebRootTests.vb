@@ -4,6 +4,9 @@ Imports System.Net.Http
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 Imports SeldeLin
+Imports SStatSvc
+Imports SStatSvc.Config
+Imports SStatSvc.Control
 Imports Xunit
 
 ''' <summary>
@@ -63,6 +66,119 @@ Public Class WebRootTests
         web = fixture
     End Sub
 
+    ''' <summary>Calls a web method by HTTP POST as the administrator; names and values alternate.</summary>
+    Private Function Invoke(ByVal service As String, ByVal method As String, ByVal ParamArray args() As String) As XElement
+        Dim fields As New Dictionary(Of String, String) From {{"authUserName", "admin"}, {"authPassword", "admin"}}
+        For i As Integer = 0 To args.Length - 1 Step 2
+            fields(args(i)) = args(i + 1)
+        Next
+        Return XElement.Parse(web.Client.PostAsync(service & ".asmx/" & method, New FormUrlEncodedContent(fields)).Result.Content.ReadAsStringAsync().Result)
+    End Function
+
+    Private Shared Function Value(ByVal x As XElement, ByVal name As String) As String
+        Return x.DescendantsAndSelf().First(Function(e) e.Name.LocalName = name).Value
+    End Function
+
+    ''' <summary>Starts the statistics service in this process, on its ServerSettings.xml without a connection key.</summary>
+    Private Shared Sub StartService()
+        ServerSettings.AssertLoaded()
+        ServerSettings.Settings.ServiceKey = ""
+        ServerSettings.Settings.Save()
+        ServiceWorker.StartService()
+        For i As Integer = 0 To 199
+            If SSCollect.Started Then Exit For
+            Threading.Thread.Sleep(50)
+        Next
+        Assert.True(SSCollect.Started)
+    End Sub
+
+    ''' <summary>Adds this machine's service as server 1 (once) and a site on it; returns the site ID.</summary>
+    Private Function AddSite(ByVal name As String) As String
+        Invoke("ServerAdmin", "AddServer", "ServerID", "1", "ServerIP", "127.0.0.1", "ServerName", "local")
+        Dim owner() As String = {"soUserName", "owner", "soPassword", "pw", "soFirstName", "Site", "soLastName", "Owner", "ServerID", "1"}
+        Dim added As XElement = Invoke("SiteAdmin", "AddSite", owner.Concat(SiteArgs("0", name)).ToArray())
+        Assert.Equal("true", Value(added, "Result"))
+        Return Value(added, "Message").Replace("Saved Site ", "")
+    End Function
+
+    ''' <summary>The log settings of AddSite and UpdateSite, under the web root copy.</summary>
+    Private Function SiteArgs(ByVal id As String, ByVal name As String) As String()
+        Dim dir As String = Path.Combine(web.Root, "sites", name)
+        Return {"SiteID", id, "DomainName", name, "LogDirectory", Path.Combine(dir, "logs"), "LogFormat", "W3Cex", "LogWildcard", "*.log", "LogDaysBeforeDelete", "30",
+            "SmarterLogDirectory", Path.Combine(dir, "data"), "SmarterLogMonthsBeforeDelete", "12", "ExportPath", "", "ExportPathURL", "", "TimeZoneID", "0"}
+    End Function
+
+    <Fact>
+    Public Sub SiteAdminAddsGetsListsUpdatesAndDeletesASite()
+        StartService()
+        Try
+            Dim id As String = AddSite("site1.example")
+            Assert.Equal("site1.example", Value(Invoke("SiteAdmin", "GetSite", "SiteID", id), "DomainName"))
+            Assert.Contains("site1.example", Invoke("SiteAdmin", "GetAllSites", "IncludeDetails", "false").ToString())
+            Dim status As XElement = Invoke("SiteAdmin", "GetSiteStatus", "SiteID", id)
+            Assert.True(Value(status, "Result") = "true", Value(status, "Message"))
+
+            Assert.Equal("true", Value(Invoke("SiteAdmin", "UpdateSite", SiteArgs(id, "site2.example")), "Result"))
+            Assert.Equal("site2.example", Value(Invoke("SiteAdmin", "GetSite", "SiteID", id), "DomainName"))
+
+            Dim deleted As XElement = Invoke("SiteAdmin", "DeleteSite", "SiteID", id, "DeleteFiles", "false")
+            Assert.True(Value(deleted, "Result") = "true", Value(deleted, "Message"))
+            Assert.DoesNotContain("site2.example", Invoke("SiteAdmin", "GetAllSites", "IncludeDetails", "false").ToString())
+            Assert.Equal("-403", Value(Invoke("SiteAdmin", "GetSite", "SiteID", id, "authPassword", "wrong"), "ResultCode"))
+        Finally
+            ServiceWorker.StopService()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ServerAdminListsAddsPingsAndDeletesAServer()
+        StartService()
+        Try
+            Assert.Equal("true", Value(Invoke("ServerAdmin", "AddServer", "ServerID", "7", "ServerIP", "127.0.0.7", "ServerName", "seven"), "Result"))
+            Assert.Equal("-5", Value(Invoke("ServerAdmin", "AddServer", "ServerID", "8", "ServerIP", "127.0.0.7", "ServerName", "eight"), "ResultCode"))
+            Assert.Contains("127.0.0.7", Invoke("ServerAdmin", "GetServers").ToString())
+            Invoke("ServerAdmin", "AddServer", "ServerID", "1", "ServerIP", "127.0.0.1", "ServerName", "local")
+            Dim ping As XElement = Invoke("ServerAdmin", "PingServer", "ServerID", "1")
+            Assert.True(Value(ping, "Result") = "true", Value(ping, "Message"))
+            Assert.Equal("true", Value(Invoke("ServerAdmin", "DeleteServer", "ServerID", "7"), "Result"))
+            Assert.DoesNotContain("127.0.0.7", Invoke("ServerAdmin", "GetServers").ToString())
+
+            Assert.Equal("true", Value(Invoke("ProductInfo", "GetProductInfo"), "Result"))
+            Assert.Equal("", Value(Invoke("ProductInfo", "GetLicenseInfo"), "LicenseKey"))
+        Finally
+            ServiceWorker.StopService()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GlobalUpdateChangesEverySiteAndReportsItsStatus()
+        StartService()
+        Try
+            Dim id As String = AddSite("global.example")
+            Const ns As String = "http://tempuri.org/SSWeb/svcGlobalUpdate"
+            Dim envelope As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
+                "<UpdateAllDomainSettings xmlns=""" & ns & """><AuthUserName>admin</AuthUserName><AuthPassword>admin</AuthPassword><fields>" &
+                "<DomainSettingFieldStruct><name>LogMaxDays</name><val>40</val></DomainSettingFieldStruct></fields></UpdateAllDomainSettings></soap:Body></soap:Envelope>"
+            Dim content As New StringContent(envelope, Text.Encoding.UTF8, "text/xml")
+            content.Headers.Add("SOAPAction", """" & ns & "/UpdateAllDomainSettings""")
+            Dim started As XElement = XElement.Parse(web.Client.PostAsync("svcGlobalUpdate.asmx", content).Result.Content.ReadAsStringAsync().Result)
+            Assert.Equal("true", Value(started, "Result"))
+
+            Dim status As XElement = Nothing
+            For i As Integer = 0 To 99
+                status = Invoke("svcGlobalUpdate", "GetGlobalUpdateStatus")
+                If Value(status, "isRunning") = "false" Then Exit For
+                Threading.Thread.Sleep(50)
+            Next
+            Assert.Equal("Completed", Value(status, "Message"))
+            Assert.Equal("1", Value(status, "finishedCount"))
+            Assert.Equal("40", Value(Invoke("SiteAdmin", "GetSite", "SiteID", id), "LogDaysBeforeDelete"))
+            Invoke("SiteAdmin", "DeleteSite", "SiteID", id, "DeleteFiles", "false")
+        Finally
+            ServiceWorker.StopService()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PageHoldingTheMenuStopsAtItsLicenceCheck()
         Dim response As HttpResponseMessage = web.Client.GetAsync("Admin/frmSiteManagement.aspx").Result
@@ -73,7 +189,7 @@ Public Class WebRootTests
     <Theory>
     <InlineData("AboutSS/AboutSS.aspx", "RalveLia&#8482; (unlicensed) v.")>
     <InlineData("Calendar/frmPopupCalendar.aspx?date=2024-03-05&formloc=Form1.txtDate", "March")>
-    <InlineData("Components/BrowseForm.aspx?path=/logs&server=127.0.0.1", "Unable to communicate with service to get folder list")>
+    <InlineData("Components/BrowseForm.aspx?path=/logs&server=none", "Unable to communicate with service to get folder list")>
     <InlineData("Components/frmShowMenu.aspx?MenuItem=Reports", "Client/Reports/frmTopQueriesByPage.aspx")>
     Public Sub PageWithoutTheMenuOpens(ByVal page As String, ByVal expected As String)
         Dim response As HttpResponseMessage = web.Client.GetAsync(page).Result

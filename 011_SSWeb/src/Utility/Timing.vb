@@ -11,12 +11,12 @@ Namespace SSWeb.Utility
         ''' <summary>
         ''' Long is 64-bit, matching the LARGE_INTEGER the API fills through ByRef.
         ''' </summary>
-        Protected Declare Function _
-            QueryPerformanceCounter Lib "kernel32" _
-            (ByRef nPfCt As Long) As Boolean
-        Protected Declare Function _
-            QueryPerformanceFrequency Lib "kernel32" _
-            (ByRef nPfFreq As Long) As Boolean
+        Protected Shared Function QueryPerformanceCounter(ByRef nPfCt As Long) As Boolean
+            nPfCt = Stopwatch.GetTimestamp() : Return True
+        End Function
+        Protected Shared Function QueryPerformanceFrequency(ByRef nPfFreq As Long) As Boolean
+            nPfFreq = Stopwatch.Frequency : Return True
+        End Function
 
         ''' <summary>
         ''' Averages the cost of back-to-back counter reads over 100 pairs, and every result
