@@ -172,24 +172,31 @@ namespace SSTests
             Run(new TaskThread_Gather(site));
             string[] imported = UriStats(site, Day);
 
-            // Reprocessing erases the stats and queues its second phase, which rebuilds them from the
-            // stored requests and sessions.
-            int queued = ServiceWorker.tasks.Count;
-            Run(new TaskThread_CalculateStats(site, 1));
-            Assert.Empty(Directory.GetFiles(site.FullSmarterLogPath, "*.stat", SearchOption.AllDirectories));
-            Assert.Equal(queued + 1, ServiceWorker.tasks.Count);
-            Run(new TaskThread_CalculateStats(site, 2));
-            Assert.Equal(imported, UriStats(site, Day));
-            var entryPages = new EntryPagesStatsItem(site);
-            entryPages.Load(Day);
-            Assert.Equal(2, ((TextStatsItemRecord)entryPages.WrapperLookup["/index.htm"]).Sessions);
+            try
+            {
+                // Reprocessing erases the stats and queues its second phase, which rebuilds them
+                // from the stored requests and sessions.
+                int queued = ServiceWorker.tasks.Count;
+                Run(new TaskThread_CalculateStats(site, 1));
+                Assert.Empty(Directory.GetFiles(site.FullSmarterLogPath, "*.stat", SearchOption.AllDirectories));
+                Assert.Equal(queued + 1, ServiceWorker.tasks.Count);
+                Run(new TaskThread_CalculateStats(site, 2));
+                Assert.Equal(imported, UriStats(site, Day));
+                var entryPages = new EntryPagesStatsItem(site);
+                entryPages.Load(Day);
+                Assert.Equal(2, ((TextStatsItemRecord)entryPages.WrapperLookup["/index.htm"]).Sessions);
 
-            // Reimporting erases the site's data; the logs are then read again from the start.
-            Run(new TaskThread_ReImport(site));
-            Assert.False(Directory.Exists(site.FullSmarterLogPath));
-            Run(new TaskThread_Gather(site));
-            Assert.Equal(imported, UriStats(site, Day));
-            ServiceWorker.tasks.StopProcessingSite(site.SiteID);
+                // Reimporting erases the site's data; the logs are then read again from the start.
+                Run(new TaskThread_ReImport(site));
+                Assert.False(Directory.Exists(site.FullSmarterLogPath));
+                Run(new TaskThread_Gather(site));
+                Assert.Equal(imported, UriStats(site, Day));
+            }
+            finally
+            {
+                // The tasks the site queued do not run after the test.
+                ServiceWorker.tasks.StopProcessingSite(site.SiteID);
+            }
         }
     }
 }

@@ -725,7 +725,7 @@ namespace SStatSvc.Control
 						dt.Columns.Add("Message", typeof(System.String));
 						test.Server = (string) (qi.paramValues[0]);
 						test.Port = Int32.Parse((string)qi.paramValues[1]);
-						test.Directory = (string) (qi.paramValues[2]);
+						test.Directory = (string) (qi.paramValuesRaw[2]);
 						test.Username = (string) qi.paramValuesRaw[3];
 						test.Password = (string) qi.paramValuesRaw[4];
 						string connectType = (string) qi.paramValues[5];

@@ -335,7 +335,7 @@ namespace SStatSvc.Stats
 		/// <returns></returns>
 		public QueryDataReturn ExecuteQuery(SQLSelectQuery qi, SStatSvc.Config.SiteSettings details, string siteID, DateTime dateStart, DateTime dateEnd, int topCount, QueryTask task)
 		{
-			QueryDataReturn qdr = default(QueryDataReturn);
+			QueryDataReturn qdr = new QueryDataReturn();
 			//	This is to skip the parenthesis in 'Table(NumberofRecords)' at the end of FROM statements
 			qi.fromClause = qi.fromClause.Split('(')[0];
 			// Every item that supports the table runs, and the result of the last one wins.
