@@ -25,6 +25,8 @@ namespace RalveLia.Config {
 		/// Whether a partly downloaded file is continued rather than fetched again.
 		/// </summary>
 		public bool SupportsResume=true;
+		public string LogFileWildcard="*.log";
+		public int LogMaxDays=-1;
 
 		public FtpSettingsClass() {
 		}
@@ -43,6 +45,8 @@ namespace RalveLia.Config {
 			target.ProxyUsername=ProxyUsername;
 			target.ProxyPassword=ProxyPassword;
 			target.SupportsResume=SupportsResume;
+			target.LogFileWildcard=LogFileWildcard;
+			target.LogMaxDays=LogMaxDays;
 		}
 	}
 }

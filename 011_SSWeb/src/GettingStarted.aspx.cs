@@ -33,7 +33,7 @@ namespace SSWeb
         protected override void OnPreInit(EventArgs e)
         {
             base.OnPreInit(e);
-            MasterPageFile = string.Format("{0}/MasterPages/{1}/Root.Master", WebPath.VirtualAppPath, Theme);
+            MasterPageFile = string.Format("{0}MasterPages/{1}/Root.Master", WebPath.VirtualAppPath, Theme);
             if(AppConfigFile.Settings.WelcomeWizardProgress < 3)
                 Response.Redirect("~/GettingStarted.htm");
             if (!Authentication.AuthenticatedUser.Authenticated)

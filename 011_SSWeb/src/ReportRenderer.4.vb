@@ -378,16 +378,17 @@ Partial Public Class ReportRenderer
         chartControl.ImageExport.RenderToBitmap(bmp)
 
         'Save bitmap
+        Directory.CreateDirectory(WebSiteConstants.PhysicalChartImagesPath)
         bmp.Save(strTmpChartName, Imaging.ImageFormat.Jpeg)
 
         bmp.Dispose()
 
         'For most browsers (IE, Netscape, etc)
         'Path return from this function
-        serverURL = WebSiteConstants.VirtualChartImagesPath & "chartwsu" & key & ".jpg"
+        If Not email Then serverURL = WebSiteConstants.VirtualChartImagesPath & "chartwsu" & key & ".jpg"
 
         If email Then
-            Return Path.GetFileName(serverURL)
+            Return Path.GetFileName(strTmpChartName)
         Else
             Return serverURL
         End If

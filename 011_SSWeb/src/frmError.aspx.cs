@@ -1,8 +1,6 @@
 using System;
 
 using EvbeDex.Web;
-using RalveLia.Config.Licensing;
-using SSWeb.HelperClasses.Strings;
 
 using EvbeDex.Common.Utilities;
 

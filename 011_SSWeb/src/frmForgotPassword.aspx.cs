@@ -10,7 +10,6 @@ using RalveLia.Config.ConfigFiles;
 using EvbeDex.Web;
 using EvbeDex.Web.HttpHandlers;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Strings;
 
 namespace SSWeb
 {
@@ -122,7 +121,7 @@ namespace SSWeb
         {
             user.PasswordRecoveryGuid = Guid.NewGuid().ToString("n");
             user.Save();
-            var settings = RalveLia.Config.ConfigFiles.AppConfigFile.Settings;
+            var settings = RalveLia.Config.AppConfigFile.Settings;
             // build the from/to
             string textMessage = GlobalStrings.ResetPasswordEmailMessage;
             // Message body

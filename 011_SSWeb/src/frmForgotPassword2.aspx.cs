@@ -8,7 +8,6 @@ using EvbeDex.Common.Utilities;
 using EvbeDex.HyperControls;
 using EvbeDex.Web;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Strings;
 
 namespace SSWeb
 {

@@ -3,7 +3,6 @@ using System.Web.UI;
 using System.Web.UI.WebControls;
 using RalveLia.Config.Events;
 using RalveLia.Config.ConfigFiles;
-using RalveLia.Config.Licensing;
 using SSWeb.HelperClasses;
 
 namespace SSWeb

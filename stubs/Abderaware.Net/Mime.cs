@@ -185,6 +185,9 @@ namespace Abderaware.Net.Mime
                 else
                     resources.Add(part.ToResource());
             }
+            // Mono's SmtpClient writes a lone view without its linked resources unless the message has a body.
+            if (html != null && resources.Count > 0 && mail.Body == null)
+                mail.Body = "";
             foreach (LinkedResource resource in resources)
             {
                 if (html != null)

@@ -22,8 +22,8 @@ namespace SSWeb.About
         private void Page_Load(object sender, System.EventArgs e)
         {
             ProductName.Text = ApplicationFriendlyName;
-            ProductVersion.Text = ApplicationVersion;
-            STLink.HRef = String.Format("http://www.vendor.example/default.aspx?_prg=SS{0}&_camp=2", ApplicationVersion);
+            ProductVersion.Text = HelperClasses.CustomStatsPage.ApplicationVersion;
+            STLink.HRef = String.Format("http://www.vendor.example/default.aspx?_prg=SS{0}&_camp=2", HelperClasses.CustomStatsPage.ApplicationVersion);
         }
         #region Web Form Designer generated code
         override protected void OnInit(EventArgs e)

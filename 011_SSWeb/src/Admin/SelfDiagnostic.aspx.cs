@@ -13,7 +13,7 @@ using System.Globalization;
 using System.Runtime.InteropServices;
 
 using SSWeb.HelperClasses;
-using EvbeDex.LicensingEx;
+using EvbeDex.Common.Licensing;
 using EvbeDex.MasterPages.V5;
 using EvbeDex.Web;
 

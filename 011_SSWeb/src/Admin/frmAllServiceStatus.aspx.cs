@@ -7,10 +7,10 @@ using EvbeDex.Web.Controls;
 using System.Threading;
 using SSWeb.HelperClasses;
 using RalveLia.Config;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using System.Web;
 using System.Linq;
-using System.Linq.Dynamic;
+using System.Linq.Dynamic.Core;
 using Convert=System.Convert;
 using System.Data;
 using System.Web.UI;
@@ -117,12 +117,12 @@ namespace SSWeb.Admin
 							AutoSort = "HighMemory",
 							HorizontalAlign = HorizontalAlign.Center
 						},
-					new HGDataColumn("HighSiteName", GlobalStrings.HighSiteName)
+					new HGDataColumn("HighSiteName", EvbeDex.Common.ResourceManager.GetGlobalResourceString("@HighSiteName"))
 						{
 							AutoSort = "HighSiteName",
 							HorizontalAlign = HorizontalAlign.Left
 						},
-					new HGDataColumn("HighSiteID", GlobalStrings.HighSiteID)
+					new HGDataColumn("HighSiteID", EvbeDex.Common.ResourceManager.GetGlobalResourceString("@HighSiteID"))
 						{
 							AutoSort = "HighSiteID",
 							HorizontalAlign = HorizontalAlign.Center

@@ -57,7 +57,7 @@ namespace SSWeb.Admin
             txtImages.Text = LoadExtensionType(ConfigSettings.LoadDefaultImageExtensions());
 
             // This only fills the text boxes. Nothing is stored until Save is clicked.
-            ResultSuccess = SSWeb.HelperClasses.Strings.Admin.frmExtensionSettings.DefaultsLoaded;
+            ResultSuccess = PageString("DefaultsLoaded");
         }
 
         private void LoadInfo()

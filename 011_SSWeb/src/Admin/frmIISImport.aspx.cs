@@ -353,7 +353,7 @@ namespace SSWeb.Admin
                 css.FtpSettings.Enabled = false;
                 css.Save();
 
-                string errorResponse = SSWeb.HelperClasses.ServiceCommunication.updateOneSite(css.SiteID);
+                string errorResponse = SSWeb.HelperClasses.ServiceCommunication.UpdateOneSite(css.SiteID);
                 // A "not authorized" reply still counts as imported; only the error text is set.
                 if (errorResponse == "not authorized")
                     ErrorText = PageString("ErrorNotAuthorized");

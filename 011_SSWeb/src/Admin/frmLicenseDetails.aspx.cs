@@ -6,7 +6,7 @@ using RalveLia.Config.ConfigFiles;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Files;
 using SSWeb.HelperClasses.Licensing;
-using SSWeb.HelperClasses.Strings.Admin;
+using static SSWeb.HelperClasses.Strings.Admin;
 using EvbeDex.Common.Licensing;
 using EvbeDex.HyperControls;
 using EvbeDex.Web;

@@ -5,7 +5,7 @@ using RalveLia.Config.ConfigFiles;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Files;
 using SSWeb.HelperClasses.Licensing;
-using SSWeb.HelperClasses.Strings.Admin;
+using static SSWeb.HelperClasses.Strings.Admin;
 using EvbeDex.Common.Licensing;
 using EvbeDex.HyperControls;
 using EvbeDex.Web;
@@ -127,7 +127,7 @@ namespace SSWeb.Admin
             var result = LicensingHelper.RefreshActivation();
             switch (result.ResultCode)
             {
-                case ActivationResultCodes.Success:
+                case ActivationResultCodes.OK:
                     LicensingHelper.CurrentLicenseKey = result.LicenseData.LicenseKey;
                     LicensingHelper.CurrentActivationKey = result.LicenseData.EncryptedActivationKey;
                     LicensingHelper.CurrentActivationSignature = result.LicenseData.ActivationSignature;

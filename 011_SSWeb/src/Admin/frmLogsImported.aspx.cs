@@ -3,14 +3,15 @@ using System.Collections.Generic;
 using System.Data;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Utility;
-using SSWeb.HelperClasses.Strings.Admin;
+using Log = RalveLia.Config.Utility.Logging.Log;
+using static SSWeb.HelperClasses.Strings.Admin;
 using RalveLia.Config;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using EvbeDex.HyperControls;
 using System.Linq;
-using System.Linq.Dynamic;
+using System.Linq.Dynamic.Core;
 using System.Runtime.Remoting;
 
 namespace SSWeb.Admin
@@ -167,7 +168,7 @@ namespace SSWeb.Admin
                     // A reply for another site is ignored.
                     if (res.SiteID == csiteconfig.SiteID)
                     {
-                        Log.Trace("Site " + csiteconfig.DomainName + " is moving.  Remote status is " + res.Status + ":" + res.MoveStatus, "Move.log");
+                        Log.Move.Add("Site " + csiteconfig.DomainName + " is moving.  Remote status is " + res.Status + ":" + res.MoveStatus);
                         // An empty remote status means the move has ended. The Move* fields are
                         // promoted to the live ones and then cleared, so each is read before it is
                         // reset.
@@ -194,7 +195,7 @@ namespace SSWeb.Admin
                             csite.ServerID = csiteconfig.ServerID;
                             csite.Save();
                             ServiceCommunication.UpdateOneSite(csite.ID);
-                            ErrorText = SSWeb.HelperClasses.Strings.Admin.frmLogsImported.WaitForMoveToFinish;
+                            ErrorText = PageString("WaitForMoveToFinish");
                         }
                         else
                         {
@@ -206,7 +207,7 @@ namespace SSWeb.Admin
                 }
                 catch (Exception rex)
                 {
-                    Log.Trace(rex);
+                    Log.SSWeb.AddException(rex);
                 }
             }
             else if (csiteconfig.CurrentAction.EqualsInvariant("reimporting") ||
@@ -226,7 +227,7 @@ namespace SSWeb.Admin
                 }
                 catch (Exception rex)
                 {
-                    Log.Trace(rex);
+                    Log.SSWeb.AddException(rex);
                 }
 
             }
@@ -245,7 +246,7 @@ namespace SSWeb.Admin
             }
             catch
             {
-                ErrorText = SSWeb.HelperClasses.Strings.Admin.frmLogsImported.Error_FailedToContactService;
+                ErrorText = PageString("Error_FailedToContactService");
                 return;
             }
 

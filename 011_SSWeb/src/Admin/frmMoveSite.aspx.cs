@@ -25,7 +25,7 @@ namespace SSWeb.Admin
         protected EvbeDex.HyperControls.TextSetting LogExportPath;
         protected EvbeDex.HyperControls.TextSetting LogExportURL;
 
-        public int SiteID => Request.QueryInt("SiteID");
+        public int SiteID => Request.QueryInt("SiteID") ?? 0;
 
         public ConfigSiteSettings SiteSettings
         {

@@ -4,6 +4,7 @@ namespace SSWeb.Admin {
 	using System.Web.UI.WebControls;
 	using System.Web.UI.HtmlControls;
 	using RalveLia.Config;
+	using SSWeb.HelperClasses;
 
 
 	/// <summary>

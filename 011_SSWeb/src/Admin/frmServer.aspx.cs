@@ -3,7 +3,7 @@ using SSWeb.HelperClasses.Licensing;
 using EvbeDex.Common.Licensing.Models;
 using EvbeDex.HyperControls;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Strings;
+using static SSWeb.HelperClasses.Strings;
 using SSWeb.UserControls;
 using EvbeDex.Web.WebControls;
 using System;
@@ -38,7 +38,7 @@ namespace SSWeb.Admin
         /// <summary>
         /// The server id if in Edit mode
         /// </summary>
-        private int EditServerId => Request.QueryInt("ServerId");
+        private int EditServerId => Request.QueryInt("ServerId") ?? 0;
 
         /// <summary>
         /// Whether the state of the page is to Add a new server

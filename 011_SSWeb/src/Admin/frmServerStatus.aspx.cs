@@ -4,7 +4,7 @@ namespace SSWeb.Admin
 	using System;
 	using System.Collections.Generic;
 	using System.Linq;
-	using System.Linq.Dynamic;
+	using System.Linq.Dynamic.Core;
 	using System.Threading;
 	using System.Web;
 	using System.Web.UI.WebControls;
@@ -16,7 +16,6 @@ namespace SSWeb.Admin
 	using EvbeDex.Web.WebControls;
 
 	using SSWeb.HelperClasses;
-	using SSWeb.HelperClasses.Extensions.IntExtensions;
 	using SSWeb.HelperClasses.Utility;
 	#endregion
 

@@ -20,8 +20,8 @@ namespace SSWeb.Admin
 	using EvbeDex.Web.WebControls;
 
 	using SSWeb.HelperClasses;
-	using SSWeb.HelperClasses.Extensions.IntExtensions;
 	using SSWeb.HelperClasses.Utility;
+	using Log = RalveLia.Config.Utility.Logging.Log;
 	#endregion
 
 	/// <summary>

@@ -3,7 +3,6 @@ using System.ComponentModel;
 using System.Data;
 using System.Drawing;
 using System.Web;
-using EvbeDex.Compression;
 using System.Web.SessionState;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -406,10 +405,10 @@ namespace SSWeb.Admin
 
 				// Creating the remoting proxy does not connect. Network failures surface on the
 				// QueryStatusForSite call inside the try, and there they are only logged.
-				RalveLia.Interface.ISiteList obj = (RalveLia.Interface.ISiteList)Activator.GetObject(typeof(RalveLia.Interface.ISiteList), string.Format("tcp://{0}:50003/SiteList", ss.IP));
+				RalveLia.Config.Remoting.Interfaces.ISiteList obj = (RalveLia.Config.Remoting.Interfaces.ISiteList)Activator.GetObject(typeof(RalveLia.Config.Remoting.Interfaces.ISiteList), string.Format("tcp://{0}:50003/SiteList", ss.IP));
 				try
 				{
-					RalveLia.Interface.QueryStatusReturn result = obj.QueryStatusForSite(ss.ServiceKey, dws.SiteID);
+					RalveLia.Config.Remoting.POCO.QueryStatusReturn result = obj.QueryStatusForSite(ss.ServiceKey, dws.SiteID);
 					// Results are applied only when the remote service answers for this same site.
 					// Any other reply leaves the stored state untouched.
 					if (result.SiteID == dws.SiteID)
@@ -442,7 +441,7 @@ namespace SSWeb.Admin
 							cs.Save();
 							// Pushes the changed site record to the service, now that ServerID
 							// names the destination server.
-							HelperClasses.ServiceCommunication.updateOneSite(cs.ID);
+							HelperClasses.ServiceCommunication.UpdateOneSite(cs.ID);
 
 							ErrorText = PageString(PAGE_WaitForMoveToFinish);
 						}
@@ -465,12 +464,12 @@ namespace SSWeb.Admin
 			{
 				RalveLia.Config.ConfigServer ss = RalveLia.Config.ConfigServer.GetOne(dws.ServerID);
 
-				RalveLia.Interface.ISiteList obj = (RalveLia.Interface.ISiteList)Activator.GetObject(typeof(RalveLia.Interface.ISiteList), string.Format("tcp://{0}:50003/SiteList", ss.IP));
+				RalveLia.Config.Remoting.Interfaces.ISiteList obj = (RalveLia.Config.Remoting.Interfaces.ISiteList)Activator.GetObject(typeof(RalveLia.Config.Remoting.Interfaces.ISiteList), string.Format("tcp://{0}:50003/SiteList", ss.IP));
 				try
 				{
 					// A reply with an empty status makes the stored CurrentAction empty, which
 					// RefreshPage then shows as running.
-					RalveLia.Interface.QueryStatusReturn result = obj.QueryStatusForSite(ss.ServiceKey, dws.SiteID);
+					RalveLia.Config.Remoting.POCO.QueryStatusReturn result = obj.QueryStatusForSite(ss.ServiceKey, dws.SiteID);
 					if (result.SiteID == dws.SiteID)
 					{
 						dws.CurrentAction = result.Status;

@@ -7,12 +7,13 @@ using System.Web.Script.Serialization;
 
 using EvbeDex.HyperControls;
 using EvbeDex.Web.Controls;
+using EvbeDex.Web.WebControls;
 
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Licensing;
 using RalveLia;
 using RalveLia.Config;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using System.Data;
 using EvbeDex.Web;
 using EvbeDex.MasterPages.V5;
@@ -83,7 +84,7 @@ namespace SSWeb.Admin
         /// </summary>
         protected override void OnInit(EventArgs e)
         {
-            this.menuAction.Clicked += new EvbeDex.HyperControls.MenuClickedEventHandler(this.menuAction_Clicked);
+            this.menuAction.Clicked += this.menuAction_Clicked;
             this.HyperGrid1.SortChanged += new HyperGrid.SortChangedEventHandler(this.HyperGrid1_SortChanged);
             this.HyperGrid1.RegenerateGrid += new HyperGrid.RegenerateGridEventHandler(this.HyperGrid1_RegenerateGrid);
             this.btnDelete.Click += new EventHandler(this.btnDelete_Click);
@@ -289,7 +290,7 @@ namespace SSWeb.Admin
                 ConfigSite[] sites = ConfigSite.GetAll();
 
                 // display list count
-                this.lblSiteCounter.Text = string.Format(Strings.Admin.frmSites.StatusBarText, sites.Length);
+                this.lblSiteCounter.Text = string.Format(PageString("StatusBarText"), sites.Length);
 
                 // get settings
                 ConfigSettings settings = AppConfigFile.Settings;
@@ -322,7 +323,7 @@ namespace SSWeb.Admin
                     imgLink = StatusPicture(s.ID),
                     Name = s.Name,
                     SiteID = s.ID,
-                    Server = this.GetServerName(s.ServerID),
+                    ServerName = this.GetServerName(s.ServerID),
                     editURL = string.Format("frmSite.aspx?SiteId={0}", s.ID),
                     CurrentState = this.GetCurrentState(s.ID),
                     Currently = string.Format("<span id=\"spnCurrently{0}\">{1}</span>", s.ID, GlobalStrings.Loading),
@@ -408,18 +409,18 @@ namespace SSWeb.Admin
             switch (settings.CurrentAction.ToLower())
             {
                 case "moving":
-                    return Strings.Admin.frmSites.Moving;
+                    return PageString("Moving");
                 case "reimporting":
-                    return Strings.Admin.frmSites.ReImporting;
+                    return PageString("ReImporting");
                 case "reprocessing":
-                    return Strings.Admin.frmSites.ReProcessingStats;
+                    return PageString("ReProcessingStats");
                 // Both reprocessing phases show the same text.
                 case "reprocessing2":
-                    return Strings.Admin.frmSites.ReProcessingStats;
+                    return PageString("ReProcessingStats");
                 case "paused":
-                    return Strings.Admin.frmSites.Paused;
+                    return PageString("Paused");
                 case "disabled":
-                    return Strings.Admin.frmSites.Disabled;
+                    return PageString("Disabled");
                 // Any action not listed, including an empty one, counts as running.
                 default:
                     return GlobalStrings.Running;

@@ -6,7 +6,7 @@ namespace SSWeb.Admin
     using RalveLia.Config.SEO;
     using EvbeDex.Common.IO.Logging;
     using SSWeb.HelperClasses;
-    using SSWeb.HelperClasses.Strings.Admin;
+    using static SSWeb.HelperClasses.Strings.Admin;
     using System;
     using System.IO;
     using System.Linq;
@@ -132,7 +132,7 @@ namespace SSWeb.Admin
         private void FillLocalList()
         {
             this.ddType.Items.Clear();
-            // These values become file names under app_data\logs, e.g. "sslog" reads "sslog.log".
+            // These values become file names under App_Data/Logs, e.g. "sslog" reads "sslog.log".
             this.ddType.Items.Add(GlobalStrings.General, "sslog");
             this.ddType.Items.Add(GlobalStrings.ScheduledEmailReports, "emailreports");
             this.ddType.Items.Add(GlobalStrings.Exceptions, "ssexceptions");
@@ -143,7 +143,7 @@ namespace SSWeb.Admin
         {
             this.ddType.Items.Clear();
             this.ddType.Items.Add(GlobalStrings.SSSvc, "SSSvc");
-            this.ddType.Items.Add(GlobalStrings.FTPLog, "FTP");
+            this.ddType.Items.Add(GlobalStrings.FTPLog, "FTPlog");
             this.ddType.Items.Add(GlobalStrings.SiteTuning, "Tuning");
             // This entry lists even when no engines are found; per-engine entries follow only if
             // some server returned them.
@@ -405,9 +405,10 @@ namespace SSWeb.Admin
 
         private string SearchWebLogFile(string type, DateTime searchDate, string searchString)
         {
-            string logsDir = System.IO.Path.Combine(EvbeDex.Web.WebPath.PhysicalAppPath, "app_data\\logs");
+            string logsDir = System.IO.Path.Combine(EvbeDex.Web.WebPath.PhysicalAppPath, "App_Data", "Logs");
             string filename = string.Format("{0}.log", type);
-            string fullpath = System.IO.Path.Combine(logsDir, filename);
+            // Log file names are matched without regard to case, e.g. "servicecommunication" reads ServiceCommunication.log.
+            string fullpath = (Directory.Exists(logsDir) ? Directory.GetFiles(logsDir).FirstOrDefault(f => Path.GetFileName(f).EqualsInvariant(filename)) : null) ?? System.IO.Path.Combine(logsDir, filename);
 
             StringBuilder sb = new StringBuilder();
             // The search text is lowercased once here; ContainsInvariant is given this lowercased

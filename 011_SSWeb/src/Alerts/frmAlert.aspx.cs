@@ -154,8 +154,8 @@ namespace SSWeb.Alerts
 
             if (this.enabled_timeofday.Checked)
             {
-                DateTime dt1 = this.condition_timeofday.SelectedDate != null ? this.condition_timeofday.SelectedDate.Value : SiteHelper.LocalTime;
-                DateTime dt2 = this.condition2_timeofday.SelectedDate != null ? this.condition2_timeofday.SelectedDate.Value : SiteHelper.LocalTime;
+                DateTime dt1 = this.condition_timeofday.SelectedDate != null ? this.condition_timeofday.SelectedDate.Value : SiteHelper.UtcToLocal(DateTime.UtcNow, Authentication.CurrentUser.SiteID);
+                DateTime dt2 = this.condition2_timeofday.SelectedDate != null ? this.condition2_timeofday.SelectedDate.Value : SiteHelper.UtcToLocal(DateTime.UtcNow, Authentication.CurrentUser.SiteID);
                 if (dt1 > dt2)
                 {
                     DateTime tmp = dt2;
@@ -602,7 +602,7 @@ namespace SSWeb.Alerts
                 }
                 else
                 {
-                    DateTime now = SiteHelper.LocalTime;
+                    DateTime now = SiteHelper.UtcToLocal(DateTime.UtcNow, Authentication.CurrentUser.SiteID);
                     condition_timeofday.SelectedDate = now.Subtract(now.TimeOfDay).AddHours(9);
                     condition2_timeofday.SelectedDate = now.Subtract(now.TimeOfDay).AddHours(17);
                 }

@@ -165,7 +165,7 @@ namespace SSWeb.Alerts
             options.Add(string.Format(GlobalStrings.MinutesFormatString, 15), 15.Minutes());
             options.Add(string.Format(GlobalStrings.HourFormatString, 1), 1.Hours());
             options.Add(string.Format(GlobalStrings.HoursFormatString, 4), 4.Hours());
-            options.Add(string.Format(GlobalStrings.HoursFormatString, 24), 24.Hours());
+            options[string.Format(GlobalStrings.HoursFormatString, 24)] = 24.Hours();
             options.Add(string.Format(GlobalStrings.DaysFormatString, 2), 2.Days());
 
             // Menu values hold TimeSpan.TotalMinutes, which menuReminder_Clicked parses back as an

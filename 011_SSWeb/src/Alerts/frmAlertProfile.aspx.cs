@@ -4,7 +4,7 @@ using RalveLia.Config.Events;
 using System.IO;
 using EvbeDex.Web;
 
-using EvbeDex.LicensingEx;
+using EvbeDex.Common.Licensing;
 
 namespace SSWeb.Alerts
 {

@@ -134,7 +134,7 @@ namespace SSWeb.Alerts
             btnAdd.NavigateURL = "frmAlert.aspx" + temp;
 
             //If the user is not a system administrator, is accessing the site level and does not have administrator rights, log them out
-            if (!Authentication.SystemAdminLoggedIn && siteLevel && Authentication.ActiveAccount.SecurityLevel != EvbeDex.Web.AuthenticationSecurityLevel.Administrator)
+            if (!Authentication.SystemAdminLoggedIn && siteLevel && Authentication.ActiveAccount.SecurityLevel != AuthenticationSecurityLevel.DomainAdmin)
             {
                 // Redirect ends the response by default; the return keeps the grid from being
                 // built if it does not.

@@ -67,7 +67,7 @@ namespace SSWeb.Client
         protected void Page_Load(object sender, EventArgs e)
         {
             if (!LicensingHelper.HasEnterpriseFunctionality)
-                Response.Redirect(WebPath.VirtualAppPath + "default.aspx");
+                Response.Redirect(WebPath.VirtualAppPath + "Default.aspx");
 
             Title = GlobalStrings.CustomReport;
             CommonCssHandler.RegisterCommonCssFile(this, "Popup/");

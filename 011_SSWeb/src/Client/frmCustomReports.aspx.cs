@@ -8,7 +8,6 @@ namespace SSWeb.Client
     using RalveLia.Config;
     using EvbeDex.HyperControls;
     using EvbeDex.Web.Controls;
-    using EvbeDex.Web.Helpers;
 
     using SSWeb.HelperClasses;
 

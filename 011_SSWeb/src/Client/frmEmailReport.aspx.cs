@@ -73,7 +73,7 @@ namespace SSWeb.Client
             // the start page.
             if (!LicensingHelper.HasEnterpriseFunctionality)
             {
-                Response.Redirect("~/default.aspx");
+                Response.Redirect("~/Default.aspx");
             }
 
             if (!IsPostBack)
@@ -133,7 +133,7 @@ namespace SSWeb.Client
             // Create a list of languages, ordering them by their native language
             SortedList languages = new SortedList();
             DirectoryInfo DI = new DirectoryInfo(EvbeDex.Web.WebPath.PhysicalAppPath + @"App_Data/Translations");
-            foreach (FileInfo fi in DI.GetFiles("*.xml"))
+            foreach (FileInfo fi in DI.Exists ? DI.GetFiles("*.xml") : new FileInfo[0])
             {
                 // The culture name is the part of the file name before the first dot, so
                 // "de-DE.xml" yields "de-DE".

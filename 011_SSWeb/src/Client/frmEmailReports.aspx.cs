@@ -4,7 +4,7 @@ using System.Globalization;
 using System.Linq;
 using RalveLia.Config.ConfigFiles;
 using EvbeDex.Common.Utilities.Text;
-using System.Linq.Dynamic;
+using System.Linq.Dynamic.Core;
 using EvbeDex.Web;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.BackgroundTasks;
@@ -67,7 +67,7 @@ namespace SSWeb.Client
                 if (!LicensingHelper.HasEnterpriseFunctionality)
                 {
                     //License is no longer valid, so take us back to the default view
-                    Response.Redirect("~/default.aspx");
+                    Response.Redirect("~/Default.aspx");
                     return;
                 }
 

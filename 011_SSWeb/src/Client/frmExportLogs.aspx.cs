@@ -11,9 +11,8 @@ using RalveLia.Config.Utility.Logging;
 using EvbeDex.Common;
 using EvbeDex.Common.IO.Logging;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Authentication;
+using static SSWeb.HelperClasses.Authentication;
 using SSWeb.HelperClasses.Files;
-using SSWeb.HelperClasses.Strings.Client;
 using Convert = System.Convert;
 using Page = System.Web.UI.Page;
 

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Linq.Dynamic;
+using System.Linq.Dynamic.Core;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -11,7 +11,6 @@ using EvbeDex.MasterPages.V5;
 using EvbeDex.Web;
 using EvbeDex.Web.WebControls;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Strings;
 using MenuItem = EvbeDex.Web.WebControls.MenuItem;
 
 namespace SSWeb.Client

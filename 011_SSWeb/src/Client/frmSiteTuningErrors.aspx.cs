@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Linq.Dynamic;
+using System.Linq.Dynamic.Core;
 using System.Web;
 using System.Web.Services;
 using RalveLia.Config.ConfigFiles;
@@ -18,6 +18,7 @@ using SSWeb.Services;
 using SSWeb.UserControls;
 using MenuItem = EvbeDex.Web.WebControls.MenuItem;
 using System.Web.UI;
+using EvbeDex.Web;
 using System.Web.UI.WebControls;
 
 namespace SSWeb.Client

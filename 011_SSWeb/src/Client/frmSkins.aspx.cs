@@ -7,8 +7,7 @@ using EvbeDex.HyperControls;
 using EvbeDex.Web;
 using EvbeDex.Web.WebControls;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Authentication;
-using SSWeb.HelperClasses.Strings;
+using static SSWeb.HelperClasses.Authentication;
 
 namespace SSWeb.Client
 {
@@ -28,7 +27,7 @@ namespace SSWeb.Client
             // Response.Redirect ends the request here, so only DomainAdmin accounts reach the code
             // below.
             if (ActiveAccount.SecurityLevel != AuthenticationSecurityLevel.DomainAdmin)
-                Response.Redirect("~/default.aspx");
+                Response.Redirect("~/Default.aspx");
 
             if (!IsPostBack)
             {

@@ -7,12 +7,10 @@ using SSWeb.HelperClasses;
 using EvbeDex.Web;
 using EvbeDex.Web.WebControls;
 using EvbeDex.Web.Controls;
-using SSWeb.HelperClasses.Strings.Client;
 using EvbeDex.HyperControls;
 using RalveLia.Config;
 using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.Events;
-using EvbeDex.Web.Globalization;
 using MenuItem = EvbeDex.Web.WebControls.MenuItem;
 
 namespace SSWeb.Client

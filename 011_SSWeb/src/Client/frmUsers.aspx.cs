@@ -65,7 +65,7 @@ namespace SSWeb.Client
             if (Authentication.ActiveAccount.SecurityLevel != AuthenticationSecurityLevel.DomainAdmin)
             {
                 // Any account below DomainAdmin is sent away before the grid is built.
-                Response.Redirect("~/default.aspx");
+                Response.Redirect("~/Default.aspx");
             }
 
             contextMenu.CreateContext(HyperGrid1, null, new object[] { btnEdit, btnDelete });

@@ -8,12 +8,11 @@ using System.Web.UI.WebControls;
 using RalveLia.Config;
 using RalveLia.Config.V3;
 using RalveLia.Config.V3.OverviewReportConfigFile;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common;
 using EvbeDex.Web.HttpHandlers;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Reports;
-using SSWeb.HelperClasses.Strings.Admin.Popups;
 using SSWeb.HelperClasses.Utility;
 
 namespace SSWeb.Client

@@ -1,12 +1,8 @@
 using System;
 using System.Web.UI;
 using System.Web.UI.WebControls;
-using Account = EvbeDex.RalveLia.Configuration.Accounts.Account;
-using Site = EvbeDex.RalveLia.Configuration.Sites.Site;
 using EvbeDex.Web;
 using SSWeb.HelperClasses;
-using RalveLia.Common.Classes;
-using RalveLia.Common;
 
 namespace SSWeb.Client
 {
@@ -73,7 +69,7 @@ namespace SSWeb.Client
             CurrentUser.EmailForPasswordRecovery = txtEmailAddress.Text.Trim();
             CurrentUser.Save();
 
-            Response.Redirect(WebPath.VirtualAppPath + "default.aspx");
+            Response.Redirect(WebPath.VirtualAppPath + "Default.aspx");
         }
         #endregion
     } // End frmWelcome class

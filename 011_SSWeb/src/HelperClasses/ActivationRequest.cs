@@ -1,7 +1,6 @@
 using System;
 using System.Security.Cryptography;
 using EvbeDex.Common;
-using EvbeDex.Compression;
 
 namespace SSWeb.HelperClasses
 {

@@ -1,4 +1,3 @@
-using EvbeDex.Web.RalveLia;
 
 namespace SSWeb.HelperClasses
 {

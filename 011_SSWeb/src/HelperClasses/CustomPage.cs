@@ -159,7 +159,7 @@ namespace SSWeb.HelperClasses
             bool isUserTypeAllowed = true;
             // Every role listed for the page must pass; the first failing role redirects to login
             // and stops the check.
-            foreach (string role in PagePermissions.GetRolesForPage(HttpContext.Current))
+            foreach (string role in PagePermissions.GetRolesForPage(HttpContext.Current) ?? new string[0])
             {
                 switch (role.ToLowerInvariant())
                 {
@@ -311,7 +311,7 @@ namespace SSWeb.HelperClasses
             // Only pages that already declare a master page get it swapped for the themed copy.
             if (!string.IsNullOrEmpty(MasterPageFile))
             {
-                MasterPageFile = WebPath.VirtualAppPath + "/MasterPages/" + Theme + "/" + masterPage;
+                MasterPageFile = WebPath.VirtualAppPath + "MasterPages/" + Theme + "/" + masterPage;
             }
 
             base.OnPreInit(e);
@@ -351,7 +351,7 @@ namespace SSWeb.HelperClasses
             {
                 if (!Authentication.AuthenticatedUser.Authenticated || Authentication.ActiveAccount.SiteID == 0)
                 {
-                    Response.Redirect($"{WebPath.VirtualAppPath}login.aspx");
+                    Response.Redirect($"{WebPath.VirtualAppPath}Login.aspx");
                 }
             }
             else if (Request.Url.AbsolutePath.StartsWithInvariant(WebPath.VirtualAppPath + "Admin/frmWelcome.aspx"))
@@ -359,13 +359,13 @@ namespace SSWeb.HelperClasses
                 // Once the welcome wizard reaches step 3, its page sends visitors to login.
                 if (AppConfigFile.Settings.WelcomeWizardProgress >= 3)
                 {
-                    Response.Redirect($"{WebPath.VirtualAppPath}login.aspx");
+                    Response.Redirect($"{WebPath.VirtualAppPath}Login.aspx");
                 }
             }
             else if (Request.Url.AbsolutePath.StartsWithInvariant(WebPath.VirtualAppPath + "Admin") &&
                      !Authentication.SystemAdminLoggedIn)
             {
-                Response.Redirect($"{WebPath.VirtualAppPath}login.aspx");
+                Response.Redirect($"{WebPath.VirtualAppPath}Login.aspx");
             }
 
             base.OnInit(e);

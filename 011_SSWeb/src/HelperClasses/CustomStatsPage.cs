@@ -230,9 +230,9 @@ namespace SSWeb.HelperClasses
 
                 if (LicensingHelper.IsLicenseActivated && !LicensingHelper.IsFree)
                 {
-                    if (LicensingHelper.Edition == EvbeDex.LicensingEx.EditionType.Professional)
+                    if (LicensingHelper.Edition == EvbeDex.Common.Licensing.Models.EditionType.Professional)
                         _applicationFriendlyName = "@ProductName_Professional";
-                    else if (LicensingHelper.Edition == EvbeDex.LicensingEx.EditionType.Enterprise)
+                    else if (LicensingHelper.Edition == EvbeDex.Common.Licensing.Models.EditionType.Enterprise)
                         _applicationFriendlyName = "@ProductName_Enterprise";
                 }
             }

@@ -43,7 +43,7 @@ namespace SSWeb.HelperClasses
 
                 if (ServiceCheck.IsServerActive(server.ID))
                 {
-                    RalveLia.Interface.ServiceOperations.ServerMetrics met = QueryHelperFunctions.GetServerOperationsObject(server.IP, -1).GetServerMetrics(server.ServiceKey);
+                    RalveLia.Config.Remoting.POCO.ServerMetrics met = QueryHelperFunctions.GetServerOperationsObject(server.IP, -1).GetServerMetrics(server.ServiceKey);
                     
                     if (met.MrsAuthorizationCodeOk)
                     {
@@ -83,7 +83,7 @@ namespace SSWeb.HelperClasses
                 
                 if (ServiceCheck.IsServerActive(server.ID))
                 {
-                    RalveLia.Interface.ServiceOperations.ServerMetrics met = QueryHelperFunctions.GetServerOperationsObject(server.IP, -1).GetServerMetrics(server.ServiceKey);
+                    RalveLia.Config.Remoting.POCO.ServerMetrics met = QueryHelperFunctions.GetServerOperationsObject(server.IP, -1).GetServerMetrics(server.ServiceKey);
 
                     if (met.MrsAuthorizationCodeOk)
                     {

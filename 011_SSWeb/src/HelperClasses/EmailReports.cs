@@ -127,7 +127,7 @@ namespace SSWeb.HelperClasses
 
                     // Reports go out only for the Free edition or a one-site license. Otherwise
                     // the loop just sleeps and checks again.
-                    if ((HelperClasses.Licensing.LicensingHelper.Edition == EvbeDex.LicensingEx.EditionType.Free) || (HelperClasses.Licensing.LicensingHelper.ProductLicense.MaxSites == 1))
+                    if ((HelperClasses.Licensing.LicensingHelper.Edition == EvbeDex.Common.Licensing.Models.EditionType.Free) || (HelperClasses.Licensing.LicensingHelper.ProductLicense.MaxSites == 1))
                     {
                         SendReports();
                     }

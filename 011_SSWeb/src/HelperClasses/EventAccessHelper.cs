@@ -1,5 +1,5 @@
 using RalveLia.Config.Events;
-using System.Collections.Generic;
+using System; using System.Collections.Generic;
 using System.Web;
 
 namespace SSWeb.HelperClasses

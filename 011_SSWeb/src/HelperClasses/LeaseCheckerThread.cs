@@ -5,7 +5,7 @@ using System.Net.Mail;
 using RalveLia.Config;
 using SSWeb.HelperClasses.Licensing;
 using System.Reflection;
-using EvbeDex.LicensingEx;
+using EvbeDex.Common.Licensing;
 
 namespace SSWeb.HelperClasses
 {

@@ -3,7 +3,7 @@ namespace SSWeb.HelperClasses
     using System;
 
     using EvbeDex.Common.ActivationService;
-    using EvbeDex.LicensingEx;
+    using EvbeDex.Common.Licensing;
 
     /// <summary>
     /// Outcome of an activation attempt. The default code is NoLicenseKey until a constructor sets

@@ -58,7 +58,7 @@ namespace SSWeb.HelperClasses
 					string[] words = line.Split('|');
 					
 					if (words.Length == 2)
-						hash[words[0].ToLowerInvariant()] = words[1] + ".master";
+						hash[words[0].ToLowerInvariant()] = words[1] + ".Master";
 				}
 			}
 

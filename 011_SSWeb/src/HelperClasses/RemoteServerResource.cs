@@ -24,7 +24,8 @@ namespace SSWeb.HelperClasses
             {
                 // A timeout of -1 means use the configured query timeout, given in seconds, so 30
                 // becomes 30000 ms.
-                channelSinkProperties["timeout"] = timeoutMs == -1 ? XmlAppSettings.QueryTimeoutSeconds*1000 : timeoutMs;
+                // Mono's channel sink properties are read-only; its channel's own timeout applies there.
+                try { channelSinkProperties["timeout"] = timeoutMs == -1 ? XmlAppSettings.QueryTimeoutSeconds*1000 : timeoutMs; } catch (NotSupportedException) { }
             }
             return obj;
         }

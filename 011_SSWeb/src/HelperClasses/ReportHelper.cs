@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Web;
 using RalveLia.Config;
 using System.Data;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common;
 using RalveLia.Config.V3;
 using System.Web.DataVisualization.Charting;

@@ -9,7 +9,7 @@ namespace SSWeb.HelperClasses
 
     using RalveLia.Config;
     using RalveLia.Config.V3;
-    using RalveLia.Interface;
+    using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
     using EvbeDex.Common;
 
     using SSWeb.HelperClasses.Utility;

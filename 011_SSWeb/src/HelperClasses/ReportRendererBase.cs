@@ -16,7 +16,7 @@ namespace SSWeb.HelperClasses
     using RalveLia.Config;
     using RalveLia.Config.V3;
     using RalveLia.Config.V3.Extensions;
-    using RalveLia.Interface;
+    using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
     using StockCharts;
     using EvbeDex.Common;
     using RalveLia.Config.Admin;

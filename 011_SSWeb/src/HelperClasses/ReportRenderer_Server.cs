@@ -50,7 +50,7 @@ namespace SSWeb.HelperClasses
 		/// <param name="results">The results.</param>
 		/// <param name="reportRequestData">The report request data.</param>
 		/// <param name="page">The page.</param>
-		public void WriteReportResults(StringBuilder sbReport, RalveLia.Interface.QueryDataReturn[] results, ReportRequestInfo reportRequestData, System.Web.UI.Page page)
+		public void WriteReportResults(StringBuilder sbReport, RalveLia.Config.Remoting.POCO.QueryDataReturn[] results, ReportRequestInfo reportRequestData, System.Web.UI.Page page)
 		{
 			ReportRenderItem_Server rri = new ReportRenderItem_Server(this, reportRequestData.reportSettings);
 			// Only the first result set is rendered; an empty array throws.

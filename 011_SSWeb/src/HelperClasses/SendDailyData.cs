@@ -7,7 +7,7 @@ using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
 using RalveLia.Data;
 using RalveLia.Data.Events;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using RalveLia.Config;
 using RalveLia.Config.Events;
 using RalveLia.Config.Extensions;

@@ -62,7 +62,7 @@ namespace SSWeb.HelperClasses
         /// "Admin_Traffic_Summary " still matches. An unknown id returns the first server's result
         /// unchanged, with no merging. An empty list then throws on the index.
         /// </summary>
-        public static RalveLia.Interface.QueryDataReturn CombineServerReportResults(List<ServerQueryDataResult> queryResultList, ReportSettings reportSettings)
+        public static RalveLia.Config.Remoting.POCO.QueryDataReturn CombineServerReportResults(List<ServerQueryDataResult> queryResultList, ReportSettings reportSettings)
         {
             switch (reportSettings.reportItemId.Trim().ToLowerInvariant())
             {
@@ -90,7 +90,7 @@ namespace SSWeb.HelperClasses
         /// footer is built from every server's footer, not from the kept rows. The totals therefore
         /// still count servers cut off by maxRows.
         /// </summary>
-        private static RalveLia.Interface.QueryDataReturn CombineTrafficSummaryResults(List<ServerQueryDataResult> queryResultList, ReportSettings reportSettings)
+        private static RalveLia.Config.Remoting.POCO.QueryDataReturn CombineTrafficSummaryResults(List<ServerQueryDataResult> queryResultList, ReportSettings reportSettings)
         {
             List<ServerTrafficData> trafficDatas = new List<ServerTrafficData>();
             foreach(var result in queryResultList)
@@ -148,7 +148,7 @@ namespace SSWeb.HelperClasses
             {
                 trafficDatas = trafficDatas.Take(reportSettings.maxRows).ToList();
             }
-            RalveLia.Interface.QueryDataReturn dataReturn = new RalveLia.Interface.QueryDataReturn();
+            RalveLia.Config.Remoting.POCO.QueryDataReturn dataReturn = new RalveLia.Config.Remoting.POCO.QueryDataReturn();
             DataTable combinedData = new DataTable("results");
             // The column order must match the index writes below: r[0] is ServerName through r[7]
             // RawBandwidthMB. Adding or moving a column means shifting those indexes.
@@ -186,7 +186,7 @@ namespace SSWeb.HelperClasses
         /// the combined sums rather than by averaging each server's averages. Returns null when no
         /// server supplied a total row.
         /// </summary>
-        private static DataTable CombineTrafficFooterTableData(List<RalveLia.Interface.QueryDataReturn> queryResultList)
+        private static DataTable CombineTrafficFooterTableData(List<RalveLia.Config.Remoting.POCO.QueryDataReturn> queryResultList)
         {
             TrafficData totalFooterData = new TrafficData();
             long totalItems = 0;
@@ -290,7 +290,7 @@ namespace SSWeb.HelperClasses
         /// reporting the same day therefore add together. There is no maxRows cap here, so every
         /// day is kept.
         /// </summary>
-        private static RalveLia.Interface.QueryDataReturn CombineTrafficTrendResults(List<RalveLia.Interface.QueryDataReturn> queryResultList, ReportSettings reportSettings)
+        private static RalveLia.Config.Remoting.POCO.QueryDataReturn CombineTrafficTrendResults(List<RalveLia.Config.Remoting.POCO.QueryDataReturn> queryResultList, ReportSettings reportSettings)
         {
             // Keyed by the parsed Day value, so only identical values merge. Days written with
             // different time parts would stay as separate rows.
@@ -352,7 +352,7 @@ namespace SSWeb.HelperClasses
                 default:
                     data2 = data2.OrderBy(d => d.fileTimeUtc).ToList(); break;
             }
-            RalveLia.Interface.QueryDataReturn dataReturn = new RalveLia.Interface.QueryDataReturn();
+            RalveLia.Config.Remoting.POCO.QueryDataReturn dataReturn = new RalveLia.Config.Remoting.POCO.QueryDataReturn();
             DataTable combinedData = new DataTable("results");
             combinedData.Columns.Add("Day", typeof(long));
             combinedData.Columns.Add("Hits", typeof(long));
@@ -391,7 +391,7 @@ namespace SSWeb.HelperClasses
         /// name on two servers appears twice. SiteID is parsed as int, so a value outside the int
         /// range fails the parse and ends that server's rows.
         /// </summary>
-        private static RalveLia.Interface.QueryDataReturn CombineSiteTrafficSummaryResults(List<RalveLia.Interface.QueryDataReturn> queryResultList, ReportSettings reportSettings)
+        private static RalveLia.Config.Remoting.POCO.QueryDataReturn CombineSiteTrafficSummaryResults(List<RalveLia.Config.Remoting.POCO.QueryDataReturn> queryResultList, ReportSettings reportSettings)
         {
             List<SiteTrafficData> trafficDatas = new List<SiteTrafficData>();
             foreach (var result in queryResultList)
@@ -441,7 +441,7 @@ namespace SSWeb.HelperClasses
             {
                 trafficDatas = trafficDatas.Take(reportSettings.maxRows).ToList();
             }
-            RalveLia.Interface.QueryDataReturn dataReturn = new RalveLia.Interface.QueryDataReturn();
+            RalveLia.Config.Remoting.POCO.QueryDataReturn dataReturn = new RalveLia.Config.Remoting.POCO.QueryDataReturn();
             DataTable combinedData = new DataTable("results");
             // SiteID sits between RawBandwidth and BandwidthMB, so the MB values are written at
             // indexes 7 and 8, not 6 and 7.
@@ -477,7 +477,7 @@ namespace SSWeb.HelperClasses
         /// Visitor summary, one row per source row, tagged with the server name. Unlike the traffic
         /// reports, no footer is built, so FooterData is left unset.
         /// </summary>
-        private static RalveLia.Interface.QueryDataReturn CombineVisitorSummaryResults(List<ServerQueryDataResult> queryResultList, ReportSettings reportSettings)
+        private static RalveLia.Config.Remoting.POCO.QueryDataReturn CombineVisitorSummaryResults(List<ServerQueryDataResult> queryResultList, ReportSettings reportSettings)
         {
             List<ServerVisitsData> visitsDatas = new List<ServerVisitsData>();
             foreach (var result in queryResultList)
@@ -521,7 +521,7 @@ namespace SSWeb.HelperClasses
             {
                 visitsDatas = visitsDatas.Take(reportSettings.maxRows).ToList();
             }
-            RalveLia.Interface.QueryDataReturn dataReturn = new RalveLia.Interface.QueryDataReturn();
+            RalveLia.Config.Remoting.POCO.QueryDataReturn dataReturn = new RalveLia.Config.Remoting.POCO.QueryDataReturn();
             DataTable combinedData = new DataTable("results");
             combinedData.Columns.Add("ServerName", typeof(string));
             combinedData.Columns.Add("Visits", typeof(long));
@@ -546,7 +546,7 @@ namespace SSWeb.HelperClasses
         /// Sums visitor counts across servers by Day value. There is no row cap and no footer.
         /// Unique visits are simply added, so a visitor seen on two servers counts twice.
         /// </summary>
-        private static RalveLia.Interface.QueryDataReturn CombineVisitorTrendResults(List<RalveLia.Interface.QueryDataReturn> queryResultList, ReportSettings reportSettings)
+        private static RalveLia.Config.Remoting.POCO.QueryDataReturn CombineVisitorTrendResults(List<RalveLia.Config.Remoting.POCO.QueryDataReturn> queryResultList, ReportSettings reportSettings)
         {
             Dictionary<long, TrendVisitsData> trendData = new Dictionary<long, TrendVisitsData>();
             foreach (var result in queryResultList)
@@ -596,7 +596,7 @@ namespace SSWeb.HelperClasses
                 default:
                     visitsDatas = visitsDatas.OrderBy(d => d.fileTimeUtc).ToList(); break;
             }
-            RalveLia.Interface.QueryDataReturn dataReturn = new RalveLia.Interface.QueryDataReturn();
+            RalveLia.Config.Remoting.POCO.QueryDataReturn dataReturn = new RalveLia.Config.Remoting.POCO.QueryDataReturn();
             DataTable combinedData = new DataTable("results");
             combinedData.Columns.Add("Day", typeof(long));
             combinedData.Columns.Add("Visits", typeof(long));
@@ -624,7 +624,7 @@ namespace SSWeb.HelperClasses
         /// Per-site visitor rows from every server, kept unmerged, with no footer. A row that fails
         /// to parse, including a SiteID outside the int range, ends that server's remaining rows.
         /// </summary>
-        private static RalveLia.Interface.QueryDataReturn CombineSiteVisitorSummaryResults(List<RalveLia.Interface.QueryDataReturn> queryResultList, ReportSettings reportSettings)
+        private static RalveLia.Config.Remoting.POCO.QueryDataReturn CombineSiteVisitorSummaryResults(List<RalveLia.Config.Remoting.POCO.QueryDataReturn> queryResultList, ReportSettings reportSettings)
         {
             List<SiteVisitsData> visitsDatas = new List<SiteVisitsData>();
             foreach (var result in queryResultList)
@@ -666,7 +666,7 @@ namespace SSWeb.HelperClasses
             {
                 visitsDatas = visitsDatas.Take(reportSettings.maxRows).ToList();
             }
-            RalveLia.Interface.QueryDataReturn dataReturn = new RalveLia.Interface.QueryDataReturn();
+            RalveLia.Config.Remoting.POCO.QueryDataReturn dataReturn = new RalveLia.Config.Remoting.POCO.QueryDataReturn();
             DataTable combinedData = new DataTable("results");
             combinedData.Columns.Add("SiteName", typeof(string));
             combinedData.Columns.Add("Visits", typeof(long));

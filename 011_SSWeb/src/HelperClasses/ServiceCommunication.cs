@@ -19,7 +19,7 @@ using RalveLia.Config.Utility.Logging;
 using EvbeDex.Common.ExtensionMethods;
 using EvbeDex.Common.IO.Logging;
 using EvbeDex.Common.Logging;
-using SSWeb.HelperClasses.Utility;
+using SSWeb.HelperClasses.Utility; using Log = RalveLia.Config.Utility.Logging.Log;
 
 namespace SSWeb.HelperClasses {
     /// <summary>
@@ -338,7 +338,7 @@ namespace SSWeb.HelperClasses {
                 // The first flag puts a comma only between items, so an empty list gives an empty
                 // field between two pipes.
                 var first = true;
-                foreach (var e in settings.PageExtensions) {
+                foreach (string e in settings.PageExtensions) {
                     if (first) {
                         first = false;
                     }
@@ -349,7 +349,7 @@ namespace SSWeb.HelperClasses {
                 }
                 result.Append('|');
                 first = true;
-                foreach (var e in settings.DynamicPageExtensions) {
+                foreach (string e in settings.DynamicPageExtensions) {
                     if (first) {
                         first = false;
                     }
@@ -360,7 +360,7 @@ namespace SSWeb.HelperClasses {
                 }
                 result.Append('|');
                 first = true;
-                foreach (var e in settings.DownloadExtensions) {
+                foreach (string e in settings.DownloadExtensions) {
                     if (first) {
                         first = false;
                     }
@@ -371,7 +371,7 @@ namespace SSWeb.HelperClasses {
                 }
                 result.Append('|');
                 first = true;
-                foreach (var e in settings.DocumentExtensions) {
+                foreach (string e in settings.DocumentExtensions) {
                     if (first) {
                         first = false;
                     }
@@ -382,7 +382,7 @@ namespace SSWeb.HelperClasses {
                 }
                 result.Append('|');
                 first = true;
-                foreach (var e in settings.HackAttemptExtensions) {
+                foreach (string e in settings.HackAttemptExtensions) {
                     if (first) {
                         first = false;
                     }
@@ -393,7 +393,7 @@ namespace SSWeb.HelperClasses {
                 }
                 result.Append('|');
                 first = true;
-                foreach (var e in settings.ImageExtensions) {
+                foreach (string e in settings.ImageExtensions) {
                     if (first) {
                         first = false;
                     }
@@ -525,13 +525,14 @@ namespace SSWeb.HelperClasses {
                 var sinkProperties = ChannelServices.GetChannelSinkProperties(query);
                 // These sink properties apply to this proxy's channel. socketCacheTimeout 0 stops
                 // an idle cached socket from being reused for this query.
-                if (sinkProperties != null) {
+                // Mono's channel sink properties are read-only; the stopwatch below still ends the wait.
+                if (sinkProperties != null) try {
                     // Raise the default timeouts to the configured query timeout
                     sinkProperties["timeout"] = XmlAppSettings.QueryTimeoutSeconds * 1000;
                     sinkProperties["connectionTimeout"] = XmlAppSettings.QueryTimeoutSeconds * 1000;
                     sinkProperties["retryCount"] = 5;
                     sinkProperties["socketCacheTimeout"] = 0;
-                }
+                } catch (NotSupportedException) { }
                 var stopWatch = new System.Diagnostics.Stopwatch();
                 stopWatch.Start();
                 // The event is never set, so Wait(250) acts as a 250 ms pause between status
@@ -1309,7 +1310,7 @@ namespace SSWeb.HelperClasses {
                 var mrs = GetISettingsFromServer(serverId);
                 // This raises the remoting timeout to 900000 ms, which is 15 minutes, because a
                 // ranking check can run that long.
-                ChannelServices.GetChannelSinkProperties(mrs)["timeout"] = 900000;
+                try { ChannelServices.GetChannelSinkProperties(mrs)["timeout"] = 900000; } catch (NotSupportedException) { } // read-only under Mono
                 if (mrs == null) {
                     result.Result = false;
                     result.ResultCode = -2;

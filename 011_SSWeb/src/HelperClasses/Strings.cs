@@ -941,6 +941,20 @@ namespace SSWeb.HelperClasses
                     get { return ResourceManager.GetGlobalResourceString("Admin.frmWelcome_Username"); }
                 }
             }
+            public static class GettingStarted
+            {
+                public static class frmGettingStarted
+                {
+                    public static string GettingStartedWithRalveLia
+                    {
+                        get { return ResourceManager.GetGlobalResourceString("Admin.GettingStarted.frmGettingStarted_GettingStartedWithRalveLia"); }
+                    }
+                    public static string IntroductoryText
+                    {
+                        get { return ResourceManager.GetGlobalResourceString("Admin.GettingStarted.frmGettingStarted_IntroductoryText"); }
+                    }
+                }
+            }
             /// <summary>
             /// Texts for the default-settings pages. The key path gains a second segment, for
             /// example "Admin.Defaults.frmSiteDefaults_OriginalLogs".

@@ -3,7 +3,7 @@ using System.Web;
 
 using RalveLia;
 using RalveLia.Config;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 
 namespace SSWeb.HelperClasses
 {

@@ -44,7 +44,7 @@ namespace SSWeb.HelperClasses
                 abortThread = false;
 
                 strImagesPath = System.IO.Path.Combine(WebPath.PhysicalAppPath, @"Temp");
-                configTempDir = System.IO.Path.Combine(WebPath.PhysicalAppPath,@"app_data\temp");
+                configTempDir = System.IO.Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Temp");
 
                 // A background thread does not keep the process alive at shutdown.
                 thClean.IsBackground = true;

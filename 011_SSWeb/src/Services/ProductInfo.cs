@@ -70,7 +70,7 @@ namespace SSWeb.Services
                 // to the caller.
                 switch (actResult.ResultCode)
                 {
-                    case SSWeb.HelperClasses.Licensing.ActivationResultCodes.Success:
+                    case SSWeb.HelperClasses.Licensing.ActivationResultCodes.OK:
                         {
                             // The key comes back from the activation result rather than from the
                             // stored value, so whatever the licensing manager returns becomes the
@@ -88,7 +88,7 @@ namespace SSWeb.Services
                             result.Message = actResult.ResultMessage;
                             // The code is taken from the enum value for Success, so it matches the
                             // numeric code that a failed activation passes through below.
-                            result.ResultCode = (int)ActivationResultCodes.Success;
+                            result.ResultCode = (int)ActivationResultCodes.OK;
                         }
                         break;
                     default:

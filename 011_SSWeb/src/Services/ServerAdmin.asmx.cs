@@ -399,7 +399,7 @@ namespace SSWeb.Services
         public ServerInfoArrayResult GetServers(string authUserName, string authPassword)
         {
             ServerInfoArrayResult result = new ServerInfoArrayResult();
-            RalveLia.Config.ConfigFiles.ConfigServer[] servers;
+            RalveLia.Config.ConfigServer[] servers;
 
             try
             {
@@ -413,7 +413,7 @@ namespace SSWeb.Services
                 return result;
             }
 
-            servers = RalveLia.Config.ConfigFiles.ConfigServer.GetAll();
+            servers = RalveLia.Config.ConfigServer.GetAll();
             result.Servers = servers.Select(server => new ServerInfo { IP = server.IP, Name = server.Name, ServerID = server.ID }).ToArray();
             result.Result = true;
             result.ResultCode = 1;
@@ -430,7 +430,7 @@ namespace SSWeb.Services
         [WebMethodInput("authPassword", "")]
         public GlobalDefaultsResult GetGlobalDefaults(string authUserName, string authPassword)
         {
-            RalveLia.Config.ConfigFiles.ConfigSettings settings = RalveLia.Config.ConfigFiles.AppConfigFile.Settings;
+            RalveLia.Config.ConfigSettings settings = RalveLia.Config.AppConfigFile.Settings;
 
             GlobalDefaultsResult result = new GlobalDefaultsResult();
 
@@ -470,7 +470,7 @@ namespace SSWeb.Services
             result.EmailReportsSendInterval = settings.EmailReportsSendInterval;
             result.EmailReportsSleepTime = settings.EmailReportsSleepTime;
             result.EmailReportsThreadsToRunAtOnce = settings.EmailReportsThreadsToRunAtOnce;
-            result.EmailReportsTotalTimeToProcess = settings.EmailReportsTotalTimeToProcess;
+            result.EmailReportsTotalTimeToProcess = settings.EmailReportsTotalTimeToProcess.ToString();
             result.ProblemEmailAddress = settings.ProblemEmailAddress;
             result.FromEmailAddress = settings.FromEmailAddress;
             result.HackAttemptExtensions = new ArrayList(settings.HackAttemptExtensions);
@@ -558,7 +558,7 @@ namespace SSWeb.Services
         {
             GenericResult result = new GenericResult();
 
-            RalveLia.Config.ConfigFiles.ConfigServer serverConfig = new RalveLia.Config.ConfigFiles.ConfigServer();
+            RalveLia.Config.ConfigServer serverConfig = new RalveLia.Config.ConfigServer();
 
             try
             {
@@ -572,9 +572,9 @@ namespace SSWeb.Services
                 return result;
             }
 
-            if (!RalveLia.Config.ConfigFiles.ConfigServer.ServerIDExists(ServerID))
+            if (!RalveLia.Config.ConfigServer.ServerIDExists(ServerID))
             {
-                if (!RalveLia.Config.ConfigFiles.ConfigServer.ServerIPExists(ServerIP))
+                if (!RalveLia.Config.ConfigServer.ServerIPExists(ServerIP))
                 {
                     try
                     {
@@ -668,7 +668,7 @@ namespace SSWeb.Services
             }
             try
             {
-                RalveLia.Config.ConfigFiles.ConfigServer.Delete(ServerID);
+                RalveLia.Config.ConfigServer.Delete(ServerID);
                 result.Result = true;
                 result.ResultCode = 1;
                 result.Message = string.Empty;
@@ -715,7 +715,7 @@ namespace SSWeb.Services
 
             try
             {
-                RalveLia.Config.ConfigFiles.ConfigServer configServer = RalveLia.Config.ConfigFiles.ConfigServer.GetOne(ServerID);
+                RalveLia.Config.ConfigServer configServer = RalveLia.Config.ConfigServer.GetOne(ServerID);
                 configServer.IP = ServerIP;
                 configServer.Name = ServerName;
                 configServer.Save();

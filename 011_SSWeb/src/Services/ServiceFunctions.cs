@@ -14,7 +14,7 @@ namespace SSWeb.Services
         /// <returns>True or False</returns>
         public static bool Authenticate(string authString)
         {
-            RalveLia.Config.ConfigFiles.ConfigSettings settings = RalveLia.Config.ConfigFiles.AppConfigFile.Settings;
+            RalveLia.Config.ConfigSettings settings = RalveLia.Config.AppConfigFile.Settings;
             string validAuthString = settings.RalveLiaAdmin + "/" + settings.RalveLiaPassword;
             return string.Compare(authString, validAuthString) == 0;
         }
@@ -40,7 +40,7 @@ namespace SSWeb.Services
         /// <returns>True or False</returns>
         public static bool Authenticate(string UserName, string Password)
         {
-            RalveLia.Config.ConfigFiles.ConfigSettings settings = RalveLia.Config.ConfigFiles.AppConfigFile.Settings;
+            RalveLia.Config.ConfigSettings settings = RalveLia.Config.AppConfigFile.Settings;
             return UserName.EqualsInvariant(settings.RalveLiaAdmin) && (Password.Trim() == settings.RalveLiaPassword.Trim());
         }
 

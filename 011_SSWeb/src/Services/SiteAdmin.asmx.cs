@@ -1082,7 +1082,7 @@ namespace SSWeb.Services
             try
             {
                 RalveLia.Config.Utility.Logging.Log.Move.Add("Moving " + siteID + " - Step 1");
-                var site = RalveLia.Config.ConfigFiles.ConfigSite.GetOne(siteID);
+                var site = RalveLia.Config.ConfigSite.GetOne(siteID);
                 if (site == null)
                 {
                     return "ERROR: Site does not exist";
@@ -1095,8 +1095,8 @@ namespace SSWeb.Services
                     return "ERROR: Site already performing action: " + siteSettings.CurrentAction;
                 }
 
-                var sourceServer = RalveLia.Config.ConfigFiles.ConfigServer.GetOne(site.ServerID);
-                var destServer = RalveLia.Config.ConfigFiles.ConfigServer.GetOne(MoveServerID);
+                var sourceServer = RalveLia.Config.ConfigServer.GetOne(site.ServerID);
+                var destServer = RalveLia.Config.ConfigServer.GetOne(MoveServerID);
 
                 if (sourceServer == null)
                 {

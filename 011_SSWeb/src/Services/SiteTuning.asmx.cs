@@ -5,7 +5,6 @@ using System.Linq;
 using System.Web;
 using System.Web.UI;
 using System.Web.Services;
-using RalveLia.Config.Configuration;
 using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.Remoting.POCO;
 using RalveLia.Config.Remoting.Interfaces;

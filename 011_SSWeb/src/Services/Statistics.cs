@@ -8,7 +8,6 @@ using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common.Attributes;
 using SSWeb.HelperClasses;
-using SSWeb.Managers;
 using System.Data;
 
 namespace SSWeb.Services

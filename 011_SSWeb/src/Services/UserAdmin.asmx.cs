@@ -4,7 +4,6 @@ using System.Linq;
 using System.Web;
 using System.Web.Services;
 using RalveLia.Config.ConfigFiles;
-using RalveLia.Config.ConfigFiles.Collections;
 
 namespace SSWeb.Services
 {

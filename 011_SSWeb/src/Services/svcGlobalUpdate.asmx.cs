@@ -14,7 +14,6 @@ using EvbeDex.Common.Attributes;
 
 using RalveLia.Config.ConfigFiles;
 using SSWeb.HelperClasses;
-using SSWeb.Data;
 using EvbeDex.Web;
 
 using EvbeDex.Common.ExtensionMethods;

@@ -1,7 +1,6 @@
 #region Using Directives
 
 using System;
-using RalveLia.Web;
 
 using System.Web;
 using System.Web.Services;
@@ -14,18 +13,13 @@ using Newtonsoft.Json;
 
 using RalveLia.Config.ConfigFiles;
 
-using RalveLia.Client.IP2Location;
 
 using RalveLia.Config;
 using EvbeDex.Common;
 using EvbeDex.Web;
-using RalveLia.Database.Lib;
-using RalveLia.Database.Lib.Lib;
-using SSWeb.Services.Security;
 
 using EvbeDex.HyperControls;
 using SSWeb.HelperClasses;
-using SSWeb.Data;
 using System.Web.Hosting;
 using System.Web.Util;
 using EvbeDex.Common.Attributes;

@@ -230,8 +230,7 @@ namespace SSWeb.UserControls
         public void SaveDefaults()
         {
             ConfigSettings settings = AppConfigFile.Settings;
-            // SelectedValueInt is nullable; a null selection is treated as not custom and leaves
-            // the stored preset unchanged.
+            // Anything but the custom preset (0) leaves the stored preset unchanged.
             Custom = lstProfileSettings.SelectedValueInt == 0;
             settings.DefaultCustomProfileServerSetting = Custom;
             if (lstProfileSettings.SelectedValueInt != null)
@@ -329,7 +328,7 @@ namespace SSWeb.UserControls
                                 {
                                     DefaultCustomProfileServerSetting = Custom,
                                     DefaultProfileServerSetting = (int)lstProfileSettings.SelectedValueInt,
-                                    CompressionLevel = lstCompressionLevel.SelectedValueInt ?? 0,
+                                    CompressionLevel = lstCompressionLevel.SelectedValueInt,
                                     SleepMinutesBetweenImportLoops =
                                         txtIdleTimeBetweenLoops.IntegerValue ?? 0,
                                     ProcessingTimeMin = (DateTime) TimePicker.StartTime,
@@ -341,7 +340,7 @@ namespace SSWeb.UserControls
                                     Priority = priority,
                                     WorkerRowsBeforeSleep = txtRowsBeforeSleep.IntegerValue ?? 0,
                                     SiteTuningThreads = txtSiteTuningThreads.IntegerValue ?? 0,
-                                    DebugLevel = lstDebugLevel.SelectedValueInt ?? 10
+                                    DebugLevel = lstDebugLevel.SelectedValueInt
                                 };
                             var serviceInterface = QueryHelperFunctions.GetServerOperationsObject(server.IP);
                             using (new RemotingTracker("SaveServer"))

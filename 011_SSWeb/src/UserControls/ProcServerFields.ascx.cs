@@ -162,7 +162,7 @@ namespace SSWeb.UserControls
                 }
             }
             // Lowercased so that stored priority values in any case match the list values.
-            CustomPage.SetListValue(LstBasePriority, Convert.ToString(row["Priority"]).ToLower());
+            ((CustomPage)Page).SetListValue(LstBasePriority, Convert.ToString(row["Priority"]).ToLower());
             TxtSessionTimeout.Text = Convert.ToString(row["DefaultSessionTimeout"]);
             TxtMaxSessions.Text = Convert.ToString(row["DefaultMaxSessionsTrackedPerSite"]);
             TxtReaderThreads.Text = Convert.ToString(row["LogReaderThreads"]);
@@ -211,7 +211,7 @@ namespace SSWeb.UserControls
         {
             FillList();
             ConfigSettings c = AppConfigFile.Settings;
-            CustomPage.SetListValue(LstBasePriority, c.DefaultBasePriority.ToLower());
+            ((CustomPage)Page).SetListValue(LstBasePriority, c.DefaultBasePriority.ToLower());
             TxtDebugLevel.Text = c.DefaultDebugLevel.ToString();
             TxtMaxSessions.Text = c.DefaultMaxSessionsPerSite.ToString();
             TxtReaderThreads.Text = c.DefaultReaderThreads.ToString();

@@ -5,6 +5,7 @@ using System.Text;
 using System.Web;
 
 using SSWeb.HelperClasses;
+using static SSWeb.HelperClasses.Strings.Client;
 using SSWeb.HelperClasses.Utility;
 using SSWeb.HelperClasses.Licensing;
 using SSWeb.HelperClasses.Reports;
@@ -13,7 +14,6 @@ using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.V3;
 
 using EvbeDex.Web.WebControls;
-using SSWeb.HelperClasses.Strings.Client;
 using RalveLia.Config.SEO;
 using EvbeDex.Common;
 using EvbeDex.Common.Utilities;
@@ -427,7 +427,7 @@ namespace SSWeb.UserControls
         /// <param name="siteSettings">The configured site setting</param>
         /// <param name="currentUser">The current user</param>
         /// <param name="isSeoReport">Whether the report is a SEO report</param>
-        public void InitMenusFromReport(RalveLia.Config.ConfigFiles.ConfigSiteSettings siteSettings, ConfigUser currentUser, bool isSeoReport)
+        public void InitMenusFromReport(RalveLia.Config.ConfigSiteSettings siteSettings, ConfigUser currentUser, bool isSeoReport)
         {
             //Report is not loaded. Hide all settings and no further processing
             if (TheReportItem == null)
@@ -597,7 +597,7 @@ namespace SSWeb.UserControls
         /// Fills report settings for creating the report
         /// </summary>
         /// <param name="reportSettings">the report settings to fill</param>
-        public void FillReportSettings(RalveLia.Config.ConfigFiles.ConfigSiteSettings siteSettings, ReportSettings reportSettings, bool IsSeo)
+        public void FillReportSettings(RalveLia.Config.ConfigSiteSettings siteSettings, ReportSettings reportSettings, bool IsSeo)
         {
             // A "rows" query value below -1 is raised to -1, which selects the configured
             // defaults. A non-numeric value makes int.Parse throw. Without the query value, the
@@ -978,12 +978,12 @@ namespace SSWeb.UserControls
             {
                 // The empty value is the "all spiders" entry. The menu shows only if at least one
                 // spider is listed after it.
-                SpiderMenu.Items.Add(new MenuItem { Text = GlobalStrings.AllSpiders, Value = "", Checkable = true, Mode = MenuItem.Modes.Default, Checkgroup = "SpiderMenu" });
+                SpiderMenu.Items.Add(new MenuItem { Text = GlobalStrings.AllSpiders, Value = "", Checkable = true, Mode = MenuItem.Modes.Normal, Checkgroup = "SpiderMenu" });
                
                 foreach (string sSpider in ServiceCommunication.GetSpiderList(siteSettings.SiteID))
                 {
                     var theText = TextHelper.SizeDownStringElipses(sSpider, TextColumnsToShow);
-                    SpiderMenu.Items.Add(new MenuItem { Text = theText, Value = sSpider, Checkable = true, Mode = MenuItem.Modes.Default, Checkgroup = "SpiderMenu" });
+                    SpiderMenu.Items.Add(new MenuItem { Text = theText, Value = sSpider, Checkable = true, Mode = MenuItem.Modes.Normal, Checkgroup = "SpiderMenu" });
                 }
             }
 

@@ -114,9 +114,9 @@ namespace SSWeb.UserControls
         /// <param name="serverId"></param>
         private void PopulateList(int serverId)
         {
-            // Engines are sorted by name for display; binding replaces any items from an earlier
-            // load.
-            var engines = ServiceCommunication.GetSeoSearchEngines(serverId).OrderBy(p => p.name);
+            // Engines are sorted by name for display (bound through properties, which the binder
+            // reads); binding replaces any items from an earlier load.
+            var engines = ServiceCommunication.GetSeoSearchEngines(serverId).OrderBy(p => p.name).Select(p => new { p.id, p.name });
             chklistEngines.Width = new Unit(125, UnitType.Pixel);
             chklistEngines.CheckBoxList.DataTextField = "name";
             chklistEngines.CheckBoxList.DataValueField = "id";

@@ -16,6 +16,7 @@ namespace RalveLia.Config.Remoting.POCO {
 	public class ReportRequestStatus {
 		public ReportRequestProcessingState processingState=ReportRequestProcessingState.Queued;
 		public uint percentComplete;
+		public Exception exception;
 	}
 
 	[Serializable]

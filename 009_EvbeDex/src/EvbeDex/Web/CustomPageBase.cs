@@ -9,7 +9,7 @@ namespace EvbeDex.Web
     /// Base of the application's pages: the result texts the master page shows, the settings
     /// validation, and small helpers for the page head and lists.
     /// </summary>
-    public class CustomPageBase : Page
+    public partial class CustomPageBase : Page
     {
         public const string GLOBAL_OK = "@OK";
         public const string GLOBAL_SettingsSaved = "@SettingsSaved";

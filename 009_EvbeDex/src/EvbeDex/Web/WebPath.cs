@@ -300,6 +300,11 @@ namespace EvbeDex.Web
 		}
 
 		/// <summary>
+		/// Name of the folder of the themes under the application root
+		/// </summary>
+		public static string ThemeFolderName => "App_Themes";
+
+		/// <summary>
 		/// Returns the HTTP absolute root path of the existing application with ending slash
 		/// </summary>
 		public static string HttpAbsoluteRootPath {

@@ -28,6 +28,26 @@ namespace SSWeb.Admin.GettingStarted
                 bool completed = Boolean.Parse(context.Request["completed"] ?? "false");
                 bool dontShowAgain = Boolean.Parse(context.Request["dontshow"] ?? "false");
 
+                // The first run (before the welcome wizard's step 3) names the system administrator
+                // and finishes the wizard; the sign-in page follows.
+                string admin = context.Request.Form["admin"];
+                if (admin != null && AppConfigFile.Settings.WelcomeWizardProgress < 3)
+                {
+                    string password = context.Request.Form["password"] ?? "";
+                    if (admin.Trim().Length == 0 || password.Trim().Length == 0 || password != context.Request.Form["confirm"])
+                    {
+                        context.Response.Redirect("~/GettingStarted.htm?error=true", false);
+                        return;
+                    }
+                    ConfigSettings config = AppConfigFile.Settings;
+                    config.RalveLiaAdmin = admin.Trim();
+                    config.RalveLiaPassword = password.Trim();
+                    config.WelcomeWizardProgress = 3;
+                    AppConfigFile.Settings = config;
+                    context.Response.Redirect("~/Login.aspx", false);
+                    return;
+                }
+
                 var settings = AppConfigFile.Settings.GettingStartedStatus;
 
                 if (dontShowAgain)

@@ -5,9 +5,8 @@ namespace SSWeb.Admin.GettingStarted
     using System.Web.UI;
     using System.Web.UI.WebControls;
 
-    using SmarterMail.Config.GettingStarted;
     using RalveLia.Config;
-    using RalveLia.Interface;
+    using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
     using SSWeb.HelperClasses;
     using EvbeDex.Common;
     using EvbeDex.Web.Controls;
@@ -129,7 +128,7 @@ namespace SSWeb.Admin.GettingStarted
             var allCompleted = true;
 
             //add all to list					
-            this.ListItems.Each(control => this.LicensingGettingStartedList.Controls.Add(control));
+            this.ListItems.ForEach(control => this.LicensingGettingStartedList.Controls.Add(control));
 
             //assign completed and looper
             for (int i = 0; i < this.ListItems.Count; i++)

@@ -1,4 +1,3 @@
-using SSWeb.API;
 using System;
 using System.IO;
 using System.Web;
@@ -23,7 +22,7 @@ namespace SSWeb.Admin.Popups
 			string returnVal = "file.gif";
 			try
 			{
-				switch (Path.GetExtension(this.fullPath).ToLowerInvariant())
+				switch (Path.GetExtension(this.FullPath).ToLowerInvariant())
 				{
 					case (".dll"):
 						{

@@ -4,7 +4,7 @@ namespace SSWeb.Admin.Popups
     using System.Collections.Generic;
     using System.Threading;
 
-    using EvbeDex.Common.IO.Ftp;
+    using EvbeDex.Ftp; using EvbeDex.Common.FTP;
 
     /// <summary>
     /// Lists one FTP folder by driving an event-based session and blocking the caller until the

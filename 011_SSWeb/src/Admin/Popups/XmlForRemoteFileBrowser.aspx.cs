@@ -6,6 +6,7 @@ using System.Xml;
 using EvbeDex.Web;
 using System.Text;
 using System.Globalization;
+using SSWeb.HelperClasses;
 
 namespace SSWeb.Admin.Popups
 {
@@ -31,7 +32,7 @@ namespace SSWeb.Admin.Popups
 
             try
             {
-                SSWeb.RemoteServerResource[] remoteServerResources = RemoteServerResource.GetDirectoryElements(serverId, directoryPath);
+                RemoteServerResource[] remoteServerResources = RemoteServerResource.GetDirectoryElements(serverId, directoryPath);
 
                 foreach(RemoteServerResource resource in remoteServerResources)
                     if (resource is RemoteServerDirectory)

@@ -6,9 +6,9 @@ namespace SSWeb.Admin.Popups
     using EvbeDex.Common.Licensing;
     using EvbeDex.Common.Licensing.Models;
     using SSWeb.HelperClasses;
-    using HelperClasses.Strings;
+    using static HelperClasses.Strings;
     using SSWeb.HelperClasses.Licensing;
-    using SSWeb.HelperClasses.Strings.Admin.Popups;
+    using static SSWeb.HelperClasses.Strings.Admin.Popups;
     using Errors = SSWeb.HelperClasses.Strings.Errors;
     using Strings = SSWeb.HelperClasses.Strings;
 
@@ -152,7 +152,7 @@ namespace SSWeb.Admin.Popups
 
             ActivationResult result = lm.Activate(parameters);
             var resultCode = result.ResultCode;
-            if (resultCode == ActivationResultCodes.Success)
+            if (resultCode == ActivationResultCodes.OK)
             {
                 // All five license values are stored together from one result so the key,
                 // activation key and signature stay consistent.

@@ -8,7 +8,7 @@ using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Email;
 using SSWeb.HelperClasses.Licensing;
 using SSWeb.HelperClasses.Reports;
-using SSWeb.HelperClasses.Strings.Client.Popups;
+using static SSWeb.HelperClasses.Strings.Client.Popups;
 using System;
 using System.Web.UI;
 using System.Web.UI.WebControls;

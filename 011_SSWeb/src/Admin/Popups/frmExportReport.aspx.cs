@@ -78,7 +78,7 @@ namespace SSWeb.Admin.Popups
 			Response.Flush();
 
 			var renderer = new ServerReportRenderer();
-			renderer.DeliveryFormat = lstExport.SelectedValue == "CSV" ? SSWeb.HelperClasses.Reports.ReportDeliveryFormat.Csv : SSWeb.HelperClasses.Reports.ReportDeliveryFormat.Txt;
+			renderer.DeliveryFormat = lstExport.SelectedValue == "CSV" ? SSWeb.HelperClasses.Reports.ReportDeliveryFormat.ExportCommaSeparated : SSWeb.HelperClasses.Reports.ReportDeliveryFormat.ExportTabDelimited;
 
 			// Results are looked up by the request guid held in the session.
 			QueryDataReturn[] results = ServerQueryRequestManager.GetReportRequestResults(ReportRequestData.RequestGuid);

@@ -14,7 +14,6 @@ using Telerik.Web.UI;
 using EvbeDex;
 using EvbeDex.Web;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Base;
 
 
 namespace SSWeb.Admin.Popups
@@ -188,7 +187,7 @@ namespace SSWeb.Admin.Popups
             catch (Exception)
             {
                 // A query failure cancels the add, so the location is not appended.
-                errorText = string.Format(GlobalStrings.WarningCouldNotCommunicateWithServer, server.IP);
+                errorText = string.Format(EvbeDex.Common.ResourceManager.GetGlobalResourceString("@WarningCouldNotCommunicateWithServer"), server.IP);
                 return false;
             }
 
@@ -210,7 +209,7 @@ namespace SSWeb.Admin.Popups
             catch (Exception)
             {
                 ConfigServer server = ConfigServer.GetOne(ServerID);
-                errorText = string.Format(GlobalStrings.WarningCouldNotCommunicateWithServer, server.IP);
+                errorText = string.Format(EvbeDex.Common.ResourceManager.GetGlobalResourceString("@WarningCouldNotCommunicateWithServer"), server.IP);
                 return false;
             }
 
@@ -233,12 +232,12 @@ namespace SSWeb.Admin.Popups
 
             if (txtWildcard.Text.IndexOf('*') == -1 && txtWildcard.Text.IndexOf('?') == -1)
             {
-                errorText = GlobalStrings.Error_LogWildcardsNotFound;
+                errorText = EvbeDex.Common.ResourceManager.GetGlobalResourceString("@Error_LogWildcardsNotFound");
                 return false;
             }
             if (txtWildcard.Text == "*" || txtWildcard.Text == "*.*")
             {
-                errorText = GlobalStrings.Error_LogWildcardsRequireExtension;
+                errorText = EvbeDex.Common.ResourceManager.GetGlobalResourceString("@Error_LogWildcardsRequireExtension");
                 return false;
             }
 
@@ -251,7 +250,7 @@ namespace SSWeb.Admin.Popups
             // empty folder can also fail as a duplicate of an existing empty path.
             if (dirs.Any(dir => dir.FilePath.Trim().EqualsInvariant(txtFolder.Text.Trim())))
             {
-                errorText = GlobalStrings.Error_LogDuplicateLocation;
+                errorText = EvbeDex.Common.ResourceManager.GetGlobalResourceString("@Error_LogDuplicateLocation");
                 return false;
             }
             if (txtFolder.Text.Trim().HasValue())
@@ -265,7 +264,7 @@ namespace SSWeb.Admin.Popups
             }
             else
             {
-                errorText = GlobalStrings.Error_LogFileLocationBlank;
+                errorText = EvbeDex.Common.ResourceManager.GetGlobalResourceString("@Error_LogFileLocationBlank");
                 return false;
             }
 

@@ -1,6 +1,6 @@
 using RalveLia.Config.SEO;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Strings;
+using static SSWeb.HelperClasses.Strings;
 using System;
 using System.Web;
 using System.Web.UI;
@@ -70,7 +70,7 @@ namespace SSWeb.Admin.Popups
             {
                 int selectedSiteId;
                 int.TryParse(selectedSiteIDs[0], out selectedSiteId);
-                if(!RalveLia.Config.ConfigFiles.ConfigSiteSettings.GetOne(selectedSiteId).SeoEnabled)
+                if(!RalveLia.Config.ConfigSiteSettings.GetOne(selectedSiteId).SeoEnabled)
                     return GlobalStrings.SeoNotEnabled;
 
                 if (status.isQueued)

@@ -6,7 +6,7 @@ using System.Web.UI.HtmlControls;
 
 using SSWeb.HelperClasses;
 using RalveLia;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Web.Controls;
 using EvbeDex.HyperControls;
 using RalveLia.Config;

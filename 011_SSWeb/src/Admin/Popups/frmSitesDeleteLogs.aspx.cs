@@ -53,7 +53,7 @@ namespace SSWeb.Admin.Popups
 							{
 								remoting.DeleteSite(siteId, chkRemoveLogs.Checked);
 							}
-							RalveLia.Config.ConfigFiles.ConfigSite.Delete(siteId);
+							RalveLia.Config.ConfigSite.Delete(siteId);
 						}
 						catch (Exception ex)
 						{

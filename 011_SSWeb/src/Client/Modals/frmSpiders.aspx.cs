@@ -4,7 +4,7 @@ using System.Linq;
 using System.Web.UI;
 using EvbeDex.HyperControls;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Authentication;
+using static SSWeb.HelperClasses.Authentication;
 
 namespace SSWeb.Client.Modals
 {

@@ -5,11 +5,8 @@ using Telerik.Web.UI.GridExcelBuilder;
 using RalveLia.Config;
 using EvbeDex.Web.HttpHandlers;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.Client;
 using SSWeb.HelperClasses.Reports;
 using SSWeb.HelperClasses.Seo;
-using SSWeb.HelperClasses.Strings.Client;
-using SSWeb.HelperClasses.Strings.Popup;
 using SSWeb.HelperClasses.Utility;
 
 namespace SSWeb.Client.Popups

@@ -5,7 +5,6 @@ using System.Web.UI.WebControls;
 using RalveLia.Config.ConfigFiles;
 using EvbeDex.Web.Controls;
 using SSWeb.HelperClasses;
-using SSWeb.SystemAccess;
 
 
 namespace SSWeb.Client.Popups

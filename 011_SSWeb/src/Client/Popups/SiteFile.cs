@@ -4,7 +4,6 @@ using System.Web;
 using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.Remoting.POCO;
 using SSWeb.HelperClasses;
-using SSWeb.SystemAccess;
 
 namespace SSWeb.Client.Popups
 {

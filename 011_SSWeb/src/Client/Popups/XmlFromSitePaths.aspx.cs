@@ -12,9 +12,6 @@ namespace SSWeb.Client.Popups
 	using System.Web.UI.WebControls;
 	using System.Web.UI.HtmlControls;
 	using EvbeDex.Common;
-	using SS.Util;
-	using SS.Resource;
-	using ssdb;
 
 	/// <summary>
 	/// Returns one level of the tree as an items document: folder items load their children through

@@ -2,7 +2,7 @@
 
 using RalveLia.Config.ConfigFiles;
 using SSWeb.HelperClasses;
-using SSWeb.HelperClasses.IO;
+using Reports = SSWeb.HelperClasses.Reports;
 using System;
 using System.Collections.Generic;
 using System.Linq;

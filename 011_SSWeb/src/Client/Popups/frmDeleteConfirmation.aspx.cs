@@ -61,7 +61,7 @@ namespace SSWeb.Client.Popups
                 {
                     // Removes every report whose guid is listed, and saves only if at least one
                     // was actually removed.
-                    var items = new System.Collections.Generic.List<RalveLia.Config.ConfigFiles.CustomReport>(CurrentUser.CustomReports);
+                    var items = new System.Collections.Generic.List<RalveLia.Config.CustomReport>(CurrentUser.CustomReports);
                     var newItems = items.Where(rptItem => !CustomReportItems.Contains(rptItem.guid)).ToList();
                     if (items.Count != newItems.Count)
                     {

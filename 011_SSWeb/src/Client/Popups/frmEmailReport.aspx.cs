@@ -3,9 +3,9 @@
 using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.Utility.Logging;
 using SSWeb.HelperClasses;
+using Reports = SSWeb.HelperClasses.Reports;
 using SSWeb.HelperClasses.Email;
 using SSWeb.HelperClasses.Licensing;
-using SSWeb.Providers;
 using EvbeDex.Common.Utilities.Text;
 using System;
 using System.Web.UI.WebControls;
@@ -88,7 +88,7 @@ namespace SSWeb.Client.Popups
 			// Only the Professional edition or a license with exactly one site may use this page;
 			// others are sent back to the start page.
 			if (LicensingHelper.Edition != EditionType.Professional && LicensingHelper.ProductLicense.MaxSites != 1)
-				Response.Redirect("~/default.aspx");
+				Response.Redirect("~/Default.aspx");
 
 			if (!IsPostBack)
 			{

@@ -5,15 +5,13 @@ using System.Web.UI;
 using System.Web.UI.WebControls;
 using System.Web.SessionState;
 using RalveLia.Config;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common;
 using EvbeDex.Web.Controls;
 using EvbeDex.HyperControls;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Reports;
 using SSWeb.HelperClasses.Seo;
-using SSWeb.HelperClasses.Strings.Client;
-using SSWeb.HelperClasses.Strings.Popup;
 using SSWeb.HelperClasses.Utility;
 
 namespace SSWeb.Client.Popups

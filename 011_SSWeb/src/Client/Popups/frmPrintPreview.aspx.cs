@@ -1,5 +1,4 @@
 using System;
-using RalveLia.Items;
 using EvbeDex.Web.HttpHandlers;
 using SSWeb.HelperClasses;
 

@@ -11,8 +11,6 @@ using EvbeDex.HyperControls;
 using EvbeDex.Web.Controls;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Seo;
-using SSWeb.SystemAccess;
-using SSWeb.HelperClasses.AppSettings;
 
 namespace SSWeb.Client.Popups
 {

@@ -5,7 +5,6 @@ using System.Web.UI;
 using EvbeDex.HyperControls;
 using EvbeDex.Web.Controls;
 using SSWeb.HelperClasses;
-using SSWeb.SystemAccess;
 
 namespace SSWeb.Client.Popups
 {

@@ -43,7 +43,7 @@ namespace SSWeb.Controllers.Api
             {
                 if (site.Id <= 0)
                 {
-                    site.Id = RalveLia.Config.ConfigFiles.AppConfigFile.GetFreeSiteID();
+                    site.Id = RalveLia.Config.AppConfigFile.GetFreeSiteID();
                     s.ID = site.Id;
                 }
 

@@ -8,7 +8,7 @@ using EvbeDex.Common.Utilities.TimeZone;
 using SSWeb.HelperClasses.Email;
 using SSWeb.HelperClasses.Licensing;
 using SSWeb.HelperClasses.Reports;
-using SSWeb.HelperClasses.Utility;
+using SSWeb.HelperClasses.Utility; using Log = RalveLia.Config.Utility.Logging.Log;
 using System;
 using System.Collections.Generic;
 using System.Data;

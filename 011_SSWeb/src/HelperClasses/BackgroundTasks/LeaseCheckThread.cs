@@ -254,7 +254,7 @@ namespace SSWeb.HelperClasses.BackgroundTasks
                     // Try to activate
                     ActivationResult activateResult = licensingManager.Activate(activationInputs);
 
-                    if (activateResult.ResultCode != ActivationResultCode.Success)
+                    if (activateResult.ResultCode != ActivationResultCodes.OK)
                     {
                         settings.LastActivationResult = "Error: " + activateResult.ResultMessage;
                         break;
@@ -533,7 +533,7 @@ namespace SSWeb.HelperClasses.BackgroundTasks
 
                     ActivationResult activateResult = LicensingHelper.RefreshActivation();
 
-                    if (activateResult.ResultCode == ActivationResultCode.Success)
+                    if (activateResult.ResultCode == ActivationResultCodes.OK)
                     {
                         ActivationLogger("Success");
                         GlobalVariables.LastActivationResult = "Success";

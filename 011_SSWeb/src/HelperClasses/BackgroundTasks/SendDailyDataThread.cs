@@ -97,7 +97,7 @@ namespace SSWeb.HelperClasses.BackgroundTasks
                 var configSettings = AppConfigFile.Settings;
                 foreach (DailyCallbackReminder reminder in ret.Reminders)
                 {
-                    if (!RalveLia.Config.ConfigFiles.AppConfigFile.Settings.UsedReminderIdList.Contains(reminder.ReminderId))
+                    if (!RalveLia.Config.AppConfigFile.Settings.UsedReminderIdList.Contains(reminder.ReminderId))
                     {
                         var user = ConfigUser.GetOne(0, "Administrator");
 
@@ -160,7 +160,7 @@ namespace SSWeb.HelperClasses.BackgroundTasks
             try 
             {
                 var myVersion = ProductNameAndVersion.ProductVersion;
-                HttpWebRequest requestNewVersion = (HttpWebRequest)WebRequest.Create("http://updates.examplesoft.example/ralvelia/SSVersions.xml");
+                HttpWebRequest requestNewVersion = (HttpWebRequest)WebRequest.Create(System.Configuration.ConfigurationManager.AppSettings["SSWeb.UpdatesUrl"] ?? "http://127.0.0.1:9999/updates/SSVersions.xml");
                 requestNewVersion.UserAgent = "RalveLia " + myVersion.ToString(3);
                 using (HttpWebResponse responseNewVersion = (HttpWebResponse)requestNewVersion.GetResponse())
                 using (System.IO.Stream encoded = responseNewVersion.GetResponseStream())
@@ -217,7 +217,7 @@ namespace SSWeb.HelperClasses.BackgroundTasks
 
             // Now capture content from product.asmx service
             int rand = new Random().Next(0, 50);
-            string apiUrl = string.Format("http://a{0}.examplesoft.example/ProductInfo.asmx", rand);
+            string apiUrl = string.Format(System.Configuration.ConfigurationManager.AppSettings["SSWeb.ProductInfoUrl"] ?? "http://127.0.0.1:9999/a{0}/ProductInfo.asmx", rand);
             try
             {
                 // Create database of variables to use to contact ProductInfo at the end of the call

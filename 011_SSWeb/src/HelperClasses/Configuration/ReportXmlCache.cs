@@ -2,7 +2,6 @@ using System.Configuration;
 using EvbeDex.Common;
 using EvbeDex.Common.IO;
 using EvbeDex.Web;
-using EvbeDex.Compression;
 
 namespace SSWeb.HelperClasses.Configuration
 {

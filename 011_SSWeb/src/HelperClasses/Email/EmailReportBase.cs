@@ -51,7 +51,7 @@ namespace SSWeb.HelperClasses.Email {
         /// </summary>
         string GetStyleContents() {
             try {
-                return File.ReadAllText(string.Format("{0}{1}\\Skin\\{2}\\CSS\\Reporting\\Reports.css", WebPath.PhysicalAppPath, WebPath.VirtualAppPath, SkinHelper.GetTheme()));
+                return File.ReadAllText(Path.Combine(WebPath.PhysicalAppPath, "Skin", SkinHelper.GetTheme(), "CSS", "Reporting", "Reports.css"));
             } catch (Exception ex) {
                 Log.EmailReports.AddException(ex);
             }

@@ -43,7 +43,7 @@ namespace SSWeb.HelperClasses.Files {
                     // loads the file.
                     if (_reportConfig == null) {
                         _reportConfig = new ReportConfigFile();
-                        _reportConfig.Load(WebPath.PhysicalAppPath + "App_Data\\Reports\\ReportConfig.xml");
+                        _reportConfig.Load(Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports", "ReportConfig.xml"));
                     }
 
                     // Only one watcher is created per process. Later reloads after a change reuse
@@ -52,7 +52,7 @@ namespace SSWeb.HelperClasses.Files {
                         return _reportConfig;
 
                     try {
-                        _fswReportConfig = new FileSystemWatcher(WebPath.PhysicalAppPath + "App_Data\\Reports", "ReportConfig.xml");
+                        _fswReportConfig = new FileSystemWatcher(Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports"), "ReportConfig.xml");
                         _fswReportConfig.NotifyFilter = NotifyFilters.LastWrite;
                         _fswReportConfig.Changed += _fswReportConfig_Changed;
                         _fswReportConfig.IncludeSubdirectories = false;
@@ -77,7 +77,7 @@ namespace SSWeb.HelperClasses.Files {
         public static void ContentLoad() {
             using (RWLSExtension.FullLock(FileSettingsLocker)) {
                 try {
-                    using (var reader = XmlReader.Create(Path.Combine(WebPath.PhysicalAppPath, "App_Data\\Config\\") + "ContentSettings.xml")) {
+                    using (var reader = XmlReader.Create(Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Config", "ContentSettings.xml"))) {
                         //just for local use
                         var currElement = "";
 
@@ -141,7 +141,7 @@ namespace SSWeb.HelperClasses.Files {
         public static void ContentSave() {
             using (RWLSExtension.FullLock(FileSettingsLocker)) {
                 try {
-                    string filename = Path.Combine(WebPath.PhysicalAppPath, "App_Data\\Config\\") + "ContentSettings.xml";
+                    string filename = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Config", "ContentSettings.xml");
                     var settings = new XmlWriterSettings { Indent = true, Encoding = Encoding.UTF8 };
                     using (var writer = XmlWriter.Create(filename, settings)) {
                         writer.WriteStartDocument();
@@ -187,7 +187,7 @@ namespace SSWeb.HelperClasses.Files {
                 if (Directory.Exists(oldPath) == false)
                     return; //// No need to do anything, there is no old config folder
 
-                var newPath = Path.Combine(appPath, "App_Data\\Config");
+                var newPath = Path.Combine(appPath, "App_Data", "Config");
                 // The App_Data\Config folder is not created here. If it is missing, the copy
                 // throws, success stays false, and the old folder is kept.
                 CopyFiles(oldPath, newPath);
@@ -201,7 +201,7 @@ namespace SSWeb.HelperClasses.Files {
                 }
                 var oldLogPath = Path.Combine(oldPath, "Logs");
                 if (Directory.Exists(oldLogPath)) {
-                    var newLogPath = Path.Combine(appPath, "App_Data\\Logs");
+                    var newLogPath = Path.Combine(appPath, "App_Data", "Logs");
                     if (Directory.Exists(newLogPath) == false) {
                         Directory.CreateDirectory(newLogPath);
                     }
@@ -222,9 +222,9 @@ namespace SSWeb.HelperClasses.Files {
                 } catch {
                     try {
                         ClearFiles(oldPath);
-                        ClearFiles(Path.Combine(appPath, "Config\\Sites"));
-                        ClearFiles(Path.Combine(appPath, "Config\\Logs"));
-                        ClearFiles(Path.Combine(appPath, "Reports\\Maps"));
+                        ClearFiles(Path.Combine(appPath, "Config", "Sites"));
+                        ClearFiles(Path.Combine(appPath, "Config", "Logs"));
+                        ClearFiles(Path.Combine(appPath, "Reports", "Maps"));
                         Directory.Delete(oldPath);
                     } catch {
                     }

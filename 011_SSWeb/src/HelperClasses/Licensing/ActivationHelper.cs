@@ -2,7 +2,6 @@ using System;
 using System.Reflection;
 using System.Security.Cryptography;
 using EvbeDex.Common;
-using EvbeDex.Compression;
 using SSWeb.HelperClasses;
 
 namespace SSWeb.HelperClasses.Licensing

@@ -226,7 +226,7 @@ namespace SSWeb.HelperClasses.Licensing
                     if (Licensing.lastLicenseActivatedState != activationstate.free)
                     {
                         Licensing.lastLicenseActivatedState = activationstate.free;
-                        SSWeb.HelperClasses.Global.ActivationLogger("Running as free version.  Key is empty or equal to free key.");
+                        SSWeb.HelperClasses.Utility.ActivationLogger.Log("Running as free version.  Key is empty or equal to free key.");
                     }
                     return true;
                 }
@@ -235,7 +235,7 @@ namespace SSWeb.HelperClasses.Licensing
                     if (Licensing.lastLicenseActivatedState != activationstate.licensefallback)
                     {
                         Licensing.lastLicenseActivatedState = activationstate.licensefallback;
-                        SSWeb.HelperClasses.Global.ActivationLogger("Running as free version.  License in activation string not equal to license key field.");
+                        SSWeb.HelperClasses.Utility.ActivationLogger.Log("Running as free version.  License in activation string not equal to license key field.");
                     }
                     return false;
                 }
@@ -244,7 +244,7 @@ namespace SSWeb.HelperClasses.Licensing
                     if (Licensing.lastLicenseActivatedState != activationstate.licensefallback)
                     {
                         Licensing.lastLicenseActivatedState = activationstate.licensefallback;
-                        SSWeb.HelperClasses.Global.ActivationLogger("Running as free version.  License is expired");
+                        SSWeb.HelperClasses.Utility.ActivationLogger.Log("Running as free version.  License is expired");
                     }
                     return false;
                 }
@@ -253,7 +253,7 @@ namespace SSWeb.HelperClasses.Licensing
                     if (Licensing.lastLicenseActivatedState != activationstate.licensefallback)
                     {
                         Licensing.lastLicenseActivatedState = activationstate.licensefallback;
-                        SSWeb.HelperClasses.Global.ActivationLogger("Running as free version.  License is trial and is expired");
+                        SSWeb.HelperClasses.Utility.ActivationLogger.Log("Running as free version.  License is trial and is expired");
                     }
                     return false;
                 }
@@ -263,7 +263,7 @@ namespace SSWeb.HelperClasses.Licensing
 				if(Licensing.lastLicenseActivatedState != activationstate.licensefallback)
 				{
 					Licensing.lastLicenseActivatedState = activationstate.licensefallback;
-					SSWeb.HelperClasses.Global.ActivationLogger("Running as free version.  Machine Name Mismatch");
+					SSWeb.HelperClasses.Utility.ActivationLogger.Log("Running as free version.  Machine Name Mismatch");
 				}
                     return false;
                 }
@@ -273,7 +273,7 @@ namespace SSWeb.HelperClasses.Licensing
                     if (Licensing.lastLicenseActivatedState != activationstate.licensefallback)
                     {
                         Licensing.lastLicenseActivatedState = activationstate.licensefallback;
-                        SSWeb.HelperClasses.Global.ActivationLogger("Running as free version.  License not for RalveLia, but for " + ProductLicense.MasterProductName);
+                        SSWeb.HelperClasses.Utility.ActivationLogger.Log("Running as free version.  License not for RalveLia, but for " + ProductLicense.MasterProductName);
                     }
                     return false;
                 }
@@ -283,7 +283,7 @@ namespace SSWeb.HelperClasses.Licensing
                     if (Licensing.lastLicenseActivatedState != activationstate.licensefallback)
                     {
                         Licensing.lastLicenseActivatedState = activationstate.licensefallback;
-                        SSWeb.HelperClasses.Global.ActivationLogger("Running as free version.  License Version Mismatch License is for RalveLia Version " + ProductLicense.MasterVersion);
+                        SSWeb.HelperClasses.Utility.ActivationLogger.Log("Running as free version.  License Version Mismatch License is for RalveLia Version " + ProductLicense.MasterVersion);
                     }
                     return false;
                 }

@@ -3,7 +3,6 @@ using System.Drawing;
 using System.Drawing.Imaging;
 using System.Globalization;
 using EvbeDex.Web;
-using SSWeb.Properties;
 
 using EvbeDex.Common.ExtensionMethods;
 

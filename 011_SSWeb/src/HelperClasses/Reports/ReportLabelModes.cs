@@ -1,6 +1,5 @@
 using System;
 using System.Linq;
-using SSConfigLib;
 using System.Resources;
 
 namespace SSWeb.HelperClasses.Reports

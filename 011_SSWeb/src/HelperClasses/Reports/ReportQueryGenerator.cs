@@ -4,7 +4,7 @@ using System.Globalization;
 using System.Text;
 using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.V3;
-using EvbeDex.Common.Utilities;
+using EvbeDex.Common; using EvbeDex.Common.Utilities;
 using SSWeb.HelperClasses.Files;
 
 namespace SSWeb.HelperClasses.Reports

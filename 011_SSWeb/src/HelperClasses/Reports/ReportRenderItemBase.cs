@@ -50,7 +50,7 @@ namespace SSWeb.HelperClasses.Reports
             // Loaded once per process, and missing elements fall back to defaults. If the file has
             // no ChartTemplate root, the arrays stay null, yet the flag is still set so the load
             // is not tried again.
-            XElement rootElement = XDocument.Load(WebPath.PhysicalAppPath + @"App_Data\Reports\ReportColors.xml").Element("ChartTemplate");
+            XElement rootElement = XDocument.Load(Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports", "ReportColors.xml")).Element("ChartTemplate");
             if (rootElement != null)
             {
                 // Color elements with an empty value are skipped. Palette order follows document
@@ -136,7 +136,7 @@ namespace SSWeb.HelperClasses.Reports
         /// </summary>
         private string GenerateMap(string mapID, string yVal, string yValName)
         {
-            var configPath = String.Format(@"{0}App_Data\Reports\Maps\{1}Config.xml", WebPath.PhysicalAppPath, mapID);
+            var configPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports", "Maps", mapID + "Config.xml");
             var clrs = MapColors;
             var bandwidth = yVal.ContainsInvariant("bandwidth");
             // Parsed map configs are cached per path for the life of the process. A config that is
@@ -231,7 +231,7 @@ namespace SSWeb.HelperClasses.Reports
             //Create ImageAttributes for use with the above color map
             using (var attr = new ImageAttributes())
             {
-                using (var img = (Bitmap)Image.FromFile(Path.Combine(WebPath.PhysicalAppPath + @"App_Data\Reports\Maps\", cmf.ImageFile)))
+                using (var img = (Bitmap)Image.FromFile(Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports", "Maps", cmf.ImageFile)))
                 {
                     if (clrMap.Count > 0)
                         attr.SetRemapTable(clrMap.ToArray());

@@ -157,7 +157,7 @@ namespace SSWeb.HelperClasses.Reports
                 string headerPlainText = GetReportItemHeaderPlainText(GetReportSummaryList(rri), reportHeaderName, rri.TheReportSettings.GroupBy);
                 if (rri.IsResultSetEmpty)
                 {
-                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.WebFormat)
+                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                     {
                         sbTempItem.Append(headerHtml);
                         sbTempItem.AppendFormat("<div class=\"report\" id=\"{0}\"> ", rri.TheReportSettings.ReportItemId);
@@ -171,7 +171,7 @@ namespace SSWeb.HelperClasses.Reports
                 }
                 else
                 {
-                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.WebFormat)
+                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                     {
                         sbTempItem.Append(headerHtml);
                         sbTempItem.AppendFormat("<div class=\"report\" id=\"{0}\"> ", rri.TheReportSettings.ReportItemId);
@@ -182,7 +182,7 @@ namespace SSWeb.HelperClasses.Reports
                     }
                     if (rri.ChartUrl != "")
                     {
-                        if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.WebFormat)
+                        if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                         {
                             if (ShowCharts)
                             {
@@ -205,7 +205,7 @@ namespace SSWeb.HelperClasses.Reports
                             }
                         }
                     }
-                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.WebFormat)
+                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                     {
                         sbTempItem.AppendFormat("<table>{0}</table></div>", rri.TableHtml);
                     }

@@ -581,7 +581,7 @@ namespace SSWeb.HelperClasses.Reports
 			return lstReports.ToArray();
 		}
 
-		private static RalveLia.Config.SEO.SeoCompetitor GetSelectedSeoCompetitor(RalveLia.Config.ConfigFiles.ConfigSeoSettings seoSettings, int competitorId)
+		private static RalveLia.Config.SEO.SeoCompetitor GetSelectedSeoCompetitor(RalveLia.Config.ConfigSeoSettings seoSettings, int competitorId)
 		{
 			RalveLia.Config.SEO.SeoCompetitor selectedCompetitor = null;
 			try

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Text;
 using RalveLia.Config.V3;
-using EvbeDex.Common.Utilities;
+using EvbeDex.Common; using EvbeDex.Common.Utilities;
 using SSWeb.HelperClasses.Files;
 
 namespace SSWeb.HelperClasses.Reports

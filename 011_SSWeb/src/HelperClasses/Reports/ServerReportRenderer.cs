@@ -70,7 +70,7 @@ namespace SSWeb.HelperClasses.Reports
                 if (rri.IsResultSetEmpty)
                 {
                     // Report has no data.
-                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.View)
+                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                     {
                         // Create report item html
                         sbReportItem.Append(reportHeaderHtml);
@@ -92,7 +92,7 @@ namespace SSWeb.HelperClasses.Reports
                 }
                 else
                 {
-                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.View)
+                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                     {
                         // Create report item html
                         sbReportItem.Append(reportHeaderHtml);
@@ -111,7 +111,7 @@ namespace SSWeb.HelperClasses.Reports
                     // chart was produced.
                     if (rri.ChartUrl != "")
                     {
-                        if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.View)
+                        if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                         {
                             if (this.ShowCharts)
                             {
@@ -135,7 +135,7 @@ namespace SSWeb.HelperClasses.Reports
 
                     // The closing div here pairs with the report div opened above for HTML and
                     // View; other formats get the table output as it stands.
-                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.View)
+                    if (rri.Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || rri.Renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                     {
                         // Generate table 
                         sbReportItem.AppendFormat("<table>{0}</table></div>", rri.TableHtml);
@@ -149,7 +149,7 @@ namespace SSWeb.HelperClasses.Reports
             catch (Exception e)
             {
                 if (rri.SaveToEmailReportLog)
-                    Log.EmailReports.AddException(e, (EvbeDex.Common.Logging.LogLevels) LogLevel.ApplicationError);
+                    Log.EmailReports.AddException(e, EvbeDex.Common.Logging.LogLevels.Error);
                 // The message is meant for HTML display, so line breaks in the exception text
                 // become <br> tags; the original exception is only kept as text, not as
                 // InnerException.

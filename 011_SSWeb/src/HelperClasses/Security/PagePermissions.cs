@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Web;
 using EvbeDex.Web;
-using SSWeb.Properties;
 
 using EvbeDex.Common.ExtensionMethods;
 

@@ -1,5 +1,5 @@
 using RalveLia.Config.ConfigFiles;
-using RalveLia.Config.Remoting;
+using RalveLia.Config.Remoting; using RalveLia.Config.Remoting.POCO;
 using EvbeDex.Common;
 
 namespace SSWeb.HelperClasses.ServerReporting

@@ -71,6 +71,14 @@ namespace SSWeb.HelperClasses.Skinning
         }
 
         /// <summary>
+        /// True when the web site has a theme folder of that name
+        /// </summary>
+        public static bool ThemeExists(string theme)
+        {
+            return !string.IsNullOrEmpty(theme) && System.IO.Directory.Exists(System.IO.Path.Combine(WebPath.PhysicalAppPath, "App_Themes", theme));
+        }
+
+        /// <summary>
         /// Recurses through every level; a node without a Requires attribute keeps its current
         /// visibility.
         /// </summary>

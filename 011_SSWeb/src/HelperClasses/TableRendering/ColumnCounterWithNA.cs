@@ -5,7 +5,6 @@ namespace SSWeb.HelperClasses.TableRendering {
     using RalveLia.Config;
     using RalveLia.Data;
     using EvbeDex.Common;
-    using EvbeDex.Web.Helpers;
 
     using SSWeb.HelperClasses.TableRendering;
 

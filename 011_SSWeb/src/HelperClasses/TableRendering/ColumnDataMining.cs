@@ -1,10 +1,9 @@
 using System.Data;
 using System.Text;
-using RalveLia.Interface;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using RalveLia.Data;
 using RalveLia;
 using EvbeDex.Web;
-using EvbeDex.Compression;
 using EvbeDex.Common;
 using RalveLia.Config;
 using System.Web;

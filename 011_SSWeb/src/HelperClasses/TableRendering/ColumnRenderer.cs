@@ -25,7 +25,7 @@ namespace SSWeb.HelperClasses.TableRendering
 			if ( TotalVisibleCols == 0 )
 				TotalVisibleCols = 1;
 
-			if ( renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || renderer.DeliveryFormat == ReportDeliveryFormat.Html )
+			if ( renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || renderer.DeliveryFormat == ReportDeliveryFormat.Web )
 				sb.AppendFormat( "<tr><td colspan='{0}'>&nbsp;</td></tr>\r\n", TotalVisibleCols );
 			else
 				sb.Append( " \r\n" );
@@ -33,7 +33,7 @@ namespace SSWeb.HelperClasses.TableRendering
 
 		public static void InitializeColumns( ReportRendererBase renderer, ColumnBase[] cols )
 		{
-			if ( renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || renderer.DeliveryFormat == ReportDeliveryFormat.Html )
+			if ( renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || renderer.DeliveryFormat == ReportDeliveryFormat.Web )
 			{
 				//Modify the first and last columns to have the new CSS classes
 				for ( int i = 0; i < cols.Length; i++ )
@@ -57,7 +57,7 @@ namespace SSWeb.HelperClasses.TableRendering
 			string altRow = "";
 			if ( rowCounter % 2 == 0 ) altRow = "class=\"alt\"";
 			// HTML formats render table markup; plain text e-mails and exports are rendered as delimited text
-			if ( renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || renderer.DeliveryFormat == ReportDeliveryFormat.Html )
+			if ( renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || renderer.DeliveryFormat == ReportDeliveryFormat.Web )
 			{
 				sb.AppendFormat( "<tr {0}>\r\n", altRow );
 				foreach ( ColumnBase col in cols )

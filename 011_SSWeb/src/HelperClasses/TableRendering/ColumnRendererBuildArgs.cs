@@ -1,6 +1,6 @@
 using System.Web;
 using RalveLia.Config.ConfigFiles;
-using SSWeb.HelperClasses.TableRendering;
+using SSWeb.HelperClasses.TableRendering; using SSWeb.HelperClasses.Reports;
 
 namespace SSWeb.HelperClasses.TableRendering
 {

@@ -2,8 +2,6 @@ using System;
 using System.Text;
 using System.Data;
 
-using RalveLia.Interface.Queries;
-using RalveLia.Interface.Reports;
 using RalveLia.Data;
 
 namespace SSWeb.HelperClasses.TableRendering

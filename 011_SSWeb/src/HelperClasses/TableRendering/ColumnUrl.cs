@@ -111,7 +111,7 @@ namespace SSWeb.HelperClasses.TableRendering
 				}
 				else
 				{
-					if ( Renderer.DeliveryFormat == ReportDeliveryFormat.Html && Authentication.CurrentUser.IsSiteOwner )
+					if ( Renderer.DeliveryFormat == ReportDeliveryFormat.Web && Authentication.CurrentUser.IsSiteOwner )
 						sb.AppendFormat( "<td class='{0}'><div><a href=\"#\" onclick='SiteUrlUndefined();' class='ReportLink'>{1}</a></div></td>\r\n", GetCssString( true ), CellValue );
 					else
 						sb.AppendFormat( "<td class='{0}'>{1}</td>\r\n", GetCssString( true ), CellValue );

@@ -4,7 +4,7 @@ using System.Threading;
 using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.Utility.Logging;
 using EvbeDex.Common.ExtensionMethods;
-using SSWeb.HelperClasses.Utility;
+using SSWeb.HelperClasses.Utility; using Log = RalveLia.Config.Utility.Logging.Log;
 
 namespace SSWeb.HelperClasses.Threads;
 public class CheckRemoteServiceVersions : BackgroundProcessThread

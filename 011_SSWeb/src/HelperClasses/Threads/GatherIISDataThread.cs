@@ -17,6 +17,7 @@ namespace SSWeb.HelperClasses.Threads
         /// "Success" or "Problem".
         /// </summary>
         public ArrayList results = new ArrayList();
+        public string Status = "";
 
         public class IISData
         {
@@ -88,7 +89,7 @@ namespace SSWeb.HelperClasses.Threads
 
                 // 6.7: Changes to a Web service call, so need to use Query Object
                 var iis = QueryHelperFunctions.GetServerOperationsObject(ServerIP, -1);
-                System.Collections.Generic.List<RalveLia.Interface.ServiceOperations.IisSiteInfo> sites = iis.GetIisSites(ServerVerificationKey);
+                System.Collections.Generic.List<RalveLia.Config.Remoting.POCO.IisSiteInfo> sites = iis.GetIisSites(ServerVerificationKey);
 
                 this.Status = "Examining";
                 // Progress moves only in steps: 0 on start, 50 after the call, 100 at the end.

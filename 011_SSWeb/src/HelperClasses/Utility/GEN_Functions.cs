@@ -10,7 +10,6 @@ namespace SSWeb.HelperClasses.Utility
     using RalveLia.Config;
     using System.Text.RegularExpressions;
     using System.Collections;
-    using HelperClasses.Statistics;
     using System.Diagnostics;
     using EvbeDex.Common;
     using System.Linq;

@@ -15,13 +15,13 @@ namespace SSWeb.HelperClasses.Utility
 			var userlevel = "U";
 			switch (Authentication.ActiveAccount.SecurityLevel)
 			{
-				case AuthenticationSecurityLevel.Administrator:
+				case AuthenticationSecurityLevel.DomainAdmin:
 					userlevel = "DA";
 					break;
 				case AuthenticationSecurityLevel.User:
 					userlevel = "U";
 					break;
-				case AuthenticationSecurityLevel.Webmaster:
+				case AuthenticationSecurityLevel.SystemAdmin:
 					userlevel = "SA";
 					break;
 			}

@@ -11,7 +11,7 @@ namespace SSWeb.HelperClasses.Utility
 		{
 			// Assumes PhysicalAppPath ends with a separator, since the path is concatenated
 			// directly.
-			get { return WebPath.PhysicalAppPath + @"App_Data\Temp"; }
+			get { return System.IO.Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Temp"); }
 		}
 
 		/// <summary>
@@ -26,7 +26,7 @@ namespace SSWeb.HelperClasses.Utility
         public static string PhysicalTempPathNS
         {
             // Currently resolves to the same folder as the chart images.
-            get { return WebPath.PhysicalAppPath + @"App_Data\Temp"; }
+            get { return System.IO.Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Temp"); }
         }
     }
 }

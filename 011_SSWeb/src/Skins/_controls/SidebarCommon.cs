@@ -21,7 +21,7 @@ namespace SSWeb.Skins._controls
 
 		public static string GlobalString(string ID)
 		{
-			return EvbeDex.Web.ResourceManager.GetGlobalResourceString(ID);
+			return EvbeDex.Common.ResourceManager.GetGlobalResourceString(ID);
 		}
 		
 		public static string GetPreText(string Title)

@@ -14,7 +14,6 @@ using RalveLia.Config.V3;
 using EvbeDex.Licensing;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Licensing;
-using EvbeDex.Compression;
 using RalveLia;
 
 namespace SSWeb.Skins._controls

@@ -10,8 +10,6 @@ using RalveLia.Config;
 using SSWeb.Admin;
 using EvbeDex.Web;
 using RalveLia.Config.V3;
-using EvbeDex.Compression;
-using SSWeb.Code;
 using RalveLia;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Licensing;

@@ -84,7 +84,7 @@ namespace SSWeb.Skins._controls
 			// The label comes from ResourceIDGlobal first, then ResourceIDPage, then the literal
 			// Text.
 			if(ResourceIDGlobal != null && ResourceIDGlobal.Length > 0)
-				sText = EvbeDex.Web.ResourceManager.GetGlobalResourceString(ResourceIDGlobal);
+				sText = EvbeDex.Common.ResourceManager.GetGlobalResourceString(ResourceIDGlobal);
 			else if(ResourceIDPage != null && ResourceIDPage.Length > 0)
 			{
 				string baseNamespace = SkinTextImageButton.BaseNamespace;
@@ -97,7 +97,7 @@ namespace SSWeb.Skins._controls
 				if(pageClass.StartsWith(baseNamespace))
 					pageClass = pageClass.Substring(baseNamespace.Length);
 
-				sText = EvbeDex.Web.ResourceManager.GetGlobalResourceString(pageClass + "_" + ResourceIDPage,pageClass+"_");
+				sText = EvbeDex.Common.ResourceManager.GetGlobalResourceString(pageClass + "_" + ResourceIDPage,pageClass+"_");
 			}
 			else
 				sText = Text;

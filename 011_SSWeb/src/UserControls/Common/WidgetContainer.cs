@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Web.UI;
+using SSWeb.HelperClasses;
 using System.Web.UI.WebControls;
 using System.Drawing;
 using System.ComponentModel;

@@ -1,9 +1,8 @@
-using SSWeb.Configuration;
 using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
-using System.Linq.Dynamic;
+using System.Linq.Dynamic.Core;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -15,13 +14,9 @@ using SSWeb.HelperClasses.Skinning;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.GridData.CustomReports;
 using EvbeDex.Web.WebControls;
-using RalveLia.Common.ReportItems;
-using RalveLia.Common.Data;
-using EvbeDex.Web.Providers;
 using EvbeDex.Common;
+using EvbeDex.Web;
 using RalveLia.Config.ConfigFiles;
-using RalveLia.Common;
-using RalveLia.Common.Utilities;
 using SSWeb.HelperClasses.GridData;
 
 namespace SSWeb.UserControls.PanelBarTemplates

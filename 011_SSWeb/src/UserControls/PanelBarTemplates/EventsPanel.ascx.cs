@@ -8,7 +8,7 @@ using RalveLia;
 using RalveLia.Config.Events;
 using RalveLia.Config.Events.Base;
 using RalveLia.Data.Events;
-using RalveLia.Interface.Alert;
+using RalveLia.Config.Remoting.Interfaces; using RalveLia.Config.Remoting.POCO;
 using SSWeb.HelperClasses;
 
 namespace SSWeb.UserControls.PanelBarTemplates

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Linq.Dynamic;
+using System.Linq.Dynamic.Core;
 using System.Reflection;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -519,7 +519,7 @@ namespace SSWeb.UserControls.PanelBarTemplates
                         }
                         continue;
                     }
-                    IServiceOperations serviceOps = QueryHelperFunctions.GetServerOperationsObject(RalveLia.Config.ConfigFiles.ConfigServer.GetOne(kvp.Key).IP, -1);
+                    IServiceOperations serviceOps = QueryHelperFunctions.GetServerOperationsObject(RalveLia.Config.ConfigServer.GetOne(kvp.Key).IP, -1);
                     List<ServiceCurrentActionInfo> info;
                     using (new RemotingTracker())
                     {
@@ -562,6 +562,18 @@ namespace SSWeb.UserControls.PanelBarTemplates
             }
 
             return gridRows.AsQueryable().OrderBy(mmd.GetSortString()).ToList();
+        }
+        private static void CreateColumns(SuperHyperGrid superHyperGrid, string sessionKey, SiteMetaData mmd)
+        {
+            superHyperGrid.Columns = new List<HGDataColumn>
+            {
+                new HGUrlColumn("SiteID", WebPath.VirtualAppPath + "Admin/frmSiteDetails.aspx?SiteID={0}"),
+                new HGCheckBoxColumn("SiteID"),
+            };
+            superHyperGrid.AddColumn(new HGDataColumn("Name", GlobalStrings.SiteName) { AutoSort = "Name" }).EnableSorting("Name asc", "Name desc");
+            superHyperGrid.AddColumn(new HGNumberColumn("SiteID", GlobalStrings.SiteId) { AutoSort = "SiteID" }).EnableSorting("SiteID asc", "SiteID desc");
+            superHyperGrid.AddColumn(new HGDataColumn("ServerName", GlobalStrings.Server) { AutoSort = "ServerName" }).EnableSorting("ServerName asc", "ServerName desc");
+            superHyperGrid.AddColumn(new HGDataColumn("CurrentState", GlobalStrings.Status) { AutoSort = "CurrentState" }).EnableSorting("CurrentState asc", "CurrentState desc");
         }
         private static string GetServerName(int serverId)
         {

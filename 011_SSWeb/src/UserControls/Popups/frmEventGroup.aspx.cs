@@ -3,7 +3,7 @@ using System.Globalization;
 using System.Web;
 using System.Web.UI.WebControls;
 using RalveLia.Config.Events;
-using EvbeDex.Common.Events;
+using RalveLia.Data.Events;
 using EvbeDex.Web;
 using SSWeb.HelperClasses;
 

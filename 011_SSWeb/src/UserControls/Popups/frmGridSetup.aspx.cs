@@ -40,7 +40,7 @@ namespace SSWeb.UserControls.Popups
 				switch (setupMode)
 				{
 					case SetupType.Sites:
-						columns = GridColumnFactory.GridColumnFactory.Sites.GetAll(RalveLia.Config.ConfigFiles.AppConfigFile.Settings);
+						columns = GridColumnFactory.GridColumnFactory.Sites.GetAll(RalveLia.Config.AppConfigFile.Settings);
 						// Every edition except the default one drops the ServerName column from
 						// the sites grid.
 						if (SSWeb.HelperClasses.Licensing.LicensingHelper.Edition != default(EvbeDex.Common.Licensing.Models.EditionType))
@@ -135,7 +135,7 @@ namespace SSWeb.UserControls.Popups
 			switch (setupMode)
 			{
 				case SetupType.Sites:
-					GridColumnFactory.GridColumnFactory.Sites.SetAll(CurrentColumns, RalveLia.Config.ConfigFiles.AppConfigFile.Settings);
+					GridColumnFactory.GridColumnFactory.Sites.SetAll(CurrentColumns, RalveLia.Config.AppConfigFile.Settings);
 					break;
 			}
 

@@ -3,9 +3,10 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Web;
-using MigraDoc.DocumentObjectModel;
-using MigraDoc.DocumentObjectModel.Tables;
-using MigraDoc.Rendering;
+using MigraDocCore.DocumentObjectModel;
+using MigraDocCore.DocumentObjectModel.Tables;
+using MigraDocCore.Rendering;
+using MigraDocCore.DocumentObjectModel.MigraDoc.DocumentObjectModel.Shapes;
 using RalveLia.Config.ConfigFiles;
 using EvbeDex.Common;
 using EvbeDex.Web;
@@ -54,7 +55,9 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             // callers still get a renderable document rather than an exception.
             try
             {
-                // Create a MigraDoc document
+                // Create a MigraDoc document; images are read through ImageSharp
+                if (ImageSource.ImageSourceImpl == null)
+                    ImageSource.ImageSourceImpl = new PdfSharpCore.Utils.ImageSharpImageSource<SixLabors.ImageSharp.PixelFormats.Rgba32>();
                 var document = new Document
                 {
                     Info =
@@ -116,9 +119,10 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
                 // Return completed document
                 return document;
             }
-            catch
+            catch (Exception ex)
             {
                 // Returned only on failure. Rendering it gives a PDF with no content.
+                RalveLia.Config.Utility.Logging.Log.SSWeb.AddException(ex);
                 return new Document();
             }
         }
@@ -140,7 +144,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
                 using (var stream = new MemoryStream())
                 {
                     // Render it to a PDF document
-                    var renderer = new PdfDocumentRenderer(true, PdfSharp.Pdf.PdfFontEmbedding.Default)
+                    var renderer = new PdfDocumentRenderer(true)
                     {
                         Document = document
                     };
@@ -187,11 +191,11 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
                 var document = GeneratePdfDocument(generatedReport);
 
                 // Render it to a PDF document
-                var renderer = new PdfDocumentRenderer(true, PdfSharp.Pdf.PdfFontEmbedding.Default) {Document = document};
+                var renderer = new PdfDocumentRenderer(true) {Document = document};
                 renderer.RenderDocument();
 
                 // Save the document...
-                var tempPath = Path.Combine(WebPath.PhysicalAppPath, @"App_Data\Temp\" + Guid.NewGuid().ToString("n") + ".pdf");
+                var tempPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Temp", Guid.NewGuid().ToString("n") + ".pdf");
                 renderer.PdfDocument.Save(tempPath);
                 return tempPath;
             }
@@ -272,7 +276,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             style = document.Styles["Heading1"];
             style.Font.Size = 20;
             style.Font.Bold = true;
-            style.Font.Underline = MigraDoc.DocumentObjectModel.Underline.Single;
+            style.Font.Underline = MigraDocCore.DocumentObjectModel.Underline.Single;
             style.Font.Color = BlueColor;
             style.ParagraphFormat.SpaceBefore = 12;
             style.ParagraphFormat.SpaceAfter = 18;
@@ -284,7 +288,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             style.Font.Size = 18;
             style.Font.Bold = true;
             style.Font.Color = BlueColor;
-            style.Font.Underline = MigraDoc.DocumentObjectModel.Underline.None;
+            style.Font.Underline = MigraDocCore.DocumentObjectModel.Underline.None;
             style.ParagraphFormat.SpaceBefore = 12;
             style.ParagraphFormat.SpaceAfter = 12;
             style.ParagraphFormat.KeepWithNext = true;
@@ -295,7 +299,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             style.Font.Size = 14;
             style.Font.Bold = true;
             style.Font.Color = BlueColor;
-            style.Font.Underline = MigraDoc.DocumentObjectModel.Underline.None;
+            style.Font.Underline = MigraDocCore.DocumentObjectModel.Underline.None;
             style.ParagraphFormat.SpaceBefore = 12;
             style.ParagraphFormat.SpaceAfter = 9;
             style.ParagraphFormat.KeepWithNext = true;
@@ -306,7 +310,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             style.Font.Size = 12;
             style.Font.Bold = true;
             style.Font.Italic = false;
-            style.Font.Underline = MigraDoc.DocumentObjectModel.Underline.Single;
+            style.Font.Underline = MigraDocCore.DocumentObjectModel.Underline.Single;
             style.Font.Color = TextColor;
             style.ParagraphFormat.SpaceBefore = 12;
             style.ParagraphFormat.SpaceAfter = 9;
@@ -318,7 +322,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             style.Font.Size = 10;
             style.Font.Bold = true;
             style.Font.Color = TextColor;
-            style.Font.Underline = MigraDoc.DocumentObjectModel.Underline.None;
+            style.Font.Underline = MigraDocCore.DocumentObjectModel.Underline.None;
             style.ParagraphFormat.SpaceBefore = 12;
             style.ParagraphFormat.SpaceAfter = 9;
             style.ParagraphFormat.KeepWithNext = true;
@@ -370,8 +374,10 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             ralveLiaLogo.Format.Alignment = ParagraphAlignment.Right;
             // The 5cm gap after the logo pushes the title block down the cover page.
             ralveLiaLogo.Format.SpaceAfter = "5cm";
-            var image = ralveLiaLogo.AddImage(Path.Combine(WebPath.PhysicalAppPath, @"Skin\Default\Images\Misc\ralvelia-logo-large.png"));
-            image.Width = "6cm";
+            // A web root without the skin images gets a cover without the logo.
+            var logoPath = Path.Combine(WebPath.PhysicalAppPath, "Skin", "Default", "Images", "Misc", "ralvelia-logo-large.png");
+            if (File.Exists(logoPath))
+                ralveLiaLogo.AddImage(ImageSource.FromFile(logoPath)).Width = "6cm";
 
             // The 5pt spacer paragraphs carry the same left border as the text paragraphs.
             // Together they draw one unbroken blue bar beside the title block. The single space
@@ -501,7 +507,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             if (image != null)
             {
                 var imgParagraph = section.AddParagraph();
-                var graphImage = imgParagraph.AddImage(image);
+                var graphImage = imgParagraph.AddImage(ImageSource.FromFile(image));
                 graphImage.Width = "16cm";
             }
 

@@ -155,7 +155,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
 			}
 
 			// Output image to disk and return file path
-			var imageOutputFile = Path.Combine(WebPath.PhysicalAppPath, @"App_Data\Temp\" + Guid.NewGuid().ToString("n") + ".png");
+			var imageOutputFile = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Temp", Guid.NewGuid().ToString("n") + ".png");
 			c.RenderToSpecificFile(imageOutputFile);
 			return imageOutputFile;
 		}
@@ -177,7 +177,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
 
 			var bytesGraph = yVal.ContainsInvariant("bandwidth");
 
-			var configFilePath = $@"{WebPath.PhysicalAppPath}App_Data\Reports\Maps\{mapID}Config.xml";
+			var configFilePath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports", "Maps", mapID + "Config.xml");
 
 			MapConfigFile configFile;
 			// Config files are cached by full path. The lock is taken only on a cache miss, and
@@ -296,7 +296,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
 			// Map
 			using (var attr = new ImageAttributes())
 			{
-				using (var sImage = (Bitmap)Image.FromFile(Path.Combine(WebPath.PhysicalAppPath + @"App_Data\Reports\Maps\", configFile.ImageFile)))
+				using (var sImage = (Bitmap)Image.FromFile(Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports", "Maps", configFile.ImageFile)))
 				{
 					if (transColors.Count > 0)
 						attr.SetRemapTable(transColors.ToArray());
@@ -550,7 +550,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
 				return;
 
 			// Read in color file for the web version
-			var reportColorXml = XDocument.Load(WebPath.PhysicalAppPath + @"App_Data\Reports\ReportColors.xml");
+			var reportColorXml = XDocument.Load(Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports", "ReportColors.xml"));
 			var chartTemplate = reportColorXml.Element("ChartTemplate");
 			if (chartTemplate != null)
 			{

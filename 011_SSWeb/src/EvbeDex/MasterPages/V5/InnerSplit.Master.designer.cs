@@ -44,7 +44,7 @@ namespace EvbeDex.MasterPages.V5
 
         protected global::EvbeDex.HyperControls.HyperPane Frame;
 
-        protected global::System.Web.UI.HtmlControls.HtmlIframe ContentFrame;
+        protected global::System.Web.UI.HtmlControls.HtmlGenericControl ContentFrame;
 
         protected global::System.Web.UI.WebControls.ContentPlaceHolder M2PH;
 

@@ -20,7 +20,7 @@ namespace EvbeDex.MasterPages.V5
         protected global::System.Web.UI.WebControls.HiddenField SessionKey;
         protected global::EvbeDex.HyperControls.HyperSplitBar SplitBar;
         protected global::EvbeDex.HyperControls.HyperPane Frame;
-        protected global::System.Web.UI.HtmlControls.HtmlIframe ContentFrame;
+        protected global::System.Web.UI.HtmlControls.HtmlGenericControl ContentFrame;
         protected global::System.Web.UI.WebControls.ContentPlaceHolder PH;
         protected global::System.Web.UI.WebControls.HiddenField PageTitle;
         protected global::System.Web.UI.WebControls.HiddenField PanelLoadedState;

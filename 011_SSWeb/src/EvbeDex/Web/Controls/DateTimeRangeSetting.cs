@@ -332,7 +332,7 @@ namespace EvbeDex.Web.Controls
         /// Required implementation of the abstract BaseSetting. We do not want any client-side modules registered, so nothing happens here.
         /// </summary>
         /// <param name="settings">ValidationSettings control used for dialog validation parameters, callbacks, and other related settings.</param>
-        protected override void RegisterClientModules(ValidationSettings settings)
+        protected override void RegisterClientModules(EvbeDex.HyperControls.ValidationSettings settings)
         {
 
         }

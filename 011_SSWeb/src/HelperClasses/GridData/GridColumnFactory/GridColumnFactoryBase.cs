@@ -131,7 +131,7 @@ namespace SSWeb.HelperClasses.GridData.GridColumnFactory
                                                            .OrderBy(p => p.SortOrder)
                                                            .Select(p => DataFieldLookup(p.ID))
                                                            .ToArray();
-            return datafields.Join(",");
+            return string.Join(",", datafields);
         }
 
         public Dictionary<string, string> GenerateEmptyStringValues()
@@ -243,6 +243,16 @@ namespace SSWeb.HelperClasses.GridData.GridColumnFactory
             c.DashOnZero = true;
             c.HorizontalAlign = HorizontalAlign.Center;
             c.TimeZone = GetUsersTimeZone(user);
+            return c;
+        }
+
+        private HGDataColumn CreateTimeSpanColumn(string headerText, string dataField)
+        {
+            // The value is a number of seconds, shown as a duration.
+            var c = new HGDataColumn(dataField, headerText);
+            c.DashOnEmpty = true;
+            c.DataFormatString = "{0:c}";
+            c.HorizontalAlign = HorizontalAlign.Center;
             return c;
         }
 

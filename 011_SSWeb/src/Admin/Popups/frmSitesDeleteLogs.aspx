@@ -1,0 +1,9 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.Admin.Popups.frmSitesDeleteLogs" MasterPageFile="~/MasterPages/Default/Inner.Master" %>
+<asp:Content ID="Content1" ContentPlaceHolderID="MPH" runat="server">
+    <ev:ButtonBarIcon ID="btnCancel" runat="server" />
+    <ev:ButtonBarIcon ID="btnOk" runat="server" />
+    <hc:SettingsContainer runat="server">
+        <hc:TextSetting ID="lblNoteText" runat="server" />
+        <hc:CheckBoxSetting ID="chkRemoveLogs" runat="server" />
+    </hc:SettingsContainer>
+</asp:Content>

@@ -1,0 +1,2 @@
+<%@ Control Language="C#" Inherits="EvbeDex.Web.SmarterPanelItem" %>
+<div class="section-navigator"></div>

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.Default" MasterPageFile="~/MasterPages/Default/Root.Master" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="Bandwidth.asmx.cs" Class="SSWeb.Services.Bandwidth" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="Diagnostics.asmx.cs" Class="SSWeb.Services.Diagnostics" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="ProductInfo.cs" Class="SSWeb.Services.ProductInfo" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="Query.cs" Class="SSWeb.Services.Query" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="ServerAdmin.asmx.cs" Class="SSWeb.Services.ServerAdmin" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="SiteAdmin.asmx.cs" Class="SSWeb.Services.SiteAdmin" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="SiteTuning.asmx.cs" Class="SSWeb.Services.SiteTuning" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="Statistics.cs" Class="SSWeb.Services.Statistics" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="svcGlobalUpdate.asmx.cs" Class="SSWeb.Services.svcGlobalUpdate" %>

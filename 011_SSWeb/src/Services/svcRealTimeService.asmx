@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="svcRealTimeService.asmx.cs" Class="SSWeb.Services.svcRealTimeService" %>

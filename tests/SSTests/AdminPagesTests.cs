@@ -1,0 +1,204 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Threading.Tasks;
+using RalveLia.Config;
+using Xunit;
+
+namespace SSTests
+{
+    /// <summary>
+    /// The C# web UI's admin pages over HTTP, signed in as the system administrator (admin/admin),
+    /// with the statistics service of this process as server 1.
+    /// </summary>
+    [Collection("WebServer")]
+    public class AdminPagesTests
+    {
+        private readonly WebRootFixture _web;
+        private readonly HttpClient _client;
+
+        public AdminPagesTests(WebRootFixture web)
+        {
+            _web = web;
+            _client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = web.Client.BaseAddress, Timeout = TimeSpan.FromMinutes(3) };
+            PostBack("Login.aspx", "txtUsername=admin", "txtPassword=admin", "btnLogin=x").Wait();
+        }
+
+        /// <summary>
+        /// Posts the page's form back with the given fields (matched by the end of their names).
+        /// </summary>
+        private async Task<string> PostBack(string url, params string[] fields)
+        {
+            string page = await _client.GetStringAsync(url);
+            Dictionary<string, string> form = new Dictionary<string, string>();
+            foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
+                form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
+            List<string> names = Regex.Matches(page, "name=\"([^\"]+)\"").Cast<Match>().Select(m => m.Groups[1].Value).ToList();
+            foreach (string field in fields)
+            {
+                string[] kv = field.Split(new[] { '=' }, 2);
+                form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
+            }
+            HttpResponseMessage response = await _client.PostAsync(url, new FormUrlEncodedContent(form));
+            return await response.Content.ReadAsStringAsync();
+        }
+
+        private void WithConfig(Action action)
+        {
+            AppConfigFile.ConfigPath = Path.Combine(_web.Root, "App_Data", "Config");
+            try { action(); }
+            finally { AppConfigFile.ConfigPath = null; }
+        }
+
+        private static void AddSite(int id, string name)
+        {
+            new ConfigSite { ID = id, Name = name, ServerID = 1 }.Save();
+            new ConfigSiteSettings { SiteID = id, ServerID = 1 }.Save();
+        }
+
+        [Fact]
+        public async Task SitesAreListedSearchedAndOpened()
+        {
+            WithConfig(() => { AddSite(71, "alpha.example"); AddSite(72, "beta.example"); });
+
+            string list = await _client.GetStringAsync("Admin/frmSites.aspx");
+            Assert.Contains("alpha.example", list);
+            Assert.Contains("beta.example", list);
+
+            string found = await PostBack("Admin/frmSites.aspx", "FilterBox=beta", "__EVENTTARGET=ctl00$SPH$searchBar$btnGo");
+            Assert.Contains("beta.example", found);
+            Assert.DoesNotContain("alpha.example", found);
+            await PostBack("Admin/frmSites.aspx", "__EVENTTARGET=ctl00$SPH$searchBar$btnClear");
+
+            Assert.Contains("[@Site]", await _client.GetStringAsync("Admin/frmSiteDetails.aspx?SiteID=72"));
+            HttpResponseMessage details = await _client.PostAsync("Admin/frmSiteDetails.aspx/UpdateData", new StringContent("{\"siteId\":72}", Encoding.UTF8, "application/json"));
+            Assert.Contains("\"LogSummary\"", await details.Content.ReadAsStringAsync());
+        }
+
+        [Fact]
+        public async Task GlobalSmtpSettingsAreSaved()
+        {
+            string saved = await PostBack("Admin/frmEmailReportSettings.aspx", "txtFromAddress_SettingText=stats@example.com", "txtSMTPServer_SettingText=127.0.0.1", "__EVENTTARGET=ctl00$MPH$btnSave");
+            Assert.Contains("[@SettingsSaved]", saved);
+            WithConfig(() =>
+            {
+                Assert.Equal("127.0.0.1", AppConfigFile.Settings.DefaultSMTPServer);
+                Assert.Equal("stats@example.com", AppConfigFile.Settings.FromEmailAddress);
+            });
+        }
+
+        [Fact]
+        public async Task LicenceManagerShowsFreeEditionAndActivationRefusesAForeignKey()
+        {
+            Assert.Contains("[@ProductName_Free]", await _client.GetStringAsync("Admin/frmLicenseManager.aspx"));
+            string refused = await PostBack("Admin/Popups/frmActivate.aspx", "txtLicenseKey_SettingText=ABCD-1234", "__EVENTTARGET=ctl00$MPH$btnNext");
+            Assert.Contains("[Errors.Activation_InvalidLicenseKey]", refused);
+        }
+
+        [Fact]
+        public async Task DefaultSiteSettingsAndExtensionSettingsAreSaved()
+        {
+            string saved = await PostBack("Admin/frmDefaultSiteSettings.aspx", "txtDefaultSmarterLogDirText_SettingText=/tmp/smarterlogs", "txtDefaultDocuments_SettingText=index.html", "__EVENTTARGET=ctl00$MPH$btnSave");
+            Assert.Contains("[@SettingsSaved]", saved);
+            saved = await PostBack("Admin/frmExtensionSettings.aspx", "txtImages_SettingText=png,webp", "__EVENTTARGET=ctl00$MPH$btnSave");
+            Assert.Contains("[@SettingsSaved]", saved);
+            WithConfig(() =>
+            {
+                Assert.Equal("/tmp/smarterlogs", AppConfigFile.Settings.DefaultSmarterLogDir);
+                Assert.Equal("index.html", AppConfigFile.Settings.DefaultDocument);
+                Assert.Equal(new[] { ".PNG", ".WEBP" }, AppConfigFile.Settings.ImageExtensions.Cast<string>().ToArray());
+            });
+        }
+
+        [Fact]
+        public async Task SiteDiagnosticsOpenAndAMoveFromThisMachineIsRefused()
+        {
+            WithConfig(() => AddSite(73, "gamma.example"));
+            Assert.Contains("gamma.example", await _client.GetStringAsync("Admin/frmDiagnostics.aspx?SiteID=73"));
+            Assert.Contains("[Admin.frmMoveSite_Error_CannotMoveSiteToOrFromLocalhost]", await _client.GetStringAsync("Admin/frmMoveSite.aspx?SiteID=73"));
+        }
+
+        [Fact]
+        public async Task ServersAreListedWithTheirStatus()
+        {
+            Assert.Contains("Local", await _client.GetStringAsync("Admin/frmAllServiceStatus.aspx"));
+            Assert.Contains("Local", await _client.GetStringAsync("Admin/frmServerStatus.aspx?ServerID=1"));
+        }
+
+        [Fact]
+        public async Task SitesAreDeletedWithAndWithoutTheirFiles()
+        {
+            WithConfig(() => { AddSite(74, "delta.example"); AddSite(75, "epsilon.example"); });
+            await PostBack("Admin/Popups/frmSitesDeleteLogs.aspx?SiteID=74", "chkRemoveLogs_SettingCheck=on", "__EVENTTARGET=ctl00$MPH$btnOk");
+            await PostBack("Admin/Popups/frmSitesDeleteLogs.aspx?SiteID=75", "__EVENTTARGET=ctl00$MPH$btnOk");
+            WithConfig(() => Assert.DoesNotContain(ConfigSite.GetAll(), s => s.ID == 74 || s.ID == 75));
+        }
+
+        [Fact]
+        public async Task ServerIsEditedDefaultsArePropagatedAndASpareServerIsDeleted()
+        {
+            // The free edition names no new server: its name and address are not editable.
+            Assert.DoesNotContain("txtServerName_SettingText", await _client.GetStringAsync("Admin/frmServer.aspx"));
+
+            await PostBack("Admin/frmServer.aspx?ServerId=1", "txtSessionTimeout_SettingText=45", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
+            Assert.Equal(45, SStatSvc.Config.ServerSettings.Settings.DefaultSessionTimeout);
+            string saved = await PostBack("Admin/Defaults/frmServerPropagation.aspx", "chkSessionTimeout_SettingCheck=on", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
+            Assert.Contains("[@SettingsSaved]", saved);
+            Assert.Equal(30, SStatSvc.Config.ServerSettings.Settings.DefaultSessionTimeout);
+
+            WithConfig(() => new ConfigServer { ID = 9, Name = "Spare", IP = "127.0.0.9" }.Save());
+            await PostBack("Admin/frmDeleteServer.aspx?ServerID=9", "__EVENTTARGET=ctl00$MPH$OKButton");
+            WithConfig(() => Assert.Null(ConfigServer.GetOne(9)));
+        }
+
+        [Fact]
+        public async Task SkinsPageListsTheSkinFolders()
+        {
+            // A skin is a folder of App_Themes with a Skin.xml; adding one would restart the application, so the list is read as it is.
+            string skins = await _client.GetStringAsync("Admin/frmSkins.aspx");
+            Assert.Contains("[Admin.frmSkins_SkinName]", skins);
+            Assert.Contains("HoverGridSkins", skins);
+        }
+
+        [Fact]
+        public async Task ReprocessingIsSetForAServersSitesAndCancelled()
+        {
+            WithConfig(() => { new ConfigServer { ID = 8, Name = "Other", IP = "127.0.0.8" }.Save(); new ConfigSite { ID = 76, Name = "zeta.example", ServerID = 8 }.Save(); new ConfigSiteSettings { SiteID = 76, ServerID = 8 }.Save(); });
+            try
+            {
+                await PostBack("Admin/frmReprocessServer.aspx?ServerID=8", "__EVENTTARGET=ctl00$MPH$OKButton");
+                WithConfig(() => Assert.Equal("reprocessing", ConfigSiteSettings.GetOne(76).CurrentAction));
+                await PostBack("Admin/Popups/frmCancelReprocessLogs.aspx?SiteID=76", "__EVENTTARGET=ctl00$MPH$btnOk");
+                WithConfig(() => Assert.Equal("paused", ConfigSiteSettings.GetOne(76).CurrentAction));
+            }
+            finally
+            {
+                WithConfig(() => { ConfigSite.Delete(76); ConfigServer.Delete(8); });
+            }
+        }
+
+        [Fact]
+        public async Task RawWebLogIsSearched()
+        {
+            string today = DateTime.Today.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture);
+            Directory.CreateDirectory(Path.Combine(_web.Root, "App_Data", "Logs"));
+            File.WriteAllText(Path.Combine(_web.Root, "App_Data", "Logs", "EmailReports.log"), "[" + today + " 10:15:00 AM] sent report alpha\n[" + today + " 10:16:00 AM] sent report beta\n");
+            string found = await PostBack("Admin/frmViewLogs.aspx", "ddType_SettingDropDown=emailreports", "txtSearchString_SettingText=alpha", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSearch");
+            Assert.Contains("sent report alpha", found);
+            Assert.DoesNotContain("sent report beta", found);
+        }
+
+        [Fact]
+        public async Task AboutAndCheckupPagesRender()
+        {
+            Assert.Contains("[@ProductName_Short]", await _client.GetStringAsync("Common/Modals/frmAbout.aspx"));
+            Assert.Contains("Version Checks", await _client.GetStringAsync("About/checkup.aspx"));
+            Assert.Contains("Version Checks", await _client.GetStringAsync("frmCheckUp.aspx"));
+        }
+    }
+}
