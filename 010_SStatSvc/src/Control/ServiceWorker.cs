@@ -185,8 +185,9 @@ namespace SStatSvc.Control
 				StopSignal = true;
 				lock (LifetimeThreadLocker)
 				{
-					if (ServiceLifetimeThread != null && ServiceLifetimeThread.IsAlive)
-						ServiceLifetimeThread.Join();
+					// A thread still starting clears the signal once: give it again until the thread ends.
+					while (ServiceLifetimeThread != null && !ServiceLifetimeThread.Join(1000))
+						StopSignal = true;
 					ServiceLifetimeThread = null;
 				}
 			}

@@ -90,7 +90,8 @@ namespace SStatSvc.Control
 			{
 				try
 				{
-					if (thd.IsAlive)
+					// Setting the priority of a thread that has just ended throws under .NET but aborts Mono: skip it there.
+					if (thd.IsAlive && Type.GetType("Mono.Runtime") == null)
 					{
 						if (thd.Priority == ThreadPriority.BelowNormal || thd.Priority == ThreadPriority.Lowest)
 							thd.Priority = ThreadPriority.Normal;
