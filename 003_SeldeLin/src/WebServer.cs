@@ -24,8 +24,12 @@ namespace SeldeLin
             return worker.WaitForResponse();
         }
 
-        public void Shutdown()
+        /// <summary>
+        /// Ends the application; its domain then unloads, and the event given is set.
+        /// </summary>
+        public void Shutdown(ManualResetEvent unloaded)
         {
+            AppDomain.CurrentDomain.DomainUnload += delegate { unloaded.Set(); };
             HttpRuntime.UnloadAppDomain();
         }
     }
@@ -71,16 +75,14 @@ namespace SeldeLin
             }
             if (_host != null)
             {
-                // The application ends on a thread of its own, then its domain unloads (calls to
-                // the host fail from then on): wait for that, at most 30 s.
+                // The application ends on a thread of its own, then its domain unloads: wait for
+                // that, at most 30 s, without calling into the domain (Mono may crash on a call into
+                // a domain that is unloading).
                 try
                 {
-                    _host.Shutdown();
-                    for (int i = 0; i < 300; i++)
-                    {
-                        Thread.Sleep(100);
-                        _host.InitializeLifetimeService();
-                    }
+                    ManualResetEvent unloaded = new ManualResetEvent(false);
+                    _host.Shutdown(unloaded);
+                    unloaded.WaitOne(30000);
                 }
                 catch (Exception)
                 {

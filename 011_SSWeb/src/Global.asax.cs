@@ -14,6 +14,7 @@ using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.BackgroundTasks;
 using SSWeb.HelperClasses.Files;
 using SSWeb.HelperClasses.Utility;
+using Log = RalveLia.Config.Utility.Logging.Log;
 
 namespace SSWeb
 {

@@ -83,9 +83,14 @@ namespace SSTests
             return await (await PostBack(url, fields)).Content.ReadAsStringAsync();
         }
 
-        public async Task<HttpResponseMessage> PostBack(string url, params string[] fields)
+        public Task<HttpResponseMessage> PostBack(string url, params string[] fields)
         {
-            string page = await Client.GetStringAsync(url);
+            return PostBack(Client, url, fields);
+        }
+
+        public static async Task<HttpResponseMessage> PostBack(HttpClient client, string url, params string[] fields)
+        {
+            string page = await client.GetStringAsync(url);
             Dictionary<string, string> form = new Dictionary<string, string>();
             foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
                 form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
@@ -95,7 +100,7 @@ namespace SSTests
                 string[] kv = field.Split(new[] { '=' }, 2);
                 form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
             }
-            return await Client.PostAsync(url, new FormUrlEncodedContent(form));
+            return await client.PostAsync(url, new FormUrlEncodedContent(form));
         }
 
         public void Dispose()

@@ -7,5 +7,9 @@ namespace RalveLia.Config.SEO {
 		public string searchPhrase="";
 		public bool enabled=true;
 		public bool enabledForCollection;
+		/// <summary>
+		/// Searches made for the phrase, as far as known.
+		/// </summary>
+		public long volume;
 	}
 }

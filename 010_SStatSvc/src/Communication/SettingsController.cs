@@ -70,7 +70,17 @@ namespace SStatSvc.Communication
 			if (seoSettings != null)
 				foreach (ConfigSeoSettings seo in seoSettings)
 					if (seo != null)
+					{
+						// The site list carries the limits only: the stored keywords, competitors and collections stay.
+						ConfigSeoSettings old = Read<ConfigSeoSettings>(seo.siteId, "seo");
+						if (old != null)
+						{
+							seo.keywords = old.keywords;
+							seo.competitors = old.competitors;
+							seo.collections = old.collections;
+						}
 						Write(seo.siteId, "seo", seo);
+					}
 			if (tuningSettings != null)
 				foreach (ConfigSiteTuning tuning in tuningSettings)
 					if (tuning != null && tuning.siteId > 0)

@@ -281,7 +281,7 @@ namespace SSWeb.Alerts
                 {
                     foreach (EvbeDex.Events.EventAction eventAction in eventHook.GetActionsClone())
                     {
-                        if (eventAction.ResourceID == "AlertAction")
+                        if (eventAction.Key == "AlertAction") // mended: compared ResourceID ("@EventAction_Alert"), which never is "AlertAction"
                         {
                             // The match on the GUID is exact and case-sensitive, so it relies on
                             // the checked-row id having the same form as the stored input value.

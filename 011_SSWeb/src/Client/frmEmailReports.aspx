@@ -4,7 +4,7 @@
         <evw:MenuItem ID="btnAdd" runat="server" />
         <evw:MenuItem ID="btnEdit" runat="server" />
         <evw:MenuItem ID="ActionsMenu" runat="server" />
-        <evw:MenuItem ID="menuSendNow" runat="server" />
+        <evw:MenuItem ID="menuSendNow" runat="server" Value="SendNow" />
         <evw:MenuItem ID="btnDelete" runat="server" />
     </evw:MenuBar>
     <evw:MenuContext ID="contextMenu" runat="server" />

@@ -15,6 +15,7 @@ using EvbeDex.Common;
 using EvbeDex.HyperControls;
 using SSWeb.HelperClasses;
 using SSWeb.HelperClasses.Utility;
+using SSWeb.HelperClasses.Reports;
 
 
 namespace SSWeb.Client
@@ -761,15 +762,15 @@ namespace SSWeb.Client
             this.lstSeoCollection.Visible = true;
             SeoReportControlVisibility ctrlVisibility = SeoReportHelper.GetSeoReportControlVisibility(reportId);
 
-            if (ctrlVisibility.showCompetitors)
+            if (ctrlVisibility.ShowCompetitors)
             {
                 this.lstSeoCompetitor.Visible = true;
-                this.FillSeoCompetitorList(ctrlVisibility.includeMainSiteWithCompetitors);
+                this.FillSeoCompetitorList(ctrlVisibility.IncludeMainSiteWithCompetitors);
             }
             else
                 this.lstSeoCompetitor.Visible = false;
 
-            if (ctrlVisibility.showSearchEngines)
+            if (ctrlVisibility.ShowSearchEngines)
             {
                 lstSeoSearchEngine.Visible = true;
                 FillSeoSearchEngineList();
@@ -777,7 +778,7 @@ namespace SSWeb.Client
             else
                 this.lstSeoSearchEngine.Visible = false;
 
-            if (ctrlVisibility.showKeywords)
+            if (ctrlVisibility.ShowKeywords)
             {
                 this.lstSeoKeyword.Visible = true;
                 FillSeoKeywordList();
@@ -785,7 +786,7 @@ namespace SSWeb.Client
             else
                 this.lstSeoKeyword.Visible = false;
 
-            if (ctrlVisibility.showGroupBy)
+            if (ctrlVisibility.ShowGroupBy)
             {
                 this.lstGroupBy.Visible = true;
                 FillGroupByList();
@@ -795,8 +796,8 @@ namespace SSWeb.Client
 
             // SEO reports that have no date range also hide the row count. Both follow the same
             // showDateRange flag.
-            this.lstRows.Visible = ctrlVisibility.showDateRange;
-            this.lstDateRange.Visible = ctrlVisibility.showDateRange;
+            this.lstRows.Visible = ctrlVisibility.ShowDateRange;
+            this.lstDateRange.Visible = ctrlVisibility.ShowDateRange;
             // SEO reports never use a filter set.
             this.lstFilterSet.Visible = false;
         }

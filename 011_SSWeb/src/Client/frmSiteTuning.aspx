@@ -2,7 +2,7 @@
 <asp:Content ID="Content1" ContentPlaceHolderID="MPH" runat="server">
     <evw:MenuBar ID="menuItems" runat="server">
         <evw:MenuItem ID="UpdateStatus" runat="server" />
-        <evw:MenuItem ID="btnScanNow" runat="server" />
+        <evw:MenuItem ID="btnScanNow" runat="server" NavigateUrl="javascript:SpawnHyperWindow('Popups/frmStartSiteTuning.aspx', 400, 160, null);" />
         <evw:MenuItem ID="btnScanStarted" runat="server" />
         <evw:MenuItem ID="btnStopScan" runat="server" />
     </evw:MenuBar>

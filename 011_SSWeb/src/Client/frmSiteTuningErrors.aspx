@@ -6,7 +6,7 @@
     <evw:MenuBar ID="menuItems" runat="server">
         <evw:MenuItem ID="btnEdit" runat="server" />
         <evw:MenuItem ID="menuActions" runat="server" />
-        <evw:MenuItem ID="btnDismiss" runat="server" />
+        <evw:MenuItem ID="btnDismiss" runat="server" Value="Dismiss" />
     </evw:MenuBar>
     <evw:MenuContext ID="contextMenuSiteTuning" runat="server" />
     <asp:Literal ID="lblHelpMessage" runat="server" />

@@ -49,7 +49,7 @@ namespace SSWeb.Client
         override protected void OnInit(EventArgs e)
         {
             // The help link on this page is keyed by the same id as the report definition.
-            ExtraHelpID = PassedReportID;
+            ExtraHelpId = PassedReportID;
             CommonCssHandler.RegisterCommonCssFile(this, "Reporting/");
             //
             // CODEGEN: This call is required by the ASP.NET Web Form Designer.
@@ -85,6 +85,22 @@ namespace SSWeb.Client
             if (!IsPostBack)
             {
                 RenderPage();
+            }
+        }
+
+        /// <summary>
+        /// What the service is doing for the site now (e.g. importing a log); empty when idle or unreachable.
+        /// </summary>
+        private string GetImportStatus()
+        {
+            try
+            {
+                ServiceCurrentActionInfo info = QueryHelperFunctions.GetServerOperationsObject(CurrentSite.GetServer().IP, -1).GetCurrentActionInfoForSite(CurrentSite.ID);
+                return info == null || info.CurrentAction == "" ? "" : string.Format(GlobalString("@SiteStatus_" + info.CurrentAction), info.CurrentActionData);
+            }
+            catch
+            {
+                return "";
             }
         }
 
@@ -183,7 +199,7 @@ namespace SSWeb.Client
                 }
                 else
                 {
-                    ServiceOperations.ServiceCurrentActionInfo actionInfo = QueryHelperFunctions.GetServerOperationsObject(server.IP, -1).GetCurrentActionInfoForSite(Authentication.ActiveAccount.SiteID);
+                    ServiceCurrentActionInfo actionInfo = QueryHelperFunctions.GetServerOperationsObject(server.IP, -1).GetCurrentActionInfoForSite(Authentication.ActiveAccount.SiteID);
 
                     if (actionInfo == null)
                     {
@@ -310,7 +326,7 @@ namespace SSWeb.Client
                     var rri = new ReportRenderItem(rr, rs, ConfigSite.GetOne(Authentication.ActiveAccount.SiteID), ConfigUser.GetOne(Authentication.ActiveAccount.SiteID, Authentication.ActiveAccount.Username, false))
                     {
                         // Assign the result data directly
-                        footerData = qdr.FooterData 
+                        FooterData = qdr.FooterData 
                     };
 
                     // Determine that this is either a table or a chart
@@ -342,36 +358,36 @@ namespace SSWeb.Client
                         {
                             // Result table keys are looked up in lower case, so QueryTableName is
                             // matched case-insensitively.
-                            rri.resultData = (DataTable) qdr.MultiResultTables[item.QueryTableName.ToLowerInvariant()];
-                            rri.ri = new ReportItem
+                            rri.ResultData = (DataTable) qdr.MultiResultTables[item.QueryTableName.ToLowerInvariant()];
+                            rri.TheReportItem = new ReportItem
                             {
                                 ShowRank = false
                             };
 
                             if (chart != null)
                             {
-                                rri.ri.ChartRenderEngine = chart.RenderEngine;
+                                rri.TheReportItem.ChartRenderEngine = chart.RenderEngine;
                                 // Column 0 holds the X axis and the rest hold one Y series each;
                                 // e.g. two Y columns give three table columns.
-                                rri.ri.TableColumns = new TableColumn[1 + chart.yColumns.Count];
-                                rri.ri.TableColumns[0] = new TableColumn
+                                rri.TheReportItem.TableColumns = new TableColumn[1 + chart.yColumns.Count];
+                                rri.TheReportItem.TableColumns[0] = new TableColumn
                                 {
                                     ColumnID = chart.XColumn,
                                     RenderEngine = chart.XRenderEngine ?? "DATE_DATE"
                                 };
                                 for (int chartYIndex = 0; chartYIndex < chart.yColumns.Count; chartYIndex++)
                                 {
-                                    rri.ri.TableColumns[1 + chartYIndex] = new TableColumn
+                                    rri.TheReportItem.TableColumns[1 + chartYIndex] = new TableColumn
                                     {
                                         ColumnID = chart.yColumns[chartYIndex],
                                         RenderEngine = "COUNTER"
                                     };
                                 }
-                                rri.ri.ChartXColumn = chart.XColumn;
-                                rri.settings.ChartType = chart.RenderInfo;
-                                rri.settings.ChartYVals = chart.yColumns;
-                                rri.settings.ChartColorOverride = chart.ColorIndexStart;
-                                rri.settings.AllowPointColors = chart.AllowPointColors;
+                                rri.TheReportItem.ChartXColumn = chart.XColumn;
+                                rri.TheReportSettings.ChartType = chart.RenderInfo;
+                                rri.TheReportSettings.ChartYVals = chart.yColumns;
+                                rri.TheReportSettings.ChartColorOverride = chart.ColorIndexStart;
+                                rri.TheReportSettings.AllowPointColors = chart.AllowPointColors;
 
                                 rri.RenderObjects();
 
@@ -388,26 +404,26 @@ namespace SSWeb.Client
                             }
                             else if (table != null)
                             {
-                                rri.ri.TableColumns = new TableColumn[table.Columns.Count];
-                                rri.ri.ShowRank = table.ShowRank;
+                                rri.TheReportItem.TableColumns = new TableColumn[table.Columns.Count];
+                                rri.TheReportItem.ShowRank = table.ShowRank;
                                 for (int col = 0; col < table.Columns.Count; col++)
                                 {
-                                    rri.ri.TableColumns[col] = new TableColumn();
-                                    rri.ri.TableColumns[col].ColumnID = table.Columns[col].ColumnName;
+                                    rri.TheReportItem.TableColumns[col] = new TableColumn();
+                                    rri.TheReportItem.TableColumns[col].ColumnID = table.Columns[col].ColumnName;
                                     if (table.Columns[col].Header.HasValueTrimmed())
                                     {
-                                        rri.ri.TableColumns[col].HeaderResourceID = table.Columns[col].Header;
+                                        rri.TheReportItem.TableColumns[col].HeaderResourceID = table.Columns[col].Header;
                                     }
-                                    rri.ri.TableColumns[col].RenderEngine = table.Columns[col].RenderEngine;
+                                    rri.TheReportItem.TableColumns[col].RenderEngine = table.Columns[col].RenderEngine;
                                 }
 
                                 // Hide the default footers
-                                rri.settings.HideFooters = true;
+                                rri.TheReportSettings.HideFooters = true;
 
                                 // Need headers so that the query is executed
-                                rri.settings.HideHeaders = false; 
+                                rri.TheReportSettings.HideHeaders = false; 
                                 rri.RenderObjects();
-                                if (rri.resultData.Rows.Count == 0)
+                                if (rri.ResultData.Rows.Count == 0)
                                 {
                                     txtBody.AppendLine("<table class=\"NoItemsTableOverview\"><tr><td class=\"NoItems\">" + GlobalStrings.ReportItem_NoData + "</td></tr></table>");
                                 }
@@ -419,7 +435,7 @@ namespace SSWeb.Client
                         }
                         catch (Exception)
                         {
-                            txtBody.AppendLine("<table width=100%><tr><td class=\"NoItems\">" + frmPopupIISSiteList.UnableToConnectRemoteServer + "</td></tr></table>");
+                            txtBody.AppendLine("<table width=100%><tr><td class=\"NoItems\">" + Strings.Admin.Popups.frmPopupIISSiteList.UnableToConnectRemoteServer + "</td></tr></table>");
                         }
 
                         txtBody.AppendLine("</td>");

@@ -225,6 +225,9 @@ namespace SSWeb.HelperClasses
         /// <returns>FilterSet, or null if not found</returns>
         protected FilterSet GetFilterSet(string guid) => CurrentUser.filterSets.FirstOrDefault(f => f.guid.EqualsInvariant(guid));
 
+        /// <returns>The user's favorite report with the guid, or null</returns>
+        protected FavoriteReportRequest GetFavoriteReport(string guid) => CurrentUser.FavoriteReports.FirstOrDefault(f => f.guid == guid);
+
         /// <summary>
         /// Determines if we should offer spider filtering with certain reports
         /// </summary>

@@ -25,7 +25,7 @@ namespace SSWeb.HelperClasses
             }
         }
 
-        private static bool IsSiteLevel
+        public static bool IsSiteLevel
         {
             get
             {
@@ -54,6 +54,10 @@ namespace SSWeb.HelperClasses
                 return EventEntityBase.AccessLevelType.UserLevel;
             }
         }
+
+        /// <summary> Gets "level=system|site|user" for the current access level, after the given separator ("?" or "&") </summary>
+        public static string GetAccessQueryString(string separator) =>
+            separator + "level=" + (AccessLevel == EventEntityBase.AccessLevelType.SystemLevel ? "system" : AccessLevel == EventEntityBase.AccessLevelType.SiteLevel ? "site" : "user");
 
         /// <summary> Gets a list of access levels that the user has permission to view </summary>
         public static List<EventEntityBase.AccessLevelType> AuthAccessLevels

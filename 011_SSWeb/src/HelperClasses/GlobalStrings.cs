@@ -2213,6 +2213,21 @@ namespace SSWeb.HelperClasses {
             }
         }
         
+        public static string InteractiveQuestions_DailyActivity => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_DailyActivity");
+        public static string InteractiveQuestions_DirectReferrers => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_DirectReferrers");
+        public static string InteractiveQuestions_EntryPages => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_EntryPages");
+        public static string InteractiveQuestions_ExitPages => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_ExitPages");
+        public static string InteractiveQuestions_GeoGraphicsByFile => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_GeoGraphicsByFile");
+        public static string InteractiveQuestions_IPBandwidth => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_IPBandwidth");
+        public static string InteractiveQuestions_InitialReferrers => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_InitialReferrers");
+        public static string InteractiveQuestions_QueryItems => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_QueryItems");
+        public static string InteractiveQuestions_QueryStrings => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_QueryStrings");
+        public static string InteractiveQuestions_TopFilesByIP => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_TopFilesByIP");
+        public static string InteractiveQuestions_TopIPsByFile => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_TopIPsByFile");
+        public static string InteractiveQuestions_TopPathsByIP => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_TopPathsByIP");
+        public static string InteractiveQuestions_TopPathsByVisitorsToPage => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_TopPathsByVisitorsToPage");
+        public static string InteractiveQuestions_VisitsBeforeHit => ResourceManager.GetGlobalResourceString("@InteractiveQuestions_VisitsBeforeHit");
+        
         public static string Interval {
             get {
                     return ResourceManager.GetGlobalResourceString("@Interval");

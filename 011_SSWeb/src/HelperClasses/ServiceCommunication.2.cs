@@ -61,11 +61,11 @@ namespace SSWeb.HelperClasses {
         /// <summary>
         /// Runs a query, keeping its answer in the web cache for five minutes; the key holds the query text
         /// </summary>
-        public static QueryDataReturn ExecuteQueryWithCache(string serverIp, string query) {
-            var key = "Query: " + query.ToLowerInvariant();
+        public static QueryDataReturn ExecuteQueryWithCache(string serverIp, string query, string[] otherVariables = null) {
+            var key = "Query: " + query.ToLowerInvariant() + (otherVariables == null ? "" : "|" + string.Join("|", otherVariables));
             var output = HttpContext.Current == null ? null : HttpContext.Current.Cache[key] as QueryDataReturn;
             if (output == null) {
-                output = ExecuteQuery(serverIp, query);
+                output = ExecuteQuery(serverIp, query, otherVariables);
                 if (HttpContext.Current != null)
                     HttpContext.Current.Cache.Insert(key, output, null, DateTime.Now.AddMinutes(5), TimeSpan.Zero, System.Web.Caching.CacheItemPriority.Low, null);
             }
@@ -76,8 +76,8 @@ namespace SSWeb.HelperClasses {
             return ExecuteQuery(ConfigSite.GetOne(Convert.ToInt32(siteId)).GetServer().IP, query);
         }
 
-        public static QueryDataReturn ExecuteQueryOnSiteWithCache(string siteId, string query) {
-            return ExecuteQueryWithCache(ConfigSite.GetOne(Convert.ToInt32(siteId)).GetServer().IP, query);
+        public static QueryDataReturn ExecuteQueryOnSiteWithCache(string siteId, string query, string[] otherVariables = null) {
+            return ExecuteQueryWithCache(ConfigSite.GetOne(Convert.ToInt32(siteId)).GetServer().IP, query, otherVariables);
         }
 
         /// <summary>

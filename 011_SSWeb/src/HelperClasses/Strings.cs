@@ -1480,6 +1480,10 @@ namespace SSWeb.HelperClasses
                     get { return ResourceManager.GetGlobalResourceString("Client.frmSeoOverview_WelcomeMessage"); }
                 }
             }
+            public static class frmViewOverviewReport
+            {
+                public static string InfoNotAvailable => ResourceManager.GetGlobalResourceString("Client.frmViewOverviewReport_InfoNotAvailable");
+            }
             /// <summary>
             /// Label for the search engine choice in SEO settings.
             /// </summary>

@@ -14,4 +14,7 @@ public static class XmlAppSettings
             return result;
         }
     }
+
+    // A missing or non-numeric setting gives level 1: Log.Trace drops messages below it.
+    public static int LoggingLevel => int.TryParse(ConfigurationManager.AppSettings["SSWeb.LoggingLevel"], out var result) ? result : 1;
 }

@@ -69,6 +69,39 @@ namespace SSWeb.HelperClasses.Seo
         }
 
         /// <summary>
+        /// Gets the phrases of the suggested keywords in the session with the given IDs.
+        /// </summary>
+        public static string[] GetKeywords(IEnumerable<int> ids)
+        {
+            var idSet = new HashSet<int>(ids);
+            return GetSeoSuggestedKeywordSessionData().Where(k => idSet.Contains(k.ID)).Select(k => k.Keyword).ToArray();
+        }
+
+        /// <summary>
+        /// Puts the search counts the service has retrieved so far on the suggested keywords in the session.
+        /// </summary>
+        /// <param name="processingStatus">The service's related keyword results</param>
+        /// <returns>The session keywords of the results, in the order of the results.</returns>
+        public static SeoSuggestedKeywordSessionItem[] UpdateSuggestedKeywordSearchCounts(SeoRelatedKeywordProcessingStatus processingStatus)
+        {
+            var sessionKeywords = new Dictionary<string, SeoSuggestedKeywordSessionItem>();
+            foreach (var suggestion in GetSeoSuggestedKeywordSessionData())
+                sessionKeywords[suggestion.GetHashKey()] = suggestion;
+
+            var updated = new List<SeoSuggestedKeywordSessionItem>();
+            foreach (var result in processingStatus.results)
+            {
+                SeoSuggestedKeywordSessionItem suggestion;
+                if (sessionKeywords.TryGetValue(SeoSuggestedKeywordSessionItem.GetHashKey(result.keyword), out suggestion))
+                {
+                    suggestion.SearchCount = result.resultsCount;
+                    updated.Add(suggestion);
+                }
+            }
+            return updated.ToArray();
+        }
+
+        /// <summary>
         /// Sorts the suggested keywords.
         /// </summary>
         /// <param name="suggestedKeywords">Keywords to sort.</param>
@@ -81,7 +114,7 @@ namespace SSWeb.HelperClasses.Seo
             return SortSuggestedKeywords(suggestedKeywords, siteSeoSettings, sortString);
         }
 
-        private static SeoSuggestedKeywordSessionItem[] SortSuggestedKeywords(SeoSuggestedKeywordSessionItem[] suggestedKeywords, ConfigSeoSettings siteSeoSettings, string sortString)
+        public static SeoSuggestedKeywordSessionItem[] SortSuggestedKeywords(SeoSuggestedKeywordSessionItem[] suggestedKeywords, ConfigSeoSettings siteSeoSettings, string sortString)
         {
             // The sort string is "column" or "column direction". Only an exact second word "desc"
             // sorts descending. Two spaces, as in "keyword  desc", split into three parts and sort
@@ -193,6 +226,15 @@ namespace SSWeb.HelperClasses.Seo
         }
 
         /// <summary>
+        /// Gets the suggested competitors in the session with the given IDs.
+        /// </summary>
+        public static SeoSuggestedCompetitorSessionItem[] GetCompetitors(IEnumerable<int> ids)
+        {
+            var idSet = new HashSet<int>(ids);
+            return GetSeoSuggestedCompetitorSessionData().Where(c => idSet.Contains(c.ID)).ToArray();
+        }
+
+        /// <summary>
         /// Sorts the suggested competitors.
         /// </summary>
         /// <param name="suggestedCompetitors">Competitors to sort.</param>
@@ -205,7 +247,7 @@ namespace SSWeb.HelperClasses.Seo
             return SortSuggestedCompetitors(suggestedCompetitors, siteSeoSettings, sortString);
         }
 
-        private static SeoSuggestedCompetitorSessionItem[] SortSuggestedCompetitors(SeoSuggestedCompetitorSessionItem[] suggestedCompetitors, ConfigSeoSettings siteSeoSettings, string sortString)
+        public static SeoSuggestedCompetitorSessionItem[] SortSuggestedCompetitors(SeoSuggestedCompetitorSessionItem[] suggestedCompetitors, ConfigSeoSettings siteSeoSettings, string sortString)
         {
             var parts = sortString.Trim().ToLowerInvariant().Split(' ');
             var sortColumn = parts[0];

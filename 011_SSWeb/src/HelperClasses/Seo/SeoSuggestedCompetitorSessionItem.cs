@@ -9,13 +9,19 @@ namespace SSWeb.HelperClasses.Seo
 	[Serializable]
 	public class SeoSuggestedCompetitorSessionItem
 	{
-		public int ID;
-		public string Domain = "";
+		// Properties, not fields: the evaluation grid reads its columns by property name.
+		public int ID { get; set; }
+		public string Domain { get; set; } = "";
 		/// <summary>
 		/// The positions (1 is the top) at which the site was found, one per keyword search
 		/// </summary>
-		public int[] Rankings = new int[0];
-		public bool IsCompetitor;
+		public int[] Rankings { get; set; } = new int[0];
+		public bool IsCompetitor { get; set; }
+
+		public string IsCompetitorText
+		{
+			get { return IsCompetitor ? GlobalStrings.Yes : GlobalStrings.No; }
+		}
 
 		public string Name
 		{

@@ -8,13 +8,19 @@ namespace SSWeb.HelperClasses.Seo
 	[Serializable]
 	public class SeoSuggestedKeywordSessionItem
 	{
-		public int ID;
-		public string Keyword = "";
+		// Properties, not fields: the evaluation grid reads its columns by property name.
+		public int ID { get; set; }
+		public string Keyword { get; set; } = "";
 		/// <summary>
 		/// The search engine's result count; -1 while it has not been retrieved
 		/// </summary>
-		public long SearchCount = -1;
-		public bool IsKeyword;
+		public long SearchCount { get; set; } = -1;
+		public bool IsKeyword { get; set; }
+
+		public string IsKeywordText
+		{
+			get { return IsKeyword ? GlobalStrings.Yes : GlobalStrings.No; }
+		}
 
 		public string SearchCountText
 		{

@@ -102,7 +102,7 @@ namespace SSWeb.HelperClasses.Utility
 			if (debugLevel < XmlAppSettings.LoggingLevel) return;
 
 			// Path
-			string path = Path.Combine(WebPath.PhysicalAppPath + "App_Data\\Logs\\", logFileName);
+			string path = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Logs", logFileName);
 
 			// Every I/O failure is swallowed, so logging can never throw into the caller.
 			try

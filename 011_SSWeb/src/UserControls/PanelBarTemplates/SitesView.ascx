@@ -19,13 +19,13 @@
     <evw:MenuItem ID="mnuRunDiagnostics" runat="server" />
     <evw:MenuItem ID="menuSitesView" runat="server" />
     <evw:MenuItem ID="menuSort" runat="server" />
-    <evw:MenuItem ID="menuSitesSortAsc" runat="server" />
-    <evw:MenuItem ID="menuSitesSortDesc" runat="server" />
+    <evw:MenuItem ID="menuSitesSortAsc" runat="server" Value="Asc" />
+    <evw:MenuItem ID="menuSitesSortDesc" runat="server" Value="Desc" />
     <evw:MenuItem ID="menuSeperator2" runat="server" />
-    <evw:MenuItem ID="menuSitesSortSiteName" runat="server" />
-    <evw:MenuItem ID="menuSitesSortSiteId" runat="server" />
-    <evw:MenuItem ID="menuSitesSortServer" runat="server" />
-    <evw:MenuItem ID="menuSitesSortStatus" runat="server" />
+    <evw:MenuItem ID="menuSitesSortSiteName" runat="server" Value="Name" />
+    <evw:MenuItem ID="menuSitesSortSiteId" runat="server" Value="SiteID" />
+    <evw:MenuItem ID="menuSitesSortServer" runat="server" Value="ServerName" />
+    <evw:MenuItem ID="menuSitesSortStatus" runat="server" Value="CurrentState" />
     <evw:MenuItem ID="menuSeperator3" runat="server" />
     <evw:MenuItem ID="menuColumns" runat="server" />
 </evw:MenuBar>

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="svcLocalGrid.asmx.cs" Class="SSWeb.Services.svcLocalGrid" %>

@@ -1,0 +1,213 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Net.Sockets;
+using System.Text.RegularExpressions;
+using System.Threading;
+using System.Threading.Tasks;
+using RalveLia.Config;
+using SStatSvc.Control;
+using Xunit;
+
+namespace SSTests
+{
+    /// <summary>
+    /// Site 41 of the shared web root, whose log of today the service has imported, with its owner signed in. The tree
+    /// ships no report data files: an overview report, the chart colours and a report menu over the web root's one
+    /// report item are written here.
+    /// </summary>
+    public sealed class ReportSite : IDisposable
+    {
+        public readonly WebRootFixture Web;
+        private readonly string _configPath = AppConfigFile.ConfigPath;
+
+        public ReportSite(WebRootFixture web)
+        {
+            Web = web;
+            string reports = Path.Combine(web.Root, "App_Data", "Reports");
+            File.WriteAllText(Path.Combine(reports, "OverviewReportConfig.xml"), "<OverviewReports><Report ID=\"SiteActivity\" Title=\"@OverviewReport_SiteActivity\" Query=\"fWelcomePageVar1\">" +
+                "<Table QueryTableName=\"toppages\" ShowRank=\"false\"><Column ColumnName=\"URIStemText\" RenderEngine=\"PAGE\" /><Column ColumnName=\"Hits\" RenderEngine=\"STAT\" /></Table></Report></OverviewReports>");
+            File.WriteAllText(Path.Combine(reports, "ReportMenu.xml"), "<ReportMenu><Section name=\"Pages\"><Item name=\"Top pages\" reportId=\"Top_Pages\" /></Section></ReportMenu>");
+
+            string logs = Path.Combine(web.Root, "logs41"), today = DateTime.Now.ToString("yyyy-MM-dd");
+            Directory.CreateDirectory(logs);
+            File.WriteAllText(Path.Combine(logs, "today.log"), "#Fields: date time c-ip cs-method cs-uri-stem cs-uri-query sc-status sc-bytes cs(User-Agent)\n" +
+                today + " 00:00:01 192.168.1.10 GET /index.htm - 200 1000 Mozilla/5.0\n" + today + " 00:00:05 192.168.1.10 GET /logo.gif - 200 500 Mozilla/5.0\n" +
+                today + " 00:01:00 192.168.1.10 GET /about.htm - 200 2000 Mozilla/5.0\n" + today + " 00:02:00 192.168.1.11 GET /index.htm - 200 1000 Mozilla/5.0\n");
+            web.Call("SiteAdmin", "AddSite2", "authUserName", "admin", "authPassword", "admin", "soUserName", "owner41", "soPassword", "pw41", "soFirstName", "R", "soLastName", "S",
+                "ServerID", "1", "SiteID", "41", "DomainName", "reports.example", "LogDirectory", logs, "LogFormat", "W3Cex", "LogWildcard", "*.log", "LogDaysBeforeDelete", "-1",
+                "SmarterLogDirectory", Path.Combine(web.Root, "data"), "SmarterLogMonthsBeforeDelete", "-1", "ExportPath", "", "ExportPathURL", "", "TimeZoneIndex", "-1");
+            var gather = new TaskThread_Gather(ServiceWorker.AllSiteSettings.First(x => x.SiteID == 41));
+            gather.StartProcessing();
+            for (int i = 0; i < 600 && !gather.IsDone; i++)
+                Thread.Sleep(100);
+            AppConfigFile.ConfigPath = Path.Combine(web.Root, "App_Data", "Config");
+            web.SignIn("41", "owner41", "pw41");
+        }
+
+        public ConfigUser Owner => ConfigUser.GetOne(41, "owner41");
+
+        /// <summary>
+        /// Posts the page's form back with the given fields (matched by the end of their names).
+        /// </summary>
+        public async Task<HttpResponseMessage> PostBack(string url, params string[] fields)
+        {
+            string page = await Web.Client.GetStringAsync(url);
+            var form = new Dictionary<string, string>();
+            foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
+                form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
+            List<string> names = Regex.Matches(page, "name=\"([^\"]+)\"").Cast<Match>().Select(m => m.Groups[1].Value).ToList();
+            foreach (string field in fields)
+            {
+                string[] kv = field.Split(new[] { '=' }, 2);
+                form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
+            }
+            return await Web.Client.PostAsync(url, new FormUrlEncodedContent(form));
+        }
+
+        public async Task<string> PostBackText(string url, params string[] fields)
+        {
+            return await (await PostBack(url, fields)).Content.ReadAsStringAsync();
+        }
+
+        public void Dispose()
+        {
+            Web.Call("SiteAdmin", "DeleteSite", "authUserName", "admin", "authPassword", "admin", "SiteID", "41", "DeleteFiles", "true");
+            AppConfigFile.ConfigPath = _configPath;
+        }
+    }
+
+    /// <summary>
+    /// The report pages of the C# web UI, used by the owner of a site whose log the service imported.
+    /// </summary>
+    [Collection("WebServer")]
+    public class ClientReportsTests : IClassFixture<ReportSite>
+    {
+        private readonly ReportSite site;
+
+        public ClientReportsTests(ReportSite site)
+        {
+            this.site = site;
+        }
+
+        private static string Today => DateTime.Now.ToString("yyyy-MM-dd");
+
+        [Fact]
+        public async Task OverviewReportShowsTheImportedCounts()
+        {
+            string overview = await site.Web.Client.GetStringAsync("Client/frmViewOverviewReport.aspx?reportid=SiteActivity");
+            // The top pages of today: "/" (index.htm) twice, /about.htm once.
+            Assert.Matches("relhref='/'.*?>2</td>.*?relhref='/about.htm'.*?>1</td>", overview.Replace("\n", ""));
+        }
+
+        [Fact]
+        public async Task DataMiningPopupOffersThePageReportsAndOpensTheChosenOne()
+        {
+            const string popup = "Client/Popups/frmDataMine.aspx?miningset=Url&file=/index.htm";
+            string offered = await site.Web.Client.GetStringAsync(popup);
+            Assert.Contains("INT_EntryPages", offered);
+            Assert.DoesNotContain("INT_TopFilesByIP", offered);
+            string chosen = await site.PostBackText(popup, "__EVENTTARGET=ctl00$MPH$btnGetReport", "lstInteractiveReports_SettingDropDown=INT_EntryPages");
+            Assert.Contains("GetReportDataMine(\"/index.htm\", \"INT_EntryPages\");", chosen);
+        }
+
+        [Fact]
+        public async Task PrintPreviewHandsItsReportToTheScriptWhichGetsTheImportedCounts()
+        {
+            string query = "Top_Pages?siteID=41&dateBegin=" + Today + "&dateEnd=" + Today;
+            string preview = await site.Web.Client.GetStringAsync("Client/Popups/frmPrintPreview.aspx?query=" + Uri.EscapeDataString(query));
+            Assert.Contains("reports.example", preview);
+            Assert.Contains("GenerateReportItem(\"" + query + "\")", preview);
+            string csv = await site.Web.Client.GetStringAsync("Common/HttpHandlers/ReportData.ashx/" + query + "&outputFormat=csv");
+            Assert.Contains("\"/\",\"2\"", csv);
+            Assert.Contains("\"/about.htm\",\"1\"", csv);
+        }
+
+        [Fact]
+        public async Task SpiderChosenButNotTwo()
+        {
+            const string spiders = "Client/Modals/frmSpiders.aspx", ok = "__EVENTTARGET=ctl00$MPH$btnOK";
+            string list = await site.Web.Client.GetStringAsync(spiders);
+            Assert.Contains("Googlebot", list);
+            string two = await site.PostBackText(spiders, ok, "spiderHyperGrid_CB_Googlebot=on", "spiderHyperGrid_CB_Bingbot=on");
+            Assert.Contains("SpiderGridTooManyRows", two);
+            string one = await site.PostBackText(spiders, ok, "spiderHyperGrid_CB_Googlebot=on");
+            Assert.Contains("ClosePopup();", one);
+        }
+
+        [Fact]
+        public async Task FavoriteReportSavedListedAndDeleted()
+        {
+            const string page = "Client/frmFavoriteReport.aspx", save = "__EVENTTARGET=ctl00$MPH$btnSave";
+            Assert.Contains("frmFavoriteReport.aspx", await site.Web.Client.GetStringAsync("Client/frmFavoriteReports.aspx"));
+            string refused = await site.PostBackText(page, save, "txtName_SettingText=");
+            Assert.Contains("Error_Favorite_EmptyName", refused);
+            HttpResponseMessage saved = await site.PostBack(page, save, "ddReport_SettingDropDown=Top_Pages", "txtName_SettingText=My pages", "lstDateRange_SettingDropDown=Last30Days");
+            Assert.Equal(HttpStatusCode.Redirect, saved.StatusCode);
+            FavoriteReportRequest favorite = site.Owner.FavoriteReports.Single();
+            Assert.Equal(new object[] { "Top_Pages", ReportRequestDateRangeOption.Last30Days }, new object[] { favorite.reportId, favorite.dateRangeType });
+
+            string list = await site.Web.Client.GetStringAsync("Client/frmFavoriteReports.aspx");
+            Assert.Contains("My pages", list);
+            Assert.Contains("My pages", await site.Web.Client.GetStringAsync(page + "?FavoriteReportId=" + favorite.guid));
+            await site.PostBack("Client/frmFavoriteReports.aspx", "__EVENTTARGET=ctl00$MPH$DeleteButton", "ctl00_MPH_HyperGrid1_CB_" + favorite.guid + "=on");
+            Assert.Empty(site.Owner.FavoriteReports);
+        }
+
+        [Fact]
+        public async Task ScheduledReportSentNowIsMailed()
+        {
+            string mailbox = Path.Combine(Path.GetTempPath(), "ssmail-" + Guid.NewGuid().ToString("N"));
+            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            var smtp = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:" + port + " -c aiosmtpd.handlers.Mailbox " + mailbox) { UseShellExecute = false });
+            ConfigSettings settings = AppConfigFile.Settings;
+            var before = new object[] { settings.DefaultSMTPServer, settings.SmtpPort, settings.FromEmailAddress, settings.CustomReportSendTime };
+            try
+            {
+                // Set up as the e-mail report test does: the SMTP server, and reports sent at any hour.
+                settings.DefaultSMTPServer = "127.0.0.1";
+                settings.SmtpPort = port;
+                settings.FromEmailAddress = "stats@example.test";
+                settings.CustomReportSendTime = DateTime.MinValue;
+                AppConfigFile.Settings = settings;
+                ConfigUser owner = site.Owner;
+                var report = new CustomReport { name = "Pages", reportItems = new[] { new CustomReportRequest { reportId = "Top_Pages", rowCount = 10, order = 1 } } };
+                owner.CustomReports.Add(report);
+                owner.Save();
+
+                const string menu = "__EVENTTARGET=ctl00$MPH$menuItems";
+                await site.PostBack("Client/frmEmailReport.aspx", menu, "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave", "lstReports_SettingDropDown=custom," + report.guid,
+                    "lstFrequency_SettingDropDown=1", "txtTo_SettingText=boss@example.test", "txtSubject_SettingText=Pages today");
+                ConfigScheduledReport scheduled = site.Owner.ScheduledReports.Single();
+                await site.PostBack("Client/frmEmailReports.aspx", menu, "__EVENTARGUMENT=ctl00$MPH$menuItems$menuSendNow", "HyperGrid1_CB_" + scheduled.GUID + "=on");
+
+                string[] mails = new string[0];
+                for (int i = 0; i < 180 && mails.Length == 0; i++)
+                {
+                    Thread.Sleep(500);
+                    mails = Directory.Exists(Path.Combine(mailbox, "new")) ? Directory.GetFiles(Path.Combine(mailbox, "new")) : new string[0];
+                }
+                string mail = File.ReadAllText(Assert.Single(mails));
+                Assert.Contains("To: boss@example.test", mail);
+                Assert.Contains("Pages today", mail);
+            }
+            finally
+            {
+                settings = AppConfigFile.Settings;
+                settings.DefaultSMTPServer = (string)before[0];
+                settings.SmtpPort = (int)before[1];
+                settings.FromEmailAddress = (string)before[2];
+                settings.CustomReportSendTime = (DateTime?)before[3];
+                AppConfigFile.Settings = settings;
+                smtp.Kill();
+                try { Directory.Delete(mailbox, true); } catch { }
+            }
+        }
+    }
+}
