@@ -32,9 +32,11 @@ namespace SSTests
         /// <summary>
         /// Posts the page's form back with the given fields (matched by the end of their names).
         /// </summary>
-        private async Task<string> PostBack(string url, params string[] fields)
+        private Task<string> PostBack(string url, params string[] fields) => PostBack(_client, url, fields);
+
+        internal static async Task<string> PostBack(HttpClient client, string url, params string[] fields)
         {
-            string page = await _client.GetStringAsync(url);
+            string page = await client.GetStringAsync(url);
             Dictionary<string, string> form = new Dictionary<string, string>();
             foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
                 form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
@@ -44,7 +46,7 @@ namespace SSTests
                 string[] kv = field.Split(new[] { '=' }, 2);
                 form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
             }
-            HttpResponseMessage response = await _client.PostAsync(url, new FormUrlEncodedContent(form));
+            HttpResponseMessage response = await client.PostAsync(url, new FormUrlEncodedContent(form));
             return await response.Content.ReadAsStringAsync();
         }
 

@@ -24,6 +24,8 @@ namespace SSTests
     {
         public readonly string Root = Path.Combine(Path.GetTempPath(), "ssweb-" + Guid.NewGuid().ToString("N"));
         public readonly HttpClient Client;
+        /// <summary>The authorization code the Query service's ExecuteQuery asks for (AppConfig.xml)</summary>
+        public const string QueryCode = "query-code-0123456789";
         private readonly WebServer _server;
 
         private readonly bool _ownsService;
@@ -42,7 +44,7 @@ namespace SSTests
             Copy(source, Root);
             // One processing server: the statistics service of this process.
             File.WriteAllText(Path.Combine(Root, "App_Data", "Config", "AppConfig.xml"),
-                "<?xml version=\"1.0\" encoding=\"utf-8\"?><AppConfig><Settings><WelcomeWizardProgress>4</WelcomeWizardProgress></Settings>" +
+                "<?xml version=\"1.0\" encoding=\"utf-8\"?><AppConfig><Settings><WebServiceAuthorizationCode>" + QueryCode + "</WebServiceAuthorizationCode><WelcomeWizardProgress>4</WelcomeWizardProgress></Settings>" +
                 "<Servers><ConfigServer><ID>1</ID><Name>Local</Name><IP>127.0.0.1</IP><ServiceKey></ServiceKey></ConfigServer></Servers></AppConfig>");
 
             ServerSettings.AssertLoaded();
@@ -253,6 +255,19 @@ namespace SSTests
 
                 XElement activity = _web.Call("Statistics", "GetActivityForSite", With("SiteID", "23", "StartDate", "2020-03-14", "EndDate", "2020-03-14"));
                 Assert.Equal(new[] { "4", "3", "2" }, new[] { "Hits", "Views", "Visits" }.Select(n => WebRootFixture.Value(activity, n)));
+                // Diagnostics asks the service for the state of its sites: the imported site is idle again.
+                XElement status = _web.Call("Diagnostics", "GetSiteStatusForServer", With("ServerID", "1"));
+                Assert.Contains(status.Descendants().Where(e => e.Name.LocalName == "SiteStatusResult"), e => WebRootFixture.Value(e, "SiteID") == "23" && WebRootFixture.Value(e, "StatusCode") == "Idle");
+                // The Query service runs the service's query functions over the same log; ExecuteQuery needs AppConfig.xml's authorization code.
+                Assert.Contains("/Activity/Totals", _web.Call("Query", "AvailableQueries", Auth).ToString());
+                Assert.Contains("DateStart", _web.Call("Query", "AvailableQueriesWithInputs", Auth).ToString());
+                string[] query = With("queryName", "/Activity/Totals", "keyValuePairs", "SiteID=23", "keyValuePairs", "DateStart=2020-03-14", "keyValuePairs", "DateStop=2020-03-14", "keyValuePairs", "ServerID=1");
+                XElement totals = _web.Call("Query", "ExecuteQuery", query.Concat(new[] { "authorizationCode", WebRootFixture.QueryCode }).ToArray());
+                Assert.Equal(new[] { "4", "3", "2" }, new[] { "Hits", "Views", "Visits" }.Select(n => WebRootFixture.Value(totals, n)));
+                HttpResponseMessage refused = _web.Client.PostAsync("Services/Query.asmx/ExecuteQuery", new StringContent("authUserName=admin&authPassword=admin&authorizationCode=wrong-code-0123456789&queryName=/Activity/Totals&keyValuePairs=SiteID%3D23",
+                    System.Text.Encoding.UTF8, "application/x-www-form-urlencoded")).Result;
+                Assert.Contains("Authentication failure", refused.Content.ReadAsStringAsync().Result);
+
                 XElement bandwidth = _web.Call("Bandwidth", "GetForSite", With("SiteID", "23", "StartDate", "2020-03-14", "EndDate", "2020-03-14", "ServerID", "1"));
                 Assert.Equal("true", WebRootFixture.Value(bandwidth, "Result"));
 
@@ -271,6 +286,29 @@ namespace SSTests
             {
                 DeleteSite(23);
             }
+        }
+
+        [Fact]
+        public void ProductInfo_RealTimeUpdatesAndServicesDocumentationAnswer()
+        {
+            XElement product = _web.Call("ProductInfo", "GetProductInfo", Auth);
+            Assert.Equal("Free", WebRootFixture.Value(product, "FeatureSet"));
+            Assert.NotEmpty(WebRootFixture.Value(product, "ProductName"));
+            Assert.Matches("^\\d+\\.\\d+\\.\\d+$", WebRootFixture.Value(product, "ProductVersion"));
+            XElement licence = _web.Call("ProductInfo", "GetLicenseInfo", Auth);
+            Assert.Equal("", WebRootFixture.Value(licence, "LicenseKey") ?? "");
+            // A foreign key is not stored, and with no key stored activation is refused.
+            Assert.Equal("-1", WebRootFixture.Value(_web.Call("ProductInfo", "SetLicenseKey", With("key", "ABCD-1234")), "ResultCode"));
+            XElement activation = _web.Call("ProductInfo", "ActivateLicenseKey", With("UserName", "someone@example.org", "Password", "password"));
+            Assert.Equal(new[] { "false", "1" }, new[] { "Result", "ResultCode" }.Select(n => WebRootFixture.Value(activation, n))); // NoLicenseKey
+
+            // The shell's script calls the real-time service through its script proxy (JSON).
+            HttpResponseMessage updates = _web.Client.PostAsync("Services/svcRealTimeService.asmx/GetUpdates", new StringContent("{\"realTimeUpdateKey\":\"\"}", System.Text.Encoding.UTF8, "application/json")).Result;
+            Assert.Contains("\"notLoggedIn\":false", updates.Content.ReadAsStringAsync().Result);
+
+            string docs = _web.Client.GetStringAsync("Services/Default.aspx").Result;
+            Assert.Contains("GetSiteStatusForServer", docs);
+            Assert.Contains("ExecuteQuery", docs);
         }
 
         [Fact]

@@ -42,7 +42,7 @@ namespace SSWeb.Admin.Popups
                         writer.WriteStartElement("item");
                         writer.WriteAttributeString("Text", resource.Name);
                         writer.WriteAttributeString("ClientSideCommand", "Store(\"" + HttpUtility.UrlEncode(resource.FullPath) + "\")");
-                        writer.WriteAttributeString("ContentCallbackUrl", "XmlForFTPFileBrowser.aspx?s=" + HttpUtility.UrlEncode(serverName) + "&pt=" + port + "&u=" + HttpUtility.UrlEncode(userName) + "&p=" + HttpUtility.UrlEncode(password) + "&d=" + HttpUtility.UrlEncode(resource.FullPath + "\\") + "&w=" + HttpUtility.UrlEncode(wildCardFilter));
+                        writer.WriteAttributeString("ContentCallbackUrl", "XmlForFTPFileBrowser.aspx?s=" + HttpUtility.UrlEncode(serverName) + "&pt=" + port + "&u=" + HttpUtility.UrlEncode(userName) + "&p=" + HttpUtility.UrlEncode(password) + "&d=" + HttpUtility.UrlEncode(resource.FullPath + "/") + "&w=" + HttpUtility.UrlEncode(wildCardFilter));
                         writer.WriteEndElement();
                     }
 

@@ -26,7 +26,8 @@ namespace SSWeb.Admin.Popups
             writer.WriteStartDocument();
             writer.WriteStartElement("items");
 
-            string directoryPath = Request.QueryString["d"].ToLower(CultureInfo.InvariantCulture);
+            // Not lower-cased: a path keeps its case where the file system tells case apart.
+            string directoryPath = Request.QueryString["d"];
             int serverId = int.Parse(Request.QueryString["s"]);
             string connectionAppendix = Request.QueryString["c"];
 
