@@ -4,14 +4,12 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
-using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using EvbeDex.Events;
 using RalveLia.Config;
 using RalveLia.Config.Events;
 using RalveLia.Data.Events;
-using SeldeLin;
+using SStatSvc.Control;
 using Xunit;
 
 namespace SSTests
@@ -19,31 +17,21 @@ namespace SSTests
     /// <summary>
     /// A copy of 011_SSWeb/src served by SeldeLin, with a site administrator signed in.
     /// </summary>
-    public sealed class ClientSite : IDisposable
+    public sealed class ClientSite : WebUiStartTests.Site
     {
-        private readonly string _root = Path.Combine(Path.GetTempPath(), "ssclient-" + Guid.NewGuid().ToString("N"));
-        private readonly WebServer _server;
-        public readonly HttpClient Client;
-
         /// <summary>
         /// Site 1 (example.com) with its owner "own", the administrator "ann" (signed in) and the user "bob";
         /// one web root for the whole class.
         /// </summary>
-        public ClientSite()
+        public ClientSite() : base(Prepare)
         {
-            string src = AppDomain.CurrentDomain.BaseDirectory;
-            while (!Directory.Exists(Path.Combine(src, "011_SSWeb", "src")))
-                src = Path.GetDirectoryName(src);
-            src = Path.Combine(src, "011_SSWeb", "src");
-            foreach (string file in Directory.GetFiles(src, "*", SearchOption.AllDirectories))
-            {
-                string rel = file.Substring(src.Length + 1);
-                if (rel.StartsWith("obj" + Path.DirectorySeparatorChar) || rel.EndsWith(".cs") || rel.EndsWith(".vb"))
-                    continue;
-                Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(_root, rel)));
-                File.Copy(file, Path.Combine(_root, rel));
-            }
-            AppConfigFile.ConfigPath = Path.Combine(_root, "App_Data", "Config");
+            HttpResponseMessage shell = PostBack("Login.aspx", "txtSiteID=example.com", "txtUsername=ann", "txtPassword=pw", "btnLogin=x").Result;
+            Assert.EndsWith("/Default.aspx", shell.RequestMessage.RequestUri.AbsolutePath);
+        }
+
+        private static void Prepare(string config)
+        {
+            AppConfigFile.ConfigPath = config;
             ConfigSettings settings = AppConfigFile.Settings;
             settings.WelcomeWizardProgress = 3;
             AppConfigFile.Settings = settings;
@@ -63,65 +51,117 @@ namespace SSTests
             string reminders = Path.Combine(AppConfigFile.ConfigPath, "Events", "EventReminders.xml");
             for (int i = 0; i < 50 && !(File.Exists(reminders) && File.ReadAllText(reminders).Contains("Folder permissions invalid")); i++)
                 System.Threading.Thread.Sleep(100);
-
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            _server = new WebServer(new AppSettingsData { ApplicationPath = _root, BoundIpAddress = "127.0.0.1", BoundPort = port });
-            _server.Start();
-            Client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = new Uri("http://127.0.0.1:" + port + "/"), Timeout = TimeSpan.FromMinutes(3) };
-            HttpResponseMessage shell = PostBack("Login.aspx", "txtSiteID=example.com", "txtUsername=ann", "txtPassword=pw", "btnLogin=x").Result;
-            Assert.EndsWith("/Default.aspx", shell.RequestMessage.RequestUri.AbsolutePath);
         }
 
-        /// <summary>
-        /// Posts the page's form back with the given fields (matched by the end of their names).
-        /// </summary>
-        public async Task<string> PostBackText(string url, params string[] fields)
+        public override void Dispose()
         {
-            return await (await PostBack(url, fields)).Content.ReadAsStringAsync();
-        }
-
-        public Task<HttpResponseMessage> PostBack(string url, params string[] fields)
-        {
-            return PostBack(Client, url, fields);
-        }
-
-        public static async Task<HttpResponseMessage> PostBack(HttpClient client, string url, params string[] fields)
-        {
-            string page = await client.GetStringAsync(url);
-            Dictionary<string, string> form = new Dictionary<string, string>();
-            foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
-                form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
-            List<string> names = Regex.Matches(page, "name=\"([^\"]+)\"").Cast<Match>().Select(m => m.Groups[1].Value).ToList();
-            foreach (string field in fields)
-            {
-                string[] kv = field.Split(new[] { '=' }, 2);
-                form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
-            }
-            return await client.PostAsync(url, new FormUrlEncodedContent(form));
-        }
-
-        public void Dispose()
-        {
-            _server.Stop();
+            base.Dispose();
             AppConfigFile.ConfigPath = null;
-            Directory.Delete(_root, true);
         }
     }
 
     /// <summary>
-    /// The C# web UI's client pages, used by a site administrator.
+    /// The C# web UI's client pages, used by a site administrator (and by the owner of a site on the statistics service).
     /// </summary>
     [Collection("WebServer")]
     public class ClientPagesTests : IClassFixture<ClientSite>
     {
         private readonly ClientSite site;
+        private readonly WebRootFixture web;
 
-        public ClientPagesTests(ClientSite site)
+        public ClientPagesTests(ClientSite site, WebRootFixture web)
         {
             this.site = site;
+            this.web = web;
+        }
+
+        /// <summary>
+        /// Runs the body as the owner of site 26 (signed in) on the collection's web root, whose statistics service
+        /// has imported the site's log; the site is deleted after.
+        /// </summary>
+        private async Task OnImportedSite(Func<HttpClient, Task> body)
+        {
+            string logs = Path.Combine(web.Root, "logs26");
+            Directory.CreateDirectory(logs);
+            File.WriteAllText(Path.Combine(logs, "ex200314.log"), "#Fields: date time c-ip cs-method cs-uri-stem cs-uri-query sc-status sc-bytes cs(User-Agent)\n" +
+                "2020-03-14 10:00:00 192.168.1.10 GET /about.htm - 200 1000 Mozilla/5.0\n2020-03-14 10:00:05 192.168.1.10 GET /docs/guide.htm - 200 500 Mozilla/5.0\n");
+            var services = new WebServicesTests(web);
+            Assert.Equal("true", WebRootFixture.Value(services.AddSite(26, "files.example", logs), "Result"));
+            try
+            {
+                var gather = new TaskThread_Gather(ServiceWorker.AllSiteSettings.First(x => x.SiteID == 26));
+                gather.StartProcessing();
+                for (int i = 0; i < 600 && !gather.IsDone; i++)
+                    await Task.Delay(100);
+                var client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = web.Client.BaseAddress, Timeout = TimeSpan.FromMinutes(3) };
+                client.DefaultRequestHeaders.Add("User-Agent", "Mozilla/5.0"); // as a browser sends it: the log download reads it
+                await WebUiStartTests.Site.PostBack(client, "Login.aspx", "txtSiteID=26", "txtUsername=owner26", "txtPassword=pw26", "btnLogin=x");
+                await body(client);
+            }
+            finally
+            {
+                services.DeleteSite(26);
+            }
+        }
+
+        [Fact]
+        public async Task UsersSearchedAndOwnerEditedButNotWithUnmatchedPasswords()
+        {
+            string found = await site.PostBackText("Client/frmUsers.aspx", "FilterBox=ow", "__EVENTTARGET=ctl00$MPH$searchBar$btnGo");
+            await site.PostBack("Client/frmUsers.aspx", "__EVENTTARGET=ctl00$MPH$searchBar$btnClear");
+            Assert.Contains("frmUser.aspx?username=own", found);
+            Assert.DoesNotContain("frmUser.aspx?username=ann", found);
+
+            const string menu = "__EVENTTARGET=ctl00$MPH$menuItems", save = "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave";
+            Assert.Contains("[@ErrorPasswordNoMatch]", await site.PostBackText("Client/frmUser.aspx?username=own", menu, save, "txtNewPassword_SettingText=p2", "txtNewPasswordConfirmed_SettingText=p3"));
+            await site.PostBack("Client/frmUser.aspx?username=own", menu, save, "txtEmailAddress_SettingText=own@example.com", "txtNewPassword_SettingText=p2", "txtNewPasswordConfirmed_SettingText=p2");
+            ConfigUser owner = ConfigUser.GetOne(1, "own");
+            Assert.Equal(new[] { "p2", "own@example.com" }, new[] { owner.Password, owner.EmailForPasswordRecovery });
+        }
+
+        [Fact]
+        public Task SiteFileBrowserShowsTheImportedFoldersAndFiles()
+        {
+            return OnImportedSite(async client =>
+            {
+                string tree = await client.GetStringAsync("Client/Popups/frmSiteFileBrowser.aspx?dtStart=2020-03-14&dtEnd=2020-03-14");
+                Assert.Contains("docs", tree);
+                Assert.Contains("about.htm", tree);
+                string folder = await client.GetStringAsync("Client/Popups/XmlFromSitePaths.aspx?dir=/docs/&dtStart=2020-03-14&dtEnd=2020-03-14");
+                Assert.Contains("Text=\"guide.htm\"", folder);
+            });
+        }
+
+        [Fact]
+        public Task ReprocessStartedOnTheService()
+        {
+            return OnImportedSite(async client =>
+            {
+                Assert.Contains("ClosePopup();", await (await WebUiStartTests.Site.PostBack(client, "Client/Popups/Reprocess.aspx", "__EVENTTARGET=ctl00$MPH$btnOk")).Content.ReadAsStringAsync());
+                // The page marks the site and sends it to its server, which reprocesses it in its next round of tasks.
+                Assert.StartsWith("reprocessing", ServiceWorker.AllSiteSettings.First(x => x.SiteID == 26).CurrentAction);
+                // The site is deleted after a reprocess the service has begun is through (a delete in its midst stalls the service).
+                for (int i = 0; i < 100 && ServiceWorker.tasks.Count > 0; i++)
+                    await Task.Delay(100);
+            });
+        }
+
+        [Fact]
+        public Task LogsExportedAndDownloaded()
+        {
+            return OnImportedSite(async client =>
+            {
+                // The export location is a setting of the site on its server (SiteAdmin's ExportPath).
+                ServiceWorker.AllSiteSettings.First(x => x.SiteID == 26).LogFileExportPath = Path.Combine(web.Root, "export26");
+                const string menu = "__EVENTTARGET=ctl00$MPH$menuItems";
+                string started = await (await WebUiStartTests.Site.PostBack(client, "Client/frmExportLogs.aspx", menu, "__EVENTARGUMENT=ctl00$MPH$menuItems$btnExport",
+                    "startDateRange$start=2020-03-14", "endDateRange$start=2020-03-14", "lstLogType_SettingDropDown=W3Cex")).Content.ReadAsStringAsync();
+                Assert.Contains("[Client.frmExportLogs_ProgressExporting]", started);
+                for (int i = 0; i < 100 && !(await client.GetStringAsync("Client/frmExportLogs.aspx")).Contains("[Client.frmExportLogs_ProgressCompleted]"); i++)
+                    await Task.Delay(100);
+                HttpResponseMessage zip = await WebUiStartTests.Site.PostBack(client, "Client/frmExportLogs.aspx", "BtnDownloadExport=x");
+                Assert.Equal("PK", System.Text.Encoding.ASCII.GetString(await zip.Content.ReadAsByteArrayAsync(), 0, 2));
+            });
         }
 
         [Fact]

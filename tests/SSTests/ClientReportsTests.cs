@@ -5,7 +5,6 @@ using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Net.Sockets;
-using System.Text.RegularExpressions;
 using System.Threading;
 using System.Threading.Tasks;
 using RalveLia.Config;
@@ -53,19 +52,9 @@ namespace SSTests
         /// <summary>
         /// Posts the page's form back with the given fields (matched by the end of their names).
         /// </summary>
-        public async Task<HttpResponseMessage> PostBack(string url, params string[] fields)
+        public Task<HttpResponseMessage> PostBack(string url, params string[] fields)
         {
-            string page = await Web.Client.GetStringAsync(url);
-            var form = new Dictionary<string, string>();
-            foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
-                form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
-            List<string> names = Regex.Matches(page, "name=\"([^\"]+)\"").Cast<Match>().Select(m => m.Groups[1].Value).ToList();
-            foreach (string field in fields)
-            {
-                string[] kv = field.Split(new[] { '=' }, 2);
-                form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
-            }
-            return await Web.Client.PostAsync(url, new FormUrlEncodedContent(form));
+            return WebUiStartTests.Site.PostBack(Web.Client, url, fields);
         }
 
         public async Task<string> PostBackText(string url, params string[] fields)
@@ -196,6 +185,10 @@ namespace SSTests
                 string mail = File.ReadAllText(Assert.Single(mails));
                 Assert.Contains("To: boss@example.test", mail);
                 Assert.Contains("Pages today", mail);
+                // The HTML part (base64) holds the report table.
+                string html = mail.Substring(mail.IndexOf("content-transfer-encoding: base64") + 33);
+                html = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(System.Text.RegularExpressions.Regex.Replace(html.Substring(0, html.IndexOf("--")), "\\s", "")));
+                Assert.Contains("/about.htm", html);
             }
             finally
             {

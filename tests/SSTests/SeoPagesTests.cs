@@ -5,7 +5,6 @@ using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Text;
-using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using RalveLia.Config;
 using RalveLia.Config.ConfigFiles;
@@ -49,17 +48,7 @@ namespace SSTests
 
         private async Task<string> PostBack(string url, params string[] fields)
         {
-            string page = await _client.GetStringAsync(url);
-            Dictionary<string, string> form = new Dictionary<string, string>();
-            foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
-                form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
-            List<string> names = Regex.Matches(page, "name=\"([^\"]+)\"").Cast<Match>().Select(m => m.Groups[1].Value).ToList();
-            foreach (string field in fields)
-            {
-                string[] kv = field.Split(new[] { '=' }, 2);
-                form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
-            }
-            return await (await _client.PostAsync(url, new FormUrlEncodedContent(form))).Content.ReadAsStringAsync();
+            return await (await WebUiStartTests.Site.PostBack(_client, url, fields)).Content.ReadAsStringAsync();
         }
 
         /// <summary>

@@ -163,7 +163,7 @@ namespace SSTests
             return l.ToArray();
         }
 
-        private XElement AddSite(int id, string name, string logDir)
+        internal XElement AddSite(int id, string name, string logDir)
         {
             return _web.Call("SiteAdmin", "AddSite2", With("soUserName", "owner" + id, "soPassword", "pw" + id, "soFirstName", "Site", "soLastName", "Owner",
                 "ServerID", "1", "SiteID", id.ToString(), "DomainName", name, "LogDirectory", logDir, "LogFormat", "W3Cex", "LogWildcard", "*.log",
@@ -171,7 +171,7 @@ namespace SSTests
                 "ExportPath", "", "ExportPathURL", "", "TimeZoneIndex", "-1"));
         }
 
-        private XElement DeleteSite(int id)
+        internal XElement DeleteSite(int id)
         {
             return _web.Call("SiteAdmin", "DeleteSite", With("SiteID", id.ToString(), "DeleteFiles", "true"));
         }
@@ -372,73 +372,6 @@ namespace SSTests
                     Thread.Sleep(500);
                 Assert.Contains(ServiceWorker.AllSiteSettings, x => x.SiteID == 30 && x.DomainName == "bg.example");
                 web.Call("SiteAdmin", "DeleteSite", "authUserName", "admin", "authPassword", "admin", "SiteID", "30", "DeleteFiles", "true");
-            }
-        }
-    }
-
-    [Collection("WebServer")]
-    public class EmailReportThreadTests
-    {
-        [Fact]
-        public void ScheduledReport_IsMailedToTheSmtpServer()
-        {
-            string mailbox = Path.Combine(Path.GetTempPath(), "ssmail-" + Guid.NewGuid().ToString("N"));
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            var smtp = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:" + port + " -c aiosmtpd.handlers.Mailbox " + mailbox) { UseShellExecute = false });
-            string configPath = AppConfigFile.ConfigPath;
-            try
-            {
-                using (var web = new WebRootFixture(false))
-                {
-                    // The e-mail thread's first round comes 15 seconds after the start: a site with today's log,
-                    // the SMTP server and a daily report must be there by then.
-                    string logs = Path.Combine(web.Root, "logs31");
-                    Directory.CreateDirectory(logs);
-                    File.WriteAllText(Path.Combine(logs, "today.log"), "#Fields: date time c-ip cs-method cs-uri-stem cs-uri-query sc-status sc-bytes cs(User-Agent)\n" +
-                        DateTime.UtcNow.ToString("yyyy-MM-dd") + " 00:00:01 192.168.1.10 GET /about.htm - 200 1000 Mozilla/5.0\n");
-                    web.Call("SiteAdmin", "AddSite2", "authUserName", "admin", "authPassword", "admin", "soUserName", "mail", "soPassword", "pw", "soFirstName", "M", "soLastName", "L",
-                        "ServerID", "1", "SiteID", "31", "DomainName", "mail.example", "LogDirectory", logs, "LogFormat", "W3Cex", "LogWildcard", "*.log", "LogDaysBeforeDelete", "-1",
-                        "SmarterLogDirectory", Path.Combine(web.Root, "data"), "SmarterLogMonthsBeforeDelete", "-1", "ExportPath", "", "ExportPathURL", "", "TimeZoneIndex", "-1");
-                    var gather = new TaskThread_Gather(ServiceWorker.AllSiteSettings.First(x => x.SiteID == 31));
-                    gather.StartProcessing();
-                    for (int i = 0; i < 100 && !gather.IsDone; i++)
-                        Thread.Sleep(100);
-
-                    AppConfigFile.ConfigPath = Path.Combine(web.Root, "App_Data", "Config");
-                    ConfigSettings settings = AppConfigFile.Settings;
-                    settings.DefaultSMTPServer = "127.0.0.1";
-                    settings.SmtpPort = port;
-                    settings.FromEmailAddress = "stats@example.test";
-                    AppConfigFile.Settings = settings;
-                    ConfigUser user = ConfigUser.GetOne(31, "mail");
-                    var report = new CustomReport { name = "Daily pages", reportItems = new[] { new CustomReportRequest { reportId = "Top_Pages", rowCount = 10, order = 1 } } };
-                    user.CustomReports.Add(report);
-                    user.ScheduledReports.Add(new ConfigScheduledReport { ReportType = "custom", ReportID = report.guid, Frequency = 1, ToAddress = "boss@example.test", GUID = Guid.NewGuid().ToString("N") });
-                    user.Save();
-
-                    string[] mails = new string[0];
-                    for (int i = 0; i < 120 && mails.Length == 0; i++)
-                    {
-                        Thread.Sleep(500);
-                        mails = Directory.Exists(Path.Combine(mailbox, "new")) ? Directory.GetFiles(Path.Combine(mailbox, "new")) : new string[0];
-                    }
-                    Assert.Single(mails);
-                    string mail = File.ReadAllText(mails[0]);
-                    Assert.Contains("To: boss@example.test", mail);
-                    // The HTML part (base64) holds the report table.
-                    string html = mail.Substring(mail.IndexOf("content-transfer-encoding: base64") + 33);
-                    html = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(System.Text.RegularExpressions.Regex.Replace(html.Substring(0, html.IndexOf("--")), "\\s", "")));
-                    Assert.Contains("/about.htm", html);
-                }
-            }
-            finally
-            {
-                AppConfigFile.ConfigPath = configPath;
-                smtp.Kill();
-                try { Directory.Delete(mailbox, true); } catch { }
             }
         }
     }

@@ -19,7 +19,11 @@ namespace SSTests
     [Collection("WebServer")]
     public class WebUiStartTests
     {
-        private sealed class Site : IDisposable
+        /// <summary>
+        /// A copy of 011_SSWeb/src served by SeldeLin on a free port, with a client that keeps its cookies
+        /// (also the base of ClientPagesTests' ClientSite).
+        /// </summary>
+        public class Site : IDisposable
         {
             public readonly string Root = Path.Combine(Path.GetTempPath(), "ssweb-" + Guid.NewGuid().ToString("N"));
             private readonly WebServer _server;
@@ -49,12 +53,16 @@ namespace SSTests
                 Client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = new Uri("http://127.0.0.1:" + port + "/"), Timeout = TimeSpan.FromMinutes(3) };
             }
 
+            public Task<HttpResponseMessage> PostBack(string url, params string[] fields) => PostBack(Client, url, fields);
+
+            public async Task<string> PostBackText(string url, params string[] fields) => await (await PostBack(Client, url, fields)).Content.ReadAsStringAsync();
+
             /// <summary>
             /// Posts the page's form back with the given fields (matched by the end of their names).
             /// </summary>
-            public async Task<HttpResponseMessage> PostBack(string url, params string[] fields)
+            public static async Task<HttpResponseMessage> PostBack(HttpClient client, string url, params string[] fields)
             {
-                string page = await Client.GetStringAsync(url);
+                string page = await client.GetStringAsync(url);
                 Dictionary<string, string> form = new Dictionary<string, string>();
                 foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
                     form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
@@ -64,10 +72,10 @@ namespace SSTests
                     string[] kv = field.Split(new[] { '=' }, 2);
                     form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
                 }
-                return await Client.PostAsync(url, new FormUrlEncodedContent(form));
+                return await client.PostAsync(url, new FormUrlEncodedContent(form));
             }
 
-            public void Dispose()
+            public virtual void Dispose()
             {
                 _server.Stop();
                 Directory.Delete(Root, true);
