@@ -5,7 +5,6 @@ using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Text;
-using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using RalveLia.Config;
 using Xunit;
@@ -36,18 +35,7 @@ namespace SSTests
 
         internal static async Task<string> PostBack(HttpClient client, string url, params string[] fields)
         {
-            string page = await client.GetStringAsync(url);
-            Dictionary<string, string> form = new Dictionary<string, string>();
-            foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
-                form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
-            List<string> names = Regex.Matches(page, "name=\"([^\"]+)\"").Cast<Match>().Select(m => m.Groups[1].Value).ToList();
-            foreach (string field in fields)
-            {
-                string[] kv = field.Split(new[] { '=' }, 2);
-                form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
-            }
-            HttpResponseMessage response = await client.PostAsync(url, new FormUrlEncodedContent(form));
-            return await response.Content.ReadAsStringAsync();
+            return await (await WebUiStartTests.Site.PostBack(client, url, fields)).Content.ReadAsStringAsync();
         }
 
         private void WithConfig(Action action)
@@ -80,6 +68,8 @@ namespace SSTests
             Assert.Contains("[@Site]", await _client.GetStringAsync("Admin/frmSiteDetails.aspx?SiteID=72"));
             HttpResponseMessage details = await _client.PostAsync("Admin/frmSiteDetails.aspx/UpdateData", new StringContent("{\"siteId\":72}", Encoding.UTF8, "application/json"));
             Assert.Contains("\"LogSummary\"", await details.Content.ReadAsStringAsync());
+            // The free edition's one site: no site is left for the web services' tests to add theirs.
+            WithConfig(() => { ConfigSite.Delete(71); ConfigSite.Delete(72); });
         }
 
         [Fact]
@@ -123,6 +113,7 @@ namespace SSTests
             WithConfig(() => AddSite(73, "gamma.example"));
             Assert.Contains("gamma.example", await _client.GetStringAsync("Admin/frmDiagnostics.aspx?SiteID=73"));
             Assert.Contains("[Admin.frmMoveSite_Error_CannotMoveSiteToOrFromLocalhost]", await _client.GetStringAsync("Admin/frmMoveSite.aspx?SiteID=73"));
+            WithConfig(() => ConfigSite.Delete(73));
         }
 
         [Fact]
@@ -201,6 +192,97 @@ namespace SSTests
             Assert.Contains("[@ProductName_Short]", await _client.GetStringAsync("Common/Modals/frmAbout.aspx"));
             Assert.Contains("Version Checks", await _client.GetStringAsync("About/checkup.aspx"));
             Assert.Contains("Version Checks", await _client.GetStringAsync("frmCheckUp.aspx"));
+        }
+
+        [Fact]
+        public async Task SiteStatusAndLogsImportedListTheLogTheServiceImported()
+        {
+            // Logs and site data outside the web root: no file change there for the web application to see.
+            string logs = Path.Combine(Path.GetTempPath(), "sslogs77-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(logs);
+            File.WriteAllText(Path.Combine(logs, "ex200315.log"), "#Fields: date time c-ip cs-method cs-uri-stem cs-uri-query sc-status sc-bytes cs(User-Agent)\n" +
+                "2020-03-15 10:00:00 192.168.1.10 GET /index.htm - 200 1000 Mozilla/5.0\n2020-03-15 10:00:05 192.168.1.10 GET /about.htm - 200 500 Mozilla/5.0\n");
+            WithConfig(() => AddSite(77, "status.example"));
+            try
+            {
+                // Saving the site's log folder sends the site to the service, which imports its log.
+                _web.Call("SiteAdmin", "UpdateSite2", "authUserName", "admin", "authPassword", "admin", "SiteID", "77", "DomainName", "status.example", "LogDirectory", logs,
+                    "LogFormat", "W3Cex", "LogWildcard", "*.log", "LogDaysBeforeDelete", "-1", "SmarterLogDirectory", Path.Combine(logs, "data"),
+                    "SmarterLogMonthsBeforeDelete", "-1", "ExportPath", "", "ExportPathURL", "", "TimeZoneIndex", "-1");
+                var gather = new SStatSvc.Control.TaskThread_Gather(SStatSvc.Control.ServiceWorker.AllSiteSettings.First(x => x.SiteID == 77));
+                gather.StartProcessing();
+                for (int i = 0; i < 600 && !gather.IsDone; i++)
+                    System.Threading.Thread.Sleep(100);
+
+                // The status page's import history: file, time, good and bad rows.
+                string status = await _client.GetStringAsync("Admin/frmSiteStatus.aspx?SiteID=77");
+                Assert.Contains("status.example", status);
+                Assert.Matches("ex200315\\.log</td><td>[^<]+</td><td>2</td><td>0</td>", status);
+                Assert.Contains("ex200315.log", await _client.GetStringAsync("Admin/frmLogsImported.aspx?SiteID=77"));
+
+                await PostBack("Admin/frmSiteStatus.aspx?SiteID=77", "__EVENTTARGET=ctl00$MPH$PauseSite");
+                WithConfig(() => Assert.Equal("paused", ConfigSiteSettings.GetOne(77).CurrentAction));
+            }
+            finally
+            {
+                _web.Call("SiteAdmin", "DeleteSite", "authUserName", "admin", "authPassword", "admin", "SiteID", "77", "DeleteFiles", "true");
+                Directory.Delete(logs, true);
+            }
+        }
+
+        [Fact]
+        public async Task FreeEditionAddsAServerWithoutNameOrAddress()
+        {
+            // The free edition shows a new server's name and address read-only: a posted name and address are not taken.
+            try
+            {
+                await PostBack("Admin/frmServer.aspx", "txtServerId_SettingText=2", "ctl00$MPH$txtServerName_SettingText=Second", "ctl00$MPH$txtServerIp_SettingText=127.0.0.2",
+                    "txtSessionTimeout_SettingText=30", "txtMaxSessions_SettingText=5000", "TimePicker$start=00:00", "TimePicker$end=23:59",
+                    "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
+                WithConfig(() =>
+                {
+                    ConfigServer added = ConfigServer.GetOne(2);
+                    Assert.True(string.IsNullOrEmpty(added.IP) && string.IsNullOrEmpty(added.Name));
+                });
+            }
+            finally
+            {
+                WithConfig(() => ConfigServer.Delete(2));
+            }
+        }
+
+        [Fact]
+        public async Task AllServicesSettingsAreSaved()
+        {
+            int before = SStatSvc.Config.ServerSettings.Settings.LogReaderTimeSlice;
+            try
+            {
+                await PostBack("Admin/frmAllServiceSettings.aspx", "txt:1:LogReaderTimeSlice=" + (before + 7), "__EVENTTARGET=ctl00$MPH$SaveButton");
+                Assert.Equal(before + 7, SStatSvc.Config.ServerSettings.Settings.LogReaderTimeSlice);
+            }
+            finally
+            {
+                SStatSvc.Config.ServerSettings.Settings.LogReaderTimeSlice = before;
+                SStatSvc.Config.ServerSettings.Settings.Save();
+            }
+        }
+
+        [Fact]
+        public async Task SelfDiagnosticAndActivityStatsRender()
+        {
+            string checks = await _client.GetStringAsync("Admin/SelfDiagnostic.aspx");
+            Assert.Contains("<td class=\"success\">Passed</td><td>RalveLia Product Version", checks);
+            Assert.Contains("/app_data/logs/ Folder Permissions Test", checks);
+            Assert.Contains("calStartDate", await PostBack("Admin/frmActivityStats.aspx", "__EVENTTARGET=ctl00$MPH$btnGetReport"));
+        }
+
+        [Fact]
+        public async Task IisImportFindsNoIisSitesHere()
+        {
+            // The service has no IIS to read on Linux: the import lists no sites and asks for one.
+            string next = await PostBack("Admin/frmIISImport.aspx", "__EVENTTARGET=ctl00$MPH$SelectSitesNext");
+            Assert.Contains("[Admin.frmIISImport_ErrorChooseASite]", next);
+            Assert.Matches("<select name=\"ctl00\\$MPH\\$iisSiteListBox\"[^>]*>\\s*</select>", await _client.GetStringAsync("Admin/frmPopupIISSiteList.aspx"));
         }
     }
 }

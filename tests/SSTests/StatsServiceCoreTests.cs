@@ -49,6 +49,18 @@ namespace SSTests
             Assert.True(ServiceWorker.RemotingStarted, "tcp port 50003 is taken by another process");
         }
 
+        /// <summary>
+        /// Stops the service after the restarts that changes of ServerSettings.xml begin (half a second after each
+        /// event of its watcher), so that none starts it again.
+        /// </summary>
+        internal static void StopService()
+        {
+            if (ServiceWorker.ServerSettingsFSW != null)
+                ServiceWorker.ServerSettingsFSW.EnableRaisingEvents = false;
+            Thread.Sleep(3000);
+            ServiceWorker.StopService();
+        }
+
         [Fact]
         public void ServiceStartsAndAnswersOverRemoting()
         {
@@ -66,7 +78,7 @@ namespace SSTests
             }
             finally
             {
-                ServiceWorker.StopService();
+                StopService();
             }
         }
 
@@ -96,7 +108,7 @@ namespace SSTests
             }
             finally
             {
-                ServiceWorker.StopService();
+                StopService();
                 if (Directory.Exists(dir))
                     Directory.Delete(dir, true);
             }
@@ -129,7 +141,7 @@ namespace SSTests
             }
             finally
             {
-                ServiceWorker.StopService();
+                StopService();
                 if (Directory.Exists(dir))
                     Directory.Delete(dir, true);
             }

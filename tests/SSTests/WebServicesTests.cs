@@ -129,13 +129,7 @@ namespace SSTests
         {
             _server.Stop();
             if (_ownsService)
-            {
-                // A change of ServerSettings.xml restarts the service half a second later: a stop must follow that.
-                Thread.Sleep(1000);
-                for (int i = 0; i < 200 && !SSCollect.Started; i++)
-                    Thread.Sleep(50);
-                ServiceWorker.StopService();
-            }
+                StatsServiceCoreTests.StopService();
             try { Directory.Delete(Root, true); } catch { }
         }
     }

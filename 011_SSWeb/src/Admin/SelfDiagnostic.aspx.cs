@@ -173,7 +173,7 @@ namespace SSWeb.Admin {
 			StreamReader objReader;
 			try
 			{
-                strlPath = WebPath.PhysicalAppPath + "app_data\\temp\\AboutThisFolder.txt";
+                strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Temp", "AboutThisFolder.txt");
 				// The read test only opens AboutThisFolder.txt. If that file is missing, the
 				// result is the same as having no read right, so the folder reports "Cannot READ".
 				objReader = new StreamReader(strlPath);
@@ -189,7 +189,7 @@ namespace SSWeb.Admin {
 			StreamWriter objWriter;
 			try
 			{
-                strlPath = WebPath.PhysicalAppPath + "app_data\\temp\\TestFile-DeleteMe.txt";
+                strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Temp", "TestFile-DeleteMe.txt");
 				// The append flag is false, so any leftover test file is overwritten rather than
 				// grown.
 				objWriter = new StreamWriter(strlPath, false);
@@ -200,7 +200,7 @@ namespace SSWeb.Admin {
 				// DELETE - Only check if we can write.  the others will automatically cause failures so no reason to check.
 				try
 				{
-                    strlPath = WebPath.PhysicalAppPath + "app_data\\temp\\TestFile-DeleteMe.txt";
+                    strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Temp", "TestFile-DeleteMe.txt");
 					System.IO.File.Delete(strlPath);
 					bDelete = true;
 				}
@@ -258,7 +258,7 @@ namespace SSWeb.Admin {
 			// READ
 			try
 			{
-                strlPath = WebPath.PhysicalAppPath + "app_data\\config\\AboutThisFolder.txt";
+                strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Config", "AboutThisFolder.txt");
 				objReader = new StreamReader(strlPath);
 				objReader.Close();
 				bRead = true;
@@ -271,7 +271,7 @@ namespace SSWeb.Admin {
 			// WRITE
 			try
 			{
-                strlPath = WebPath.PhysicalAppPath + "app_data\\config\\TestFile-DeleteMe.txt";
+                strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Config", "TestFile-DeleteMe.txt");
 				objWriter = new StreamWriter(strlPath, false);
 				objWriter.WriteLine("This is a test file.  Feel free to delete it.");
 				objWriter.Close();
@@ -280,7 +280,7 @@ namespace SSWeb.Admin {
 				// DELETE - Only check if we can write.  the others will automatically cause failures so no reason to check.
 				try
 				{
-                    strlPath = WebPath.PhysicalAppPath + "app_data\\config\\TestFile-DeleteMe.txt";
+                    strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Config", "TestFile-DeleteMe.txt");
 					System.IO.File.Delete(strlPath);
 					bDelete = true;
 				}
@@ -314,7 +314,7 @@ namespace SSWeb.Admin {
             // READ
             try
             {
-                strlPath = WebPath.PhysicalAppPath + "app_data\\config\\sites\\AboutThisFolder.txt";
+                strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Config", "Sites", "AboutThisFolder.txt");
                 objReader = new StreamReader(strlPath);
                 objReader.Close();
                 bRead = true;
@@ -327,7 +327,7 @@ namespace SSWeb.Admin {
             // WRITE
             try
             {
-                strlPath = WebPath.PhysicalAppPath + "app_data\\config\\sites\\TestFile-DeleteMe.txt";
+                strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Config", "Sites", "TestFile-DeleteMe.txt");
                 objWriter = new StreamWriter(strlPath, false);
                 objWriter.WriteLine("This is a test file.  Feel free to delete it.");
                 objWriter.Close();
@@ -336,7 +336,7 @@ namespace SSWeb.Admin {
                 // DELETE - Only check if we can write.  the others will automatically cause failures so no reason to check.
                 try
                 {
-                    strlPath = WebPath.PhysicalAppPath + "app_data\\config\\sites\\TestFile-DeleteMe.txt";
+                    strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Config", "Sites", "TestFile-DeleteMe.txt");
                     File.Delete(strlPath);
                     bDelete = true;
                 }
@@ -370,7 +370,7 @@ namespace SSWeb.Admin {
 			// READ
 			try
 			{
-                strlPath = WebPath.PhysicalAppPath + "app_data\\logs\\AboutThisFolder.txt";
+                strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Logs", "AboutThisFolder.txt");
 				objReader = new StreamReader(strlPath);
 				objReader.Close();
 				bRead = true;
@@ -383,7 +383,7 @@ namespace SSWeb.Admin {
 			// WRITE
 			try
 			{
-                strlPath = WebPath.PhysicalAppPath + "app_data\\logs\\TestFile-DeleteMe.txt";
+                strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Logs", "TestFile-DeleteMe.txt");
 				objWriter = new StreamWriter(strlPath, false);
 				objWriter.WriteLine("This is a test file.  Feel free to delete it.");
 				objWriter.Close();
@@ -392,7 +392,7 @@ namespace SSWeb.Admin {
 				// DELETE - Only check if we can write.  the others will automatically cause failures so no reason to check.
 				try
 				{
-                    strlPath = WebPath.PhysicalAppPath + "app_data\\logs\\TestFile-DeleteMe.txt";
+                    strlPath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Logs", "TestFile-DeleteMe.txt");
 					System.IO.File.Delete(strlPath);
 					bDelete = true;
 				}

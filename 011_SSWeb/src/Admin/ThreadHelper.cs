@@ -147,7 +147,8 @@ namespace SSWeb.Admin
 							row[col.ColumnName] = temp.Rows[0][col.ColumnName];						
 					}
 
-					row["status"] = page.PageString("OK");					
+					// The status is compared with "ok" (sGridItem, frmAllServiceSettings), not with its translation.
+					row["status"] = "OK";					
 				}
 				catch(Exception e)
 				{					

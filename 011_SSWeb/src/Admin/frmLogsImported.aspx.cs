@@ -68,7 +68,8 @@ namespace SSWeb.Admin
         }
         private int SiteID
         {
-            get { return CurrentSite.ID; }
+            // frmSites opens this page for a site with ?SiteID=; a system admin has no site of his own.
+            get { return Request.QueryInt("SiteID") ?? CurrentSite.ID; }
         }
         protected override void OnInit(EventArgs e)
         {

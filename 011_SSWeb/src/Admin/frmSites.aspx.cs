@@ -208,7 +208,7 @@ namespace SSWeb.Admin
                     startUpWidth = 300;
                     break;
                 case "mnulogsimported":
-                    tarPage = string.Format("~/admin/frmLogsImported.aspx?SiteID={0}", selectedSiteID);
+                    tarPage = string.Format("~/Admin/frmLogsImported.aspx?SiteID={0}", selectedSiteID);
                     break;
                 case "mnuseoprocessingstatus":
                     tarPage = string.Format("~/admin/frmSeoProcessingStatus.aspx?SiteId={0}", selectedSiteID);

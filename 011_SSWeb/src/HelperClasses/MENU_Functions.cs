@@ -9,6 +9,7 @@ using RalveLia.Config.V3;
 using EvbeDex.Web;
 using SSWeb.HelperClasses.Licensing;
 using WebPath=EvbeDex.Web.WebPath;
+using ResourceManager=EvbeDex.Common.ResourceManager;
 
 namespace SSWeb.HelperClasses
 {
@@ -480,15 +481,15 @@ namespace SSWeb.HelperClasses
 						customReports = mi;
 						break;
 					case "HelpForThisPage":
-						mi.ClientSideCommand = "BringUpHelp('" + page.HelpURLPage + "')";
+						mi.ClientSideCommand = "BringUpHelp('" + Utility.UtilityFunctions.GetHelpUrl() + "&page=" + HttpUtility.UrlEncode(page.ExtraHelpId) + "')";
 						mi.AutoPostBackOnSelect = false;
 						break;
 					case "HelpTopics":
-						mi.ClientSideCommand = "BringUpHelp('" + page.HelpURLPageRoot + "')";
+						mi.ClientSideCommand = "BringUpHelp('" + Utility.UtilityFunctions.GetHelpUrl() + "')";
 						mi.AutoPostBackOnSelect = false;
 						break;
 					case "GettingStarted":
-						mi.ClientSideCommand = "BringUpHelp('" + page.HelpURLPageGettingStarted + "')";
+						mi.ClientSideCommand = "BringUpHelp('" + WebPath.VirtualAppPath + "GettingStarted.htm')";
 						mi.AutoPostBackOnSelect = false;
 						break;
 					case "AboutSmarterTicket":
@@ -521,10 +522,10 @@ namespace SSWeb.HelperClasses
 			int cPos = 0;
 			if (standardReports != null)
 			{
-				// Sorts the shared ID array in place, so later readers of StandardReportIDs also
-				// see it sorted.
-				Array.Sort(Global.ReportConfig.StandardReportIDs);
-				foreach(string id in Global.ReportConfig.StandardReportIDs)
+				// Sorts a copy of the report IDs (the keys of ReportConfig.StandardReports).
+				string[] standardReportIDs = new List<string>(Global.ReportConfig.StandardReports.Keys).ToArray();
+				Array.Sort(standardReportIDs);
+				foreach(string id in standardReportIDs)
 				{
 					StandardReport sr = Global.ReportConfig.GetStandardReport(id);
 					MenuItem mi = new MenuItem();
