@@ -52,6 +52,7 @@ namespace SSWeb
 
             Authentication.SignOut(true);
             Authentication.AuthenticatedUser = auth;
+            EventAccessHelper.CheckDefaultSettings();
             Response.Redirect(WebPath.VirtualAppPath + "Default.aspx");
         }
     }

@@ -51,6 +51,8 @@ namespace SSTests
             string list = await site.PostBackText("Alerts/frmAlertProfile.aspx?level=system", Save, "txtProfileName_SettingText=Mobile", "chkPopup_SettingCheck=on");
             Match row = Regex.Match(list, "CB_(\\w+)\"[^\\n]*\\n\\s*<td>Mobile</td>\\s*<td[^>]*>Popup</td>");
             Assert.True(row.Success, list);
+            // The sign-in made the system level's default profile.
+            Assert.Contains("DefaultNotificationProfile", list);
 
             Assert.DoesNotContain("<td>Mobile</td>", await site.PostBackText("Alerts/frmAlertProfiles.aspx?level=system", Delete, "CB_" + row.Groups[1].Value + "=on"));
         }
