@@ -3,9 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Text.RegularExpressions;
-using System.Threading;
 using System.Threading.Tasks;
 using RalveLia.Config;
 using Xunit;
@@ -43,20 +41,10 @@ namespace SSTests
             Directory.CreateDirectory(Path.Combine(dir, "logs"));
             File.WriteAllText(Path.Combine(dir, "readme.txt"), "x");
             File.WriteAllText(Path.Combine(dir, "logs", "ex240101.log"), "x");
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            Process ftp = Process.Start(new ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " + port + " -d " + dir + " -u stats -P secret") { UseShellExecute = false, RedirectStandardError = true });
-            ftp.ErrorDataReceived += (s, e) => { };
-            ftp.BeginErrorReadLine();
+            int port = EvbeDexEventsFtpTests.FreePort();
+            Process ftp = EvbeDexEventsFtpTests.StartPeer("-m pyftpdlib -i 127.0.0.1 -p " + port + " -d " + dir + " -u stats -P secret", port);
             try
             {
-                for (int i = 0; i < 100; i++)
-                {
-                    try { using (new TcpClient("127.0.0.1", port)) break; }
-                    catch (SocketException) { Thread.Sleep(100); }
-                }
                 string query = "?s=127.0.0.1&pt=" + port + "&u=stats&p=";
 
                 string page = await _client.GetStringAsync("Admin/Popups/frmFTPFileBrowser.aspx" + query + "secret&w=*.log");

@@ -4,7 +4,6 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Threading;
 using System.Threading.Tasks;
 using RalveLia.Config;
@@ -150,11 +149,8 @@ namespace SSTests
         public async Task ScheduledReportSentNowIsMailed()
         {
             string mailbox = Path.Combine(Path.GetTempPath(), "ssmail-" + Guid.NewGuid().ToString("N"));
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            var smtp = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:" + port + " -c aiosmtpd.handlers.Mailbox " + mailbox) { UseShellExecute = false });
+            int port = EvbeDexEventsFtpTests.FreePort();
+            var smtp = EvbeDexEventsFtpTests.StartPeer("-m aiosmtpd -n -l 127.0.0.1:" + port + " -c aiosmtpd.handlers.Mailbox " + mailbox, port);
             ConfigSettings settings = AppConfigFile.Settings;
             var before = new object[] { settings.DefaultSMTPServer, settings.SmtpPort, settings.FromEmailAddress, settings.CustomReportSendTime };
             try

@@ -19,7 +19,7 @@ namespace SSTests
         // Debian's python3 holds python3-pyftpdlib and python3-aiosmtpd.
         private static readonly string Python = File.Exists("/usr/bin/python3") ? "/usr/bin/python3" : "python3";
 
-        private static int FreePort()
+        internal static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
@@ -28,10 +28,16 @@ namespace SSTests
             return port;
         }
 
-        private static Process StartPeer(string arguments, int port)
+        /// <summary>
+        /// Starts a Python peer (pyftpdlib, aiosmtpd) and waits until it listens on the port.
+        /// </summary>
+        internal static Process StartPeer(string arguments, int port)
         {
             var info = new ProcessStartInfo(Python, "-u " + arguments) { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
             var process = Process.Start(info);
+            // The peer logs each command: its log is read, so that a full pipe never stops it.
+            process.ErrorDataReceived += (s, e) => { };
+            process.BeginErrorReadLine();
             for (int i = 0; i < 100; i++)
             {
                 try

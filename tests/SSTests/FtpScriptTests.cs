@@ -2,8 +2,6 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
-using System.Net.Sockets;
-using System.Threading;
 using EnterpriseDT.Net.Ftp;
 using EnterpriseDT.Net.Ftp.Script;
 using Xunit;
@@ -20,19 +18,8 @@ namespace SSTests
         public PyFtpServer()
         {
             Directory.CreateDirectory(Path.Combine(Root, "srv", "logs"));
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            Port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            string python = File.Exists("/usr/bin/python3") ? "/usr/bin/python3" : "python3";
-            process = Process.Start(new ProcessStartInfo(python, "-m pyftpdlib -i 127.0.0.1 -p " + Port + " -w -d " + Path.Combine(Root, "srv")) { UseShellExecute = false, RedirectStandardError = true });
-            process.ErrorDataReceived += (s, e) => { };
-            process.BeginErrorReadLine();
-            for (int i = 0; i < 100; i++)
-            {
-                try { using (new TcpClient("127.0.0.1", Port)) return; }
-                catch (SocketException) { Thread.Sleep(100); }
-            }
+            Port = EvbeDexEventsFtpTests.FreePort();
+            process = EvbeDexEventsFtpTests.StartPeer("-m pyftpdlib -i 127.0.0.1 -p " + Port + " -w -d " + Path.Combine(Root, "srv"), Port);
         }
 
         public ExFTPConnection Connection()

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using EvbeDex.HyperControls;
@@ -44,10 +43,7 @@ protected override void OnPreRender(EventArgs e) { base.OnPreRender(e); Checked.
             File.WriteAllText(Path.Combine(root, "Default.aspx"), GridPage);
             foreach (string dll in new[] { "EvbeDex.HyperControls.dll", "EvbeDex.dll" })
                 File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, dll), Path.Combine(root, "bin", dll));
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
+            int port = EvbeDexEventsFtpTests.FreePort();
 
             WebServer server = new WebServer(new AppSettingsData { ApplicationPath = root, BoundIpAddress = "127.0.0.1", BoundPort = port });
             server.Start();

@@ -1,6 +1,5 @@
 using System;
 using System.Net;
-using System.Net.Sockets;
 using System.Text;
 using System.Threading.Tasks;
 using EvbeDex.Licensing;
@@ -40,10 +39,7 @@ namespace SSTests
         [Fact]
         public void ActivateAgainstRefusingServerLeavesLicenceUnactivated()
         {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            string url = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
-            probe.Stop();
+            string url = "http://127.0.0.1:" + EvbeDexEventsFtpTests.FreePort() + "/";
             var server = new HttpListener();
             server.Prefixes.Add(url);
             server.Start();

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using SeldeLin;
@@ -27,10 +26,7 @@ void Send_Click(object sender, EventArgs e) { Result.Text = ""Hello "" + Name.Te
             Directory.CreateDirectory(root);
             File.WriteAllText(Path.Combine(root, "Default.aspx"), PostBackPage);
             File.WriteAllText(Path.Combine(root, "hello.txt"), "static file");
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
+            int port = EvbeDexEventsFtpTests.FreePort();
 
             WebServer server = new WebServer(new AppSettingsData { ApplicationPath = root, BoundIpAddress = "127.0.0.1", BoundPort = port });
             server.Start();

@@ -3,7 +3,6 @@ using System.Data;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
-using System.Net.Sockets;
 using System.Threading;
 using ICSharpCode.SharpZipLib.Zip;
 using SStatSvc.Communication;
@@ -37,28 +36,12 @@ namespace SSTests
             try { Directory.Delete(temp, true); } catch (IOException) { }
         }
 
-        private static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
-        }
-
         // Debian's python3 holds pyftpdlib; it serves srv/ read-only to anonymous.
         private int StartFtp()
         {
-            int port = FreePort();
-            server = Process.Start(new ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " + port + " -d " + Path.Combine(temp, "srv")) { UseShellExecute = false, RedirectStandardError = true });
-            server.ErrorDataReceived += (s, e) => { };
-            server.BeginErrorReadLine();
-            for (int i = 0; i < 100; i++)
-            {
-                try { using (new TcpClient("127.0.0.1", port)) return port; }
-                catch (SocketException) { Thread.Sleep(100); }
-            }
-            throw new Exception("pyftpdlib did not start");
+            int port = EvbeDexEventsFtpTests.FreePort();
+            server = EvbeDexEventsFtpTests.StartPeer("-m pyftpdlib -i 127.0.0.1 -p " + port + " -d " + Path.Combine(temp, "srv"), port);
+            return port;
         }
 
         private SiteSettings Site(int id)
@@ -147,7 +130,7 @@ namespace SSTests
                 Assert.Equal("ER: No files", test(port.ToString(), "logs", "anonymous", "nc*.log"));
                 Assert.Equal("ER: Could not find directory", test(port.ToString(), "nosuchdir", "anonymous", "ex*.log"));
                 Assert.Equal("ER: Login Failed", test(port.ToString(), "logs", "nobody", "ex*.log"));
-                Assert.Equal("ER: Could not connect", test(FreePort().ToString(), "logs", "anonymous", "ex*.log"));
+                Assert.Equal("ER: Could not connect", test(EvbeDexEventsFtpTests.FreePort().ToString(), "logs", "anonymous", "ex*.log"));
             }
             finally
             {

@@ -4,7 +4,6 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Threading;
 using System.Xml.Linq;
 using RalveLia.Config;
@@ -65,10 +64,7 @@ namespace SSTests
                 Assert.True(ServiceWorker.RemotingStarted, "tcp port 50003 is taken by another process");
             }
 
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
+            int port = EvbeDexEventsFtpTests.FreePort();
             _server = new WebServer(new AppSettingsData { ApplicationPath = Root, BoundIpAddress = "127.0.0.1", BoundPort = port });
             _server.Start();
             Client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer(), AllowAutoRedirect = false }) { BaseAddress = new Uri("http://127.0.0.1:" + port + "/"), Timeout = TimeSpan.FromSeconds(60) };

@@ -4,7 +4,6 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using RalveLia.Config;
@@ -44,10 +43,7 @@ namespace SSTests
                     File.Copy(file, Path.Combine(Root, rel));
                 }
                 prepare(Path.Combine(Root, "App_Data", "Config"));
-                TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-                probe.Start();
-                int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-                probe.Stop();
+                int port = EvbeDexEventsFtpTests.FreePort();
                 _server = new WebServer(new AppSettingsData { ApplicationPath = Root, BoundIpAddress = "127.0.0.1", BoundPort = port });
                 _server.Start();
                 Client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = new Uri("http://127.0.0.1:" + port + "/"), Timeout = TimeSpan.FromMinutes(3) };
