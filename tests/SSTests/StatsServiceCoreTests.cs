@@ -50,15 +50,20 @@ namespace SSTests
         }
 
         /// <summary>
-        /// Stops the service after the restarts that changes of ServerSettings.xml begin (half a second after each
-        /// event of its watcher), so that none starts it again.
+        /// Stops the service until it stays stopped: each event of the watcher of ServerSettings.xml begins a restart
+        /// half a second later, and a restart still pending starts the service again.
         /// </summary>
         internal static void StopService()
         {
-            if (ServiceWorker.ServerSettingsFSW != null)
-                ServiceWorker.ServerSettingsFSW.EnableRaisingEvents = false;
-            Thread.Sleep(3000);
-            ServiceWorker.StopService();
+            bool running = true;
+            while (running)
+            {
+                if (ServiceWorker.ServerSettingsFSW != null)
+                    ServiceWorker.ServerSettingsFSW.EnableRaisingEvents = false;
+                Thread.Sleep(3000);
+                running = ServiceWorker.ServerSettingsFSW != null;
+                ServiceWorker.StopService();
+            }
         }
 
         [Fact]
