@@ -50,20 +50,22 @@ namespace SSTests
         }
 
         /// <summary>
-        /// Stops the service until it stays stopped: each event of the watcher of ServerSettings.xml begins a restart
-        /// half a second later, and a restart still pending starts the service again.
+        /// Stops the service until it stays stopped for five seconds: each event of the watcher of ServerSettings.xml
+        /// begins a restart half a second later, and a restart still pending starts the service again.
         /// </summary>
         internal static void StopService()
         {
-            bool running = true;
-            while (running)
+            for (int quiet = 0; quiet < 20; quiet++)
             {
                 if (ServiceWorker.ServerSettingsFSW != null)
+                {
                     ServiceWorker.ServerSettingsFSW.EnableRaisingEvents = false;
-                Thread.Sleep(3000);
-                running = ServiceWorker.ServerSettingsFSW != null;
-                ServiceWorker.StopService();
+                    ServiceWorker.StopService();
+                    quiet = -1;
+                }
+                Thread.Sleep(250);
             }
+            ServiceWorker.StopService();
         }
 
         [Fact]
