@@ -649,7 +649,7 @@ namespace SStatSvc.Queries
         public static void fTopDirectories_Spider(StatsQuery query, ref QueryDataReturn ret)
         {
 
-            DailyTotalStatsBase siUriStem = new URIStatsItem(query.details);
+            DailyTotalStatsBase siUriStem = new URIStatsItem_Spider(query.details);
             Hashtable htDirectories = new Hashtable();
 
             for (DateTime dateCur = query.dateStart; dateCur <= query.dateEnd; dateCur = dateCur.AddDays(1))
@@ -659,8 +659,8 @@ namespace SStatSvc.Queries
                     siUriStem.Clear();
                     siUriStem.OpenForReading(dateCur);
                     DailyTotalStatsRecordBase hmDaily;
-                    TextStatsItemRecord irCur;
-                    while ((irCur = (TextStatsItemRecord)siUriStem.ReadOne()) != null)
+                    TextStatsItemRecord_Spider irCur;
+                    while ((irCur = (TextStatsItemRecord_Spider)siUriStem.ReadOne()) != null)
                     {
                         //get the URL
                         String sReferer = irCur.Value;
