@@ -251,15 +251,17 @@ namespace SSTests
                 // The Query service runs the service's query functions over the same log; ExecuteQuery needs AppConfig.xml's authorization code.
                 Assert.Contains("/Activity/Totals", _web.Call("Query", "AvailableQueries", Auth).ToString());
                 Assert.Contains("DateStart", _web.Call("Query", "AvailableQueriesWithInputs", Auth).ToString());
-                string[] query = With("queryName", "/Activity/Totals", "keyValuePairs", "SiteID=23", "keyValuePairs", "DateStart=2020-03-14", "keyValuePairs", "DateStop=2020-03-14", "keyValuePairs", "ServerID=1");
+                string[] query = With("queryName", "/Activity/Totals", "keyValuePairs", "SiteID=23", "keyValuePairs", "DateStart=2020-03-14", "keyValuePairs", "DateStop=2020-03-14", "keyValuePairs", "ServerID=1", "keyValuePairs", "GroupBy=ByDay");
                 XElement totals = _web.Call("Query", "ExecuteQuery", query.Concat(new[] { "authorizationCode", WebRootFixture.QueryCode }).ToArray());
-                Assert.Equal(new[] { "4", "3", "2" }, new[] { "Hits", "Views", "Visits" }.Select(n => WebRootFixture.Value(totals, n)));
+                Assert.Equal(new[] { "4", "3", "2", "4500" }, new[] { "Hits", "Views", "Visits", "BandwidthBytes" }.Select(n => WebRootFixture.Value(totals, n)));
                 HttpResponseMessage refused = _web.Client.PostAsync("Services/Query.asmx/ExecuteQuery", new StringContent("authUserName=admin&authPassword=admin&authorizationCode=wrong-code-0123456789&queryName=/Activity/Totals&keyValuePairs=SiteID%3D23",
                     System.Text.Encoding.UTF8, "application/x-www-form-urlencoded")).Result;
                 Assert.Contains("Authentication failure", refused.Content.ReadAsStringAsync().Result);
 
                 XElement bandwidth = _web.Call("Bandwidth", "GetForSite", With("SiteID", "23", "StartDate", "2020-03-14", "EndDate", "2020-03-14", "ServerID", "1"));
-                Assert.Equal("true", WebRootFixture.Value(bandwidth, "Result"));
+                Assert.Equal("4500", WebRootFixture.Value(bandwidth, "Bandwidth"));
+                XElement server = _web.Call("Bandwidth", "GetForServer", With("ServerID", "1", "StartDate", "2020-03-14", "EndDate", "2020-03-14"));
+                Assert.Contains(server.Descendants().Where(e => e.Name.LocalName == "BandwidthResult"), e => WebRootFixture.Value(e, "SiteID") == "23" && WebRootFixture.Value(e, "Bandwidth") == "4500");
 
                 // The report data handler exports the report as JSON, CSV and PDF to a signed-in user of the site.
                 string report = "Common/HttpHandlers/ReportData.ashx/Top_Pages?siteID=23&dateBegin=2020-03-14&dateEnd=2020-03-14&outputFormat=";

@@ -109,7 +109,7 @@ namespace SStatSvc.Communication
 
 		/// <summary>
 		/// Fills each row from the columns it has: the first text column is the Name, "Date" or "Day"
-		/// (file times) the Date, "Bandwidth" the BandwidthBytes.
+		/// (file times) the Date, "Bandwidth" (KB) and "BandwidthBytes" the BandwidthBytes.
 		/// </summary>
 		private static List<QueryResultRow> Rows(DataTable dt)
 		{
@@ -132,8 +132,10 @@ namespace SStatSvc.Communication
 						case "views": row.Views = Convert.ToInt64(v); break;
 						case "visits": row.Visits = Convert.ToInt64(v); break;
 						case "visitors": row.Visitors = Convert.ToInt64(v); break;
-						case "bandwidth": case "bandwidthbytes": row.BandwidthBytes = Convert.ToInt64(v); break;
-						case "rawbandwidth": case "rawbandwidthbytes": row.RawBandwidthBytes = Convert.ToInt64(v); break;
+						case "bandwidth": row.BandwidthBytes = (long)Math.Round(Convert.ToDouble(v) * 1024); break;
+						case "rawbandwidth": row.RawBandwidthBytes = (long)Math.Round(Convert.ToDouble(v) * 1024); break;
+						case "bandwidthbytes": row.BandwidthBytes = Convert.ToInt64(v); break;
+						case "rawbandwidthbytes": row.RawBandwidthBytes = Convert.ToInt64(v); break;
 						default:
 							if (row.Name == null && dc.DataType == typeof(string))
 								row.Name = (string)v;

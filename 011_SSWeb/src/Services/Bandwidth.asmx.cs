@@ -75,9 +75,8 @@ namespace SSWeb.Services
                     BandwidthResult tempBR = new BandwidthResult();
                     tempBR.SiteID = Convert.ToInt32(dr["SiteID"]);
                     tempBR.SiteName = dr["SiteName"].ToString();
-                    // RawBandwidth is multiplied by 1024 here, while GetForSite returns it
-                    // unchanged.
-                    tempBR.Bandwidth = (Convert.ToInt64(dr["RawBandwidth"]) * 1024);
+                    // RawBandwidth comes in KB; the result is in bytes.
+                    tempBR.Bandwidth = (long)Math.Round(Convert.ToDouble(dr["RawBandwidth"]) * 1024);
                     arl.Add(tempBR);
                 }
                 
@@ -130,7 +129,7 @@ namespace SSWeb.Services
                 foreach(DataRow dr in dt.Rows)
                 {
                     BandwidthResult tempBR = new BandwidthResult();
-                    tempBR.Bandwidth = Convert.ToInt64(dr["RawBandwidth"]);
+                    tempBR.Bandwidth = (long)Math.Round(Convert.ToDouble(dr["RawBandwidth"]) * 1024);
                     tempBR.SiteID = Convert.ToInt32(dr["SiteID"]);
                     tempBR.SiteName = Convert.ToString(dr["SiteName"]);
                     arl.Add(tempBR);
