@@ -142,7 +142,7 @@ namespace SStatSvc.LogFiles
 
 			// The zone format "zz00" writes only whole hours, so half-hour zones are not written
 			// out exactly.
-			sb.AppendFormat("{0} - {1} [{2:d/MMM/yyyy:HH:mm:ss zz00}] \"{3} {4}{5}{6} {7}\" {8} {9}",
+			sb.AppendFormat("{0} - {1} [{2:d/MMM/yyyy:HH:mm:ss zz00}] \"{3} {4}{5}{6} {7}\" {8} {9}{10}",
 				Clean(entry.ClientIP),
 				Clean(entry.UserName),
 				entry.LogTime,
@@ -152,7 +152,8 @@ namespace SStatSvc.LogFiles
 				CleanQuery(entry.URIQuery),
 				ProtocolVersionToString(entry.ProtocolVersion),
 				Clean(entry.ProtocolStatus.ToString()),
-				Clean((entry.BytesReceived+entry.BytesSent).ToString())
+				Clean((entry.BytesReceived+entry.BytesSent).ToString()),
+				CombinedFields(entry)
 			);
 			
 
@@ -161,6 +162,13 @@ namespace SStatSvc.LogFiles
 			this.CurrentPosition+=sb.ToString().Length+2;
 
 			return;
+		}
+
+		/// <summary>
+		/// What follows the common fields of a line: nothing here; the combined format's referrer and agent.
+		/// </summary>
+		protected virtual string CombinedFields(LogFileEntry entry){
+			return "";
 		}
 
 		/// <summary>
