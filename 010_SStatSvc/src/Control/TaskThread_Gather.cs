@@ -329,6 +329,9 @@ namespace SStatSvc.Control
 
 								//file position from the MAIN INPUT FILEHANDLE
 								historyEntry.LastFilePosition=lastPosition;
+								// The site's first and last entries, kept in SiteConfig.xml's <Site> element.
+								if(this.History.FirstEntry==DateTime.MinValue || e.LogTime<this.History.FirstEntry)this.History.FirstEntry=e.LogTime;
+								if(e.LogTime>this.History.LastEntry)this.History.LastEntry=e.LogTime;
 							
 								if(currentLogFileDate.Date==e.LogTime.Date){
 									this.Log2.Write(e);
