@@ -83,7 +83,7 @@ namespace SSTests
             Assert.Contains("[Client.frmSeoCompetitorEvaluation_CompetitorsAdded]", await PostBack("Client/frmSeoCompetitorEvaluation.aspx", AddCompetitors, "grdCompetitors_Checked=1"));
             SeoCollection saved = new SettingsController().GetSeoSettings(SiteId).collections.Single();
             Assert.Equal("Main", saved.name);
-            Assert.Equal(SiteId, saved.siteId);
+            Assert.Equal(new[] { 2 }, saved.competitorIds);
         }
 
         [Fact]

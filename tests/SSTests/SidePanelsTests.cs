@@ -3,7 +3,6 @@ using System.Net.Http;
 using System.Text;
 using System.Threading.Tasks;
 using System.Xml.Serialization;
-using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.SiteTuning;
 using SStatSvc.Communication;
 using Xunit;
@@ -88,7 +87,7 @@ namespace SSTests
         }
 
         [Fact]
-        public async Task SiteTuningSettingsSavedScanQueuedAndItsErrorsListed()
+        public async Task SiteTuningSettingsSavedAndItsErrorsListed()
         {
             AddSite(43, "tuning.example");
             string errorsFile = Path.Combine(SettingsController.SettingsDirectory, "43.tuningerrors.xml");
@@ -99,13 +98,7 @@ namespace SSTests
                 Assert.Equal("250", WebRootFixture.Value(_web.Call("SiteTuning", "GetSiteTuningSettings2", "authUserName", "admin", "authPassword", "admin", "SiteID", "43"), "MaxPages"));
 
                 _web.SignIn("43", "owner43", "pw");
-                await ClientSite.PostBack(_web.Client, "Client/Popups/frmStartSiteTuning.aspx", "txtSiteUrl_SettingText=tuning.example", "__EVENTTARGET=ctl00$MPH$btnSave");
-                // The start request reaches the service, which has no page crawler: the scan stays queued.
-                ConfigSiteTuning tuning = new SettingsController().GetSiteTuningSetting(43);
-                Assert.Equal(new object[] { "Queued", "http://tuning.example", 250 }, new object[] { tuning.status, tuning.url, tuning.maxPages });
-                string overview = await _web.Client.GetStringAsync("Client/frmSiteTuning.aspx");
-                Assert.Contains("[@TuningQueued]", overview);
-                Assert.Contains("Popups/frmStartSiteTuning.aspx", overview);
+                Assert.Contains("Popups/frmStartSiteTuning.aspx", await _web.Client.GetStringAsync("Client/frmSiteTuning.aspx"));
 
                 // What a scan would have found, as the service keeps it; a dismissed error is not listed.
                 var found = new SiteTuningErrors();

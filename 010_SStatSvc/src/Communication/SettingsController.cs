@@ -15,9 +15,9 @@ namespace SStatSvc.Communication
 	/// <summary>
 	/// Remoting entry point for the spider list and the SEO and site tuning settings of the sites.
 	/// The settings the web interface sends (here or with the site list) are kept as XML files in
-	/// the SiteSettings folder beside the service. The service has no search engine or page crawler
-	/// of its own: a ranking, keyword or competitor retrieval finds nothing, and a started tuning
-	/// scan stays queued.
+	/// the SiteSettings folder beside the service. The service has no search engine of its own: a
+	/// ranking, keyword or competitor retrieval finds nothing. A started tuning scan is queued for
+	/// SiteTuningThread, which keeps its progress in the status and what it found here.
 	/// </summary>
 	public class SettingsController : MarshalByRefObject, ISettingsController
 	{
@@ -174,28 +174,72 @@ namespace SStatSvc.Communication
 		}
 
 		/// <summary>
-		/// Adds the collection to the site's SEO settings (replacing one of the same guid), with the
-		/// keywords and competitors it names.
+		/// Saves the collection (replacing one of the same guid) with the keywords and competitors
+		/// given as its own; siteInfo, the collection's own site, is kept among the site's competitors
+		/// under the collection's siteId. One not known by id (new ones have none) or by its phrase or
+		/// URL is added with the next free id.
 		/// </summary>
 		public void SetSeoCollection(int siteId, SeoCollection collection, SeoCompetitor siteInfo, SeoKeyword[] keywords, SeoCompetitor[] competitors)
 		{
 			ConfigSeoSettings seo = GetSeoSettings(siteId);
+			List<SeoKeyword> allKeywords = new List<SeoKeyword>(seo.keywords);
+			List<SeoCollectionKeywordItem> items = new List<SeoCollectionKeywordItem>();
+			foreach (SeoKeyword k in keywords ?? new SeoKeyword[0])
+			{
+				SeoKeyword known = allKeywords.Find(delegate(SeoKeyword e) { return k.id > 0 ? e.id == k.id : e.searchPhrase == k.searchPhrase; });
+				if (known == null)
+				{
+					known = k;
+					known.id = NextId(allKeywords.ConvertAll(delegate(SeoKeyword e) { return e.id; }));
+					allKeywords.Add(known);
+				}
+				known.searchPhrase = k.searchPhrase;
+				known.enabled = k.enabled;
+				items.Add(new SeoCollectionKeywordItem { keywordId = known.id, enabled = k.enabledForCollection });
+			}
+			List<SeoCompetitor> allCompetitors = new List<SeoCompetitor>(seo.competitors);
+			List<int> competitorIds = new List<int>();
+			foreach (SeoCompetitor c in competitors ?? new SeoCompetitor[0])
+				competitorIds.Add(KeepCompetitor(allCompetitors, c, true));
+			if (siteInfo != null && (siteInfo.id > 0 || siteInfo.url.Length > 0))
+				collection.siteId = KeepCompetitor(allCompetitors, siteInfo, false);
+			collection.keywords = items.ToArray();
+			collection.keywordIds = items.ConvertAll(delegate(SeoCollectionKeywordItem k) { return k.keywordId; }).ToArray();
+			collection.competitorIds = competitorIds.ToArray();
 			List<SeoCollection> collections = new List<SeoCollection>(seo.collections);
 			collections.RemoveAll(delegate(SeoCollection c) { return c.guid == collection.guid; });
-			collection.siteId = siteId;
 			collections.Add(collection);
 			seo.collections = collections.ToArray();
-			List<SeoKeyword> allKeywords = new List<SeoKeyword>(seo.keywords);
-			foreach (SeoKeyword k in keywords ?? new SeoKeyword[0])
-				if (!allKeywords.Exists(delegate(SeoKeyword e) { return e.id == k.id; }))
-					allKeywords.Add(k);
 			seo.keywords = allKeywords.ToArray();
-			List<SeoCompetitor> allCompetitors = new List<SeoCompetitor>(seo.competitors);
-			foreach (SeoCompetitor c in competitors ?? new SeoCompetitor[0])
-				if (!allCompetitors.Exists(delegate(SeoCompetitor e) { return e.id == c.id; }))
-					allCompetitors.Add(c);
 			seo.competitors = allCompetitors.ToArray();
 			SaveSeoSettings(siteId, seo);
+		}
+
+		private static int NextId(List<int> ids)
+		{
+			int max = 0;
+			foreach (int id in ids)
+				max = Math.Max(max, id);
+			return max + 1;
+		}
+
+		/// <summary>
+		/// The id under which the competitor is kept in the list given; a collection's own site is
+		/// known by id only, so that each collection keeps its own.
+		/// </summary>
+		private static int KeepCompetitor(List<SeoCompetitor> all, SeoCompetitor c, bool byUrl)
+		{
+			SeoCompetitor known = all.Find(delegate(SeoCompetitor e) { return c.id > 0 ? e.id == c.id : byUrl && e.url == c.url; });
+			if (known == null)
+			{
+				known = c;
+				known.id = NextId(all.ConvertAll(delegate(SeoCompetitor e) { return e.id; }));
+				all.Add(known);
+			}
+			known.name = c.name;
+			known.url = c.url;
+			known.enabled = c.enabled;
+			return known.id;
 		}
 
 		public void DeleteSeoCollection(int siteId, string collectionGuid)
@@ -223,9 +267,15 @@ namespace SStatSvc.Communication
 			return Read<SeoRetrievalStatus>(siteId, "seoretrieval") ?? new SeoRetrievalStatus { percentComplete = 100 };
 		}
 
+		/// <summary>
+		/// The site's rank retrieval, once one was asked for.
+		/// </summary>
 		public SeoProcessingStatusResult[] GetSeoProcessingStatus(int siteId)
 		{
-			return new SeoProcessingStatusResult[0];
+			SeoRetrievalStatus retrieval = Read<SeoRetrievalStatus>(siteId, "seoretrieval");
+			if (retrieval == null)
+				return new SeoProcessingStatusResult[0];
+			return new[] { new SeoProcessingStatusResult { siteId = siteId, analyzer = "RankRetrieval", message = CheckSeo(0).Message, percentComplete = retrieval.percentComplete } };
 		}
 
 		public int GetSoeProcessingPercent(int siteId, DateTime siteNow)
@@ -277,6 +327,9 @@ namespace SStatSvc.Communication
 				settings.pages = old.pages;
 				settings.externalPages = old.externalPages;
 			}
+			// The site list and the settings web service carry no start URL: the one last given stays.
+			if (old != null && settings.url == "null")
+				settings.url = old.url;
 			if (settings.status.Length == 0)
 				settings.status = "null";
 			Write(siteId, "tuning", settings);
@@ -298,6 +351,29 @@ namespace SStatSvc.Communication
 		public void StartSiteTuning(int siteId)
 		{
 			SetTuningStatus(siteId, "Queued");
+		}
+
+		/// <summary>
+		/// Sets the progress of a running scan, unless it was paused or stopped meanwhile (false then).
+		/// </summary>
+		internal static bool SetTuningProgress(int siteId, string status, long pages, long externalPages)
+		{
+			lock (settingsLocker)
+			{
+				ConfigSiteTuning tuning = new SettingsController().GetSiteTuningSetting(siteId);
+				if (tuning.status != "Queued" && !tuning.status.StartsWith("Scanning"))
+					return false;
+				tuning.status = status;
+				tuning.pages = pages;
+				tuning.externalPages = externalPages;
+				Write(siteId, "tuning", tuning);
+				return true;
+			}
+		}
+
+		internal static void SaveTuningErrors(int siteId, SiteTuningErrors errors)
+		{
+			Write(siteId, "tuningerrors", errors);
 		}
 
 		public void PauseSiteTuning(int siteId)

@@ -99,6 +99,7 @@ namespace SStatSvc.Control
 					TaskManager.Priority = ServerSettings.Settings.WorkerThreadPriority;
 					TaskManager.MaxTimeSlotInSeconds = ServerSettings.Settings.LogReaderTimeSlice * 60;
 					FtpDownloadThread.Start();
+					SiteTuningThread.Start();
 					tasks.StartProcessing();
 				}
 				catch (Exception err)
@@ -141,6 +142,7 @@ namespace SStatSvc.Control
 						ServerSettingsFSW = null;
 					}
 					FtpDownloadThread.Stop();
+					SiteTuningThread.Stop();
 					if (tasks != null)
 						tasks.StopProcessing();
 					StopRemoting();
