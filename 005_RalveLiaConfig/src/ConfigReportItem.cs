@@ -14,7 +14,9 @@ namespace RalveLia.Config {
 	public class ConfigReportItem {
 		public string reportItemName="";
 		/// <summary>
-		/// "Default" (top rows), "Daily", or "Geographic-Country-xx" and the like.
+		/// A case of the 2.x renderer: "Default" (top rows), "Date" (daily), "Day" (day of week),
+		/// "Hourly", "Month", "Pie", "Path", "ByEngine", "Visitor", or "Geographic-Country-" and
+		/// "Geographic-Region-" followed by map and column, e.g. "Geographic-Country-World-Visits".
 		/// </summary>
 		public string reportType="Default";
 		public string query="";
