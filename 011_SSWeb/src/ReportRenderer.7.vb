@@ -51,6 +51,8 @@ Partial Public Class ReportRenderer
             ' The template is loaded before any series is added, so series it fills into colors
             ' can be reused below instead of duplicated.
             LoadChartStyle(graph, ChartControl, Chart, colors, GetTemplateFilename(graph.chartTemplate))
+        Else
+            LoadChartStyle(graph, ChartControl, Chart, colors, defaultFile)
         End If
 
         For Each graphItem In graph.graphItems
@@ -144,6 +146,8 @@ Partial Public Class ReportRenderer
 
         If graph.chartTemplate <> "" Then
             LoadChartStyle(graph, ChartControl, Chart, colors, GetTemplateFilename(graph.chartTemplate))
+        Else
+            LoadChartStyle(graph, ChartControl, Chart, colors, defaultFile)
         End If
 
         For Each graphItem In graph.graphItems
@@ -236,6 +240,8 @@ Partial Public Class ReportRenderer
 
         If graph.chartTemplate <> "" Then
             LoadChartStyle(graph, ChartControl, Chart, colors, GetTemplateFilename(graph.chartTemplate))
+        Else
+            LoadChartStyle(graph, ChartControl, Chart, colors, defaultFile)
         End If
 
         For Each graphItem In graph.graphItems
@@ -299,8 +305,8 @@ Partial Public Class ReportRenderer
         ' Create the chart
         '******************************************
         Dim Chart As NChart
-        ' Same steps as generateDayOfWeekChart over all rows. Each x value is parsed as a date and
-        ' shown as month/day.
+        ' Same steps as generateDayOfWeekChart over all rows. Each x value is a date shown as
+        ' month/day.
         Dim ChartControl As New NChartServerControl
         Dim defaultFile As String = GetTemplateFilename("ChartTemplateDayOfWeek2Item.xml")
         Dim graphItem As ConfigReportGraphItem
@@ -324,6 +330,8 @@ Partial Public Class ReportRenderer
 
         If graph.chartTemplate <> "" Then
             LoadChartStyle(graph, ChartControl, Chart, colors, GetTemplateFilename(graph.chartTemplate))
+        Else
+            LoadChartStyle(graph, ChartControl, Chart, colors, defaultFile)
         End If
 
         For Each graphItem In graph.graphItems
@@ -351,8 +359,8 @@ Partial Public Class ReportRenderer
 
                 For j = 0 To tmpDT.Rows.Count - 1
                     Dim xValue As DateTime
-                    ' Parsing uses the current culture, and a value that cannot be parsed throws.
-                    xValue = DateTime.Parse(tmpDT.Rows(j).Item(graphItem.xCordField).ToString())
+                    ' The service gives each day as a UTC file time.
+                    xValue = DateTime.FromFileTimeUtc(tmpDT.Rows(j).Item(graphItem.xCordField))
                     ' For example, 5 March becomes "3/5". The "/" in the format is the culture's
                     ' date separator, so it can differ by server culture.
                     CType(reportSeries, NSeries).Add(tmpDT.Rows(j).Item(graphItem.yCordField), xValue.ToString("M/d"))

@@ -242,6 +242,9 @@ Partial Public Class ReportRenderer
                             ' the time part.
                             Dim tmpDate As Date = tmpRow(colCounter)
                             fullOutput.Append("<td " & rowColor & " align='" & newDT.Columns(colCounter).ExtendedProperties("Alignment") & "'>&nbsp;" & tmpDate.ToShortTimeString & "&nbsp;</td>" & vbCrLf)
+                        ElseIf rptCols(colCounter) = "Day" Then
+                            ' The service gives the day as a UTC file time.
+                            fullOutput.Append("<td " & rowColor & " align='" & newDT.Columns(colCounter).ExtendedProperties("Alignment") & "'>&nbsp;" & DateTime.FromFileTimeUtc(tmpRow.Item("Day")).ToShortDateString & "&nbsp;</td>" & vbCrLf)
                         ElseIf rptCols(colCounter) = "Month" Then
                             fullOutput.Append("<td " & rowColor & " align='" & newDT.Columns(colCounter).ExtendedProperties("Alignment") & "'>&nbsp;" & tmpRow.Item(rptCols(colCounter)) & "&nbsp;</td>" & vbCrLf)
                         ElseIf (newDT.Columns(colCounter).DataType.ToString = GetType(Decimal).ToString) Then
