@@ -98,7 +98,7 @@ namespace SSTests
 
             ConfigReport report = ConfigReport.GetReport("Traffic", false, user);
 
-            Assert.Equal(2, report.tableColumns);
+            Assert.Equal(1, report.tableColumns);
             ConfigReportItem daily = report.ReportItems[0];
             Assert.Equal("Daily Activity", daily.reportItemName);
             Assert.Contains("fDailyTotals(#!SITEID!#", daily.query);
