@@ -176,14 +176,25 @@ namespace SSTests
         }
 
         [Fact]
-        public async Task RawWebLogIsSearched()
+        public async Task RawWebLogLinesOfTheDayAreListedAndDownloaded()
         {
-            string today = DateTime.Today.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture);
-            Directory.CreateDirectory(Path.Combine(_web.Root, "App_Data", "Logs"));
-            File.WriteAllText(Path.Combine(_web.Root, "App_Data", "Logs", "EmailReports.log"), "[" + today + " 10:15:00 AM] sent report alpha\n[" + today + " 10:16:00 AM] sent report beta\n");
-            string found = await PostBack("Admin/frmViewLogs.aspx", "ddType_SettingDropDown=emailreports", "txtSearchString_SettingText=alpha", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSearch");
-            Assert.Contains("sent report alpha", found);
+            // Lines of the general log, written as the web application writes them.
+            RalveLia.Config.Utility.Logging.Log.Folder = Path.Combine(_web.Root, "App_Data", "Logs");
+            RalveLia.Config.Utility.Logging.Log.SSWeb.Add("sent report alpha");
+            RalveLia.Config.Utility.Logging.Log.SSWeb.Add("sent report beta");
+            RalveLia.Config.Utility.Logging.Log.SSWeb.Flush();
+            RalveLia.Config.Utility.Logging.Log.Folder = null;
+            const string menu = "__EVENTTARGET=ctl00$MPH$menuItems";
+            string found = await PostBack("Admin/frmViewLogs.aspx", "txtSearchString_SettingText=alpha", menu, "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSearch");
+            Assert.Contains("] sent report alpha", found);
             Assert.DoesNotContain("sent report beta", found);
+
+            HttpResponseMessage zip = await WebUiStartTests.Site.PostBack(_client, "Admin/frmViewLogs.aspx", menu, "__EVENTARGUMENT=ctl00$MPH$menuItems$btnDownload");
+            byte[] bytes = await zip.Content.ReadAsByteArrayAsync();
+            // The zip alone: its end record ends the download.
+            Assert.Equal(0x06054b50, BitConverter.ToInt32(bytes, bytes.Length - 22));
+            using (var archive = new ICSharpCode.SharpZipLib.Zip.ZipFile(new MemoryStream(bytes)))
+                Assert.Contains("sent report beta", new StreamReader(archive.GetInputStream(archive.GetEntry("sslog.log"))).ReadToEnd());
         }
 
         [Fact]

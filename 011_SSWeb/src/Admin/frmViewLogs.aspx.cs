@@ -192,9 +192,8 @@ namespace SSWeb.Admin
                     // The selected type becomes the download name, e.g. "sslog" gives "sslog.zip".
                     this.Context.Response.AddHeader("content-disposition", string.Format("attachment; filename=\"{0}.zip\"", type));
                     this.Context.Response.BinaryWrite(data);
-                    this.Context.Response.Flush();
-                    // The response is closed here so no page markup follows the zip bytes.
-                    this.Context.Response.Close();
+                    // The request ends here so no page markup follows the zip bytes.
+                    this.Context.Response.End();
                 }
                 else
                 {

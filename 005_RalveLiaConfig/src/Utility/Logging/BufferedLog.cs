@@ -26,7 +26,8 @@ namespace RalveLia.Config.Utility.Logging {
 		}
 
 		public void Add(string text, LogLevels level) {
-			string line=string.Format(CultureInfo.InvariantCulture, "[{0:yyyy-MM-dd HH:mm:ss}] [{1}] {2}", DateTime.Now, level, text);
+			// The time as the web UI's log viewer (Admin/frmViewLogs) reads it, e.g. [1/2/2020 3:04:05 PM].
+			string line=string.Format(CultureInfo.InvariantCulture, "[{0:M/d/yyyy h:mm:ss tt}] [{1}] {2}", DateTime.Now, level, text);
 			lock(pending) {
 				pending.Add(line);
 			}

@@ -159,8 +159,8 @@ namespace SSWeb.HelperClasses.Utility
 
 					using (StreamWriter sw = new StreamWriter(path, true))
 					{
-						// Timestamps use the server's local time and current culture "G" format.
-						sw.Write(string.Format("[{0}] {1}\r\n", DateTime.Now.ToString("G"), text));
+						// Timestamps use the server's local time in the format Admin/frmViewLogs reads.
+						sw.Write(string.Format("[{0}] {1}\r\n", DateTime.Now.ToString("M/d/yyyy h:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture), text));
 						sw.Close();
 					}
 				}
