@@ -160,7 +160,10 @@ namespace SSTests
                 for (int i = 0; i < 100 && !(await client.GetStringAsync("Client/frmExportLogs.aspx")).Contains("[Client.frmExportLogs_ProgressCompleted]"); i++)
                     await Task.Delay(100);
                 HttpResponseMessage zip = await WebUiStartTests.Site.PostBack(client, "Client/frmExportLogs.aspx", "BtnDownloadExport=x");
-                Assert.Equal("PK", System.Text.Encoding.ASCII.GetString(await zip.Content.ReadAsByteArrayAsync(), 0, 2));
+                // A zip, whose end record ends the download: no page follows it.
+                byte[] bytes = await zip.Content.ReadAsByteArrayAsync();
+                Assert.True(new ICSharpCode.SharpZipLib.Zip.ZipFile(new MemoryStream(bytes)).TestArchive(true));
+                Assert.Equal(0x06054b50, BitConverter.ToInt32(bytes, bytes.Length - 22));
             });
         }
 

@@ -371,7 +371,9 @@ namespace SSWeb.Client
                 using (var remote = new RemoteStream(fileSender, fileSender.TotalSize, 65536))
                     browserDownload.DownloadFile(remote, Request.UserAgent.ContainsInvariant("msie") ? HttpUtility.UrlEncode(fileSender.FileName) : fileSender.FileName, fileSender.TotalSize);
                 // Stops the normal page render after the file body, so no HTML is appended to the
-                // download.
+                // download: the render goes to the buffer again, which SuppressContent empties
+                // (unbuffered, Mono sends each write of it).
+                Context.Response.BufferOutput = true;
                 Context.Response.SuppressContent = true;
                 Context.ApplicationInstance.CompleteRequest();
                 Log.SSWeb.Add("EXPORT LOGS: BtnDownloadExport_Click: Done sending file");
