@@ -264,7 +264,7 @@ namespace SSTests
         {
             const string save = "__EVENTTARGET=ctl00$MPH$menuItems", click = "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave";
             string refused = await site.PostBackText("Client/frmEmailReportSettings.aspx", save, click, "txtFromAddress_SettingText=reports@example.com", "txtServerName_SettingText=");
-            Assert.Contains("Validation_NotBlank", refused);
+            Assert.Contains("cannot be blank", refused);
             Assert.Equal("", ConfigSiteSettings.GetOne(1).SMTPServer ?? "");
 
             await site.PostBack("Client/frmEmailReportSettings.aspx", save, click, "txtFromAddress_SettingText=reports@example.com", "txtServerName_SettingText=127.0.0.1");

@@ -94,7 +94,7 @@ namespace SSTests
             Assert.Contains("[Client.frmSeoCompetitorEvaluation_AddFailure_NoCollections]", await PostBack("Client/frmSeoCompetitorEvaluation.aspx", AddCompetitors, "grdCompetitors_Checked=1"));
 
             SaveOneCollection(1);
-            Assert.Contains("[Client.frmSeoCompetitorEvaluation_ErrorTooManyCompetitorsToAdd]", await PostBack("Client/frmSeoCompetitorEvaluation.aspx", AddCompetitors, "grdCompetitors_Checked=1"));
+            Assert.Contains("competitors are allowed", await PostBack("Client/frmSeoCompetitorEvaluation.aspx", AddCompetitors, "grdCompetitors_Checked=1"));
         }
 
         public void Dispose()
