@@ -96,7 +96,8 @@ namespace SSWeb.Admin
             try
             {
                 Authentication authentication = Authentication.ActiveAccount;
-                RalveLia.Config.ConfigSiteSettings siteSettings = RalveLia.Config.ConfigSiteSettings.GetOne(authentication.SiteID);
+                // The system administrator (site 0) has no site settings: the form's values go in a new object.
+                RalveLia.Config.ConfigSiteSettings siteSettings = RalveLia.Config.ConfigSiteSettings.GetOne(authentication.SiteID) ?? new RalveLia.Config.ConfigSiteSettings();
                 siteSettings.SMTPServer = txtSMTPServer.Text.Trim();
                 siteSettings.EmailReportFromAddress = txtFromAddress.Text.Trim();
                 siteSettings.EnableSmtpAuth = this.chkSMTPAuthentication.Checked;
