@@ -48,8 +48,9 @@ namespace SSTests
             EventHook loaded = Assert.Single(EventRoot.GetEventHooksByOwner("5"));
             Assert.Equal(hook.Guid, loaded.Guid);
             Assert.Equal("p1", loaded.GetActionsClone()[0].Inputs.Find(i => i.Key == "alertprofileguid").Value);
+            // The server events are offered at every level.
             Assert.Contains("~Events_FolderPermissionsInvalid", EventRoot.GetSystemEventCategories());
-            Assert.Empty(EventRoot.GetUserEventCategories());
+            Assert.Contains("~Events_FolderPermissionsInvalid", EventRoot.GetUserEventCategories());
         }
 
         [Fact]

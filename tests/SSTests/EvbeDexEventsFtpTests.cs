@@ -218,8 +218,9 @@ namespace SSTests
             manager.FireEvent(600001, new List<EventArgument> { new EventArgumentString("folder", "/data"), new EventArgumentString("constraintkey", "site2") });
 
             Assert.Equal(new[] { "day:Folder /data is not writable", "day:Folder /data is not writable" }, ran);
+            // A server event is offered at every level.
             Assert.Equal(new List<string> { "~Events_Cat" }, manager.GetCategories(true, false, false, new List<int>()));
-            Assert.Empty(manager.GetCategories(false, false, false, new List<int>()));
+            Assert.Equal(new List<string> { "~Events_Cat" }, manager.GetCategories(false, false, false, new List<int>()));
         }
 
         [Fact]

@@ -406,7 +406,7 @@ namespace SSWeb.Alerts
 			prefix = ddAction.UniqueID.Substring(0, ddAction.UniqueID.IndexOf(ddAction.ID));
 			ddAction.ClientID.Substring(0, ddAction.ClientID.IndexOf(ddAction.ID));
 
-			siteLevel = false;
+			siteLevel = (Request.QueryString["level"] == "site" && EventAccessHelper.IsSiteAccessible);
 			systemLevel = (Request.QueryString["level"] == "system" && Authentication.SystemAdminLoggedIn);
 				
 			string guid = Request.QueryString["eventGuid"];

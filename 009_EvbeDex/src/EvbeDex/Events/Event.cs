@@ -44,9 +44,13 @@ namespace EvbeDex.Events
 			Requirements = requirements;
 		}
 
+		/// <summary>
+		/// System and SysAdminLogin are the system administrator's (the alert editors offer the
+		/// rest, server events included, at every level).
+		/// </summary>
 		internal bool IsSystemOnly
 		{
-			get { return Requirements == EventRequirements.Server || Requirements == EventRequirements.System || Requirements == EventRequirements.SysAdminLogin; }
+			get { return Requirements == EventRequirements.System || Requirements == EventRequirements.SysAdminLogin; }
 		}
 
 		internal bool NeedsSite
