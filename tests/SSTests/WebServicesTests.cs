@@ -329,11 +329,13 @@ namespace SSTests
         {
             Assert.Contains("ok", _web.Client.GetStringAsync("api/ping").Result);
 
-            string site = "{\"Id\":25,\"ServerId\":1,\"Name\":\"api.example\",\"WebsiteUrl\":\"api.example\",\"Users\":[{\"Username\":\"apiowner\",\"Password\":\"pw\",\"FirstName\":\"A\",\"LastName\":\"B\",\"IsAdmin\":true}],\"LogLocations\":[]}";
+            string site = "{\"Id\":25,\"ServerId\":1,\"Name\":\"api.example\",\"WebsiteUrl\":\"api.example\",\"Users\":[{\"Username\":\"apiowner\",\"Password\":\"pw\",\"FirstName\":\"A\",\"LastName\":\"B\",\"IsAdmin\":true}],\"LogLocations\":[{\"PhysicalPath\":\"/srv/api-logs\",\"FileWildcard\":\"*.log\",\"MaxDays\":-1}]}";
             HttpResponseMessage created = _web.Client.PostAsync("api/sites", new StringContent(site, System.Text.Encoding.UTF8, "application/json")).Result;
             Assert.Equal(HttpStatusCode.Created, created.StatusCode);
             Assert.Contains("api.example", _web.Client.GetStringAsync("api/sites").Result);
-            Assert.Contains("api.example", _web.Client.GetStringAsync("api/sites/25").Result);
+            Assert.Contains("/srv/api-logs", _web.Client.GetStringAsync("api/sites/25").Result);
+            // The service was given the site with its log folder.
+            Assert.Equal("/srv/api-logs", ServiceWorker.AllSiteSettings.First(x => x.SiteID == 25).LogFilePath);
             Assert.Equal(HttpStatusCode.Conflict, _web.Client.PostAsync("api/sites", new StringContent(site, System.Text.Encoding.UTF8, "application/json")).Result.StatusCode);
 
             Assert.True(_web.Client.DeleteAsync("api/sites/25").Result.IsSuccessStatusCode);

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Web.Http;
@@ -71,6 +72,9 @@ namespace SSWeb.Controllers.Api
             ss.SeoEnabled = false;
             ss.siteTuning = ConfigSiteTuning.GetConfigDefaults;
             ss.siteTuning.siteId = ss.SiteID;
+            // The log locations as GetSite gives them back.
+            ss.LogLocations = site.LogLocations?.Select(p => new ConfigLogLocation { LocationGuid = p.LocationGuid ?? Guid.NewGuid().ToString("N"), FilePath = p.PhysicalPath, FileWildcard = p.FileWildcard ?? "*.log",
+                MaxDays = p.MaxDays, CompressDays = p.CompressDays, IncludeArchiveFiles = p.IncludeArchiveFiles, IncludeSubdirectories = p.IncludeSubdirectories }).ToList() ?? ss.LogLocations;
             ss.Save();
 
             try
