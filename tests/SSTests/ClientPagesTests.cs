@@ -160,7 +160,10 @@ namespace SSTests
                 for (int i = 0; i < 100 && !(await client.GetStringAsync("Client/frmExportLogs.aspx")).Contains("[Client.frmExportLogs_ProgressCompleted]"); i++)
                     await Task.Delay(100);
                 HttpResponseMessage zip = await WebUiStartTests.Site.PostBack(client, "Client/frmExportLogs.aspx", "BtnDownloadExport=x");
-                Assert.Equal("PK", System.Text.Encoding.ASCII.GetString(await zip.Content.ReadAsByteArrayAsync(), 0, 2));
+                // A zip, whose end record ends the download: no page follows it.
+                byte[] bytes = await zip.Content.ReadAsByteArrayAsync();
+                Assert.True(new ICSharpCode.SharpZipLib.Zip.ZipFile(new MemoryStream(bytes)).TestArchive(true));
+                Assert.Equal(0x06054b50, BitConverter.ToInt32(bytes, bytes.Length - 22));
             });
         }
 
@@ -261,7 +264,7 @@ namespace SSTests
         {
             const string save = "__EVENTTARGET=ctl00$MPH$menuItems", click = "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave";
             string refused = await site.PostBackText("Client/frmEmailReportSettings.aspx", save, click, "txtFromAddress_SettingText=reports@example.com", "txtServerName_SettingText=");
-            Assert.Contains("Validation_NotBlank", refused);
+            Assert.Contains("cannot be blank", refused);
             Assert.Equal("", ConfigSiteSettings.GetOne(1).SMTPServer ?? "");
 
             await site.PostBack("Client/frmEmailReportSettings.aspx", save, click, "txtFromAddress_SettingText=reports@example.com", "txtServerName_SettingText=127.0.0.1");
