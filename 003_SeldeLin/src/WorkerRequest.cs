@@ -138,6 +138,12 @@ namespace SeldeLin
             return headers.ToArray();
         }
 
+        /// <summary>
+        /// The whole response is sent at once with its length, so Mono must not frame it in chunks: it doesn't for
+        /// a CGI gateway.
+        /// </summary>
+        public override string GetServerVariable(string name) { return name == "GATEWAY_INTERFACE" ? "CGI/1.1" : null; }
+
         public override byte[] GetPreloadedEntityBody() { return _request.Body; }
         public override bool IsEntireEntityBodyIsPreloaded() { return true; }
         public override int ReadEntityBody(byte[] buffer, int size) { return 0; }

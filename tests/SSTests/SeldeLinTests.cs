@@ -15,7 +15,7 @@ namespace SSTests
         private const string PostBackPage = @"<%@ Page Language=""C#"" %>
 <script runat=""server"">
 void Page_Load(object sender, EventArgs e) { if (!IsPostBack) Response.Cookies.Add(new HttpCookie(""who"", ""cookie-value"")); }
-void Send_Click(object sender, EventArgs e) { Result.Text = ""Hello "" + Name.Text + "" "" + Request.Cookies[""who""].Value; }
+void Send_Click(object sender, EventArgs e) { Response.Flush(); Result.Text = ""Hello "" + Name.Text + "" "" + Request.Cookies[""who""].Value; }
 </script>
 <form runat=""server""><asp:TextBox id=""Name"" runat=""server""/><asp:Button id=""Send"" runat=""server"" Text=""Send"" OnClick=""Send_Click""/><asp:Label id=""Result"" runat=""server""/></form>";
 
@@ -42,7 +42,10 @@ void Send_Click(object sender, EventArgs e) { Result.Text = ""Hello "" + Name.Te
                     form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
                 }
                 HttpResponseMessage posted = await client.PostAsync("Default.aspx", new FormUrlEncodedContent(form));
-                Assert.Contains("Hello Ann cookie-value", await posted.Content.ReadAsStringAsync());
+                string answer = await posted.Content.ReadAsStringAsync();
+                Assert.Contains("Hello Ann cookie-value", answer);
+                // A page that flushes early is sent whole, without chunk lengths in its body.
+                Assert.EndsWith("</form>", answer);
             }
             finally
             {
