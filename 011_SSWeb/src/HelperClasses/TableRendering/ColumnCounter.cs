@@ -28,7 +28,10 @@ namespace SSWeb.HelperClasses.TableRendering
 
 		public override void ModifyDataTable( DataTable dt, double othersRowValue )
 		{
+			// The rows shown and those the service grouped as "other"
 			Total = othersRowValue;
+			foreach ( DataRow row in dt.Rows )
+				Total += NumericValue( row );
 		}
 
 		protected double NumericValue( DataRow row )

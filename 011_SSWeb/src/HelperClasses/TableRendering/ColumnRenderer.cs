@@ -188,6 +188,8 @@ namespace SSWeb.HelperClasses.TableRendering
 						}
 						break;
 					case TableColumn.ColumnTypes.DATE:
+					case TableColumn.ColumnTypes.DATE_DATE:
+					case TableColumn.ColumnTypes.DATE_MONTH:
 						col = new ColumnDate( tc.DateFormatStringLong );
 						break;
 					case TableColumn.ColumnTypes.PERCENTAGE:
