@@ -1,5 +1,5 @@
 <%@ Control Language="C#" AutoEventWireup="true" Inherits="SSWeb.UserControls.ReportSettingsBar" %>
-<evw:DatePicker ID="ReportDateRange" runat="server" />
+<evw:DatePicker ID="ReportDateRange" runat="server" Mode="DateRange" />
 <evw:DatePicker ID="ReportDatePicker" runat="server" />
 <evw:MenuBar ID="reportMenuLine2" runat="server">
     <evw:MenuItem ID="ChartMenu" runat="server" />

@@ -743,7 +743,7 @@ namespace SSWeb.UserControls
                 if (!col.CanChart) continue;
                 if (!first)
                 {
-                    ChartMenu.Items.Add(new MenuItem { Mode = MenuItem.Modes.Separator });
+                    ChartMenu.Items.Add(new MenuItem { ID = "mnuChartValueSeparator", Mode = MenuItem.Modes.Separator });
                 }
                 first = true;
                 var headerText = ResourceManager.GetGlobalResourceString("@ReportHeader_" + (string.IsNullOrEmpty(col.HeaderResourceID) ? col.ColumnID : col.HeaderResourceID)).Replace("<br>", " ");

@@ -16,6 +16,7 @@ namespace SSWeb.Client.Popups
         }
         protected override void OnInit(EventArgs e)
         {
+            EvbeDex.Web.HttpHandlers.JavascriptHandler.RegisterCommonJSFile(this, "Reports/");
             Load += Page_Load;
             btnGetReport.Click += btnGetReport_Click;
             base.OnInit(e);

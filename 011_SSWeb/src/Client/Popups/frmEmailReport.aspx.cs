@@ -190,7 +190,11 @@ namespace SSWeb.Client.Popups
 
 			try
 			{
-				emailSender.DoSend();
+				if (!emailSender.DoSend())
+				{
+					errorText = GlobalStrings.Error_SendFailed;
+					return false;
+				}
 			}
 			catch (Exception ex)
 			{

@@ -9,6 +9,7 @@ namespace SSWeb.Client.Popups
         protected override void OnInit(EventArgs e)
         {
             CommonCssHandler.RegisterCommonCssFile(this, "Reporting/");
+            JavascriptHandler.RegisterCommonJSFile(this, "Reports/");
             Load += (Page_Load);
             base.OnInit(e);
         }

@@ -25,6 +25,11 @@ namespace SSWeb.HelperClasses.Reports
         public string QueryText { get; private set; } = "";
 
         /// <summary>
+        /// The query's variables (filters, spider) that go with the query text.
+        /// </summary>
+        public string[] OtherValues => _otherValuesList.ToArray();
+
+        /// <summary>
         /// Initializes this instance.
         /// </summary>
         public ReportQueryGenerator(ReportRenderItem rri, int siteId, string userName)
