@@ -140,7 +140,7 @@ namespace SSWeb.Client
 					}
 				}
 
-				string editURL = string.Format("frmCustomReportItem.aspx?customReportGuid={0}&reportItemGuid={1}",WorkingCustomReport.guid , crr.guid);
+				string editURL = string.Format("frmCustomReportItem.aspx?edit=true&guid={0}&id={1}",WorkingCustomReport.guid , crr.guid);
 				string friendlyName = string.Format("<a href=\"{0}\">{1}</a>", HttpUtility.HtmlAttributeEncode(editURL), HttpUtility.HtmlEncode((frr == null)?crr.friendlyName:frr.friendlyName));
 				System.Data.DataRow tempRow;
 				tempRow = dtCustomReportItems.NewRow();
@@ -228,7 +228,7 @@ namespace SSWeb.Client
 			if (itemsCount >= AppConfigFile.Settings.DefaultCustomReportItemLimit)
 				ErrorText = string.Format(PageString("Error_ReportItemsLimitExceeded"), AppConfigFile.Settings.DefaultCustomReportItemLimit);
 			else
-				Response.Redirect(string.Format("frmCustomReportItem.aspx?customReportGuid={0}", WorkingCustomReport.guid));
+				Response.Redirect(string.Format("frmCustomReportItem.aspx?edit=true&guid={0}", WorkingCustomReport.guid));
 		}
 	}
 }
