@@ -13,9 +13,7 @@ using Xunit;
 namespace SSTests
 {
     /// <summary>
-    /// Site 41 of the shared web root, whose log of today the service has imported, with its owner signed in. The tree
-    /// ships no report data files: an overview report, the chart colours and a report menu over the web root's one
-    /// report item are written here.
+    /// Site 41 of the shared web root, whose log of today the service has imported, with its owner signed in.
     /// </summary>
     public sealed class ReportSite : IDisposable
     {
@@ -25,11 +23,6 @@ namespace SSTests
         public ReportSite(WebRootFixture web)
         {
             Web = web;
-            string reports = Path.Combine(web.Root, "App_Data", "Reports");
-            File.WriteAllText(Path.Combine(reports, "OverviewReportConfig.xml"), "<OverviewReports><Report ID=\"SiteActivity\" Title=\"@OverviewReport_SiteActivity\" Query=\"fWelcomePageVar1\">" +
-                "<Table QueryTableName=\"toppages\" ShowRank=\"false\"><Column ColumnName=\"URIStemText\" RenderEngine=\"PAGE\" /><Column ColumnName=\"Hits\" RenderEngine=\"STAT\" /></Table></Report></OverviewReports>");
-            File.WriteAllText(Path.Combine(reports, "ReportMenu.xml"), "<ReportMenu><Section name=\"Pages\"><Item name=\"Top pages\" reportId=\"Top_Pages\" /></Section></ReportMenu>");
-
             string logs = Path.Combine(web.Root, "logs41"), today = DateTime.Now.ToString("yyyy-MM-dd");
             Directory.CreateDirectory(logs);
             File.WriteAllText(Path.Combine(logs, "today.log"), "#Fields: date time c-ip cs-method cs-uri-stem cs-uri-query sc-status sc-bytes cs(User-Agent)\n" +

@@ -50,12 +50,6 @@ namespace SSTests
             ServerSettings.Settings.ServiceKey = "";
             ServerSettings.Settings.Save();
             File.Delete(Path.Combine(Constants.AssemblyDirectory, "SiteList.dat"));
-            // The product ships no report definitions here: one report item over the service's fTopPages.
-            File.WriteAllText(Path.Combine(Root, "App_Data", "Reports", "ReportConfig.xml"),
-                "<ReportConfig><ReportItem reportID=\"Top_Pages\" titleResourceName=\"@TopPages\" queryTable=\"fTopPages\" defaultSort=\"hits desc\">" +
-                "<Column columnID=\"URIStemText\" renderEngine=\"PAGE\" /><Column columnID=\"Hits\" renderEngine=\"NUMBER\" showTotal=\"true\" />" +
-                "<Column columnID=\"Bandwidth\" renderEngine=\"NUMBER\" /></ReportItem></ReportConfig>");
-
             if (startService)
             {
                 ServiceWorker.StartService();
