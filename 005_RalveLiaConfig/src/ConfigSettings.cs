@@ -124,7 +124,7 @@ namespace RalveLia.Config {
 		public int DefaultIdleLoopsTime=60;
 		public int DefaultProfileServerSetting=1;
 		public bool DefaultCustomProfileServerSetting=false;
-		public string DefaultImportTimeDayFrom="12:00 AM";
+		public string DefaultImportTimeDayFrom="11:59 PM";
 		public string DefaultImportTimeDayTo="12:00 AM";
 		public int DefaultSiteTuningThreads=1;
 		#endregion

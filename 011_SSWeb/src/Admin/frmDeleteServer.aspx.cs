@@ -56,6 +56,12 @@ namespace SSWeb.Admin
 		private void ShowServer(int ServerID)
 		{
 			ConfigServer server = ConfigServer.GetOne(ServerID);
+			// A server already deleted leaves nothing to confirm: back to the list.
+			if (server == null)
+			{
+				Response.Redirect("frmServers.aspx");
+				return;
+			}
 			lblServerID.Text = server.ID.ToString();
 			lblServerIP.Text = server.IP;
 			lblServerName.Text = server.Name;			

@@ -116,6 +116,12 @@ namespace SSWeb.Admin
                 // Suggests an unused ID; it can still be taken by the time of saving, which is why
                 // ValidateInput checks the ID again.
                 txtServerId.IntegerValue = ConfigServer.GetFreeServerID();
+                // Where name and IP can't be changed, the new server is the service on this machine.
+                if (txtServerIp.ReadOnly)
+                {
+                    txtServerName.Text = "localhost";
+                    txtServerIp.Text = "127.0.0.1";
+                }
                 ImportingServerFields1.LoadDefaults();
             }
             else
