@@ -87,6 +87,8 @@ namespace SSWeb.Admin
             this.menuAction.Clicked += this.menuAction_Clicked;
             this.HyperGrid1.SortChanged += new HyperGrid.SortChangedEventHandler(this.HyperGrid1_SortChanged);
             this.HyperGrid1.RegenerateGrid += new HyperGrid.RegenerateGridEventHandler(this.HyperGrid1_RegenerateGrid);
+            this.btnNew.ClientSideScriptOnClick = "OpenNewMessage('" + VPath + "Admin/frmSite.aspx', 800, 600, ''); return false;";
+            this.btnEdit.Click += new EventHandler(this.btnEdit_Click);
             this.btnDelete.Click += new EventHandler(this.btnDelete_Click);
             this.btnRefresh.Click += new EventHandler(this.btnRefresh_Click);
             this.searchBar.DoSearch += new EventHandler<SSWeb.UserControls.SearchBarDoSearchEventArgs>(searchBar_DoSearch);
@@ -243,6 +245,14 @@ namespace SSWeb.Admin
             SavedPageNum = HyperPager1.CurrentPageIndex;
 
             // refresh
+            GenerateGrid();
+        }
+
+        private void btnEdit_Click(object sender, System.EventArgs e)
+        {
+            int siteId;
+            if (int.TryParse(this.HyperGrid1.CheckedRows.FirstOrDefault(), out siteId))
+                ScriptManager.RegisterStartupScript(this.Page, GetType(), "EditSite", "OpenNewMessage('" + VPath + "Admin/frmSite.aspx?SiteID=" + siteId + "', 800, 600, '');", true);
             GenerateGrid();
         }
 

@@ -255,8 +255,8 @@ namespace SSWeb.Admin.Popups
             }
             if (txtFolder.Text.Trim().HasValue())
             {
-                // Any folder without a backslash is rejected.
-                if (txtFolder.Text.IndexOf('\\') == -1)
+                // Any folder without a directory separator is rejected.
+                if (txtFolder.Text.IndexOf(System.IO.Path.DirectorySeparatorChar) == -1)
                 {
                     errorText = GlobalStrings.Error_LogLocationMissingBackslash;
                     return false;
