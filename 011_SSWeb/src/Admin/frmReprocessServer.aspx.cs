@@ -85,6 +85,9 @@ namespace SSWeb.Admin {
 				// leaves the earlier sites already marked.
 				siteSettings.CurrentAction = "reprocessing";
 				siteSettings.Save();
+				// Sent at once: the next site list pass takes the service's status over the
+				// saved one before it sends the list.
+				ServiceCommunication.UpdateOneSite(site.ID);
 			}
 			Response.Redirect("frmServerStatus.aspx?ServerID=" + lblServerID.Text);
 		}
