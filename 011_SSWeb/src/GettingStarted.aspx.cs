@@ -38,6 +38,14 @@ namespace SSWeb
                 Response.Redirect("~/GettingStarted.htm");
             if (!Authentication.AuthenticatedUser.Authenticated)
                 Response.Redirect("~/Login.aspx");
+            // SiteID opens the shell as that site's owner for the system administrator, with
+            // Client/<page> in its frame when a page is named.
+            int? siteId = Request.QueryInt("SiteID");
+            if (siteId.HasValue && Authentication.Impersonate(siteId.Value))
+            {
+                Session["RedirectURL"] = Request.QueryString["page"].HasValue() ? "Client/" + Request.QueryString["page"] : null;
+                Response.Redirect("~/Default.aspx?Impersonating=true");
+            }
         }
     }
 }

@@ -41,6 +41,9 @@ namespace SSWeb.Admin
 
 			var url = string.Format("{0}Admin/frmSite.aspx?SiteID={1}", WebPath.VirtualAppPath, TheSiteID);
 			btnEdit.ClientSideCommand = "OpenNewMessage('" + url + "', 800, 600, '');";
+			// The site's stats in the shell, as its owner; or as a user of the site named in a popup.
+			btnViewStats.ClientSideCommand = string.Format("window.top.location.href = '{0}Default.aspx?SiteID={1}'", WebPath.VirtualAppPath, TheSiteID);
+			btnImpersonateUser.ClientSideCommand = string.Format("SpawnHyperWindow('{0}Admin/Popups/frmImpersonateUser.aspx?SiteID={1}', 400, 160, null)", WebPath.VirtualAppPath, TheSiteID);
 		}
 
 		private void btnDelete_Click(object sender, EventArgs e)

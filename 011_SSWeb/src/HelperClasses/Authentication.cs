@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using System.Web;
 
 namespace SSWeb.HelperClasses
@@ -117,10 +118,31 @@ namespace SSWeb.HelperClasses
             ConfigUser user = ConfigUser.GetOne(site.ID, userName);
             if (user == null || password != user.Password.Trim())
                 return false;
+            SetAccount(site, user);
+            return true;
+        }
+
+        private void SetAccount(ConfigSite site, ConfigUser user)
+        {
             AuthenticationSecurityLevel level = user.SecurityLevel.Equals("Admin", StringComparison.OrdinalIgnoreCase) || user.IsSiteOwner
                 ? AuthenticationSecurityLevel.DomainAdmin
                 : AuthenticationSecurityLevel.User;
-            SetAccount(site.ID, site.Name, user.UserName, password, level, user.IsSiteOwner);
+            SetAccount(site.ID, site.Name, user.UserName, user.Password.Trim(), level, user.IsSiteOwner);
+        }
+
+        /// <summary>
+        /// Lets the signed-in system administrator act as a user of a site, its owner when no name
+        /// is given; false when there is no such user.
+        /// </summary>
+        public static bool Impersonate(int siteId, string userName = null)
+        {
+            ConfigSite site = ConfigSite.GetOneNoException(siteId);
+            ConfigUser user = site == null ? null : userName == null ? site.GetUsers().OrderByDescending(u => u.IsSiteOwner).FirstOrDefault() : ConfigUser.GetOne(siteId, userName.Trim());
+            if (!SystemAdminLoggedIn || user == null)
+                return false;
+            Authentication account = new Authentication();
+            account.SetAccount(site, user);
+            ActiveAccount = account;
             return true;
         }
 
