@@ -192,7 +192,9 @@ namespace SSWeb.Admin
                 settings.DefaultSmarterLogFileMonths = Convert.ToInt32(lstMonthsToKeepSmStats.SelectedItem.Value);
                 settings.DefaultLogFileDays = Convert.ToInt32(lstDefaultLogFileDays.SelectedItem.Value);
                 settings.DefaultSmarterLogDir = txtDefaultSmarterLogDirText.Text;
-                settings.DefaultDocument = txtDefaultDocuments.Text.Replace("\r\n", ";");
+                // One a line; each is trimmed, as the box comes back with the indent the page
+                // was written with before its first line.
+                settings.DefaultDocument = string.Join(";", txtDefaultDocuments.Text.Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries).Select(d => d.Trim()).Where(d => d.Length > 0));
                 settings.DefaultTimeZone = Convert.ToInt32(lstTimeZone.SelectedValue);
                 settings.DefaultSeoEnabled = this.chkSeoEnabled.Checked;
 

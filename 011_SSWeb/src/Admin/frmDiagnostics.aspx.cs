@@ -30,6 +30,7 @@ namespace SSWeb.Admin
         protected override void OnInit(EventArgs e)
         {
             btnStartCheck.Click += btnStartCheck_Click;
+            Timer1.Tick += Refresh_Click;
             Load += Page_Load;
             base.OnInit(e);
         }

@@ -32,7 +32,9 @@ namespace SSWeb.Admin
 
         protected override void OnInit(EventArgs e)
         {
+            btnActivate.ClientSideCommand = string.Format("SpawnHyperWindow('{0}Admin/Popups/frmActivate.aspx', 500, 300, null)", WebPath.VirtualAppPath);
             btnReactivate.Click += btnReactivate_Click;
+            btnDetails.Click += btnDetails_Click;
             btnBuyNow.NavigateUrl = ConfigFileLoader.ContentBuyNowUrl;
             btnTrial.Click += btnTrial_Click;
 
@@ -86,6 +88,15 @@ namespace SSWeb.Admin
                 ResultFailure = GlobalStrings.NoTrialAvailable;
             }
             catch { }
+        }
+
+        /// <summary>
+        /// Opens the details of the checked product, as double-clicking its row does; the grid's
+        /// one row is the product's own.
+        /// </summary>
+        protected void btnDetails_Click(object sender, EventArgs e)
+        {
+            Response.Redirect("frmLicenseDetails.aspx?product=" + (HyperGrid1.CheckedRows.FirstOrDefault() ?? "RalveLia"));
         }
 
         private void GenerateGrid()
