@@ -231,24 +231,14 @@ namespace SSTests
         }
 
         [Fact]
-        public async Task FreeEditionAddsAServerWithoutNameOrAddress()
+        public async Task FreeEditionAddsOnlyTheServiceOnThisMachine()
         {
-            // The free edition shows a new server's name and address read-only: a posted name and address are not taken.
-            try
-            {
-                await PostBack("Admin/frmServer.aspx", "txtServerId_SettingText=2", "ctl00$MPH$txtServerName_SettingText=Second", "ctl00$MPH$txtServerIp_SettingText=127.0.0.2",
-                    "txtSessionTimeout_SettingText=30", "txtMaxSessions_SettingText=5000", "TimePicker$start=00:00", "TimePicker$end=23:59",
-                    "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
-                WithConfig(() =>
-                {
-                    ConfigServer added = ConfigServer.GetOne(2);
-                    Assert.True(string.IsNullOrEmpty(added.IP) && string.IsNullOrEmpty(added.Name));
-                });
-            }
-            finally
-            {
-                WithConfig(() => ConfigServer.Delete(2));
-            }
+            // The free edition's new server is this machine's service, read-only: a posted name and address are not taken.
+            // The form as it comes (import window 00:00-23:59) passes its checks up to the address, which server 1 has.
+            string refused = await PostBack("Admin/frmServer.aspx", "txtServerId_SettingText=2", "ctl00$MPH$txtServerName_SettingText=Second", "ctl00$MPH$txtServerIp_SettingText=127.0.0.2",
+                "txtSessionTimeout_SettingText=30", "txtMaxSessions_SettingText=5000", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
+            Assert.Contains("[Admin.frmServer_Error_ServerIPAlreadyAssigned]", refused);
+            WithConfig(() => Assert.Null(ConfigServer.GetOne(2)));
         }
 
         [Fact]

@@ -58,7 +58,14 @@ namespace SSTests
             /// </summary>
             public static async Task<HttpResponseMessage> PostBack(HttpClient client, string url, params string[] fields)
             {
-                string page = await client.GetStringAsync(url);
+                return await PostFrom(client, url, await client.GetStringAsync(url), fields);
+            }
+
+            /// <summary>
+            /// Posts the form of a page already shown back with the given fields.
+            /// </summary>
+            public static Task<HttpResponseMessage> PostFrom(HttpClient client, string url, string page, params string[] fields)
+            {
                 Dictionary<string, string> form = new Dictionary<string, string>();
                 foreach (Match m in Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]+)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
                     form[m.Groups[1].Value] = WebUtility.HtmlDecode(m.Groups[2].Value);
@@ -68,7 +75,7 @@ namespace SSTests
                     string[] kv = field.Split(new[] { '=' }, 2);
                     form[names.FirstOrDefault(n => n.EndsWith(kv[0])) ?? kv[0]] = kv[1];
                 }
-                return await client.PostAsync(url, new FormUrlEncodedContent(form));
+                return client.PostAsync(url, new FormUrlEncodedContent(form));
             }
 
             public virtual void Dispose()
