@@ -183,6 +183,7 @@ namespace SSWeb.Admin
 
             ViewState["ProcServerID"] = settings.ServerID;
             ProcServerFields1.LoadFromServer(settings.ServerID.ToString());
+            ViewState["ProcServerValues"] = ProcServerValues;
             ucSiteSeoSettings.LoadFromSiteSettings(settings);
             try
             {
@@ -269,6 +270,12 @@ namespace SSWeb.Admin
             GenerateGrid();
         }
 
+        /// <summary>
+        /// The server's processing settings as the fields hold them
+        /// </summary>
+        private string ProcServerValues => string.Join("|", ProcServerFields1.TxtSessionTimeout.Text, ProcServerFields1.TxtMaxSessions.Text, ProcServerFields1.TxtReaderTimeSlice.Text,
+            ProcServerFields1.TxtReaderThreads.Text, ProcServerFields1.LstBasePriority.SelectedValue, ProcServerFields1.TxtRowsBeforeSleep.Text, ProcServerFields1.TxtRowSleepTime.Text, ProcServerFields1.TxtDebugLevel.Text);
+
         private bool ValidateInput(out string errorText)
         {
             errorText = "";
@@ -331,7 +338,8 @@ namespace SSWeb.Admin
                 ServiceCommunication.SetSiteTuning(settings.siteTuning);
             }
             catch { }
-            if (ProcServerFields1.TxtSessionTimeout.Text.HasValue())
+            // Written only when changed: the service restarts on each change of its settings.
+            if (ProcServerFields1.TxtSessionTimeout.Text.HasValue() && ProcServerValues != (string)ViewState["ProcServerValues"])
                 ProcServerFields1.SaveToServer(ConfigServer.GetOne((int)ViewState["ProcServerID"]).IP);
 
             Session.Remove(UniqueInstanceID + "_CurrentSiteSettings");
