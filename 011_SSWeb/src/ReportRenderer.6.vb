@@ -258,6 +258,7 @@ Namespace SSWeb
         End Function
         Public Shared Function generateDefaultChart(ByVal graph As ConfigReportGraph, ByVal tmpDT As DataTable, ByVal email As Boolean, Optional ByVal numToShow As Integer = -1, Optional ByVal print As Boolean = False) As String
             Dim nccs As New Nevron.NChartServer.NChartServerControl
+            nameServicePlaceholders(tmpDT)
             ' This writes to the caller's graph object, so the 600x300 default becomes 580x200 for
             ' any later use of the same object.
             If graph.graphHeight = 300 And graph.graphWidth = 600 Then

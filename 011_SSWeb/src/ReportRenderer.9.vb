@@ -12,6 +12,25 @@ Imports System.Data.OleDb
 Namespace SSWeb
 Partial Public Class ReportRenderer
     ''' <summary>
+    ''' Names the statistics service's placeholder ids (no referrer, no user agent, unknown browser
+    ''' or platform, spiders) in the text columns of a query result.
+    ''' </summary>
+    Private Shared Sub nameServicePlaceholders(ByVal tmpDT As DataTable)
+        For Each tmpRow As DataRow In tmpDT.Rows
+            For Each tmpCol As DataColumn In tmpDT.Columns
+                If tmpCol.DataType Is GetType(String) AndAlso tmpCol.Expression = "" Then
+                    Select Case Convert.ToString(tmpRow(tmpCol))
+                        Case "21C077A7A4A14016825A775187E5D0D0" : tmpRow(tmpCol) = "No Referrer"
+                        Case "49DF74070B8A4afc9BDEDFF2A48E5451", "BC64A5A6276440f6AF7830FA776D157C" : tmpRow(tmpCol) = "No User Agent"
+                        Case "32AAA9623EC348afB5AF8ECE5B7D452D" : tmpRow(tmpCol) = "Unknown"
+                        Case "41406E01F8614e7eB2AE456551D96204" : tmpRow(tmpCol) = "Spiders"
+                    End Select
+                End If
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Builds one report as a table row holding a nested HTML table. The email flag skips DNS
     ''' resolution. The source table gains any calculated columns as a side effect.
     ''' </summary>
@@ -77,6 +96,7 @@ Partial Public Class ReportRenderer
 
         Dim calcCounter As Integer = 1
         If tmpDT Is Nothing Then Return ""
+        nameServicePlaceholders(tmpDT)
 
         For Each tmpTableItem In tmpTableItems
             Dim newColumn As New DataColumn

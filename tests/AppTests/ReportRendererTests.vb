@@ -9,7 +9,7 @@ Imports Xunit
 
 Partial Public Class WebRootTests
     ''' <summary>
-    ''' A site user prints the shipped Traffic and Geographics reports of a log the service imported:
+    ''' A site user prints the shipped Traffic, Referrals, Browsers and Geographics reports of a log the service imported:
     ''' each item with its numbers and its chart or map drawn from the web root's template files.
     ''' </summary>
     <Fact>
@@ -54,6 +54,10 @@ Partial Public Class WebRootTests
             Dim charts As MatchCollection = Regex.Matches(traffic, "<img src='/ChartImages/(chartwsu_[-0-9a-f]+\.jpg)'>")
             Assert.Equal(4, charts.Count)
             Assert.True(File.Exists(Path.Combine(web.Root, "ChartImages", charts(3).Groups(1).Value)))
+
+            ' The log has no referrers or user agents: its visits show under the names of the service's placeholders.
+            Assert.Matches("&nbsp;No Referrer&nbsp;</td>\s*<td[^>]*>&nbsp;2&nbsp;</td>", user.GetStringAsync(print & "Referrals").Result)
+            Assert.Matches("&nbsp;Unknown&nbsp;</td>\s*<td[^>]*>&nbsp;2&nbsp;</td>", user.GetStringAsync(print & "Browsers and Platforms").Result)
 
             ' Countries: the visits, views and hits of each country and the world map of the visits.
             Dim geographics As String = user.GetStringAsync(print & "Geographics").Result
