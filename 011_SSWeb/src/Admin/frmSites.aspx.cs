@@ -211,7 +211,7 @@ namespace SSWeb.Admin
                     tarPage = string.Format("~/Admin/frmLogsImported.aspx?SiteID={0}", selectedSiteID);
                     break;
                 case "mnuseoprocessingstatus":
-                    tarPage = string.Format("~/admin/frmSeoProcessingStatus.aspx?SiteId={0}", selectedSiteID);
+                    tarPage = string.Format("~/Admin/frmSeoProcessingStatus.aspx?SiteId={0}", selectedSiteID);
                     break;
             }
 
@@ -266,7 +266,7 @@ namespace SSWeb.Admin
             // DoRefresh is passed as the popup callback so the list redraws after deletion
             // finishes.
             if (siteIds.HasValue())
-                ScriptManager.RegisterStartupScript(this.Page, GetType(), "ShowReprocess", "SpawnHyperWindow(\"" + EvbeDex.Web.WebPath.VirtualAppPath + "admin/popups/frmSitesDeleteLogs.aspx?SiteID=" + siteIds + "\", 340, 140, DoRefresh);", true);
+                ScriptManager.RegisterStartupScript(this.Page, GetType(), "ShowReprocess", "SpawnHyperWindow(\"" + EvbeDex.Web.WebPath.VirtualAppPath + "Admin/Popups/frmSitesDeleteLogs.aspx?SiteID=" + siteIds + "\", 340, 140, DoRefresh);", true);
 
             // refresh
             GenerateGrid();

@@ -1,2 +1,2 @@
-<%@ Control Language="C#" Inherits="EvbeDex.Web.SmarterPanelItem" %>
-<div class="section-navigator"></div>
+<%@ Control Language="C#" AutoEventWireup="false" Inherits="SSWeb.Common.Controls.SectionNavigator" %>
+<div class="section-navigator"><hc:HyperTreeView ID="tvSection" runat="server" /></div>

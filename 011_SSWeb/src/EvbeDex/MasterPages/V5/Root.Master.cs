@@ -256,7 +256,8 @@ namespace EvbeDex.MasterPages.V5
             {
                 //Load existing sections
                 newSec = CookieParser.GetCookieHashValue(Request, "TopBarSection");
-                if (!string.IsNullOrEmpty(newSec) && newSec.ToLowerInvariant().StartsWith(NavigationSection.GetUserType.Invoke().ToLowerInvariant()))
+                NavigationSection cookieSection;
+                if (!string.IsNullOrEmpty(newSec) && NavigationSection.Navigation.TryGetValue(newSec.ToLowerInvariant(), out cookieSection) && cookieSection.Type.EqualsInvariant(NavigationSection.GetUserType.Invoke()))
                     NavigationSection.SetCurrentSection(Session, newSec, "NavigationSessionCurrent");
             }
             
@@ -377,6 +378,14 @@ function DoAlertsPopup() {{ GenericPopup('{0}', 'AlertsPopup', 'width=600,height
             }
 
             var userType = NavigationSection.GetUserType.Invoke();
+            // Each entry of the navigator opens its section (the section's page in the frame, its panel here).
+            foreach (var entry in HeaderNav.Controls.OfType<System.Web.UI.HtmlControls.HtmlAnchor>())
+            {
+                var navSection = NavigationSection.Navigation[entry.Attributes["section"].ToLowerInvariant()];
+                entry.Visible = navSection.Type.EqualsInvariant(userType) && navSection.FireCheckRequirements();
+                entry.HRef = string.Format("javascript:ShowSection('{0}', '{1}');", navSection.SectionName, WebPath.VirtualAppPath + navSection.DefaultPage);
+                entry.InnerHtml = ResourceManager.GetGlobalResourceString(navSection.LanguageEntry);
+            }
             var sb = new StringBuilder();
             sb.Append("$(function() { ");
             foreach (NavigationSection setSection in NavigationSection.Navigation.Values)

@@ -1,0 +1,82 @@
+// Functions that the pages' own markup and code call: grid callbacks, search boxes, popups'
+// results and page methods.
+
+// Enter in a search box runs the search.
+function EnterHandler(e, search) {
+    if ((e.keyCode || e.which) != 13) return true;
+    search();
+    return false;
+}
+
+// Alerts: the second value of a condition shows for the ranges (Between, Outside).
+function CheckCondition(selectId, secondId) {
+    var select = document.getElementById(selectId), second = document.getElementById(secondId);
+    if (select && second) second.style.display = select.value == 'Between' || select.value == 'Outside' ? '' : 'none';
+}
+
+// Grid setup: the header checkbox checks or clears every column.
+function ToggleCheckboxes() {
+    var all = document.getElementById('chkallcolumn'), boxes = document.querySelectorAll('.HyperGrid input[type=checkbox]');
+    for (var i = 0; i < boxes.length; i++) if (boxes[i] != all) boxes[i].checked = all.checked;
+}
+
+// Logs: the log text fills the window below the page's header.
+function setLogViewHeight() {
+    var view = document.querySelector('.main textarea, .main pre');
+    if (view) view.style.height = Math.max(200, window.innerHeight - view.getBoundingClientRect().top - 20) + 'px';
+}
+
+function SiteUrlUndefined() {
+    alert(confirmationDialogKeys && confirmationDialogKeys['@SiteUrlUndefined'] || 'The site has no URL.');
+    return false;
+}
+
+// Date pickers: the popup button opens the picker's calendar or clock.
+function CalendarPopup(picker, kind) {
+    if (picker) kind == 'time' ? picker.showTimePopup() : picker.showPopup();
+    return false;
+}
+
+// Grids whose rows open a page: in the page itself, or in a popup for the ones edited there.
+function DoubleClick(url) {
+    if (url) window.location.href = url;
+}
+
+function PageDetails(url) {
+    if (url) window.location.href = url;
+}
+
+function ItemSelectedSystem(url) {
+    if (url) window.location.href = url;
+}
+
+function ItemSelectedSnoozed(url) {
+    if (url) window.location.href = url;
+}
+
+// A popup that changed the page's data: the page posts back and shows it again.
+function DoRefresh() {
+    __doPostBack('', '');
+}
+
+function refreshGrid() {
+    __doPostBack('', '');
+}
+
+// A delete confirmed in its popup: the page under it shows its data again.
+function HandleDeletionSuccess() {
+    if (window.parent != window && parent.CloseHyperWindow) parent.CloseHyperWindow(true);
+    else DoPopupWindowClose();
+}
+
+// Sites: the status columns are filled from the page method once the grid is shown.
+function SiteInfoCallback(siteIds) {
+    if (!siteIds.length || !window.PageMethods || !PageMethods.SiteInfoLookup) return;
+    PageMethods.SiteInfoLookup(siteIds, function (data) {
+        for (var i = 0; i < data.length; i++) {
+            var currently = document.getElementById('spnCurrently' + data[i].siteId), status = document.getElementById('spnCurrentState' + data[i].siteId);
+            if (currently) currently.innerHTML = data[i].currently;
+            if (status) status.innerHTML = data[i].status;
+        }
+    });
+}
