@@ -170,8 +170,9 @@ protected override void OnPreRender(EventArgs e)
     sb.AppendLine(GenerateJavascriptPre());
     foreach (string s in RowJavascripts) sb.AppendLine(s);
     // This is registered as a client script block, not a startup script, so the flag starts as
-    // false on a full page load. The startup script below is what sets it to true.
-    this.Page.ClientScript.RegisterClientScriptBlock(this.GetType(), this.ClientID + "IsCallback", "var " + this.ClientID + "HGIsCallback = false;", true);
+    // false on a full page load and in a partial update that brings the grid. The startup script
+    // below is what sets it to true.
+    ScriptManager.RegisterClientScriptBlock(this, this.GetType(), this.ClientID + "IsCallback", "var " + this.ClientID + "HGIsCallback = false;", true);
     // The client-side HyperGrid object is only built when the grid is not static and has rendered
     // rows. Otherwise DelayedSetup is either a preview-pane call or an empty function, so the
     // callback code below always finds a function of that name.

@@ -30,7 +30,6 @@ namespace SSWeb.Common.Controls
                     AddPage(GlobalStrings.SiteDefaults, "Admin/frmDefaultSiteSettings.aspx", "");
                     AddPage(GlobalStrings.ExtensionSettings, "Admin/frmExtensionSettings.aspx", "");
                     AddPage(GlobalStrings.SMTPSettings, "Admin/frmEmailReportSettings.aspx", "");
-                    AddPage(GlobalStrings.Users, "Client/frmUsers.aspx", "");
                     AddPage(GlobalStrings.Skins, "Admin/frmSkins.aspx", "");
                     AddPage(GlobalString("@IISImport"), "Admin/frmIISImport.aspx", "");
                     AddPage(GlobalString("@ActivityStats"), "Admin/frmActivityStats.aspx", "");

@@ -80,3 +80,19 @@ function SiteInfoCallback(siteIds) {
         }
     });
 }
+
+// Site details and site tuning: the status fields are filled from the page's UpdateData method,
+// again while a scan runs.
+var UpdateFields = { LogActionControl: 'LogImportStatus', LogSummary: 'LogsImported', SeoSummaryControl: 'SeoStatus', TuningSummaryControl: 'TuningStatus' };
+
+function Update() {
+    if (!window.PageMethods || !PageMethods.UpdateData) return;
+    var m = window.location.search.match(/[?&]SiteID=(\d+)/i);
+    PageMethods.UpdateData(m ? parseInt(m[1], 10) : 0, function (data) {
+        for (var k in data) {
+            var el = document.getElementById(UpdateFields[k] || k);
+            if (el && typeof data[k] == 'string') el.innerHTML = data[k];
+        }
+        if (data.IsDone === false) setTimeout(Update, 10000);
+    });
+}

@@ -146,7 +146,7 @@ function PanelLinkClicked(e) {
         return;
     }
     var href = a.getAttribute('href');
-    if (e.type == 'click' && href && href.charAt(0) != '#' && href.indexOf('javascript:') != 0 && !a.target) {
+    if (e.type == 'click' && !e.defaultPrevented && href && href.charAt(0) != '#' && href.indexOf('javascript:') != 0 && !a.target) {
         UpdateFrame(a.href);
         e.preventDefault();
     }

@@ -120,6 +120,10 @@ namespace EvbeDex.MasterPages.V5
             EvbeDex.Web.HttpHandlers.CommonCssHandler.RegisterCommonCssFile(this, "Common/;FontAwesome/;HyperControls/;Stats/");
             EvbeDex.Web.HttpHandlers.CommonCssHandler.RegisterCommonCssFile(this, "Root/;Popup/");
             HyperController.RegisterCSSFile(Page, "HyperTreeView");
+            // The panels' grid and tree scripts load with the shell: a panel that a partial update
+            // brings then finds them in place.
+            foreach (var script in new[] { "HyperGrid.js", "SuperHyperGrid.js", "HyperTreeView.js" })
+                ClientScriptProxy.Current.RegisterClientScriptResource(this, typeof(HyperGrid), "EvbeDex.HyperControls." + script);
             EvbeDex.Web.HttpHandlers.JavascriptHandler.RegisterCommonJSFile(this, "Notify/");
             
             base.OnLoad(e);
@@ -224,7 +228,7 @@ namespace EvbeDex.MasterPages.V5
                 }
                 html.AppendFormat("<li><a href=\"javascript:ShowHelpForThisPage()\">{0}</a></li>", GlobalStrings.HelpForPage);
                 html.AppendFormat("<li><a href=\"{1}\" target=\"_blank\">{0}</a>", Strings.MENU.HelpSearch, UtilityFunctions.GetHelpUrl() + "&page=search");
-                html.AppendFormat("<li class=\"separator\"><a href=\"\" onClick=\"SpawnHyperWindow({0});\">{1}</a></li>", aboutHyperLink, GlobalStrings.AboutThisProduct);
+                html.AppendFormat("<li class=\"separator\"><a href=\"\" onClick=\"return SpawnHyperWindow({0});\">{1}</a></li>", aboutHyperLink, GlobalStrings.AboutThisProduct);
             }
             html.Append("</ul></li>");
 
