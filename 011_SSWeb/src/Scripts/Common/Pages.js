@@ -96,3 +96,56 @@ function Update() {
         if (data.IsDone === false) setTimeout(Update, 10000);
     });
 }
+
+// SEO evaluation: with several campaigns the user picks one in a popup; the page then adds its
+// selected items to that campaign (its add button posted again with the campaign's guid).
+function ShowSeoCollectionPopup() {
+    SpawnHyperWindow(AppPath() + 'Client/Popups/frmSeoAddItems.aspx', 400, 200, null);
+}
+
+function SetSelectedSeoCollection(guid) {
+    var page = window.parent, field = page.document.querySelector('[id$="txtCollectionGuid"]');
+    var add = page.document.querySelector('[id$="btnAddKeywords"], [id$="btnAddCompetitors"]');
+    ClosePopup();
+    if (field && add) {
+        field.value = guid;
+        add.click();
+    }
+}
+
+// SEO retrieval popups: the page method tells the progress (-1 when done), shown in the progress
+// table; once done the page shows its results.
+function RetrievalProgress(arg) {
+    if (!window.PageMethods || !PageMethods.GetProgress) return;
+    PageMethods.GetProgress(arg, function (percent) {
+        if (percent == -1) {
+            var show = document.querySelector('[id$="lnkShowResults"]');
+            if (show) show.click();
+            return;
+        }
+        var table = document.querySelector('[id$="tblProgress"]');
+        if (table) table.setAttribute('title', percent + '%');
+        setTimeout(function () { RetrievalProgress(arg); }, 2000);
+    });
+}
+
+function KeywordRetrievalCallback(data) {
+    RetrievalProgress(data);
+}
+
+function CompetitorRetrievalCallback(siteId) {
+    RetrievalProgress(parseInt(siteId, 10));
+}
+
+// Keyword evaluation: the search counts still pending are asked for until none is, then the
+// grid is shown again.
+function BeginGetSearchCounts(siteId) {
+    if (!window.PageMethods || !PageMethods.GetSearchCounts) return;
+    PageMethods.GetSearchCounts(siteId, function (data) {
+        if (data.moreUpdatesPending) setTimeout(function () { BeginGetSearchCounts(siteId); }, 5000);
+        else {
+            var refresh = document.querySelector('[id$="btnRefreshGridDummy"]');
+            if (refresh) refresh.click();
+        }
+    });
+}

@@ -96,7 +96,7 @@ function OpenSite(url) {
 
 // The delete key of a panel's grid, or a confirmed delete: the page's own delete menu item.
 function DoDelete() {
-    var item = document.querySelector('[id$="_menuDelete"] a, [id$="_btnDelete"] a');
+    var item = document.querySelector('[id$="_menuDelete"] a') || document.querySelector('[id$="_btnDelete"] a');
     if (item) item.click();
 }
 
