@@ -120,6 +120,10 @@ namespace EvbeDex.MasterPages.V5
             EvbeDex.Web.HttpHandlers.CommonCssHandler.RegisterCommonCssFile(this, "Common/;FontAwesome/;HyperControls/;Stats/");
             EvbeDex.Web.HttpHandlers.CommonCssHandler.RegisterCommonCssFile(this, "Root/;Popup/");
             HyperController.RegisterCSSFile(Page, "HyperTreeView");
+            // The panels' grid and tree scripts load with the shell: a panel that a partial update
+            // brings then finds them in place.
+            foreach (var script in new[] { "HyperGrid.js", "SuperHyperGrid.js", "HyperTreeView.js" })
+                ClientScriptProxy.Current.RegisterClientScriptResource(this, typeof(HyperGrid), "EvbeDex.HyperControls." + script);
             EvbeDex.Web.HttpHandlers.JavascriptHandler.RegisterCommonJSFile(this, "Notify/");
             
             base.OnLoad(e);
@@ -224,7 +228,7 @@ namespace EvbeDex.MasterPages.V5
                 }
                 html.AppendFormat("<li><a href=\"javascript:ShowHelpForThisPage()\">{0}</a></li>", GlobalStrings.HelpForPage);
                 html.AppendFormat("<li><a href=\"{1}\" target=\"_blank\">{0}</a>", Strings.MENU.HelpSearch, UtilityFunctions.GetHelpUrl() + "&page=search");
-                html.AppendFormat("<li class=\"separator\"><a href=\"\" onClick=\"SpawnHyperWindow({0});\">{1}</a></li>", aboutHyperLink, GlobalStrings.AboutThisProduct);
+                html.AppendFormat("<li class=\"separator\"><a href=\"\" onClick=\"return SpawnHyperWindow({0});\">{1}</a></li>", aboutHyperLink, GlobalStrings.AboutThisProduct);
             }
             html.Append("</ul></li>");
 
@@ -256,7 +260,8 @@ namespace EvbeDex.MasterPages.V5
             {
                 //Load existing sections
                 newSec = CookieParser.GetCookieHashValue(Request, "TopBarSection");
-                if (!string.IsNullOrEmpty(newSec) && newSec.ToLowerInvariant().StartsWith(NavigationSection.GetUserType.Invoke().ToLowerInvariant()))
+                NavigationSection cookieSection;
+                if (!string.IsNullOrEmpty(newSec) && NavigationSection.Navigation.TryGetValue(newSec.ToLowerInvariant(), out cookieSection) && cookieSection.Type.EqualsInvariant(NavigationSection.GetUserType.Invoke()))
                     NavigationSection.SetCurrentSection(Session, newSec, "NavigationSessionCurrent");
             }
             
@@ -377,6 +382,14 @@ function DoAlertsPopup() {{ GenericPopup('{0}', 'AlertsPopup', 'width=600,height
             }
 
             var userType = NavigationSection.GetUserType.Invoke();
+            // Each entry of the navigator opens its section (the section's page in the frame, its panel here).
+            foreach (var entry in HeaderNav.Controls.OfType<System.Web.UI.HtmlControls.HtmlAnchor>())
+            {
+                var navSection = NavigationSection.Navigation[entry.Attributes["section"].ToLowerInvariant()];
+                entry.Visible = navSection.Type.EqualsInvariant(userType) && navSection.FireCheckRequirements();
+                entry.HRef = string.Format("javascript:ShowSection('{0}', '{1}');", navSection.SectionName, WebPath.VirtualAppPath + navSection.DefaultPage);
+                entry.InnerHtml = ResourceManager.GetGlobalResourceString(navSection.LanguageEntry);
+            }
             var sb = new StringBuilder();
             sb.Append("$(function() { ");
             foreach (NavigationSection setSection in NavigationSection.Navigation.Values)
