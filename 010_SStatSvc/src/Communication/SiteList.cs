@@ -30,9 +30,7 @@ namespace SStatSvc.Communication
             if (ServerSettings.Settings.ServiceKey == "" && AuthString.Length > 0)
             {
                 ServerSettings.Settings.ServiceKey = AuthString;
-                ServiceWorker.ServerSettingsFSW.EnableRaisingEvents = false;
-                ServerSettings.Settings.Save();
-                ServiceWorker.ServerSettingsFSW.EnableRaisingEvents = true;
+                SaveServerSettings();
             }
             if (ServerSettings.Settings.ServiceKey != AuthString)
                 throw new Exception("Not Authorized");
@@ -51,9 +49,19 @@ namespace SStatSvc.Communication
         {
             VerifyAuthString(AuthString);
             ServerSettings.Settings.ServiceKey = "";
-            ServiceWorker.ServerSettingsFSW.EnableRaisingEvents = false;
+            SaveServerSettings();
+        }
+
+        /// <summary>
+        /// Saves the server settings with their file's watcher off, so that the save restarts nothing;
+        /// between a restart's stop and start there is no watcher.
+        /// </summary>
+        private static void SaveServerSettings()
+        {
+            System.IO.FileSystemWatcher watcher = ServiceWorker.ServerSettingsFSW;
+            if (watcher != null) watcher.EnableRaisingEvents = false;
             ServerSettings.Settings.Save();
-            ServiceWorker.ServerSettingsFSW.EnableRaisingEvents = true;
+            if (watcher != null) watcher.EnableRaisingEvents = true;
         }
 
         /// <summary>
