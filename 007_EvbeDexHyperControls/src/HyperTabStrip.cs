@@ -126,7 +126,7 @@ namespace EvbeDex.HyperControls
     }
 
     /// <summary>
-    /// One tab of a HyperTabStrip. The text is Text or the global resource LabelResourceID; a
+    /// One tab of a HyperTabStrip. The text is Text, the global resource LabelResourceID or the ID; a
     /// Count of zero or more is shown after it.
     /// </summary>
     [ToolboxData("<{0}:HyperTabItem runat=\"server\" />")]
@@ -179,7 +179,7 @@ namespace EvbeDex.HyperControls
 
         protected override void RenderContents(HtmlTextWriter writer)
         {
-            writer.Write(Text.Length == 0 && LabelResourceID.Length > 0 ? ResourceManager.GetGlobalResourceString(LabelResourceID.TrimStart('~')) : Text);
+            writer.Write(Text.Length > 0 ? Text : LabelResourceID.Length > 0 ? ResourceManager.GetGlobalResourceString(LabelResourceID.TrimStart('~')) : ID);
             if (Count >= 0)
                 writer.Write(" <span class=\"count\">({0})</span>", Count);
         }

@@ -145,7 +145,7 @@ namespace SSWeb.UserControls.PanelBarTemplates
 
         private string ImagePath(string image)
         {
-            return WebPath.VirtualAppPath + "App_Themes/" + Page.Theme + "/images/16x16/" + image;
+            return WebPath.VirtualAppPath + "App_Themes/" + Page.Theme + "/Images/16x16/" + image;
         }
 
         /// <summary>

@@ -57,11 +57,12 @@ namespace EvbeDex.Web.Controls
         }
 
         /// <summary>
-        /// The text shown: the global resource when ResourceIDGlobal is set, else Text.
+        /// The text shown: the global resource when ResourceIDGlobal is set, else Text, else (as
+        /// GlobalizedLabel does) the ID.
         /// </summary>
         public string DisplayText
         {
-            get { return ResourceIDGlobal.Length > 0 ? ResourceManager.GetGlobalResourceString(ResourceIDGlobal) : Text; }
+            get { return ResourceIDGlobal.Length > 0 ? ResourceManager.GetGlobalResourceString(ResourceIDGlobal) : Text.Length > 0 ? Text : ID ?? string.Empty; }
         }
 
         /// <summary>

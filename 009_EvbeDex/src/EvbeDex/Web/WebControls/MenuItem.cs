@@ -135,7 +135,7 @@ namespace EvbeDex.Web.WebControls
 
         internal string DisplayText
         {
-            get { return Text.Length == 0 && ResourceID.Length > 0 ? ResourceManager.GetGlobalResourceString(ResourceID) : Text; }
+            get { return Text.Length > 0 ? Text : ResourceID.Length > 0 ? ResourceManager.GetGlobalResourceString(ResourceID) : ID ?? string.Empty; }
         }
 
         /// <summary>
