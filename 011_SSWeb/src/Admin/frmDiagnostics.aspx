@@ -1,7 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="SSWeb.Admin.frmDiagnostics" MasterPageFile="~/MasterPages/Default/Inner.Master" %>
 <asp:Content ID="Content1" ContentPlaceHolderID="MPH" runat="server">
     <asp:UpdatePanel ID="UpdatePanel1" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-    <ev:ButtonBarIcon ID="btnBack" runat="server" />
+    <ev:ButtonBarIcon ID="btnBack" runat="server" ClientSideScriptOnClick="ClosePopup(); return false;" />
     <ev:ButtonBarIcon ID="btnStartCheck" runat="server" />
     <asp:UpdatePanel ID="updatePnl" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
     <hc:SettingsContainer ID="scQuery" runat="server">

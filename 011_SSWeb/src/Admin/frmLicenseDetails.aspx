@@ -4,7 +4,7 @@
         <evw:MenuItem ID="btnBuyNow" runat="server" />
         <evw:MenuItem ID="btnTrial" runat="server" />
         <evw:MenuItem ID="btnMoreInfo" runat="server" />
-        <evw:MenuItem ID="btnCancel" runat="server" />
+        <evw:MenuItem ID="btnCancel" runat="server" NavigateUrl="frmLicenseManager.aspx" />
     </evw:MenuBar>
     <asp:UpdatePanel ID="UP1" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
     <hc:SettingsContainer ID="scDetails" runat="server">

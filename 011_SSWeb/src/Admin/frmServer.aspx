@@ -3,7 +3,7 @@
 <asp:Content ID="Content1" ContentPlaceHolderID="MPH" runat="server">
     <evw:MenuBar ID="menuItems" runat="server">
         <evw:MenuItem ID="btnSave" runat="server" />
-        <evw:MenuItem ID="btnCancel" runat="server" />
+        <evw:MenuItem ID="btnCancel" runat="server" ClientSideCommand="ClosePopup()" />
     </evw:MenuBar>
     <asp:UpdatePanel ID="UpdatePanel2" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
     <hc:HyperTabStrip ID="HyperTabStrip1" runat="server">

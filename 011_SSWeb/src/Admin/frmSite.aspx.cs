@@ -98,6 +98,7 @@ namespace SSWeb.Admin
             menuLocations.Clicked += menuLocations_Clicked;
             // The site's processing rules, in a window of its own signed in to the site.
             btnProcessingRules.ClientSideCommand = string.Format("DoNavPop('{0}Default.aspx?SiteID={1}&page=frmImportSettings.aspx', 'client')", WebPath.VirtualAppPath, EditSiteID);
+            MENU_Functions.NavShortcutFunction(this);
             lnkRefresh.Click += lnkRefresh_Click;
             Load += Page_Load;
             base.OnInit(e);

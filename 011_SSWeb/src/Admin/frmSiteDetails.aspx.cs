@@ -261,6 +261,12 @@ namespace SSWeb.Admin
 		private void DisplayTask()
 		{
 			var domain = ConfigSiteSettings.GetOne(TheSiteID.GetValueOrDefault());
+			// A site already deleted has no details: the sites' empty preview instead.
+			if (domain == null)
+			{
+				Response.Redirect("frmEmptyPreviewOuter.aspx?type=sites");
+				return;
+			}
 			var server = ConfigServer.GetOne(domain.ServerID);
 			tiledDetails.HeaderText = GlobalStrings.Details;
 

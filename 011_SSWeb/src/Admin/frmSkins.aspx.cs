@@ -194,7 +194,7 @@ namespace SSWeb.Admin
 		{
 			string fileName = System.IO.Path.GetFileName(File1.Value);
 			
-			string savePath = WebPath.PhysicalSkinPath+"Uploads\\"+vsPackageID+"\\"+ fileName;
+			string savePath = Path.Combine(WebPath.PhysicalSkinPath, "Uploads", vsPackageID, fileName);
 			
 			if (fileName == "")
 				ResultFailure = PageString("ErrorPleaseLocateFile");
@@ -209,7 +209,7 @@ namespace SSWeb.Admin
 				//save file
 				File1.PostedFile.SaveAs(savePath);
 				//extract files
-				di = new DirectoryInfo(WebPath.PhysicalSkinPath+"Uploads\\"+vsPackageID);
+				di = new DirectoryInfo(Path.Combine(WebPath.PhysicalSkinPath, "Uploads", vsPackageID));
 				string extractPath = di.CreateSubdirectory("Extracted").FullName;
 				foreach (FileInfo fi in di.GetFiles())
 				{
@@ -233,7 +233,7 @@ namespace SSWeb.Admin
 					{
 						System.IO.File.Delete(savePath);
 						System.IO.Directory.Delete(extractPath, true);
-						System.IO.Directory.Delete(WebPath.PhysicalSkinPath+"Uploads\\"+vsPackageID, true);
+						System.IO.Directory.Delete(Path.Combine(WebPath.PhysicalSkinPath, "Uploads", vsPackageID), true);
 					}
 					catch {}
 					ResultFailure = PageString("RequiredFileNotFound");
@@ -259,7 +259,7 @@ namespace SSWeb.Admin
 								{
 									System.IO.File.Delete(savePath);
 									System.IO.Directory.Delete(extractPath, true);
-									System.IO.Directory.Delete(WebPath.PhysicalSkinPath+"Uploads\\"+vsPackageID, true);
+									System.IO.Directory.Delete(Path.Combine(WebPath.PhysicalSkinPath, "Uploads", vsPackageID), true);
 								}
 								catch {}
 								ResultFailure = PageString("RestrictedElementsInHTML");
@@ -353,7 +353,7 @@ namespace SSWeb.Admin
 				//delete extra files
 				try
 				{
-					DirectoryInfo di4 = new DirectoryInfo(WebPath.PhysicalSkinPath+"Uploads\\"+vsPackageID);
+					DirectoryInfo di4 = new DirectoryInfo(Path.Combine(WebPath.PhysicalSkinPath, "Uploads", vsPackageID));
 					di4.Delete(true);
 					Thread.Sleep(500);
 
@@ -553,7 +553,7 @@ namespace SSWeb.Admin
 			sb.Replace("[DOMAINTITLE]","<%=DomainTitle%>");
 			sb.Replace("[SECTIONTITLE]","<%=SectionTitle%>");
 			
-			string extractPath = WebPath.PhysicalSkinPath+"Uploads\\"+vsPackageID+"\\Extracted";
+			string extractPath = Path.Combine(WebPath.PhysicalSkinPath, "Uploads", vsPackageID, "Extracted");
 			DirectoryInfo di = new DirectoryInfo(extractPath);
 			FixPaths(di, ref sb, skinname, "");
 			sb.Replace("~/","<%=VR%>");
@@ -567,7 +567,7 @@ namespace SSWeb.Admin
 
 			sb.Append(content);
 
-			string extractPath = WebPath.PhysicalSkinPath+"Uploads\\"+vsPackageID+"\\Extracted";
+			string extractPath = Path.Combine(WebPath.PhysicalSkinPath, "Uploads", vsPackageID, "Extracted");
 
 			sb.Replace("~/",WebPath.VirtualAppPath);
 

@@ -98,9 +98,9 @@ namespace SSWeb.Admin
         {
             this.btnDownload.Click += btnDownload_Click;
             this.btnSearch.Click += btnSearch_Click;
-            // Bound to TextChanged, so the log type list is rebuilt on the postback after the
-            // server selection changes.
-            this.ddlServer.DropDownList.TextChanged += ddlServer_SelectedIndexChanged;
+            // The log type list is rebuilt on the postback after the server selection changes
+            // (Mono's lists raise SelectedIndexChanged, not TextChanged).
+            this.ddlServer.DropDownList.SelectedIndexChanged += ddlServer_SelectedIndexChanged;
             this.Load += Page_Load;
 
             base.OnInit(e);

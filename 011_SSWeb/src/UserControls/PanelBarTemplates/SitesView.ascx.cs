@@ -570,6 +570,9 @@ namespace SSWeb.UserControls.PanelBarTemplates
                 new HGUrlColumn("SiteID", WebPath.VirtualAppPath + "Admin/frmSiteDetails.aspx?SiteID={0}"),
                 new HGCheckBoxColumn("SiteID"),
             };
+            // A click on a site shows its details in the content frame, as the other panels' grids do.
+            superHyperGrid.PreviewUrlColumn = (HGUrlColumn)superHyperGrid.Columns[0];
+            superHyperGrid.PreviewPaneCallback = "NavPreviewPane";
             superHyperGrid.AddColumn(new HGDataColumn("Name", GlobalStrings.SiteName) { AutoSort = "Name" }).EnableSorting("Name asc", "Name desc");
             superHyperGrid.AddColumn(new HGNumberColumn("SiteID", GlobalStrings.SiteId) { AutoSort = "SiteID" }).EnableSorting("SiteID asc", "SiteID desc");
             superHyperGrid.AddColumn(new HGDataColumn("ServerName", GlobalStrings.Server) { AutoSort = "ServerName" }).EnableSorting("ServerName asc", "ServerName desc");

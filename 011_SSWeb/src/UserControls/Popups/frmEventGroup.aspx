@@ -1,6 +1,6 @@
 <%@ Page Language="C#" AutoEventWireup="true" Inherits="SSWeb.UserControls.Popups.frmEventGroup" MasterPageFile="~/MasterPages/Default/Inner.Master" %>
 <asp:Content ID="Content1" ContentPlaceHolderID="MPH" runat="server">
-    <ev:ButtonBarIcon ID="CancelButton" runat="server" />
+    <ev:ButtonBarIcon ID="CancelButton" runat="server" ClientSideScriptOnClick="ClosePopup(); return false;" />
     <ev:ButtonBarIcon ID="SaveButton" runat="server" />
     <div id="lblDeleteConfirm" runat="server"></div>
     <asp:Label ID="lblConfirm" runat="server" />
