@@ -28,6 +28,7 @@ namespace SSWeb.UserControls.Popups
         protected void Page_Load(object sender, EventArgs e)
         {
             Title = HelperClasses.GlobalStrings.ConfigurationTutorials;
+            btnYes.ClientSideScriptOnClick = "window.open('" + VideoURL + "', '_blank'); ClosePopup(); return false;";
 
             // Opening this page switches off the admin first-run popup; the settings object is
             // assigned back so the change is kept.
