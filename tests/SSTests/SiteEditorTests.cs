@@ -70,6 +70,9 @@ namespace SSTests
 
         private void DeleteSite(int id, string data)
         {
+            // After the tasks the service has begun are through (a delete in their midst stalls the service).
+            for (int i = 0; i < 100 && ServiceWorker.tasks.Count > 0; i++)
+                Thread.Sleep(100);
             _web.Call("SiteAdmin", "DeleteSite", "authUserName", "admin", "authPassword", "admin", "SiteID", id.ToString(), "DeleteFiles", "true");
             if (Directory.Exists(data))
                 Directory.Delete(data, true);
