@@ -96,7 +96,8 @@ namespace SSWeb.Common.HttpHandlers
                 settingsList.Add(new ReportSettings { ReportItemId = inputs.ReportId, StartDate = inputs.DateStart, StopDate = inputs.DateEnd, OrderBy = inputs.orderBy ?? "", GroupBy = inputs.groupBy ?? "", MaxRows = inputs.rows, SpiderFilter = inputs.spiderFilter ?? "", InteractiveFileName = inputs.file ?? "" });
             }
 
-            var renderer = new ReportRenderer(user, site) { DeliveryFormat = ReportDeliveryFormat.Web };
+            // The cells' display values are plain text (CSV, PDF, JSON and the mail's table encode them)
+            var renderer = new ReportRenderer(user, site) { DeliveryFormat = ReportDeliveryFormat.EmailPlainText };
             foreach (var settings in settingsList)
             {
                 var ri = ConfigFileLoader.ReportConfig.GetReportItem(settings.ReportItemId);

@@ -953,7 +953,7 @@ namespace SSWeb.HelperClasses.Reports
                         return id;
                     
                     // Handle chart X axis data that is a PagesKey column and has an assigned Page Alias
-                    var xColumnValue = row[xColumn].ToString();
+                    var xColumnValue = ColumnBase.NamePlaceholder(row[xColumn].ToString());
                     var pageAlias = GetPageAlias(args, xColumnValue);
                     // A matching page alias replaces the raw x value.
                     xColumnValue = (pageAlias == "" ? xColumnValue : pageAlias);

@@ -43,7 +43,23 @@ namespace SSWeb.HelperClasses.TableRendering
 		protected object val( DataRow row )
 		{
 			object o = row[ ColumnName ];
-			return o == DBNull.Value ? "" : o;
+			return o == DBNull.Value ? "" : o is string ? NamePlaceholder( ( string ) o ) : o;
+		}
+
+		/// <summary>
+		/// The service's placeholder ids (no referrer, no user agent, unknown, spiders) as the resource tokens of the names
+		/// that the report data (ReportDataPoint) gives them; any other value as it is
+		/// </summary>
+		public static string NamePlaceholder( string value )
+		{
+			switch ( value )
+			{
+				case "21C077A7A4A14016825A775187E5D0D0": return "@NoReferrer";
+				case "49DF74070B8A4afc9BDEDFF2A48E5451": case "BC64A5A6276440f6AF7830FA776D157C": return "@NoUserAgent";
+				case "32AAA9623EC348afB5AF8ECE5B7D452D": return "@Unknown";
+				case "41406E01F8614e7eB2AE456551D96204": return "@BotSpider";
+			}
+			return value;
 		}
 
 		/// <summary>

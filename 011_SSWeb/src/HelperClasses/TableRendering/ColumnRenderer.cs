@@ -190,6 +190,7 @@ namespace SSWeb.HelperClasses.TableRendering
 					case TableColumn.ColumnTypes.DATE:
 					case TableColumn.ColumnTypes.DATE_DATE:
 					case TableColumn.ColumnTypes.DATE_MONTH:
+					case TableColumn.ColumnTypes.DATE_HOUROFDAY:
 						col = new ColumnDate( tc.DateFormatStringLong );
 						break;
 					case TableColumn.ColumnTypes.PERCENTAGE:
