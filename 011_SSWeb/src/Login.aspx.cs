@@ -53,7 +53,8 @@ namespace SSWeb
             Authentication.SignOut(true);
             Authentication.AuthenticatedUser = auth;
             EventAccessHelper.CheckDefaultSettings();
-            Response.Redirect(WebPath.VirtualAppPath + "Default.aspx");
+            // A site user signs in through the welcome wizard, which sends an account that needs none on to the shell
+            Response.Redirect(WebPath.VirtualAppPath + (auth.SiteID > 0 ? "Client/frmWelcome.aspx" : "Default.aspx"));
         }
     }
 }

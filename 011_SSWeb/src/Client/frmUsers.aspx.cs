@@ -50,6 +50,12 @@ namespace SSWeb.Client
             // Add opens the editor in a client popup; no server round trip is involved.
             btnAdd.ClientSideCommand =String.Format("Popup('{0}Client/frmUser.aspx', 800, 600, '');",WebPath.VirtualAppPath);
             btnDelete.Click += btnDelete_Click;
+            // Edit opens the editor of the checked account, as a double-click on its row does
+            btnEdit.Click += (sender, args) =>
+            {
+                foreach (string id in HyperGrid1.CheckedRows.Take(1))
+                    System.Web.UI.ScriptManager.RegisterStartupScript(this, GetType(), "edit", string.Format("Popup('{0}', 800, 600, '');", GetUsersEditUrl(ConfigUser.GetOne(Authentication.ActiveAccount.SiteID, id, false))), true);
+            };
 
             lnkRefresh.Click += lnkRefresh_Click;
 

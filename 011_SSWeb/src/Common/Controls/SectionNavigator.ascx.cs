@@ -8,8 +8,8 @@ namespace SSWeb.Common.Controls
 {
     /// <summary>
     /// Panel of the sections that have no panel of their own: the pages of the section, each opened
-    /// in the content frame, and the nodes TreeHelper fills (the diagnostics popup, SEO campaigns,
-    /// site tuning errors).
+    /// in the content frame (a site user's settings pages as their requirements allow), and the nodes
+    /// TreeHelper fills (the diagnostics popup, SEO campaigns, site tuning errors).
     /// </summary>
     public class SectionNavigator : SmarterPanelItem
     {
@@ -43,19 +43,36 @@ namespace SSWeb.Common.Controls
                 case "UserSiteTuning":
                     AddPage(GlobalStrings.SiteTuning, "Client/frmSiteTuning.aspx", "SiteTuningTypes");
                     break;
+                case "UserSettings":
+                    AddPage(Strings.MENU.MySettings, "Client/frmUser.aspx?action=mysettings", "");
+                    AddPage(GlobalStrings.Users, "Client/frmUsers.aspx", "", "SITEADMIN");
+                    AddPage(GlobalStrings.Skins, "Client/frmSkins.aspx", "", "SITEADMIN,ALLOWSKINOVERRIDE");
+                    AddPage(GlobalStrings.SMTPSettings, "Client/frmEmailReportSettings.aspx", "", "ALLOWSMTPOVERRIDE");
+                    AddPage(GlobalStrings.ScheduledEmailReports, "Client/frmEmailReports.aspx", "");
+                    AddPage(GlobalStrings.FavoriteReports, "Client/frmFavoriteReports.aspx", "");
+                    AddPage(Strings.MENU.ImportSettings, "Client/frmImportSettings.aspx", "", "SITEADMIN");
+                    AddPage(Strings.MENU.ExportLogs, "Client/frmExportLogs.aspx", "", "LOGSENABLED");
+                    break;
             }
             TreeHelper.LoadSavedNodes(tvSection);
+            SkinHelper.AdjustTree(tvSection.Nodes);
+            // The folder icons TreeHelper names are the skin's
+            tvSection.ImagesBaseUrl = WebPath.VirtualSkinPath + Page.Theme + "/Images/16x16/";
         }
 
-        private void AddPage(string text, string page, string value)
+        private void AddPage(string text, string page, string value, string requires = null)
         {
-            tvSection.Nodes.Add(new HyperTreeViewNode
+            var node = new HyperTreeViewNode
             {
                 Text = text,
                 Value = value,
                 ClientSideCommand = string.Format("UpdateFrame('{0}');", WebPath.VirtualAppPath + page),
                 ShowLoadingIndicator = false
-            });
+            };
+            // Shown or hidden by SkinHelper.AdjustTree, as RootNavigation checks the requirements
+            if (requires != null)
+                node.Attributes["Requires"] = requires;
+            tvSection.Nodes.Add(node);
         }
     }
 }

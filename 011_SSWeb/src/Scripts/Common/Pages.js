@@ -63,6 +63,11 @@ function refreshGrid() {
     __doPostBack('', '');
 }
 
+// A skin changed: the shell loads again in it.
+function refresh() {
+    ShellWindow().location.reload();
+}
+
 // A delete confirmed in its popup: the page under it shows its data again.
 function HandleDeletionSuccess() {
     if (window.parent != window && parent.CloseHyperWindow) parent.CloseHyperWindow(true);

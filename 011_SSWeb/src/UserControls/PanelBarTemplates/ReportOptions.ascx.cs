@@ -11,8 +11,8 @@ namespace SSWeb.UserControls.PanelBarTemplates
 {
 	/// <summary>
 	/// The SiteActivity panel: the report tree, a folder for each section of the report menu
-	/// (App_Data/Reports/ReportMenu.xml) and one each for the user's favourites and custom reports. Each report opens in
-	/// the report viewer.
+	/// (App_Data/Reports/ReportMenu.xml), the overview report and a folder each for the user's favourites and custom
+	/// reports. Each report opens in the report viewer.
 	/// </summary>
 	public class ReportOptions : WebUserControlBase
 	{
@@ -42,6 +42,9 @@ namespace SSWeb.UserControls.PanelBarTemplates
 				}
 				tvReports.Nodes.Add(sectionNode);
 			}
+			// The overview report (App_Data/Reports/OverviewReportConfig.xml)
+			var overviewUrl = WebPath.VirtualAppPath + "Client/frmViewOverviewReport.aspx?reportid=SiteActivity";
+			tvReports.Nodes.Add(new HyperTreeViewNode { Text = GlobalStrings.OverviewReport_SiteActivity, Value = "SiteActivity", ClientSideCommand = string.Format("UpdateFrame('{0}');", XSSHelper.SanitizeForScript(overviewUrl)), ShowLoadingIndicator = false });
 			var favorites = new HyperTreeViewNode { Text = GlobalStrings.FavoriteReports, SpriteClass = "icon-folder" };
 			foreach (FavoriteReportRequest favorite in CurrentUser.FavoriteReports)
 			{
