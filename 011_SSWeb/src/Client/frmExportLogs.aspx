@@ -12,8 +12,9 @@
     <hc:DropDownSetting ID="lstLogType" runat="server" />
     <hc:TextSetting ID="lblLogType" runat="server" />
     <hc:TextSetting ID="lblStatus" runat="server" />
-    <hc:ExtensibleSetting ID="ESdownloadPanel" runat="server" />
-    <asp:Button ID="BtnDownloadExport" runat="server" />
-    <asp:Label ID="lblDownloadFileName" runat="server" />
+    <hc:ExtensibleSetting ID="ESdownloadPanel" runat="server">
+        <asp:Button ID="BtnDownloadExport" runat="server" />
+        <asp:Label ID="lblDownloadFileName" runat="server" />
+    </hc:ExtensibleSetting>
     <asp:Timer ID="tmrRefreshPage" runat="server" />
 </asp:Content>

@@ -143,6 +143,7 @@ namespace SSWeb.Client
         protected void Page_Load(object sender, EventArgs e)
         {
             Title = Strings.MENU.ExportLogs;
+            BtnDownloadExport.Text = Strings.Client.frmExportLogs.DownloadLink;
             // Runs before the postback branch so the refresh timer is switched off once no ticket
             // remains.
             AllPostbackInitialization();
@@ -434,12 +435,11 @@ namespace SSWeb.Client
                     var statusCheck = tmpStatus.Trim().ToLowerInvariant();
                     if (statusCheck.StartsWith("error:"))
                     {
-                        // A server that no longer knows the ticket is treated as no completed
-                        // export, so no download panel is shown.
-                        if (statusCheck.IndexOf("ticket not found", StringComparison.OrdinalIgnoreCase) >= 0)
-                            _isCompleted = false;
-                        else
-                            lblStatus.Text = tmpStatus;
+                        // A failed export (or a ticket the server no longer knows) offers no
+                        // download; the failure is shown.
+                        _isCompleted = false;
+                        if (statusCheck.IndexOf("ticket not found", StringComparison.OrdinalIgnoreCase) < 0)
+                            ResultFailure = lblStatus.Text = tmpStatus;
                     }
                     else
                     {

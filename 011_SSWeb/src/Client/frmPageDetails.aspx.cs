@@ -64,19 +64,20 @@ namespace SSWeb.Client
         }
 
         /// <summary>
-        /// The error type's description, its placeholders filled from the error's parameters.
+        /// The error type's description, its placeholders filled from the error's parameters and [PAGE]
+        /// with the page (as SiteTuning.asmx fills it).
         /// </summary>
         private static string Description(SiteTuningError error)
         {
             string text = ResourceManager.GetGlobalResourceString("~SiteTuning_" + error.errorType + "_D");
             try
             {
-                return string.Format(text, error.errorParams.Select(p => (object)HttpUtility.HtmlEncode(p)).ToArray());
+                text = string.Format(text, error.errorParams.Select(p => (object)HttpUtility.HtmlEncode(p)).ToArray());
             }
             catch (FormatException)
             {
-                return text;
             }
+            return text.Replace("[PAGE]", HttpUtility.HtmlEncode(error.url));
         }
     }
 }

@@ -35,10 +35,17 @@ namespace EvbeDex.Web.Controls
         }
 
         /// <summary>
-        /// Adds a row; the label is encoded, the value is written as HTML.
+        /// Adds a row, or sets the value of the row of that label; the label is encoded, the value is written as HTML.
         /// </summary>
         public void AddSubHeader(string label, string valueHtml)
         {
+            // A label given again (a page that sets its values anew on a postback) takes the new value.
+            foreach (Pair row in SubHeaders)
+                if ((string)row.First == label)
+                {
+                    row.Second = valueHtml;
+                    return;
+                }
             SubHeaders.Add(new Pair(label, valueHtml));
         }
 
