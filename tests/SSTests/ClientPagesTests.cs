@@ -25,8 +25,9 @@ namespace SSTests
         /// </summary>
         public ClientSite() : base(Prepare)
         {
-            HttpResponseMessage shell = PostBack("Login.aspx", "txtSiteID=example.com", "txtUsername=ann", "txtPassword=pw", "btnLogin=x").Result;
-            Assert.EndsWith("/Default.aspx", shell.RequestMessage.RequestUri.AbsolutePath);
+            // ann, who has no recovery e-mail, signs in through the welcome wizard
+            HttpResponseMessage wizard = PostBack("Login.aspx", "txtSiteID=example.com", "txtUsername=ann", "txtPassword=pw", "btnLogin=x").Result;
+            Assert.EndsWith("/Client/frmWelcome.aspx", wizard.RequestMessage.RequestUri.AbsolutePath);
         }
 
         private static void Prepare(string config)

@@ -70,7 +70,9 @@ namespace SSTests
                 string errors = await _client.GetStringAsync("Client/frmSiteTuningErrors.aspx");
                 Assert.Contains("/about.htm", errors);
                 Assert.Contains("frmPageDetails.aspx?url=/index.html", errors);
-                Assert.Contains("[~SiteTuning_PageTitleMissing]", await _client.GetStringAsync("Client/frmPageDetails.aspx?url=/about.htm&t=sitetuning"));
+                string about = await _client.GetStringAsync("Client/frmPageDetails.aspx?url=/about.htm&t=sitetuning");
+                Assert.Contains("[~SiteTuning_PageTitleMissing]", about);
+                Assert.Contains(port + "/about.htm has no title.", about);
                 string index = await _client.GetStringAsync("Client/frmPageDetails.aspx?url=/index.html&t=sitetuning");
                 Assert.Contains("[~SiteTuning_HighBrokenLinkFrequency]", index);
                 Assert.Contains("1, 2, http://127.0.0.1:" + port + "/old.htm", index);
