@@ -42,12 +42,12 @@ namespace EvbeDex.HyperControls
         }
 
         /// <summary>
-        /// Folder that the nodes' ImageName is taken from
+        /// Folder that the nodes' ImageName is taken from; by default the skin's 16x16 icons
         /// </summary>
         [Bindable(true), DefaultValue(""), Category("Appearance")]
         public string ImagesBaseUrl
         {
-            get { return (string)ViewState["ImagesBaseUrl"] ?? string.Empty; }
+            get { return (string)ViewState["ImagesBaseUrl"] ?? (Page == null ? string.Empty : EvbeDex.Web.WebPath.VirtualSkinPath + (string.IsNullOrEmpty(Page.Theme) ? "Default" : Page.Theme) + "/Images/16x16/"); }
             set { ViewState["ImagesBaseUrl"] = value; }
         }
 

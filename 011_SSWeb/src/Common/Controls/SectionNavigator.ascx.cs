@@ -56,8 +56,6 @@ namespace SSWeb.Common.Controls
             }
             TreeHelper.LoadSavedNodes(tvSection);
             SkinHelper.AdjustTree(tvSection.Nodes);
-            // The folder icons TreeHelper names are the skin's
-            tvSection.ImagesBaseUrl = WebPath.VirtualSkinPath + Page.Theme + "/Images/16x16/";
         }
 
         private void AddPage(string text, string page, string value, string requires = null)
