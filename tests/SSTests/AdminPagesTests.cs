@@ -38,13 +38,6 @@ namespace SSTests
             return await (await WebUiStartTests.Site.PostBack(client, url, fields)).Content.ReadAsStringAsync();
         }
 
-        private void WithConfig(Action action)
-        {
-            AppConfigFile.ConfigPath = Path.Combine(_web.Root, "App_Data", "Config");
-            try { action(); }
-            finally { AppConfigFile.ConfigPath = null; }
-        }
-
         private static void AddSite(int id, string name)
         {
             new ConfigSite { ID = id, Name = name, ServerID = 1 }.Save();
@@ -54,7 +47,7 @@ namespace SSTests
         [Fact]
         public async Task SitesAreListedSearchedAndOpened()
         {
-            WithConfig(() => { AddSite(71, "alpha.example"); AddSite(72, "beta.example"); });
+            _web.WithConfig(() => { AddSite(71, "alpha.example"); AddSite(72, "beta.example"); });
 
             string list = await _client.GetStringAsync("Admin/frmSites.aspx");
             Assert.Contains("alpha.example", list);
@@ -69,7 +62,7 @@ namespace SSTests
             HttpResponseMessage details = await _client.PostAsync("Admin/frmSiteDetails.aspx/UpdateData", new StringContent("{\"siteId\":72}", Encoding.UTF8, "application/json"));
             Assert.Contains("\"LogSummary\"", await details.Content.ReadAsStringAsync());
             // The free edition's one site: no site is left for the web services' tests to add theirs.
-            WithConfig(() => { ConfigSite.Delete(71); ConfigSite.Delete(72); });
+            _web.WithConfig(() => { ConfigSite.Delete(71); ConfigSite.Delete(72); });
         }
 
         [Fact]
@@ -77,7 +70,7 @@ namespace SSTests
         {
             string saved = await PostBack("Admin/frmEmailReportSettings.aspx", "txtFromAddress_SettingText=stats@example.com", "txtSMTPServer_SettingText=127.0.0.1", "__EVENTTARGET=ctl00$MPH$btnSave");
             Assert.Contains("[@SettingsSaved]", saved);
-            WithConfig(() =>
+            _web.WithConfig(() =>
             {
                 Assert.Equal("127.0.0.1", AppConfigFile.Settings.DefaultSMTPServer);
                 Assert.Equal("stats@example.com", AppConfigFile.Settings.FromEmailAddress);
@@ -99,7 +92,7 @@ namespace SSTests
             Assert.Contains("[@SettingsSaved]", saved);
             saved = await PostBack("Admin/frmExtensionSettings.aspx", "txtImages_SettingText=png,webp", "__EVENTTARGET=ctl00$MPH$btnSave");
             Assert.Contains("[@SettingsSaved]", saved);
-            WithConfig(() =>
+            _web.WithConfig(() =>
             {
                 Assert.Equal("/tmp/smarterlogs", AppConfigFile.Settings.DefaultSmarterLogDir);
                 Assert.Equal("index.html", AppConfigFile.Settings.DefaultDocument);
@@ -110,10 +103,10 @@ namespace SSTests
         [Fact]
         public async Task SiteDiagnosticsOpenAndAMoveFromThisMachineIsRefused()
         {
-            WithConfig(() => AddSite(73, "gamma.example"));
+            _web.WithConfig(() => AddSite(73, "gamma.example"));
             Assert.Contains("gamma.example", await _client.GetStringAsync("Admin/frmDiagnostics.aspx?SiteID=73"));
             Assert.Contains("[Admin.frmMoveSite_Error_CannotMoveSiteToOrFromLocalhost]", await _client.GetStringAsync("Admin/frmMoveSite.aspx?SiteID=73"));
-            WithConfig(() => ConfigSite.Delete(73));
+            _web.WithConfig(() => ConfigSite.Delete(73));
         }
 
         [Fact]
@@ -126,10 +119,10 @@ namespace SSTests
         [Fact]
         public async Task SitesAreDeletedWithAndWithoutTheirFiles()
         {
-            WithConfig(() => { AddSite(74, "delta.example"); AddSite(75, "epsilon.example"); });
+            _web.WithConfig(() => { AddSite(74, "delta.example"); AddSite(75, "epsilon.example"); });
             await PostBack("Admin/Popups/frmSitesDeleteLogs.aspx?SiteID=74", "chkRemoveLogs_SettingCheck=on", "__EVENTTARGET=ctl00$MPH$btnOk");
             await PostBack("Admin/Popups/frmSitesDeleteLogs.aspx?SiteID=75", "__EVENTTARGET=ctl00$MPH$btnOk");
-            WithConfig(() => Assert.DoesNotContain(ConfigSite.GetAll(), s => s.ID == 74 || s.ID == 75));
+            _web.WithConfig(() => Assert.DoesNotContain(ConfigSite.GetAll(), s => s.ID == 74 || s.ID == 75));
         }
 
         [Fact]
@@ -144,9 +137,9 @@ namespace SSTests
             Assert.Contains("[@SettingsSaved]", saved);
             Assert.Equal(30, SStatSvc.Config.ServerSettings.Settings.DefaultSessionTimeout);
 
-            WithConfig(() => new ConfigServer { ID = 9, Name = "Spare", IP = "127.0.0.9" }.Save());
+            _web.WithConfig(() => new ConfigServer { ID = 9, Name = "Spare", IP = "127.0.0.9" }.Save());
             await PostBack("Admin/frmDeleteServer.aspx?ServerID=9", "__EVENTTARGET=ctl00$MPH$OKButton");
-            WithConfig(() => Assert.Null(ConfigServer.GetOne(9)));
+            _web.WithConfig(() => Assert.Null(ConfigServer.GetOne(9)));
         }
 
         [Fact]
@@ -161,17 +154,17 @@ namespace SSTests
         [Fact]
         public async Task ReprocessingIsSetForAServersSitesAndCancelled()
         {
-            WithConfig(() => { new ConfigServer { ID = 8, Name = "Other", IP = "127.0.0.8" }.Save(); new ConfigSite { ID = 76, Name = "zeta.example", ServerID = 8 }.Save(); new ConfigSiteSettings { SiteID = 76, ServerID = 8 }.Save(); });
+            _web.WithConfig(() => { new ConfigServer { ID = 8, Name = "Other", IP = "127.0.0.8" }.Save(); new ConfigSite { ID = 76, Name = "zeta.example", ServerID = 8 }.Save(); new ConfigSiteSettings { SiteID = 76, ServerID = 8 }.Save(); });
             try
             {
                 await PostBack("Admin/frmReprocessServer.aspx?ServerID=8", "__EVENTTARGET=ctl00$MPH$OKButton");
-                WithConfig(() => Assert.Equal("reprocessing", ConfigSiteSettings.GetOne(76).CurrentAction));
+                _web.WithConfig(() => Assert.Equal("reprocessing", ConfigSiteSettings.GetOne(76).CurrentAction));
                 await PostBack("Admin/Popups/frmCancelReprocessLogs.aspx?SiteID=76", "__EVENTTARGET=ctl00$MPH$btnOk");
-                WithConfig(() => Assert.Equal("paused", ConfigSiteSettings.GetOne(76).CurrentAction));
+                _web.WithConfig(() => Assert.Equal("paused", ConfigSiteSettings.GetOne(76).CurrentAction));
             }
             finally
             {
-                WithConfig(() => { ConfigSite.Delete(76); ConfigServer.Delete(8); });
+                _web.WithConfig(() => { ConfigSite.Delete(76); ConfigServer.Delete(8); });
             }
         }
 
@@ -213,7 +206,7 @@ namespace SSTests
             Directory.CreateDirectory(logs);
             File.WriteAllText(Path.Combine(logs, "ex200315.log"), "#Fields: date time c-ip cs-method cs-uri-stem cs-uri-query sc-status sc-bytes cs(User-Agent)\n" +
                 "2020-03-15 10:00:00 192.168.1.10 GET /index.htm - 200 1000 Mozilla/5.0\n2020-03-15 10:00:05 192.168.1.10 GET /about.htm - 200 500 Mozilla/5.0\n");
-            WithConfig(() => AddSite(77, "status.example"));
+            _web.WithConfig(() => AddSite(77, "status.example"));
             try
             {
                 // Saving the site's log folder sends the site to the service, which imports its log.
@@ -232,7 +225,7 @@ namespace SSTests
                 Assert.Contains("ex200315.log", await _client.GetStringAsync("Admin/frmLogsImported.aspx?SiteID=77"));
 
                 await PostBack("Admin/frmSiteStatus.aspx?SiteID=77", "__EVENTTARGET=ctl00$MPH$PauseSite");
-                WithConfig(() => Assert.Equal("paused", ConfigSiteSettings.GetOne(77).CurrentAction));
+                _web.WithConfig(() => Assert.Equal("paused", ConfigSiteSettings.GetOne(77).CurrentAction));
             }
             finally
             {
@@ -249,7 +242,7 @@ namespace SSTests
             string refused = await PostBack("Admin/frmServer.aspx", "txtServerId_SettingText=2", "ctl00$MPH$txtServerName_SettingText=Second", "ctl00$MPH$txtServerIp_SettingText=127.0.0.2",
                 "txtSessionTimeout_SettingText=30", "txtMaxSessions_SettingText=5000", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
             Assert.Contains("[Admin.frmServer_Error_ServerIPAlreadyAssigned]", refused);
-            WithConfig(() => Assert.Null(ConfigServer.GetOne(2)));
+            _web.WithConfig(() => Assert.Null(ConfigServer.GetOne(2)));
         }
 
         [Fact]

@@ -27,13 +27,6 @@ namespace SSTests
             AdminPagesTests.PostBack(_client, "Login.aspx", "txtUsername=admin", "txtPassword=admin", "btnLogin=x").Wait();
         }
 
-        private void WithConfig(Action action)
-        {
-            AppConfigFile.ConfigPath = Path.Combine(_web.Root, "App_Data", "Config");
-            try { action(); }
-            finally { AppConfigFile.ConfigPath = null; }
-        }
-
         [Fact]
         public async Task FtpBrowserListsTheServersFoldersAndFilesAndAWrongPasswordCannotConnect()
         {
@@ -76,7 +69,7 @@ namespace SSTests
         [Fact]
         public async Task ServerChangeListsTheServersAndTakesTheChosenOne()
         {
-            WithConfig(() => new ConfigServer { ID = 17, Name = "Second", IP = "127.0.0.17" }.Save());
+            _web.WithConfig(() => new ConfigServer { ID = 17, Name = "Second", IP = "127.0.0.17" }.Save());
             try
             {
                 string page = await _client.GetStringAsync("Admin/Popups/frmServerChange.aspx?server=1");
@@ -86,14 +79,14 @@ namespace SSTests
             }
             finally
             {
-                WithConfig(() => ConfigServer.Delete(17));
+                _web.WithConfig(() => ConfigServer.Delete(17));
             }
         }
 
         [Fact]
         public async Task SeoRetrievalIsStartedAndShownFinished()
         {
-            WithConfig(() => { new ConfigSite { ID = 81, Name = "seo.example", ServerID = 1 }.Save(); new ConfigSiteSettings { SiteID = 81, ServerID = 1, SeoEnabled = true }.Save(); });
+            _web.WithConfig(() => { new ConfigSite { ID = 81, Name = "seo.example", ServerID = 1 }.Save(); new ConfigSiteSettings { SiteID = 81, ServerID = 1, SeoEnabled = true }.Save(); });
             string status = Path.Combine(SStatSvc.Communication.SettingsController.SettingsDirectory, "81.seoretrieval.xml");
             try
             {
@@ -104,7 +97,7 @@ namespace SSTests
             finally
             {
                 File.Delete(status);
-                WithConfig(() => ConfigSite.Delete(81));
+                _web.WithConfig(() => ConfigSite.Delete(81));
             }
         }
     }

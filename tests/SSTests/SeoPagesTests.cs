@@ -29,7 +29,7 @@ namespace SSTests
         public SeoPagesTests(WebRootFixture web)
         {
             _web = web;
-            WithConfig(() =>
+            _web.WithConfig(() =>
             {
                 new ConfigSite { ID = SiteId, Name = "seo.example", ServerID = 1 }.Save();
                 new ConfigSiteSettings { SiteID = SiteId, ServerID = 1 }.Save();
@@ -37,13 +37,6 @@ namespace SSTests
             });
             _client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = web.Client.BaseAddress, Timeout = TimeSpan.FromMinutes(3) };
             PostBack("Login.aspx", "txtSiteID=seo.example", "txtUsername=seo", "txtPassword=pw", "btnLogin=x").Wait();
-        }
-
-        private void WithConfig(Action action)
-        {
-            AppConfigFile.ConfigPath = Path.Combine(_web.Root, "App_Data", "Config");
-            try { action(); }
-            finally { AppConfigFile.ConfigPath = null; }
         }
 
         private async Task<string> PostBack(string url, params string[] fields)
@@ -100,7 +93,7 @@ namespace SSTests
         public void Dispose()
         {
             new SettingsController().DeleteSeoSettings(SiteId);
-            WithConfig(() => ConfigSite.Delete(SiteId));
+            _web.WithConfig(() => ConfigSite.Delete(SiteId));
         }
     }
 }

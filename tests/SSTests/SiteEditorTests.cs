@@ -48,19 +48,12 @@ namespace SSTests
         /// </summary>
         private static string UniqueID(string page) => Regex.Match(page, "UniqueID=([0-9a-f]+)").Groups[1].Value;
 
-        private void WithConfig(Action action)
-        {
-            AppConfigFile.ConfigPath = Path.Combine(_web.Root, "App_Data", "Config");
-            try { action(); }
-            finally { AppConfigFile.ConfigPath = null; }
-        }
-
         /// <summary>
         /// A site with its owner, its data in a temporary folder
         /// </summary>
         private void AddSite(int id, string data)
         {
-            WithConfig(() =>
+            _web.WithConfig(() =>
             {
                 new ConfigSiteSettings { SiteID = id, ServerID = 1, SmarterLogPath = data }.Save();
                 new ConfigSite { ID = id, Name = "site" + id + ".example", ServerID = 1 }.Save();
@@ -94,7 +87,7 @@ namespace SSTests
                 await PostBack("Admin/Popups/frmLogLocation.aspx?lguid=&UniqueID=" + UniqueID(editor), "txtFolder=" + logs, "txtWildcard_SettingText=*.log", "__EVENTTARGET=ctl00$MPH$btnOk");
                 await PostFrom("Admin/frmSite.aspx", editor, AsShown(editor, "txtSiteID_SettingText=78", "txtDomainName_SettingText=new.example", "txtSmarterLogPath_SettingText=" + Path.Combine(logs, "data"),
                     "txtUserName_SettingText=owner", "txtPassword_SettingText=pw", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave"));
-                WithConfig(() => Assert.True(ConfigUser.GetOne(78, "owner").IsSiteOwner));
+                _web.WithConfig(() => Assert.True(ConfigUser.GetOne(78, "owner").IsSiteOwner));
 
                 // The saved site went to the service, which imports its folder.
                 var gather = new TaskThread_Gather(ServiceWorker.AllSiteSettings.First(x => x.SiteID == 78));
@@ -105,7 +98,7 @@ namespace SSTests
 
                 editor = await _client.GetStringAsync("Admin/frmSite.aspx?SiteID=78");
                 await PostFrom("Admin/frmSite.aspx?SiteID=78", editor, AsShown(editor, "txtDomainName_SettingText=renamed.example", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave"));
-                WithConfig(() =>
+                _web.WithConfig(() =>
                 {
                     Assert.Equal("renamed.example", ConfigSite.GetOne(78).Name);
                     Assert.Equal(logs, ConfigSiteSettings.GetOne(78).LogLocations.Single().FilePath);
@@ -131,7 +124,7 @@ namespace SSTests
                 await PostBack("Client/Popups/frmImportFilter.aspx?guid=&UniqueID=" + UniqueID(rules), "lstType_SettingDropDown=EX-IP", "txtIPAddress_SettingText=10.0.0.9", "__EVENTTARGET=ctl00$MPH$btnSave");
                 await PostBack("Client/Popups/frmImportDynamicPage.aspx?guid=&UniqueID=" + UniqueID(rules), "txtPage_SettingText=/product.aspx", "txtQueryStringVariables_SettingText=id", "__EVENTTARGET=ctl00$MPH$btnSave");
                 await PostFrom("Client/frmImportSettings.aspx", rules, "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
-                WithConfig(() =>
+                _web.WithConfig(() =>
                 {
                     ConfigSiteSettings settings = ConfigSiteSettings.GetOne(79);
                     Assert.Equal("10.0.0.9", settings.importFilterList.Single().filterValue);
@@ -160,11 +153,11 @@ namespace SSTests
                 string list = await _client.GetStringAsync("Admin/frmSites.aspx");
                 Assert.Contains("Admin/frmReImport.aspx?SiteID=80", await PostFrom("Admin/frmSites.aspx", list, "ctl00_MPH_HyperGrid1_CB_80=on", "__EVENTTARGET=ctl00$BPH$menuAction", "__EVENTARGUMENT=ctl00$BPH$menuAction$ctl02"));
                 await PostBack("Admin/frmReImport.aspx?SiteID=80", "__EVENTTARGET=ctl00$MPH$btnOk");
-                WithConfig(() => Assert.Equal("reimporting", ConfigSiteSettings.GetOne(80).CurrentAction));
+                _web.WithConfig(() => Assert.Equal("reimporting", ConfigSiteSettings.GetOne(80).CurrentAction));
 
                 Assert.Contains("Admin/frmReprocessSite.aspx?SiteID=80", await PostFrom("Admin/frmSites.aspx", list, "ctl00_MPH_HyperGrid1_CB_80=on", "__EVENTTARGET=ctl00$BPH$menuAction", "__EVENTARGUMENT=ctl00$BPH$menuAction$ctl01"));
                 await PostBack("Admin/frmReprocessSite.aspx?SiteIDs=80", "__EVENTTARGET=ctl00$MPH$btnOk");
-                WithConfig(() => Assert.Equal("reprocessing", ConfigSiteSettings.GetOne(80).CurrentAction));
+                _web.WithConfig(() => Assert.Equal("reprocessing", ConfigSiteSettings.GetOne(80).CurrentAction));
             }
             finally
             {
@@ -175,7 +168,7 @@ namespace SSTests
         [Fact]
         public async Task ServerListLeavesOutADeletedServerWhosePageLeadsBackToIt()
         {
-            WithConfig(() => new ConfigServer { ID = 10, Name = "Spare10", IP = "127.0.0.10" }.Save());
+            _web.WithConfig(() => new ConfigServer { ID = 10, Name = "Spare10", IP = "127.0.0.10" }.Save());
             Assert.Contains("Spare10", await _client.GetStringAsync("Admin/frmServers.aspx"));
             string list = await PostBack("Admin/frmDeleteServer.aspx?ServerID=10", "__EVENTTARGET=ctl00$MPH$OKButton");
             Assert.Contains("127.0.0.1", list);
@@ -192,7 +185,7 @@ namespace SSTests
             Assert.Matches("value=\"[^\"]*\\[@(Complete|PercentCompleted)\\][^\"]*\" name=\"ctl00\\$MPH\\$txtStatus_SettingText\"", ticked);
 
             string before = null;
-            WithConfig(() => before = AppConfigFile.Settings.DefaultDocument);
+            _web.WithConfig(() => before = AppConfigFile.Settings.DefaultDocument);
             for (int i = 0; i < 2; i++)
             {
                 // The box comes back as shown, with the indent it was written with.
@@ -200,7 +193,7 @@ namespace SSTests
                 string shown = WebUtility.HtmlDecode(Regex.Match(page, "<textarea[^>]*txtDefaultDocuments[^>]*>\\r?\\n?([^<]*)</textarea>").Groups[1].Value);
                 await PostFrom("Admin/frmDefaultSiteSettings.aspx", page, AsShown(page, "txtDefaultDocuments_SettingText=" + shown, "__EVENTTARGET=ctl00$MPH$btnSave"));
             }
-            WithConfig(() => Assert.Equal(before, AppConfigFile.Settings.DefaultDocument));
+            _web.WithConfig(() => Assert.Equal(before, AppConfigFile.Settings.DefaultDocument));
 
             HttpResponseMessage details = await WebUiStartTests.Site.PostBack(_client, "Admin/frmLicenseManager.aspx", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnDetails");
             Assert.EndsWith("/Admin/frmLicenseDetails.aspx?product=RalveLia", details.RequestMessage.RequestUri.PathAndQuery);

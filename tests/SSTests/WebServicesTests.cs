@@ -107,6 +107,16 @@ namespace SSTests
             Assert.Equal(HttpStatusCode.Redirect, posted.StatusCode);
         }
 
+        /// <summary>
+        /// Runs the action on the web root's configuration (App_Data/Config) instead of the tests' own.
+        /// </summary>
+        public void WithConfig(Action action)
+        {
+            AppConfigFile.ConfigPath = Path.Combine(Root, "App_Data", "Config");
+            try { action(); }
+            finally { AppConfigFile.ConfigPath = null; }
+        }
+
         public static string Value(XElement result, string name)
         {
             foreach (XElement e in result.Descendants())
