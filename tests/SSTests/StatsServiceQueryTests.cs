@@ -159,6 +159,24 @@ namespace SSTests
         }
 
         [Fact]
+        public void SiteUpdate_PageExtensionsReachTopPagesAndSiteList()
+        {
+            string siteList = Path.Combine(SStatSvc.Utility.Constants.AssemblyDirectory, "SiteList.dat");
+            ServerSettings.AssertLoaded();
+            try
+            {
+                new SiteList().SiteUpdate(ServerSettings.Settings.ServiceKey, "OK: |||htm,gif", "OK: " + site);
+                Assert.Contains("/logo.gif", Rows(Query("fTopPages").TableData, "URIStemText"));
+                Assert.Contains(",.htm;.gif,", File.ReadAllText(siteList));
+            }
+            finally
+            {
+                ServiceWorker.tasks.StopProcessingSite(site.SiteID);
+                File.Delete(siteList);
+            }
+        }
+
+        [Fact]
         public void AdminTablesAndBadQueries_AnswerAsTheCodeSays()
         {
             var query = new SSQuery();

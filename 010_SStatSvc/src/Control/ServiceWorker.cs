@@ -504,7 +504,7 @@ namespace SStatSvc.Control
 							mySite.ExtensionDynamicDownloads = siteFromMRS.ExtensionDynamicDownloads;
 							mySite.ExtensionHackAttempt = siteFromMRS.ExtensionHackAttempt;
 							mySite.ExtensionImages = siteFromMRS.ExtensionImages;
-							mySite.ExtensionPagesString = siteFromMRS.ExtensionPagesString;
+							mySite.ExtensionPages = siteFromMRS.ExtensionPages;
 							mySite.IgnoreCase = siteFromMRS.IgnoreCase;
 							mySite.LogFileExportPath = siteFromMRS.LogFileExportPath;
 							mySite.LogFileExportPathURL = siteFromMRS.LogFileExportPathURL;
