@@ -21,7 +21,7 @@ Partial Public Class WebRootTests
         File.WriteAllLines(Path.Combine(logs, "ex1.log"), {"#Fields: date time c-ip cs-method cs-uri-stem sc-status sc-bytes",
             day.ToString("yyyy-MM-dd ") & "13:00:00 192.168.1.10 GET /index.htm 200 1024",
             day.ToString("yyyy-MM-dd ") & "13:01:00 192.168.1.10 GET /about.htm 200 2048",
-            day.ToString("yyyy-MM-dd ") & "14:00:00 192.168.1.11 GET /index.htm 200 1024"})
+            day.ToString("yyyy-MM-dd ") & "14:00:00 192.168.1.11 GET /about.htm 200 1024"})
         ' Countries come from the GeoIP data file beside the service.
         Dim geo As String = Path.Combine(Path.GetDirectoryName(GetType(SSQuery).Assembly.Location), "GeoIPCity.dat")
         File.WriteAllText(geo, "192.168.1.0,192.168.1.10,US,CA,Los Angeles" & vbLf)
@@ -54,6 +54,8 @@ Partial Public Class WebRootTests
             Dim charts As MatchCollection = Regex.Matches(traffic, "<img src='/ChartImages/(chartwsu_[-0-9a-f]+\.jpg)'>")
             Assert.Equal(4, charts.Count)
             Assert.True(File.Exists(Path.Combine(web.Root, "ChartImages", charts(3).Groups(1).Value)))
+            ' Top Pages ranks by views: with one row to show, /about.htm (2 views) before / (1).
+            Assert.Contains("&nbsp;/about.htm&nbsp;", user.GetStringAsync(print.Replace("numToShow=10", "numToShow=1") & "Traffic").Result)
 
             ' The log has no referrers or user agents: its visits show under the names of the service's placeholders.
             Assert.Matches("&nbsp;No Referrer&nbsp;</td>\s*<td[^>]*>&nbsp;2&nbsp;</td>", user.GetStringAsync(print & "Referrals").Result)
@@ -64,6 +66,24 @@ Partial Public Class WebRootTests
             Dim map As String = Regex.Match(geographics, "<img src='/ChartImages/([-0-9a-f]+\.jpg)'>").Groups(1).Value
             Assert.True(File.Exists(Path.Combine(web.Root, "ChartImages", map)), geographics)
             Assert.Matches("&nbsp;United States&nbsp;</td>\s*<td[^>]*>&nbsp;1&nbsp;</td>\s*<td[^>]*>&nbsp;2&nbsp;</td>\s*<td[^>]*>&nbsp;2&nbsp;</td>", geographics)
+            ' The map's legend scales the countries' visits (United States: 1): drawn as the renderer draws it, its first
+            ' range is "1 - 1", not the "0 - 0" of a map without countries.
+            Using image As New Drawing.Bitmap(Path.Combine(web.Root, "ChartImages", map))
+                Dim distance = Function(label As String) As Long
+                                   Dim drawn As New Drawing.Bitmap(580, 20), sum As Long
+                                   Using g As Drawing.Graphics = Drawing.Graphics.FromImage(drawn)
+                                       g.Clear(Drawing.Color.White)
+                                       g.DrawString(label, New Drawing.Font("arial", 10, Drawing.GraphicsUnit.Pixel), Drawing.Brushes.Black, 142, 5)
+                                   End Using
+                                   For x As Integer = 0 To 579
+                                       For y As Integer = 0 To 19
+                                           sum += Math.Abs(CInt(image.GetPixel(x, image.Height - 20 + y).G) - drawn.GetPixel(x, y).G)
+                                       Next
+                                   Next
+                                   Return sum
+                               End Function
+                Assert.True(distance("1 - 1") < distance("0 - 0"))
+            End Using
         Finally
             Invoke("SiteAdmin", "DeleteSite", "SiteID", id, "DeleteFiles", "false")
             ServiceWorker.StopService()

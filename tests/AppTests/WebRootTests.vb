@@ -52,7 +52,11 @@ Public Class WebRootFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         server.Stop()
-        Directory.Delete(Root, True)
+        Try
+            Directory.Delete(Root, True)
+        Catch ex As IOException
+            ' The 2.x e-mail report thread, aborted by the stop, may still write Config/SSExceptions.Log here.
+        End Try
     End Sub
 End Class
 
