@@ -27,7 +27,8 @@ namespace SSTests
             Directory.CreateDirectory(logs);
             File.WriteAllText(Path.Combine(logs, "today.log"), "#Fields: date time c-ip cs-method cs-uri-stem cs-uri-query sc-status sc-bytes cs(User-Agent)\n" +
                 today + " 00:00:01 192.168.1.10 GET /index.htm - 200 1000 Mozilla/5.0\n" + today + " 00:00:05 192.168.1.10 GET /logo.gif - 200 500 Mozilla/5.0\n" +
-                today + " 00:01:00 192.168.1.10 GET /about.htm - 200 2000 Mozilla/5.0\n" + today + " 00:02:00 192.168.1.11 GET /index.htm - 200 1000 Mozilla/5.0\n");
+                today + " 00:01:00 192.168.1.10 GET /about.htm - 200 2000 Mozilla/5.0\n" + today + " 00:02:00 192.168.1.11 GET /index.htm - 200 1000 Mozilla/5.0\n" +
+                today + " 00:03:00 66.249.66.1 GET /news.htm - 200 1000 Googlebot/2.1\n" + today + " 00:04:00 157.55.39.1 GET /about.htm - 200 2000 bingbot/2.0\n");
             web.Call("SiteAdmin", "AddSite2", "authUserName", "admin", "authPassword", "admin", "soUserName", "owner41", "soPassword", "pw41", "soFirstName", "R", "soLastName", "S",
                 "ServerID", "1", "SiteID", "41", "DomainName", "reports.example", "LogDirectory", logs, "LogFormat", "W3Cex", "LogWildcard", "*.log", "LogDaysBeforeDelete", "-1",
                 "SmarterLogDirectory", Path.Combine(web.Root, "data"), "SmarterLogMonthsBeforeDelete", "-1", "ExportPath", "", "ExportPathURL", "", "TimeZoneIndex", "-1");
@@ -117,6 +118,17 @@ namespace SSTests
             Assert.Contains("SpiderGridTooManyRows", two);
             string one = await site.PostBackText(spiders, ok, "spiderHyperGrid_CB_Googlebot=on");
             Assert.Contains("ClosePopup();", one);
+        }
+
+        [Fact]
+        public async Task SpiderChosenInTheViewerShowsItsPages()
+        {
+            const string viewer = "Client/frmViewReports.aspx?ReportType=ReportItem&subReportName=Top_Pages_Spider";
+            string page = await site.Web.Client.GetStringAsync(viewer);
+            string bingbot = System.Text.RegularExpressions.Regex.Match(page, "data-uid=\"([^\"]+)\"[^>]*><a [^>]*>Bingbot<").Groups[1].Value;
+            string shown = await (await WebUiStartTests.Site.PostFrom(site.Web.Client, viewer, page, "reportMenuLine2$checked=|" + bingbot + "|")).Content.ReadAsStringAsync();
+            Assert.Contains("relhref='/about.htm'", shown);
+            Assert.DoesNotContain("/news.htm", shown);
         }
 
         [Fact]

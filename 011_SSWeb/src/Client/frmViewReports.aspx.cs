@@ -182,11 +182,12 @@ namespace SSWeb.Client
             }
 
             string errorText;
-            if (!bar.TryGetDateRangeFromDatePicker(out _, out _, out errorText))
+            if (!bar.TryGetDateRangeFromDatePicker(out DateTime first, out DateTime last, out errorText))
             {
                 ResultFailure = errorText;
                 return false;
             }
+            bar.SetDateRangeToDatePicker(first, last);
             var settings = new ReportSettings { ReportItemId = reportItem.ReportID, ReportIDForHelp = reportItem.ReportID };
             bar.FillReportSettings(SiteSettings, settings, false);
             if (info.ReportType == ReportTypes.Interactive || favorite != null && favorite.reportType.EqualsInvariant("interactive"))

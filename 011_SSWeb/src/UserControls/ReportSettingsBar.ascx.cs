@@ -201,8 +201,8 @@ namespace SSWeb.UserControls
                 if (!SpiderMenu.Visible)
                     return string.Empty;
 
-                var mySpider = Session["ReportSelectedSpider"];
-                // An empty stored spider falls back to "Googlebot". An empty value is only
+                var mySpider = SpiderMenu.CheckedValue();
+                // An empty checked spider falls back to "Googlebot". An empty value is only
                 // returned when the menu is hidden.
                 if (mySpider.ToString().IsNullOrEmpty())
                     return "Googlebot";
@@ -210,7 +210,7 @@ namespace SSWeb.UserControls
             }
             set 
             { 
-                Session["ReportSelectedSpider"] = value; 
+                SpiderMenu.CheckItem(value);
             }
         }
 
