@@ -59,6 +59,25 @@ namespace SSTests
         }
 
         [Fact]
+        public async Task BandwidthTrendListsTheLogsDays()
+        {
+            string shell = await Get("Default.aspx");
+            foreach (string id in new[] { "Bandwidth_Trend", "ACT_Daily_Bandwidth" })
+                Assert.Matches(">" + Regex.Escape(DateTime.Now.ToString("d")) + "</td>\\s*<td[^>]*>2</td>", await Get(Link(shell, "data-value=\"" + id + "\" ClientSideCommand=\"UpdateFrame\\(&#39;/([^&]+&amp;[^&]+)&#39;")));
+        }
+
+        [Fact]
+        public async Task CustomReportItemsOwnRangeInItsCsvExport()
+        {
+            string added = await site.PostBackText("Client/frmCustomReport.aspx", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnAdd", "txtName_SettingText=Past");
+            await site.PostBack(Link(added, "SpawnHyperWindow\\('/([^']+)'"), "__EVENTTARGET=ctl00$MPH$btnSave", "ddReport_SettingDropDown=Top_Pages", "txtName_SettingText=Pages of yesterday", "lstDateRange_SettingDropDown=Yesterday");
+            string viewer = await Get("Client/frmViewReports.aspx?ReportType=Custom&ReportID=" + site.Owner.CustomReports.Single(r => r.name == "Past").guid);
+            string csv = await Get(Link(viewer, "mnuExportCsv\"[^>]*><a href=\"/([^\"]+)\""));
+            Assert.StartsWith("\"Pages of yesterday\"", csv);
+            Assert.DoesNotContain("/about.htm", csv);
+        }
+
+        [Fact]
         public async Task FavoriteSavedFromTheViewerOpens()
         {
             const string viewer = "Client/frmViewReports.aspx?ReportType=ReportItem&subReportName=Top_Pages";

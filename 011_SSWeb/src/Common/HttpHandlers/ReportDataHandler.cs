@@ -88,8 +88,7 @@ namespace SSWeb.Common.HttpHandlers
                 if (customReport == null)
                     throw new HttpException(404, "Custom report not found");
                 result.Title = customReport.name;
-                foreach (var item in customReport.reportItems.OrderBy(i => i.order))
-                    settingsList.Add(new ReportSettings { ReportItemId = item.reportId, StartDate = DateTime.Now.Date.AddDays(-30), StopDate = DateTime.Now.Date, OrderBy = item.sortBy ?? "", GroupBy = item.groupBy ?? "", MaxRows = item.rowCount, SpiderFilter = item.spiderFilter ?? "" });
+                settingsList.AddRange(ReportSettings.GetReportSettings(customReport, new ReportSettings(), user, site));
             }
             else
             {
@@ -126,7 +125,7 @@ namespace SSWeb.Common.HttpHandlers
                 {
                     requestID = inputs.requestID,
                     reportId = ri.ReportID,
-                    reportName = ResourceManager.GetGlobalResourceString(ri.TitleResourceName),
+                    reportName = rri.TheReportSettings.NameOverride.HasValue() ? rri.TheReportSettings.NameOverride : ResourceManager.GetGlobalResourceString(ri.TitleResourceName),
                     dateBegin = rri.TheReportSettings.StartDate.ToString("yyyy-MM-dd"),
                     dateEnd = rri.TheReportSettings.StopDate.ToString("yyyy-MM-dd"),
                     siteID = site.ID,

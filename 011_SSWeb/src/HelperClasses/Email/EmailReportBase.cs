@@ -51,7 +51,7 @@ namespace SSWeb.HelperClasses.Email {
         /// </summary>
         string GetStyleContents() {
             try {
-                return File.ReadAllText(Path.Combine(WebPath.PhysicalAppPath, "Skin", SkinHelper.GetTheme(), "CSS", "Reporting", "Reports.css"));
+                return File.ReadAllText(Path.Combine(WebPath.PhysicalSkinPath, SkinHelper.GetTheme(), "CSS", "Reporting", "Reports.css"));
             } catch (Exception ex) {
                 Log.EmailReports.AddException(ex);
             }
