@@ -129,6 +129,10 @@ namespace SSTests
             string shown = await (await WebUiStartTests.Site.PostFrom(site.Web.Client, viewer, page, "reportMenuLine2$checked=|" + bingbot + "|")).Content.ReadAsStringAsync();
             Assert.Contains("relhref='/about.htm'", shown);
             Assert.DoesNotContain("/news.htm", shown);
+            string csv = System.Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Match(shown, "mnuExportCsv\"[^>]*><a href=\"/([^\"]+)\"").Groups[1].Value);
+            string exported = await site.Web.Client.GetStringAsync(csv);
+            Assert.Contains("\"/about.htm\"", exported);
+            Assert.DoesNotContain("/news.htm", exported);
         }
 
         [Fact]

@@ -107,7 +107,7 @@ namespace SSWeb.Common.HttpHandlers
                 var rri = new ReportRenderItem(renderer, settings, site, user) { TheReportItem = ri };
                 var generator = new ReportQueryGenerator(rri, site.ID, user == null ? "" : user.UserName);
                 generator.GenerateQuery();
-                rri.LoadReportResults(ServiceCommunication.ExecuteQuery(site.GetServer().IP, generator.QueryText));
+                rri.LoadReportResults(ServiceCommunication.ExecuteQuery(site.GetServer().IP, generator.QueryText, generator.OtherValues));
                 result.ReportItems.Add(ToReportItem(renderer, rri, ri, site, user, inputs));
             }
             if (result.Title == null && result.ReportItems.Count > 0)
