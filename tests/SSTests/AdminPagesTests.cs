@@ -7,6 +7,8 @@ using System.Net.Http;
 using System.Text;
 using System.Threading.Tasks;
 using RalveLia.Config;
+using SStatSvc.Config;
+using SStatSvc.Control;
 using Xunit;
 
 namespace SSTests
@@ -268,6 +270,43 @@ namespace SSTests
             Assert.Contains("<td class=\"success\">Passed</td><td>RalveLia Product Version", checks);
             Assert.Contains("/app_data/logs/ Folder Permissions Test", checks);
             Assert.Contains("calStartDate", await PostBack("Admin/frmActivityStats.aspx", "__EVENTTARGET=ctl00$MPH$btnGetReport"));
+        }
+
+        [Fact]
+        public async Task ActivityStatsListTwoSitesOrderedAsChosen()
+        {
+            // Two sites of the service: one.example has the more hits, two.example the more bandwidth.
+            string root = Path.Combine(Path.GetTempPath(), "ssactivity-" + Guid.NewGuid().ToString("N"));
+            SiteSettings[] before = ServiceWorker.AllSiteSettings;
+            SiteSettings[] sites = new[] { "one", "two" }.Select((name, i) =>
+            {
+                string logs = Path.Combine(root, name);
+                Directory.CreateDirectory(logs);
+                File.WriteAllText(Path.Combine(logs, "ex200314.log"), "#Fields: date time c-ip cs-method cs-uri-stem sc-status sc-bytes\n" + (i == 0
+                    ? "2020-03-14 10:00:00 192.168.1.10 GET /index.htm 200 100\n2020-03-14 10:00:05 192.168.1.10 GET /about.htm 200 100\n2020-03-14 10:00:09 192.168.1.10 GET /logo.gif 200 100\n"
+                    : "2020-03-15 10:00:00 192.168.1.11 GET /index.htm 200 900\n"));
+                var site = new SiteSettings();
+                site.ParseExt(string.Join(",", "1", (9601 + i).ToString(), "0", "0", "W3Cex", "", name + ".example", root, logs, "*.log", "", "", "", "", "0", "", "", "", "7", "-1", "", "", ".htm;.aspx"));
+                var gather = new TaskThread_Gather(site);
+                gather.StartProcessing();
+                for (int n = 0; n < 600 && !gather.IsDone; n++)
+                    System.Threading.Thread.Sleep(100);
+                return site;
+            }).ToArray();
+            lock (ServiceWorker.AllSiteSettingsLocker)
+                ServiceWorker.AllSiteSettings = before.Concat(sites).ToArray();
+            try
+            {
+                string[] dates = { "calStartDate=2020-03-14", "calEndDate=2020-03-15", "__EVENTTARGET=ctl00$MPH$btnGetReport" };
+                Assert.Matches("<td>one.example</td><td>3</td><td>2</td><td>1</td><td>300</td></tr><tr><td>two.example</td><td>1</td><td>1</td><td>1</td><td>900</td>", await PostBack("Admin/frmActivityStats.aspx", dates));
+                Assert.Matches("two.example.*one.example", await PostBack("Admin/frmActivityStats.aspx", dates.Concat(new[] { "lstOrderBy=BandwidthBytes" }).ToArray()));
+            }
+            finally
+            {
+                lock (ServiceWorker.AllSiteSettingsLocker)
+                    ServiceWorker.AllSiteSettings = before;
+                Directory.Delete(root, true);
+            }
         }
 
         [Fact]

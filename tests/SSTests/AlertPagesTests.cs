@@ -58,6 +58,17 @@ namespace SSTests
         }
 
         [Fact]
+        public async Task EditOpensTheCheckedRowAsADoubleClickDoes()
+        {
+            const string edit = "onclick=\"ctl00_MPH_HyperGrid1.DoubleClick(ctl00_MPH_HyperGrid1.selected);\"";
+            Assert.Contains(edit, await site.Client.GetStringAsync("Alerts/frmAlerts.aspx?level=system"));
+            Assert.Contains(edit, await site.Client.GetStringAsync("Alerts/frmAlertProfiles.aspx?level=system"));
+            await site.PostBack("Login.aspx", "txtSiteID=example.com", "txtUsername=ann", "txtPassword=pw", "btnLogin=x");
+            Assert.Contains(edit, await site.Client.GetStringAsync("Client/frmFavoriteReports.aspx"));
+            Assert.Contains(edit, await site.Client.GetStringAsync("Client/frmCustomReports.aspx"));
+        }
+
+        [Fact]
         public async Task AlertAndProfileNotSavedWithoutName()
         {
             Assert.Contains("[Alerts.frmAlert_ErrorNoName]", await site.PostBackText("Alerts/frmAlert.aspx?level=system", Save, "txtHookName_SettingText=", Event));

@@ -124,7 +124,7 @@ namespace SSWeb.Admin
 			retVal.AppendFormat("<select name=\"lst:{0}:Priority\" id=\"lst:{0}:Priority\">\r\n", ServerID);
 
             for(int i = 0; i < priorities.Length; i++)
-                retVal.AppendFormat("<option {0} value=\"{1}\">{2}</option>\\r\\n", selectedValue == priorities[i] ? selString : "", priorities[i], page.PageString(priorities[i]));
+                retVal.AppendFormat("<option {0} value=\"{1}\">{2}</option>\r\n", selectedValue == priorities[i] ? selString : "", priorities[i], page.PageString(priorities[i]));
 			
 			retVal.Append("</select>");
 			retVal.Append("</td>\r\n");

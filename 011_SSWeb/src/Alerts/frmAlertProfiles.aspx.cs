@@ -106,6 +106,8 @@ namespace SSWeb.Alerts
             // The context menu, the title and the Enter-key handlers are set on every request,
             // postbacks included, because none of them are kept in view state here.
             HyperContextMenu1.CreateHyperMenu(HyperGrid1, null, new object[] { btnAddProfile, EditIcon, DeleteIcon });
+            // Edit opens the checked row as a double-click does.
+            EditIcon.ClientSideScriptOnClick = HyperGrid1.ClientID + ".DoubleClick(" + HyperGrid1.ClientID + ".selected);";
             // Pressing Enter in the search box or the column list posts back as a click on btnGo,
             // so Enter runs a search instead of submitting some other button.
             txtSearchString.Attributes.Add("OnKeyPress", "return EnterHandler(event, function(){" + ClientScript.GetPostBackEventReference(btnGo, "") + "});");

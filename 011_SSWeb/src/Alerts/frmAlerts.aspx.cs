@@ -108,6 +108,8 @@ namespace SSWeb.Alerts
         protected void Page_Load(object sender, EventArgs e)
         {
             HyperContextMenu1.CreateHyperMenu(HyperGrid1, null, new object[] { btnAdd, btnEdit, btnDelete });
+            // Edit opens the checked row as a double-click does.
+            btnEdit.ClientSideScriptOnClick = HyperGrid1.ClientID + ".DoubleClick(" + HyperGrid1.ClientID + ".selected);";
             Title = SSWeb.HelperClasses.GlobalStrings.Events;
 
             // Site level needs both "level=site" and site access, and system level needs

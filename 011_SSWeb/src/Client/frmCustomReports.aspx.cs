@@ -146,6 +146,7 @@ namespace SSWeb.Client
             // LastColumn is the URL column just added, so a double-click opens that report for
             // editing.
             HyperGrid1.DoubleClickUrlColumn = (HGUrlColumn)HyperGrid1.LastColumn;
+            EditButton.ClientSideScriptOnClick = HyperGrid1.ClientID + ".DoubleClick(" + HyperGrid1.ClientID + ".selected);";
         }
     }
 }

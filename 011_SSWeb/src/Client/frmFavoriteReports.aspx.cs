@@ -124,6 +124,7 @@ namespace SSWeb.Client
 			HyperGrid1.AddColumn(new HGUrlColumn("ID", "frmFavoriteReport.aspx?FavoriteReportId={0}"));
 
 			HyperGrid1.DoubleClickUrlColumn = (HGUrlColumn) HyperGrid1.LastColumn;
+			EditButton.ClientSideScriptOnClick = HyperGrid1.ClientID + ".DoubleClick(" + HyperGrid1.ClientID + ".selected);";
 		}
 	}
 }
