@@ -8,7 +8,7 @@
     <asp:DropDownList ID="lstRows" runat="server" />
     <asp:Label ID="Label1" runat="server" />
     <asp:DropDownList ID="lstOrderBy" runat="server" />
-    <asp:LinkButton ID="btnGetReport" runat="server" />
+    <asp:LinkButton ID="btnGetReport" runat="server" Text="btnGetReport" />
     <asp:Label ID="PrintButtonLabel" runat="server" />
     <table id="tblDate" runat="server"><tr><td></td></tr></table>
     <table><tr id="OrderByRow" runat="server"><td></td></tr></table>

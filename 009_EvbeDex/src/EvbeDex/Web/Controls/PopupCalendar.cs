@@ -30,5 +30,15 @@ namespace EvbeDex.Web.Controls
             }
             set { Text = value.HasValue ? value.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) : string.Empty; }
         }
+
+        /// <summary>
+        /// Mono's TextBox writes neither type nor value in the Date mode.
+        /// </summary>
+        protected override void AddAttributesToRender(HtmlTextWriter writer)
+        {
+            writer.AddAttribute(HtmlTextWriterAttribute.Type, "date");
+            writer.AddAttribute(HtmlTextWriterAttribute.Value, Text);
+            base.AddAttributesToRender(writer);
+        }
     }
 }
