@@ -133,6 +133,11 @@ namespace SSTests
             string exported = await site.Web.Client.GetStringAsync(csv);
             Assert.Contains("\"/about.htm\"", exported);
             Assert.DoesNotContain("/news.htm", exported);
+            // "All spiders", whose value is empty, shows every spider's pages.
+            string all = System.Text.RegularExpressions.Regex.Match(page, "data-uid=\"([^\"]+)\"[^>]*><a [^>]*>[^<]*AllSpiders[^<]*<").Groups[1].Value;
+            shown = await (await WebUiStartTests.Site.PostFrom(site.Web.Client, viewer, page, "reportMenuLine2$checked=|" + all + "|")).Content.ReadAsStringAsync();
+            Assert.Contains("relhref='/about.htm'", shown);
+            Assert.Contains("relhref='/news.htm'", shown);
         }
 
         [Fact]

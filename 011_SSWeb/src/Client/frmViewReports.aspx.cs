@@ -92,8 +92,9 @@ namespace SSWeb.Client
             var info = new ReportRequestInfo { ReportType = RequestedType, TimeZoneIndex = SiteSettings.TimeZoneIndex, RequestGuid = Guid.NewGuid().ToString("N") };
             if (!(info.ReportType == ReportTypes.Custom ? LoadCustomReport(info) : LoadReportItem(info)))
             {
-                ReportSettingsBar1.Visible = false;
-                menuTasks.Visible = false;
+                // A date error keeps the settings bar, its dates and Generate, so they can be put right.
+                menuTasks.Visible = ReportSettingsBar1.Visible = ReportSettingsBar1.TheReportItem != null;
+                mnuTasks.Visible = false;
                 return;
             }
             SetTasks(info);

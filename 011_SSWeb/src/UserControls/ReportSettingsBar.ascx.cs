@@ -202,9 +202,9 @@ namespace SSWeb.UserControls
                     return string.Empty;
 
                 var mySpider = SpiderMenu.CheckedValue();
-                // An empty checked spider falls back to "Googlebot". An empty value is only
-                // returned when the menu is hidden.
-                if (mySpider.ToString().IsNullOrEmpty())
+                // No checked spider falls back to "Googlebot". The empty value of the checked
+                // "all spiders" entry, as a hidden menu's, filters no spider.
+                if (!SpiderMenu.CheckedItems().Any())
                     return "Googlebot";
                 return mySpider.ToString();
             }
