@@ -133,11 +133,25 @@ namespace SSTests
             string exported = await site.Web.Client.GetStringAsync(csv);
             Assert.Contains("\"/about.htm\"", exported);
             Assert.DoesNotContain("/news.htm", exported);
+            // A favourite saved with Bingbot opens on Bingbot's pages, though All Spiders is chosen since.
+            await WebUiStartTests.Site.PostFrom(site.Web.Client, viewer, shown, "reportMenuLine2$checked=|" + bingbot + "|", "__EVENTTARGET=ctl00$BPH$menuTasks", "__EVENTARGUMENT=ctl00$BPH$menuTasks$btnAddToFavorites");
             // "All spiders", whose value is empty, shows every spider's pages.
             string all = System.Text.RegularExpressions.Regex.Match(page, "data-uid=\"([^\"]+)\"[^>]*><a [^>]*>[^<]*AllSpiders[^<]*<").Groups[1].Value;
             shown = await (await WebUiStartTests.Site.PostFrom(site.Web.Client, viewer, page, "reportMenuLine2$checked=|" + all + "|")).Content.ReadAsStringAsync();
             Assert.Contains("relhref='/about.htm'", shown);
             Assert.Contains("relhref='/news.htm'", shown);
+            ConfigUser owner = site.Owner;
+            try
+            {
+                shown = await site.Web.Client.GetStringAsync("Client/frmViewReports.aspx?ReportType=Favorite&ReportID=" + owner.FavoriteReports.Single().guid);
+                Assert.Contains("relhref='/about.htm'", shown);
+                Assert.DoesNotContain("/news.htm", shown);
+            }
+            finally
+            {
+                owner.FavoriteReports.Clear();
+                owner.Save();
+            }
         }
 
         [Fact]

@@ -54,8 +54,13 @@ namespace SSTests
 
         private string[] Rows(string function, params string[] columns)
         {
+            return Rows(new string[0], function, columns);
+        }
+
+        private string[] Rows(string[] variables, string function, params string[] columns)
+        {
             DataTable dt = new SSQuery().ExecuteReturnDataReturn(string.Format("select * from {0}('{1}', '2020-03-14', '2020-03-14', 10) order by {2}",
-                function, site.SiteID, columns[0]), new string[0]).TableData;
+                function, site.SiteID, columns[0]), variables).TableData;
             return dt.Rows.Cast<DataRow>().Select(r => string.Join(" ", columns.Select(c => r[c]))).ToArray();
         }
 
@@ -63,6 +68,8 @@ namespace SSTests
         public void SpiderDirectories_CountOnlyTheSpidersHits()
         {
             Assert.Equal(new[] { "/ 1 0 1", "/docs/ 1 1 1" }, Rows("fTopDirectories_Spider", "Directory", "Hits", "Views", "Visits"));
+            Assert.Equal(new[] { "/ 1 0 1", "/docs/ 1 1 1" }, Rows(new[] { "SpiderFilter=Googlebot" }, "fTopDirectories_Spider", "Directory", "Hits", "Views", "Visits"));
+            Assert.Empty(Rows(new[] { "SpiderFilter=Bingbot" }, "fTopDirectories_Spider", "Directory"));
             Assert.Equal(new[] { "/docs/ 3 3 3" }, Rows("fTopDirectories", "Directory", "Hits", "Views", "Visits"));
         }
 

@@ -651,9 +651,13 @@ namespace SStatSvc.Queries
 
             DailyTotalStatsBase siUriStem = new URIStatsItem_Spider(query.details);
             Hashtable htDirectories = new Hashtable();
+            string spiderFilter = CommonQueryFunctions.GetSpiderFilter(query);
+            LookupSupport ls = spiderFilter.Length > 0 ? new LookupSupport(query.details) : null;
 
             for (DateTime dateCur = query.dateStart; dateCur <= query.dateEnd; dateCur = dateCur.AddDays(1))
             {
+                if (ls != null)
+                    ls.Day = dateCur;
                 try
                 {
                     siUriStem.Clear();
@@ -662,6 +666,8 @@ namespace SStatSvc.Queries
                     TextStatsItemRecord_Spider irCur;
                     while ((irCur = (TextStatsItemRecord_Spider)siUriStem.ReadOne()) != null)
                     {
+                        if (ls != null && irCur.SpiderID != ls.SpiderBots.GetIndexNoAdd(spiderFilter))
+                            continue;
                         //get the URL
                         String sReferer = irCur.Value;
                         String sRefererLower = sReferer.ToLower();

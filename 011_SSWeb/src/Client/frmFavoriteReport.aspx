@@ -3,7 +3,7 @@
     <ev:ButtonBarIcon ID="btnSave" runat="server" />
     <ev:ButtonBarIcon ID="btnCancel" runat="server" />
     <hc:SettingsContainer ID="tblReportItem" runat="server">
-        <hc:DropDownSetting ID="ddReport" runat="server" />
+        <hc:DropDownSetting ID="ddReport" runat="server" AutoPostBack="true" />
         <hc:TextSetting ID="lblReportItem" runat="server" />
         <hc:TextSetting ID="txtName" runat="server" />
         <hc:DropDownSetting ID="lstDateRange" runat="server" />

@@ -179,6 +179,7 @@ namespace SSWeb.Client
                     if (favorite.chartType.HasValue())
                         bar.SelectedChartType = favorite.chartType;
                     bar.SelectedFilterSet = favorite.filterSetGuid;
+                    bar.SelectedSpider = favorite.spiderFilter;
                 }
             }
 
@@ -221,6 +222,7 @@ namespace SSWeb.Client
             mnuPrint.ClientSideCommand = string.Format("window.open('{0}', 'PrintPreview', 'width=800,height=600,resizable=yes,scrollbars=yes')",
                 XSSHelper.SanitizeForScript(VPath + "Client/Popups/frmPrintPreview.aspx?query=" + HttpUtility.UrlEncode(query)));
             mnuEmail.ClientSideCommand = string.Format("SpawnHyperWindow('{0}', 600, 500, null)", XSSHelper.SanitizeForScript(VPath + "Client/Popups/frmEmailReport.aspx"));
+            mnuTasks.Visible = true;
             btnAddToFavorites.Visible = info.ReportType != ReportTypes.Custom && info.ReportType != ReportTypes.Favorite;
         }
 
