@@ -136,12 +136,15 @@ namespace SeldeLin
                     {
                         if (System.IO.File.Exists(MapPath("Settings_Default.json")))
                         {
-                            // On any read or parse failure, Settings.json is overwritten with the
-                            // defaults and the user's file is lost. Without a defaults file, the
-                            // retry fails and the built-in defaults are used.
-                            System.IO.File.Copy(MapPath("Settings_Default.json"), MapPath("Settings.json"), true);
+                            // On any read or parse failure, the defaults are read into memory and
+                            // Settings.json is left as it is. Without a defaults file, Settings.json
+                            // is read once more and, failing that, the built-in defaults are used.
+                            Data = JsonConvert.DeserializeObject<AppSettingsData>(System.IO.File.ReadAllText(MapPath("Settings_Default.json")));
                         }
-                        Data = JsonConvert.DeserializeObject<AppSettingsData>(System.IO.File.ReadAllText(MapPath("Settings.json")));
+                        else
+                        {
+                            Data = JsonConvert.DeserializeObject<AppSettingsData>(System.IO.File.ReadAllText(MapPath("Settings.json")));
+                        }
                     }
                     catch (Exception)
                     {

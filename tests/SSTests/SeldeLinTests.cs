@@ -71,7 +71,7 @@ void Send_Click(object sender, EventArgs e) { Response.Flush(); Result.Text = ""
             settings.Data.BoundPort = 1;
             settings.Load();
             Assert.Equal(9999, settings.Data.BoundPort);
-            Assert.Equal(File.ReadAllText(defaults), File.ReadAllText(settingsFile));
+            Assert.Equal("{ broken", File.ReadAllText(settingsFile));
 
             // The built-in default "..\\MRS" is written with '\'.
             Assert.Equal(Path.GetFullPath(AppSettings.MapPath("../MRS")), new AppSettingsData().ApplicationPath);
