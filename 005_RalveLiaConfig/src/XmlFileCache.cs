@@ -39,6 +39,7 @@ namespace RalveLia.Config {
 				entry=(XmlFileCacheEntry)CacheTable[XmlFilename];
 				if(entry!=null) {
 					CurrentCacheSize-=entry.CacheSize;
+					entry.Close();
 					CacheTable.Remove(XmlFilename);
 				}
 			}
