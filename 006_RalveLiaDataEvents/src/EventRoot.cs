@@ -78,6 +78,7 @@ namespace RalveLia.Data.Events
 			}
 			catch (Exception)
 			{
+				throw;
 			}
 		}
 
@@ -100,7 +101,15 @@ namespace RalveLia.Data.Events
 			// Writing to a temp file first leaves the current file intact if serialization fails.
 			XmlSerializer.SerializeHooksToDisk(Hooks, tempFilename);
 
-			CommitTempFile(tempFilename, backupFilename, filename);
+			if (!CommitTempFile(tempFilename, backupFilename, filename))
+			{
+				if (!File.Exists(filename) && File.Exists(backupFilename))
+				{
+					File.Copy(backupFilename, filename);
+				}
+
+				throw new IOException("Event hooks could not be saved.");
+			}
 		}
 
 		private static EventManagerHooks LoadHooks()
