@@ -202,9 +202,8 @@ namespace EvbeDex.HyperControls
                 {
                     foreach (string vm in vsettings.VMs)
                     {
-                        // Each module's message text is inserted into a quoted script string
-                        // without any escaping.
-                        ClientScriptProxy.Current.RegisterStartupScript(this, this.GetType(), vm, "modules['" + vm + "_txt']='" + GlobalString("~~Validation_" + vm) + "';", true);
+                        // Each module's message text is serialised into a quoted script string.
+                        ClientScriptProxy.Current.RegisterStartupScript(this, this.GetType(), vm, "modules['" + vm + "_txt']=" + encoder.Serialize(GlobalString("~~Validation_" + vm)) + ";", true);
                     }
                     vsettingsJson = encoder.Serialize(vsettings);
                     // The startup key includes the ClientID, so every setting registers its own
