@@ -131,6 +131,14 @@ namespace EvbeDex.HyperControls
             // ReadOnly made late in the page cycle still takes effect.
             CheckBoxList.Visible = !ReadOnly;
             LabelForReadOnlyMode.Visible = ReadOnly;
+            if (ReadOnly)
+            {
+                string text = string.Empty;
+                foreach (ListItem item in CheckBoxList.Items)
+                    if (item.Selected)
+                        text += (text.Length > 0 ? ", " : string.Empty) + System.Web.HttpUtility.HtmlEncode(item.Text);
+                LabelForReadOnlyMode.Text = text;
+            }
             base.Render(output);
         }
 
