@@ -44,6 +44,8 @@ namespace EvbeDex.HyperControls
     public override string RenderedString(object dataItem, string gridname, int rowNum)
     {
         object val = DataBinder.GetPropertyValue(dataItem, DataField);
+        if (val == DBNull.Value)
+            val = null;
 
         // The cast throws when the field holds anything other than a DateTime or null.
         DateTime? dt = (DateTime?)val;

@@ -105,6 +105,16 @@ protected override void OnPreRender(EventArgs e) { base.OnPreRender(e); Checked.
             Assert.Equal("frmSite.aspx?id=9", data.rows[1].urls[0]);
         }
 
+        // A report row whose date column is a database null shows the dash.
+        [Fact]
+        public void DateTimeColumnShowsADashForADatabaseNull()
+        {
+            System.Data.DataTable table = new System.Data.DataTable();
+            table.Columns.Add("When", typeof(DateTime));
+            table.Rows.Add(DBNull.Value);
+            Assert.Equal("-", new HGDateTimeColumn("When", "").RenderedString(table.DefaultView[0], "", 0));
+        }
+
         // A setting refuses a bad value with the resource message the code names, and lets an
         // optional empty value and a good one through.
         [Fact]
