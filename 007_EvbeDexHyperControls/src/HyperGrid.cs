@@ -959,7 +959,7 @@ protected class cs
     {
         // The field order here must match the case order in Parse. An example result is
         // "True|True||False|True|Name|False".
-        return string.Format("{0}|{1}|{2}|{3}|{4}|{5}|{6}", Visible, UseAutoSelect, Summary, StaticGrid, UseAutoFocus, SortString, OnlyReturnChecked);
+        return string.Format("{0}|{1}|{2}|{3}|{4}|{5}|{6}", Visible, UseAutoSelect, HttpUtility.UrlEncode(Summary), StaticGrid, UseAutoFocus, HttpUtility.UrlEncode(SortString), OnlyReturnChecked);
     }
     public void Parse(string s)
     {
@@ -978,7 +978,7 @@ protected class cs
                     UseAutoSelect = bool.Parse(tokens[i]);
                     break;
                 case 2:
-                    Summary = tokens[i];
+                    Summary = HttpUtility.UrlDecode(tokens[i]);
                     break;
                 case 3:
                     StaticGrid = bool.Parse(tokens[i]);
@@ -987,7 +987,7 @@ protected class cs
                     UseAutoFocus = bool.Parse(tokens[i]);
                     break;
                 case 5:
-                    SortString = tokens[i];
+                    SortString = HttpUtility.UrlDecode(tokens[i]);
                     break;
                 case 6:
                     OnlyReturnChecked = bool.Parse(tokens[i]);
