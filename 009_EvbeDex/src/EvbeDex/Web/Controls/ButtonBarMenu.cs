@@ -72,7 +72,7 @@ namespace EvbeDex.Web.Controls
                 RadMenuItem item = base.Items[i];
                 if (item != topMostMenuItem)
                 {
-                    topMostMenuItem.Items.Add(item);
+                    topMostMenuItem.Items.Insert(0, item);
                     base.Items.Remove(item);
                 }
             }
