@@ -60,9 +60,10 @@ namespace EvbeDex.Web.Controls
 
         protected override void OnPreRender(EventArgs e)
         {
-            // The script file and the init call are registered only on the first request; later
-            // postbacks rely on the script the client already has.
-            if (!Page.IsPostBack)
+            // The script file and the init call are registered on every full request; partial
+            // (UpdatePanel) postbacks rely on the script the client already has.
+            ScriptManager scriptManager = ScriptManager.GetCurrent(Page);
+            if (scriptManager == null || !scriptManager.IsInAsyncPostBack)
             {
                 string onWindowInitEvent = "";
                 if (OnWindowInit != null)
