@@ -718,11 +718,11 @@ namespace SStatSvc.Communication
 								}
 
 								// Once a session has a page-view request, its referrer becomes the
-								// entry referrer. As coded, this copies the first-request referrer
-								// stored just above.
+								// entry referrer. This is the referrer of that page-view request
+								// itself.
 								if((!sessionEntryPage.ContainsKey(entry.SessionID)) && (Hit.IsPageView(stemPath, details)))
 								{
-									sessionEntryPage[entry.SessionID] = sessionReferrers[entry.SessionID];
+									sessionEntryPage[entry.SessionID] = lookup.Referrers.GetValue(entry.ReferrerID);
 								}
 							}
 						}

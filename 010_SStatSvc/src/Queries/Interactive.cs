@@ -798,9 +798,8 @@ namespace SStatSvc.Queries
                                     if (!hsPages.ContainsKey(h.SessionID) && Hit.IsPageView(s, query.details) == true)
                                     {
                                         // For sessions with a page view, the referrer stored is
-                                        // the one captured on the session's first hit, not the
-                                        // page's own text.
-                                        hsPages[h.SessionID] = hsReferrers[h.SessionID];
+                                        // the one of that page-view hit itself.
+                                        hsPages[h.SessionID] = qs.Referrers.GetValue(h.ReferrerID);
                                     }
                                 }
                             }
