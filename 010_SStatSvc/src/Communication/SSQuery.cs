@@ -104,23 +104,43 @@ namespace SStatSvc.Communication
       // Each wrapper counts itself and so does every call it wraps. While a query runs,
       // ExecuteReturnString raises RunningQueries by three and this method by two.
       System.Threading.Interlocked.Increment(ref Control.TaskManager.RunningQueries);
-      ExecuteReturnDataTable(queryText, otherVariables);
-      System.Threading.Interlocked.Decrement(ref Control.TaskManager.RunningQueries);
+      try
+      {
+        ExecuteReturnDataTable(queryText, otherVariables);
+      }
+      finally
+      {
+        System.Threading.Interlocked.Decrement(ref Control.TaskManager.RunningQueries);
+      }
     }
 
     public string ExecuteReturnString(string queryText, string[] otherVariables)
     {
       System.Threading.Interlocked.Increment(ref Control.TaskManager.RunningQueries);
-      string retVal = ExecuteReturnXml(queryText, otherVariables);
-      System.Threading.Interlocked.Decrement(ref Control.TaskManager.RunningQueries);
+      string retVal;
+      try
+      {
+        retVal = ExecuteReturnXml(queryText, otherVariables);
+      }
+      finally
+      {
+        System.Threading.Interlocked.Decrement(ref Control.TaskManager.RunningQueries);
+      }
       return retVal;
     }
 
     public string ExecuteReturnXml(string queryText, string[] otherVariables)
     {
       System.Threading.Interlocked.Increment(ref Control.TaskManager.RunningQueries);
-      DataTable dt = ExecuteReturnDataTable(queryText, otherVariables);
-      System.Threading.Interlocked.Decrement(ref Control.TaskManager.RunningQueries);
+      DataTable dt;
+      try
+      {
+        dt = ExecuteReturnDataTable(queryText, otherVariables);
+      }
+      finally
+      {
+        System.Threading.Interlocked.Decrement(ref Control.TaskManager.RunningQueries);
+      }
       if (dt == null)
       {
         return "";
