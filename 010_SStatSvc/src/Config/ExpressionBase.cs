@@ -184,6 +184,10 @@ namespace SStatSvc.Config
 						return;
 					}
 					string TheFile = SStatSvc.Resources.ResourceTextFile.Load("UserAgentDef.xml", true);
+					List<BrowserExpression> newBrowsers = new List<BrowserExpression>();
+					List<PlatformExpression> newPlatforms = new List<PlatformExpression>();
+					List<VendorExpression> newVendors = new List<VendorExpression>();
+					List<SpiderExpression> newSpiders = new List<SpiderExpression>();
 					System.IO.MemoryStream ms = null;
 					System.Xml.XmlTextReader reader = null;
 					try
@@ -212,10 +216,9 @@ namespace SStatSvc.Config
 											BE.Browser = reader.GetAttribute("Browser");
 											BE.BrowserVersion = reader.GetAttribute("BrowserVersion");
 											BE.Order = System.Convert.ToInt32(reader.GetAttribute("Order"));
-											// Records are appended to the existing lists, so a
-											// reload adds to the entries loaded earlier rather
-											// than replacing them.
-											Browsers.Add(BE);
+											// Records are collected into new lists, which replace
+											// the entries loaded earlier once the load completes.
+											newBrowsers.Add(BE);
 											break;
 										case "Platform":
 											PlatformExpression PE = new PlatformExpression();
@@ -223,7 +226,7 @@ namespace SStatSvc.Config
 											PE.Platform = reader.GetAttribute("Platform");
 											PE.PlatformVersion = reader.GetAttribute("PlatformVersion");
 											PE.Order = System.Convert.ToInt32(reader.GetAttribute("Order"));
-											Platforms.Add(PE);
+											newPlatforms.Add(PE);
 											break;
 										case "Vendor":
 											VendorExpression VE = new VendorExpression();
@@ -231,14 +234,14 @@ namespace SStatSvc.Config
 											VE.Vendor = reader.GetAttribute("Vendor");
 											VE.VendorVersion = reader.GetAttribute("VendorVersion");
 											VE.Order = System.Convert.ToInt32(reader.GetAttribute("Order"));
-											Vendors.Add(VE);
+											newVendors.Add(VE);
 											break;
 										case "Spider":
 											SpiderExpression SE = new SpiderExpression();
 											SE.Expression = reader.GetAttribute("Expression");
 											SE.Name = reader.GetAttribute("Name");
 											SE.Order = System.Convert.ToInt32(reader.GetAttribute("Order"));
-											spiderList.Add(SE);
+											newSpiders.Add(SE);
 											break;
 									}
 								}
@@ -262,10 +265,24 @@ namespace SStatSvc.Config
 					}
 					// Matching takes the first hit, so the lists must be in CompareTo order before
 					// they are used.
-					Browsers.Sort();
-					Platforms.Sort();
-					Vendors.Sort();
-					spiderList.Sort();
+					newBrowsers.Sort();
+					newPlatforms.Sort();
+					newVendors.Sort();
+					newSpiders.Sort();
+					Browsers = newBrowsers;
+					Platforms = newPlatforms;
+					Vendors = newVendors;
+					spiderList = newSpiders;
+					QuickList.Clear();
+					rwLock.AcquireWriterLock(-1);
+					try
+					{
+						spiderResultsDict.Clear();
+					}
+					finally
+					{
+						rwLock.ReleaseWriterLock();
+					}
 					LastLoaded = System.DateTime.Now;
 				}
 			}
@@ -388,9 +405,13 @@ namespace SStatSvc.Config
 			else
 			{
 				UserAgentInfo info;
-				// The read happens outside the lock while writes are locked, so concurrent readers
-				// can race a writer on this Dictionary.
-				if (!QuickList.TryGetValue(useragent, out info))
+				// Reads and writes of this Dictionary both happen under the lock.
+				bool found;
+				lock (locker)
+				{
+					found = QuickList.TryGetValue(useragent, out info);
+				}
+				if (!found)
 				{
 					info = Lookup(useragent);
 					lock (locker)
