@@ -43,8 +43,11 @@ namespace SStatSvc.Config
             SearchEngineInfo info;
             SearchEngineInfo[] engines = GetSearchEngines();
 
-            if (searchEngineQuickList.TryGetValue(host, out info))
-                return info;
+            lock (cachedSearchEngineInfoLocker)
+            {
+                if (searchEngineQuickList.TryGetValue(host, out info))
+                    return info;
+            }
 
             foreach (SearchEngineInfo engine in engines)
             {
@@ -98,7 +101,7 @@ namespace SStatSvc.Config
                             engine.Name = xmlReader.GetAttribute("Name");
                             // A missing StemParts attribute throws here, and the catch below skips
                             // just this record.
-                            engine.StemParts = xmlReader.GetAttribute("StemParts").Split('|');
+                            engine.StemParts = xmlReader.GetAttribute("StemParts").Split(new char[] { '|' }, StringSplitOptions.RemoveEmptyEntries);
 
                             string encodingValue = xmlReader.GetAttribute("Encoding");
                             // An empty Encoding attribute is treated as absent.
@@ -208,10 +211,10 @@ namespace SStatSvc.Config
             // returned.
             if (timeSinceLastEngineLoad < SearchEngineUpdateTime)
             {
-                // The quick list is cleared so no host keeps a match from the old list.
-                searchEngineQuickList.Clear();
                 lock (cachedSearchEngineInfoLocker)
                 {
+                    // The quick list is cleared so no host keeps a match from the old list.
+                    searchEngineQuickList.Clear();
                     // Checked again inside the lock so that threads waiting here do not each
                     // reload the file.
                     if (timeSinceLastEngineLoad < SearchEngineUpdateTime)
@@ -219,13 +222,14 @@ namespace SStatSvc.Config
                         if (cachedSearchEngineInfo == null || DateTime.Now.Subtract(timeSinceLastEngineLoad).TotalSeconds > 60)
                         {
                             timeSinceLastEngineLoad = DateTime.Now;
-                            cachedSearchEngineInfo = LoadFromFile();
+                            SearchEngineInfo[] loaded = LoadFromFile();
+                            // The array is sorted after loading, and this order decides which engine
+                            // LookupSearchEngine tries first.
+                            Array.Sort(loaded);
+                            cachedSearchEngineInfo = loaded;
                         }
                     }
                 }
-                // The array is sorted after loading, and this order decides which engine
-                // LookupSearchEngine tries first.
-                Array.Sort(cachedSearchEngineInfo);
             }
             return cachedSearchEngineInfo;
         }
