@@ -1341,7 +1341,9 @@ namespace SStatSvc.Config
           	
 			dr["DirExists"] = Directory.Exists(path);
 			
-			if (fileType.Length > 0)
+			if (!Directory.Exists(path))
+				dr["FileMatches"] = 0;
+			else if (fileType.Length > 0)
 				dr["FileMatches"] = Directory.GetFiles(path, fileType).Length;
             else
                 dr["FileMatches"] = Directory.GetFiles(path, "*").Length;
