@@ -91,11 +91,16 @@ namespace SStatSvc.Config
                         {
                             ServerSettings.Settings.SendErrorEmail("ERROR: Load SiteHistory file failed for " + this.MainFileName  + ".  Server gathering paused on Server " + Utility.Constants.MachineName + ".", ex.ToString());
                             // Gathering is paused only when an error address is configured, so a
-                            // failed load without one leaves the server running.
+                            // failed load without one is raised to the caller instead.
                             if (ServerSettings.Settings.ErrorEmail.Length > 0)
                             {
                                 ServerSettings.Settings.GatherPaused = -1;
                                 ServerSettings.Settings.Save();
+                            }
+                            else
+                            {
+                                this.IsLoaded = false;
+                                throw;
                             }
                         }
                     }
@@ -417,7 +422,7 @@ namespace SStatSvc.Config
             else
             {
                 //Reload if the file was updated on disk.  Useful in multi-server environment.
-                if (File.GetLastWriteTime(this.MainFileName) > this.LastFileChangeDate)
+                if (File.Exists(this.MainFileName) && File.GetLastWriteTime(this.MainFileName) > this.LastFileChangeDate)
                     this.Load();
             }
 		}
