@@ -111,6 +111,21 @@ namespace SSTests
             }
         }
 
+        // SiteList.dat keeps an FTP site's own log folder and days, which count again once FTP is off.
+        [Fact]
+        public void FtpSiteKeepsItsLogFolderAndDaysInTheSiteList()
+        {
+            SiteSettings ss = Site(9103);
+            ss.LogFilePath = Path.Combine(temp, "logs");
+            ss.LogMaxDays = 30;
+            ss.FtpSettings.Enabled = true;
+            var read = new SiteSettings();
+            read.ParseExt(ss.ToString());
+            read.FtpSettings.Enabled = false;
+            Assert.Equal(Path.Combine(temp, "logs"), read.LogFilePath);
+            Assert.Equal(30, read.LogMaxDays);
+        }
+
         [Fact]
         public void TestFtpServer_ReportsSuccessOrWhyNot()
         {

@@ -502,8 +502,8 @@ namespace SStatSvc.Config
 			msg.AppendFormat("{0},", "");			//this is the LogFilePathOriginal 
 			msg.AppendFormat("{0},", EnPipe(DomainName));
 			msg.AppendFormat("{0},", EnPipe(SmarterLogPath));
-			// Writes the property value, which is the FTP directory whenever FTP is enabled.
-			msg.AppendFormat("{0},", EnPipe(LogFilePath));
+			// Writes the stored path, so the configured path survives while FTP is enabled.
+			msg.AppendFormat("{0},", EnPipe(_LogFilePath));
 			msg.AppendFormat("{0},", EnPipe(LogFileWildcard));
 			msg.AppendFormat("{0},", EnPipe(LogFileExportPath));
 			msg.AppendFormat("{0},", EnPipe(LogFileExportPathURL));
@@ -514,8 +514,8 @@ namespace SStatSvc.Config
 			msg.AppendFormat("{0},", EnPipe(MoveLogFilePath));
 			msg.AppendFormat("{0},", EnPipe(MoveDestIP));
 			msg.AppendFormat("{0},", AccuracyThreshold);
-			// Writes the property value, so an FTP site serialises as 3.
-			msg.AppendFormat("{0},", LogMaxDays);
+			// Writes the stored value, so an FTP site keeps its configured days.
+			msg.AppendFormat("{0},", _LogMaxDays);
 			// The "T" prefix marks a timezone ID, as opposed to a legacy numeric offset; ParseExt
 			// uses it to tell the two apart.
 			msg.AppendFormat("T{0},", TimezoneIndex);

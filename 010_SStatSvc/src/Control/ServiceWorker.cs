@@ -336,12 +336,6 @@ namespace SStatSvc.Control
 					settings.ParseExt(line);
 
 					arr.Add(settings);
-
-					if (settings.FtpSettings.Enabled)
-					{
-						settings.LogMaxDays = 1;
-						settings.LogFilePath = settings.GetFtpDirectory();
-					}
 				}
 				AllSiteSettings = (SiteSettings[])arr.ToArray(typeof(SiteSettings));
 			}
