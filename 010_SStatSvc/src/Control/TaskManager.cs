@@ -305,7 +305,7 @@ namespace SStatSvc.Control
                         {
                             if (PendingTasks.Count == 0)
                             {
-                                break;
+                                throw new InvalidOperationException();
                             }
                             t = (TaskThread)PendingTasks.Dequeue();
                             if (t != null)
