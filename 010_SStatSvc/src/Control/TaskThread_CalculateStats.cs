@@ -86,7 +86,7 @@ namespace SStatSvc.Control
 						SiteHistory history = new SiteHistory(CurrentAssignment.SiteID,CurrentAssignment.FullSmarterLogPath, true);
 						File.Delete(history.MainFileName);
 					}
-					catch(Exception) { }
+					catch(DirectoryNotFoundException) { }
 					#endregion
 
 					CurrentPhase = PHASE_2;
