@@ -29,9 +29,9 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
         {
             string key = host.ToLower(CultureInfo.InvariantCulture);
             DNSEntry e;
-            // Read without the lock; two threads can both miss and both resolve the same host, and
+            // Read under the lock; two threads can both miss and both resolve the same host, and
             // the later one overwrites the entry.
-            cache.TryGetValue(key, out e);
+            lock (cache) cache.TryGetValue(key, out e);
 
             if (e == null)
             {
