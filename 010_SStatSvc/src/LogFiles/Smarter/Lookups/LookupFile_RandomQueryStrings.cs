@@ -101,7 +101,12 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 							// leaves the previous file in place.
 							string tempFileName = details.GetTempFile();
 							writer = new StreamWriter(tempFileName, false, System.Text.Encoding.UTF8);
-							foreach (string str in LookupTable.Keys)
+							string[] keys = new string[LookupTable.Count];
+							int[] ids = new int[LookupTable.Count];
+							LookupTable.Keys.CopyTo(keys, 0);
+							LookupTable.Values.CopyTo(ids, 0);
+							Array.Sort(ids, keys);
+							foreach (string str in keys)
 							{
 								writer.WriteLine(str);
 							}
@@ -148,6 +153,7 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 							if (line != null)
 								LookupTable[line] = LineIndex++;
 						} while (line != null);
+						lastId = LineIndex - 1;
 					}
 				}
 			}
