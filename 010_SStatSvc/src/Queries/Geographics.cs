@@ -51,8 +51,9 @@ namespace SStatSvc.Queries
             Location l;
             foreach (string ip in ips)
             {
-                // "--" stands for an unknown location and is kept when the lookup returns null or
-                // throws. Its first two characters also serve as the country code below.
+                // "--" stands for an unknown location and is kept when the lookup returns null,
+                // throws or has a region shorter than two characters. Its first two characters
+                // also serve as the country code below.
                 strRegion = "--";
 
                 // An address that is malformed or missing from the database must not end the whole
@@ -60,7 +61,7 @@ namespace SStatSvc.Queries
                 try
                 {
                     l = g.getLocation(IPAddress.Parse(ip));
-                    if (l != null)
+                    if (l != null && l.region != null && l.region.Length >= 2)
                     {
                         strRegion = l.region;
                     }
@@ -429,11 +430,10 @@ namespace SStatSvc.Queries
             foreach (TextStatsItemRecord record in ht.Values)
             {
                 // The country filter is applied here when rows are built, not during aggregation.
-                // The whole fifth parameter is compared, case-insensitively, against the first two
-                // characters of the key.
-                if (query.qi.paramValues.Count < 5 || query.qi.paramValues[4].ToString().ToUpper(
-                                                System.Globalization.CultureInfo.InvariantCulture) ==
-                                                record.Value.Substring(0, 2).ToUpper(System.Globalization.CultureInfo.InvariantCulture))
+                // The fifth parameter is read as a comma-separated list of codes, each compared
+                // case-insensitively against the first two characters of the key. An empty list
+                // applies no filter.
+                if (query.qi.paramValues.Count < 5 || CountryFilterMatches(query.qi.paramValues[4], record.Value.Substring(0, 2)))
                 {
                     DataRow dr = dt.NewRow();
 
@@ -540,9 +540,9 @@ namespace SStatSvc.Queries
 
             foreach (var item in items.Values)
             {
-                // As in the region report, the fifth parameter is compared whole and
+                // As in the region report, the codes in the fifth parameter are compared
                 // case-insensitively with the bucket's country code while rows are built.
-                if (query.qi.paramValues.Count < 5 || query.qi.paramValues[4].ToString().ToUpperInvariant() == item.countryCode.ToUpperInvariant())
+                if (query.qi.paramValues.Count < 5 || CountryFilterMatches(query.qi.paramValues[4], item.countryCode))
                 {
                     var region = string.Format("{0}|{1}", item.countryCode, item.regionCode);
                     var regionName = SStatSvc.Geo.RegionCode.Lookup(region);
@@ -861,6 +861,21 @@ namespace SStatSvc.Queries
             ret.FooterData = commonQueryFunctions.FinalizeAndRetrieveTable();
             query.AlreadySorted = true;
 		}
+
+        private static bool CountryFilterMatches(object filter, string countryCode)
+        {
+            string value = filter == null ? "" : filter.ToString();
+            bool any = false;
+            foreach (string code in value.Split(','))
+            {
+                if (code.Length == 0)
+                    continue;
+                any = true;
+                if (code.ToUpperInvariant() == countryCode.ToUpperInvariant())
+                    return true;
+            }
+            return !any;
+        }
 
         /// <summary>
         /// Aggregation bucket for the city reports. It holds the location parts that make up its
