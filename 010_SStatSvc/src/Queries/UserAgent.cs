@@ -147,6 +147,7 @@ namespace SStatSvc.Queries
 							// This platform id is counted under the second id, merging the two
 							// into a single row.
 							if (ref_useragentinfo.platform == "BC64A5A6276440f6AF7830FA776D157C") {
+								ref_useragentinfo = ref_useragentinfo.ShallowCopy(); //Create a copy to avoid modifying the original
 								ref_useragentinfo.platform = "32AAA9623EC348afB5AF8ECE5B7D452D";
 							}
 
@@ -224,6 +225,7 @@ namespace SStatSvc.Queries
 						if (query.qi.ValuePassesWhere("browser", ref_useragentinfo.browser))
 						{
 							if (ref_useragentinfo.browser == "BC64A5A6276440f6AF7830FA776D157C") {
+								ref_useragentinfo = ref_useragentinfo.ShallowCopy(); //Create a copy to avoid modifying the original
 								ref_useragentinfo.browser = "32AAA9623EC348afB5AF8ECE5B7D452D";
 							}
 
@@ -301,6 +303,7 @@ namespace SStatSvc.Queries
 							}
 
 							if (ref_useragentinfo.browser == "BC64A5A6276440f6AF7830FA776D157C") {
+								ref_useragentinfo = ref_useragentinfo.ShallowCopy(); //Create a copy to avoid modifying the original
 								ref_useragentinfo.browser = "32AAA9623EC348afB5AF8ECE5B7D452D";
 							}
 
