@@ -366,12 +366,12 @@ namespace SStatSvc.Queries
 						//filter the hosts and referrers by the passing where data
 						foreach (WhereClause wc in query.qi.whereClauses)
 						{
-							// Both referrer and referrerhost filters are tested against the full
-							// referrer value, not the host. A failing value is replaced on both
+							// A referrer filter is tested against the full referrer value and a
+							// referrerhost filter against the host. A failing value is replaced on both
 							// fields with the marker, which the checks below then exclude.
 							if (wc.Item.ToLower() == "referrer" || wc.Item.ToLower() == "referrerhost")
 							{
-								if (!wc.ValuePasses(stReferrer))
+								if (!wc.ValuePasses(wc.Item.ToLower() == "referrerhost" ? stHost : stReferrer))
 								{
 									stReferrer = "21C077A7A4A14016825A775187E5D0D0";
 									stHost = "21C077A7A4A14016825A775187E5D0D0";
@@ -432,9 +432,8 @@ namespace SStatSvc.Queries
 							//wish we could make this more versitile
 							bool browserOK = true;
 							bool platformOK = true;
-							// The first failing clause ends the loop, so clauses after it are not
-							// checked. A failing useragent clause excludes the record from both
-							// counts.
+							// A failing useragent clause ends the loop and excludes the record from
+							// both counts; browser and platform clauses are all checked.
 							foreach (WhereClause wc in query.qi.whereClauses)
 							{
 								if (wc.Item.ToLower() == "useragent" && !wc.ValuePasses(rec.Value))
@@ -447,13 +446,13 @@ namespace SStatSvc.Queries
 								if (wc.Item.ToLower() == "browser" && !wc.ValuePasses(uai.browser))
 								{
 									browserOK = false;
-									break;
+									continue;
 								}
 								//platform matches?
 								if (wc.Item.ToLower() == "platform" && !wc.ValuePasses(uai.platform))
 								{
 									platformOK = false;
-									break;
+									continue;
 								}
 							}
 
