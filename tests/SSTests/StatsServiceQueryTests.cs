@@ -32,6 +32,10 @@ namespace SSTests
             Assert.True(q.ValuePassesWhere("hits", 2));
             Assert.False(q.ValuePassesWhere("hits", 1));
             Assert.True(q.ValuePassesWhere("views", 0));
+
+            var brand = (SQLSelectQuery)SQLQuery.Parse("select * from fTopPages(1) where uristemtext = '/brand.htm' and hits >= 2");
+            Assert.True(brand.ValuePassesWhere("uristemtext", "/brand.htm"));
+            Assert.False(brand.ValuePassesWhere("hits", 1));
         }
 
         [Fact]

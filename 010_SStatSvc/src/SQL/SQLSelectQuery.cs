@@ -136,9 +136,9 @@ namespace SStatSvc.SQL
             string column;
             foreach (Match columnMatch in columns)
             {
-                // Each match yields group 0 and group 1, so every column may be added twice; one
-                // wrapper of brackets, parentheses and then quotes is removed.
-                foreach (Group columnGroup in columnMatch.Groups)
+                // Only the whole match is used as the column; one wrapper of brackets, parentheses
+                // and then quotes is removed.
+                foreach (Group columnGroup in new Group[] { columnMatch })
                 {
                     column = columnGroup.Value.Trim();
                     if (column.StartsWith("[") && column.EndsWith("]"))
@@ -254,9 +254,9 @@ namespace SStatSvc.SQL
             while (whereRemainder.Length > 0)
             {
                 pieceWhere = "";
-                // The search is for the bare substring "and", so it also splits inside words or
-                // values that contain it.
-                int idxAnd = whereRemainder.IndexOf("and");
+                // The search is for the whole word "and" outside single-quoted values.
+                Match andMatch = Regex.Match(whereRemainder, @"\band\b(?=(?:[^']*'[^']*')*[^']*$)");
+                int idxAnd = andMatch.Success ? andMatch.Index : -1;
                 if (idxAnd == -1)
                 {
                     pieceWhere = whereRemainder.Trim();
