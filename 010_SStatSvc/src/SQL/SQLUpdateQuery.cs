@@ -120,9 +120,9 @@ namespace SStatSvc.SQL
             string tempValue;
             foreach (Match match in setStatementMatches)
             {
-                // Each match adds both its whole value and its captured group, so every set piece
-                // can appear in the list more than once.
-                foreach (Group group in match.Groups)
+                // Each match adds only its whole value, so every set piece appears in the list
+                // once.
+                Group group = match.Groups[0];
                 {
                     tempValue = group.Value.Trim();
                     // Brackets, then parentheses, then quotes are stripped in this order, one
