@@ -143,8 +143,8 @@ namespace SStatSvc.Stats
                 return;
 
             this.Clear();
-            // Set before reading, so a later Load for the same month returns early even if this
-            // read throws. A missing file leaves an empty record for the month.
+            // Set before reading; if reading throws, the data and the loaded month are cleared
+            // again so a later call reads from disk. A missing file leaves an empty record for the month.
             CurrentlyLoaded = Day;
             try
             {
@@ -172,6 +172,11 @@ namespace SStatSvc.Stats
                         record.Load(reader);
                     }
                 }
+            }
+            catch
+            {
+                Clear();
+                throw;
             }
             finally
             {

@@ -129,8 +129,8 @@ namespace SStatSvc.Stats
             // Clearing before loading means a missing file leaves the month empty rather than
             // holding the previous month's data.
             Clear();
-            // The month is marked loaded before reading, so if reading throws, later calls for
-            // that month return early with empty or partial data.
+            // The month is marked loaded before reading; if reading throws, the data and the
+            // loaded month are cleared again so a later call reads from disk.
             CurrentlyLoaded = Day;
             try
             {
@@ -156,6 +156,11 @@ namespace SStatSvc.Stats
                         record.Load(reader);
                     }
                 }
+            }
+            catch
+            {
+                Clear();
+                throw;
             }
             finally
             {
