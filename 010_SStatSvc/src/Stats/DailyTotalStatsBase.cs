@@ -311,6 +311,8 @@ namespace SStatSvc.Stats
         /// </summary>
 		public override void Commit()
 		{
+			if (HasChanged)
+				return;
 			FileHelper.CopyFileWithBackup(tempname, filename, FileHelper.CopyFileValidation.Zip, false);
 		}
 
@@ -394,12 +396,14 @@ namespace SStatSvc.Stats
 				//already is unless the file already existed and has data in it.
 				zos.Finish();
 				zos.Close();
+                // Cleared only once the save succeeded, so the same data is not saved again
+                // unless something new marks it changed.
+                HasChanged = false;
             }
             catch (Exception ex)
             {
-                // All failures are swallowed, and the finally block still unlocks the file and
-                // clears HasChanged. A failed save therefore counts as done, and Commit may copy
-                // an incomplete temporary file.
+                // Failures leave HasChanged set, so the data is saved again later and Commit
+                // skips the incomplete temporary file.
                 string a = ex.Message;
             }
             finally
@@ -410,9 +414,6 @@ namespace SStatSvc.Stats
                     bw.Close();
                     bw = null;
                 }
-                // Cleared whether the save succeeded or not, so the same data is not saved again
-                // unless something new marks it changed.
-                HasChanged = false;
             }
         }
 
