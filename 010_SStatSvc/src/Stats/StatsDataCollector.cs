@@ -521,14 +521,16 @@ namespace SStatSvc.Stats
 		public void Flush()
 		{
 			SaveStatsData();
+			ChangeStatDay(DateTime.MinValue);
 		}
 		
 		/// <summary>Frees appropriate resources - sessions, commits data to db</summary>
 		public void Dispose()
 		{
-			// Setting MinValue saves the current day. The two session days are not flushed here;
-			// that needs ChangeStatDay(DateTime.MinValue).
+			// Setting MinValue saves the current day; ChangeStatDay(DateTime.MinValue) saves the
+			// two session days.
 			Day = DateTime.MinValue;
+			ChangeStatDay(DateTime.MinValue);
 		}
 	}
 }

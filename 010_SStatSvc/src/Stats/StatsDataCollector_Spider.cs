@@ -220,6 +220,7 @@ namespace SStatSvc.Stats
         public void Dispose()
         {
             Day = DateTime.MinValue;
+            ChangeStatDay(DateTime.MinValue);
         }
 
         /// <summary>
@@ -229,6 +230,7 @@ namespace SStatSvc.Stats
         public void Flush()
         {
             SaveStatsData();
+            ChangeStatDay(DateTime.MinValue);
         }
 
         private object queryLocker = new object();
