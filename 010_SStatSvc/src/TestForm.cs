@@ -837,7 +837,7 @@ namespace SStatSvc
 			query = query.Replace( "#!SITEID!#", SiteIDBox.Text );
 			query = query.Replace( "#!STARTDATE!#", "'" + dateStart.Value.ToShortDateString() + "'" );
 			query = query.Replace( "#!ENDDATE!#", "'" + dateStop.Value.ToShortDateString() + "'" );
-			query = query.Replace( "#!SELECTNUM!#", rowsBox.SelectedItem.ToString() );
+			query = query.Replace( "#!SELECTNUM!#", rowsBox.Text );
 			QueryBox.Text = query;
 			QueryBox.Refresh();
 			this.ExecuteButton_Click( this, null );
