@@ -190,7 +190,7 @@ namespace SStatSvc.Utility
 			while(true) {
 				try {
 					tries++;
-					FileHelper.SaferMove(filenameSource,filenameDest+".new");
+					if(File.Exists(filenameSource)) FileHelper.SaferMove(filenameSource,filenameDest+".new");
 					// The validation opens the moved file, so a truncated zip or broken XML is
 					// caught before the destination is touched.
 					if(!FileHelper.IsValidFile(filenameDest+".new",Verification)) {
@@ -229,7 +229,7 @@ namespace SStatSvc.Utility
 					}
 					else {
 						// Move to new file, thus faster
-						FileHelper.SaferMove(filenameDest+".new",filenameDest);
+						if(File.Exists(filenameDest+".new")) FileHelper.SaferMove(filenameDest+".new",filenameDest);
 					}
 
 					if(!FileHelper.IsValidFile(filenameDest,Verification)) {
