@@ -80,14 +80,14 @@ namespace SStatSvc.Utility
 		}
 
 		/// <summary>
-		/// Milliseconds times 1000 give microseconds, not nanoseconds; 2 ms reports 2000.
+		/// Milliseconds times 1000000 give nanoseconds; 2 ms reports 2000000.
 		/// </summary>
 		public double TotalNanoseconds
 		{
 			get
 			{
 				TimeSpan dif = Counter2.Subtract(Counter1);
-				return dif.TotalMilliseconds * 1000;
+				return dif.TotalMilliseconds * 1000000;
 			}
 		}
 

@@ -83,7 +83,7 @@ Namespace SSWeb.Utility
         Public ReadOnly Property TotalNanoseconds() As Double
             Get
                 Return _
-                    CDbl((Counter2 - Counter1 - OverheadTicks) * 1000000.0) / _
+                    CDbl((Counter2 - Counter1 - OverheadTicks) * 1000000000.0) / _
                     CDbl(Frequency)
             End Get
         End Property
