@@ -91,7 +91,10 @@ Public Class ThreadHelper
 
             Dim serverId As Integer = CType(arr(0), Integer)
             Dim serverName As String = arr(1)
-            Dim row As DataRow = data.NewRow()
+            Dim row As DataRow
+            SyncLock data.Rows.SyncRoot
+                row = data.NewRow()
+            End SyncLock
             Try
                 row("ServerID") = serverId
                 row("ServerName") = serverName

@@ -126,9 +126,12 @@ namespace SSWeb.Admin
 				string[] splitFoo = servInfo.Split(new char[] {'|'},2);
 				int serverID = Convert.ToInt32(splitFoo[0]);
 				string serverName = splitFoo[1];
-				// Rows are created on worker threads but added to the table only under its row
-				// lock.
-				DataRow row = data.NewRow();
+				// Rows are created and added on worker threads, both under the table's row lock.
+				DataRow row;
+				lock(data.Rows.SyncRoot)
+				{
+					row = data.NewRow();
+				}
 				
 				try
 				{

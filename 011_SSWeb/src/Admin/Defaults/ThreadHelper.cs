@@ -83,10 +83,14 @@ namespace SSWeb.Admin.Defaults
                 var info = error.Split('|');
                 if (info.Length >= 2)
                 {
-                    DataRow errRow = data.NewRow();
-                    errRow["ServerID"] = info[0];
-                    errRow["ServerName"] = info[1];
-                    errRow["status"] = GlobalStrings.TimedOut;
+                    lock (data.Rows.SyncRoot)
+                    {
+                        DataRow errRow = data.NewRow();
+                        errRow["ServerID"] = info[0];
+                        errRow["ServerName"] = info[1];
+                        errRow["status"] = "Error";
+                        data.Rows.Add(errRow);
+                    }
                 }
             }
 
@@ -101,8 +105,12 @@ namespace SSWeb.Admin.Defaults
             string name = o.Name;
             try
             {
-                // NewRow from several threads at once is not locked; only Rows.Add is.
-                DataRow newRow = data.NewRow();
+                // NewRow and Rows.Add run under the rows' SyncRoot, as several threads share the table.
+                DataRow newRow;
+                lock (data.Rows.SyncRoot)
+                {
+                    newRow = data.NewRow();
+                }
                 try
                 {
                     newRow["ServerID"] = id.ToString();
@@ -133,8 +141,6 @@ namespace SSWeb.Admin.Defaults
                     {
                         errors.Add(id + "|" + name + "|" + ex);
                     }
-                    // This status is set on a row that is never added to the table.
-                    newRow["status"] = page.PageString("ErrorLoadingSettings");
                 }
             }
             catch (Exception ex)
