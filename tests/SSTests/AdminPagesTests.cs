@@ -139,6 +139,21 @@ namespace SSTests
             Assert.Contains("[@SettingsSaved]", saved);
             Assert.Equal(30, SStatSvc.Config.ServerSettings.Settings.DefaultSessionTimeout);
 
+            // The server preset pushes the row sleep time of the defaults (0) with the other tuning values.
+            string settings = File.ReadAllText(SStatSvc.Config.ServerSettings.MainFileName);
+            try
+            {
+                SStatSvc.Config.ServerSettings.Settings.WorkerSleepTime = 1;
+                SStatSvc.Config.ServerSettings.Settings.Save();
+                await PostBack("Admin/Defaults/frmServerPropagation.aspx", "chkServerPreset_SettingCheck=on", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
+                Assert.Equal(0, SStatSvc.Config.ServerSettings.Settings.WorkerSleepTime);
+            }
+            finally
+            {
+                File.WriteAllText(SStatSvc.Config.ServerSettings.MainFileName, settings);
+                SStatSvc.Config.ServerSettings.AssertLoaded();
+            }
+
             _web.WithConfig(() => new ConfigServer { ID = 9, Name = "Spare", IP = "127.0.0.9" }.Save());
             await PostBack("Admin/frmDeleteServer.aspx?ServerID=9", "__EVENTTARGET=ctl00$MPH$OKButton");
             _web.WithConfig(() => Assert.Null(ConfigServer.GetOne(9)));

@@ -63,6 +63,7 @@ namespace SStatSvc.Communication
 			info.LogReaderTimeSlice = s.LogReaderTimeSlice;
 			info.Priority = s.Priority;
 			info.WorkerRowsBeforeSleep = s.WorkerRowsBeforeSleep;
+			info.WorkerSleepTime = s.WorkerSleepTime;
 			info.DebugLevel = s.DebugLevel;
 			info.CompressionLevel = s.CompressionLevel;
 			info.SleepMinutesBetweenImportLoops = s.SleepMinutesBetweenImportLoops;
@@ -91,6 +92,7 @@ namespace SStatSvc.Communication
 			if (set("LogReaderTimeSlice")) s.LogReaderTimeSlice = info.LogReaderTimeSlice;
 			if (set("Priority")) s.Priority = info.Priority;
 			if (set("WorkerRowsBeforeSleep")) s.WorkerRowsBeforeSleep = info.WorkerRowsBeforeSleep;
+			if (set("WorkerSleepTime")) s.WorkerSleepTime = info.WorkerSleepTime;
 			if (set("DebugLevel")) s.DebugLevel = info.DebugLevel;
 			if (set("CompressionLevel")) s.CompressionLevel = info.CompressionLevel;
 			if (set("SleepMinutesBetweenImportLoops")) s.SleepMinutesBetweenImportLoops = info.SleepMinutesBetweenImportLoops;

@@ -15,6 +15,7 @@ namespace RalveLia.Config.Remoting.POCO {
 		public int LogReaderTimeSlice;
 		public ProcessPriorityClass Priority=ProcessPriorityClass.Normal;
 		public int WorkerRowsBeforeSleep;
+		public int WorkerSleepTime;
 		public int SiteTuningThreads;
 		public int DebugLevel;
 		public int CompressionLevel;

@@ -87,6 +87,7 @@ namespace SSWeb.Admin.Defaults
                         LogReaderTimeSlice = appSettings.DefaultReaderTimeSlice,
                         Priority = priority,
                         WorkerRowsBeforeSleep = appSettings.DefaultRowsBeforeSleep,
+                        WorkerSleepTime = appSettings.DefaultRowSleepTime,
                         SiteTuningThreads = appSettings.DefaultSiteTuningThreads,
                         DebugLevel = appSettings.DefaultDebugLevel,
                         CompressionLevel = appSettings.DefaultCompressLevel,
