@@ -60,7 +60,7 @@ namespace SSWeb.Admin.Popups {
 				TreeView1.Nodes.Add(node);
 				node.ClientSideCommand = string.Format("Store(\"{0}\")", System.Web.HttpUtility.UrlEncode(FtpDirectory));
 				node.ContentCallbackUrl
-					= string.Format("XmlForFTPFileBrowser.aspx?s={0}&pt={1}&u={2}&p={3}&d={4}&w={5}", FtpServer, FtpPort, FtpUsername, FtpPassword, System.Web.HttpUtility.UrlEncode(FtpDirectory), FtpFileMask);
+					= string.Format("XmlForFTPFileBrowser.aspx?s={0}&pt={1}&u={2}&p={3}&d={4}&w={5}", FtpServer, FtpPort, System.Web.HttpUtility.UrlEncode(FtpUsername), System.Web.HttpUtility.UrlEncode(FtpPassword), System.Web.HttpUtility.UrlEncode(FtpDirectory), FtpFileMask);
 			} catch(Exception ex) {
 				OKImageButton.Visible = false;
 				TreeView1.Visible = false;
