@@ -217,14 +217,14 @@ namespace SSWeb.Admin
 						info.HighMemory = Convert.ToDouble(statusResults["High"])/1048576.00;
 						info.LowMemory = Convert.ToDouble(statusResults["Low"])/1048576.00;
 						info.CurrentMemory = Convert.ToDouble(statusResults["Current"])/1048576.00;
-						if (statusResults["HighSiteID"] != null)
+						if (statusResults["HighSiteID"] != null && !Convert.IsDBNull(statusResults["HighSiteID"]))
 						{
 							info.HighSiteID = Convert.ToInt32(statusResults["HighSiteID"]);
 						}
 
 						info.HighSiteName = statusResults["HighSiteName"].ToString();
 
-						if (statusResults["RunningQueries"] != null)
+						if (statusResults["RunningQueries"] != null && !Convert.IsDBNull(statusResults["RunningQueries"]))
 						{
 							info.RunningQueries = Convert.ToInt32(statusResults["RunningQueries"]);
 						}
