@@ -68,7 +68,7 @@ namespace SSWeb.Admin
 			{
 				SmarterLogDir.Text = RalveLia.Config.AppConfigFile.Settings.DefaultSmarterLogDir;
 				AdminUsername.Text = "admin";
-				AdminPassword.Text = "password";
+				AdminPassword.Text = "";
 				ShowFirstPage();
 			}
 
@@ -87,8 +87,8 @@ namespace SSWeb.Admin
 			PopulateServers();
 
 			// With one server there is nothing to choose, so the wizard goes straight to the site
-			// list and hides the Back button. With no servers, setting index 0 throws.
-			if(lstServers.Items.Count < 2)
+			// list and hides the Back button. With no servers, the choose server page stays shown.
+			if(lstServers.Items.Count == 1)
 			{
 				lstServers.SelectedIndex = 0;
 				PopulateSites();
