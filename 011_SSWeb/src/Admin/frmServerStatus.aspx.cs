@@ -214,8 +214,10 @@ namespace SSWeb.Admin
 						return GlobalStrings.NotRunning;
 						case StatusNotavailable:
 						return GlobalStrings.NotAvailable;
-						default:
+						case StatusRunning:
 						return GlobalStrings.Running;
+						default:
+						return this.Status;
 					}
 				}
 			}
