@@ -511,7 +511,10 @@ namespace SSWeb.Admin
                     status = t.Rows[0]["errors"].ToString().Replace("\r\n", "<br><br>");
                 }
             }
-            catch {}
+            catch (Exception ex)
+            {
+                status = ex.Message;
+            }
 
             // set defaults
             if (currently.Length == 0)
