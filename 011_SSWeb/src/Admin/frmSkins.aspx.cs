@@ -245,14 +245,14 @@ namespace SSWeb.Admin
 				DirectoryInfo di2 = new DirectoryInfo(extractPath);
 				foreach (FileInfo fi in di2.GetFiles())
 				{
-					if (fi.Extension.ToLower() == ".htm")
+					if (fi.Extension.ToLower() == ".htm" || fi.Extension.ToLower() == ".html")
 					{
 						StreamReader sr = null;
 						try
 						{
 							sr = new StreamReader(fi.FullName);
 							string fileData = sr.ReadToEnd();
-							if (fileData.IndexOf("<%")!=-1 || fileData.IndexOf("<#")!=-1 || fileData.ToLower().IndexOf(" runat=server")!=-1)
+							if (fileData.IndexOf("<%")!=-1 || fileData.IndexOf("<#")!=-1 || Regex.IsMatch(fileData, @"\brunat\s*=", RegexOptions.IgnoreCase))
 							{
 								//delete temp file
 								try
@@ -301,8 +301,11 @@ namespace SSWeb.Admin
 							// Parse Header
 							//parse into two parts PlaceHolder1 &PlcHldrHeader
 							int head = tArr[0].ToLower().IndexOf("<body");
-							int end;
-							end = tArr[0].ToLower().IndexOf(">", head) - head + 1;
+							int end = 0;
+							if (head == -1)
+								head = 0;
+							else
+								end = tArr[0].ToLower().IndexOf(">", head) - head + 1;
 							string[] tArr2 = new string[2];
 							tArr2[0] = tArr[0].Substring(0, head+end);
 							tArr2[1] = tArr[0].Substring(head+end, tArr[0].Length-(head+end));
@@ -394,18 +397,19 @@ namespace SSWeb.Admin
 			DirectoryInfo di = new DirectoryInfo(path);
 			foreach (FileInfo fi in di.GetFiles())
 			{
-				if ( fi.Extension != ".gif" && 
-					fi.Extension != ".jpg" && 
-					fi.Extension != ".bmp" && 
-					fi.Extension != ".png" && 
-					fi.Extension != ".htm" &&
-					fi.Extension != ".html" &&
-					fi.Extension != ".css" &&
-					fi.Extension != ".txt" &&
-					fi.Extension != ".pdf" &&
-					fi.Extension != ".js" &&
-					fi.Extension != ".vb" &&
-					fi.Extension != ".xml"
+				string ext = fi.Extension.ToLower();
+				if ( ext != ".gif" && 
+					ext != ".jpg" && 
+					ext != ".bmp" && 
+					ext != ".png" && 
+					ext != ".htm" &&
+					ext != ".html" &&
+					ext != ".css" &&
+					ext != ".txt" &&
+					ext != ".pdf" &&
+					ext != ".js" &&
+					ext != ".vb" &&
+					ext != ".xml"
 					)
 					fi.Delete();
 			}
