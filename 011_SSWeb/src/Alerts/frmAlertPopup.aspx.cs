@@ -210,6 +210,8 @@ namespace SSWeb.Alerts
             if (Authentication.CurrentUser == null)
                 return; 
 
+            totalReminders = 0;
+
             // The active grid is built only when the user holds user-level access; the snoozed
             // grid is always built.
             foreach (EventEntityBase.AccessLevelType access in EventAccessHelper.AuthAccessLevels)
