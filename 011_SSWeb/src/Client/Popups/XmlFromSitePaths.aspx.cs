@@ -31,7 +31,7 @@ namespace SSWeb.Client.Popups
 			writer.WriteStartDocument();
 			writer.WriteStartElement("items");
 
-			string parentDir = Request.QueryString["dir"].ToLower(CultureInfo.InvariantCulture);
+			string parentDir = Request.QueryString["dir"];
 			DateTime dtStart = DateTime.Parse(Request.QueryString["dtStart"]);
 			DateTime dtEnd = DateTime.Parse(Request.QueryString["dtEnd"]);
 
