@@ -802,14 +802,14 @@ namespace SSWeb.Client
             this.lstFilterSet.Visible = false;
         }
         /// <summary>
-        /// Only enabled keywords that belong to the current collection are listed. This assumes
-        /// Collection is not null.
+        /// Only enabled keywords that belong to the current collection are listed; none when no
+        /// collection matches.
         /// </summary>
         private void FillSeoKeywordList()
         {
             // Add keywords
             var enabledKeywords = SiteSeoSettings.EnabledKeywords
-                                                 .Where(k => Collection.keywordIds.Contains(k.id))
+                                                 .Where(k => Collection != null && Collection.keywordIds.Contains(k.id))
                                                  .ToArray();
             // The count is capped at maxKeywords. For example, with 12 enabled keywords and
             // maxKeywords 10, only the first 10 are listed.
@@ -827,13 +827,13 @@ namespace SSWeb.Client
             // ahead of the competitors. Its name is HTML-encoded and shortened to 18 characters.
             if (includeCurrentSite)
             {
-                var site = SiteSeoSettings.EnabledCompetitors.Where(c => c.id == Collection.siteId).ToArray();
+                var site = SiteSeoSettings.EnabledCompetitors.Where(c => Collection != null && c.id == Collection.siteId).ToArray();
                 if (site.Length > 0)
                     lstSeoCompetitor.Items.Add(new ListItem(EvbeDex.Common.Utilities.Text.TextHelper.SizeDownString(System.Web.HttpUtility.HtmlEncode(site[0].name), 18), site[0].id.ToString()));
             }
 
             var enabledCompetitors = SiteSeoSettings.EnabledCompetitors
-                                                    .Where(c => Collection.competitorIds.Contains(c.id))
+                                                    .Where(c => Collection != null && Collection.competitorIds.Contains(c.id))
                                                     .ToArray();
             // Competitors are capped at maxCompetitors in the same way as keywords.
             for (int i = 0; i < enabledCompetitors.Length && i < SiteSeoSettings.maxCompetitors; i++)

@@ -270,7 +270,7 @@ namespace SSWeb.Client.Popups
         private void FillSeoKeywordList()
         {
             var keywords = SiteSeoSettings.EnabledKeywords
-                .Where(k => this.Collection.keywordIds.Contains(k.id))
+                .Where(k => this.Collection != null && this.Collection.keywordIds.Contains(k.id))
                 .ToArray();
 
             // This caps the list at maxKeywords even if the collection references more. Only
@@ -296,7 +296,7 @@ namespace SSWeb.Client.Popups
         public SeoCollection _collection;
         /// <summary>
         /// The collection is looked up once per page instance by the GUID from the session. It
-        /// stays null when no collection matches, and callers then dereference it.
+        /// stays null when no collection matches, and callers then list no entries from it.
         /// </summary>
         public SeoCollection Collection
         {
@@ -319,7 +319,7 @@ namespace SSWeb.Client.Popups
             if(includeCurrentSite == true)
             {
                 //Add main site to top of list so it can be easily accessed
-                var mainSite = SiteSeoSettings.EnabledCompetitors.Where(c => c.id == Collection.siteId).ToArray();
+                var mainSite = SiteSeoSettings.EnabledCompetitors.Where(c => Collection != null && c.id == Collection.siteId).ToArray();
                 // The main site is inserted before the loop so it appears first in the list. It is
                 // not counted against maxCompetitors.
                 if(mainSite.Length > 0)
@@ -329,7 +329,7 @@ namespace SSWeb.Client.Popups
             }
 
             var competitors = SiteSeoSettings.EnabledCompetitors
-                .Where(c => Collection.competitorIds.Contains(c.id))
+                .Where(c => Collection != null && Collection.competitorIds.Contains(c.id))
                 .ToArray();
 
             for (int i = 0; i < competitors.Length && i < SiteSeoSettings.maxCompetitors; i++)
