@@ -79,6 +79,9 @@ namespace SSWeb.Client.Popups
 
 		private void LoadFilterSet()
 		{
+			if (WorkingFilterSet == null)
+				return;
+
 			txtName.Text = WorkingFilterSet.name;
 
 			// These two fixed ids are held out of the editable text but are dropped on save, since
