@@ -104,7 +104,9 @@ namespace SSWeb.Client.Popups
 			if (IsAddMode)
 				return;
 
-			// In edit mode a guid that matches no page gives a null here.
+			// In edit mode a guid that matches no page gives a null here; the fields then stay empty.
+			if (EditDynamicPage == null)
+				return;
 			txtPage.Text = EditDynamicPage.pageMatchText;
 			txtQueryStringVariables.Text = EditDynamicPage.queryStringVariables.Join("\r\n");
 			lstMatchOption.DropDownList.SelectValue(EditDynamicPage.matchOption.ToString());
