@@ -7,6 +7,7 @@ using System.Text.RegularExpressions;
 using System.Threading;
 using System.Threading.Tasks;
 using RalveLia.Config;
+using RalveLia.Config.ImportFilters;
 using SStatSvc.Control;
 using Xunit;
 
@@ -131,6 +132,18 @@ namespace SSTests
                     Assert.Equal("id", settings.dynamicPageList.Single().queryStringVariables.Single());
                     Assert.Equal("reprocessing", settings.CurrentAction);
                 });
+
+                // An include filter edited into an exclude filter then excludes.
+                _web.WithConfig(() =>
+                {
+                    ConfigSiteSettings settings = ConfigSiteSettings.GetOne(79);
+                    settings.importFilterList.Add(new DirectoryImportFilter { guid = "d79", filterValue = "/shop/", matchBehavior = ImportFilterMatchBehaviorType.InclusiveMatchingOnly });
+                    settings.Save();
+                });
+                rules = await PostFrom("Client/frmImportSettings.aspx", await _client.GetStringAsync("Client/frmImportSettings.aspx"), "__EVENTTARGET=ctl00$MPH$menuFilters", "__EVENTARGUMENT=ctl00$MPH$menuFilters$btnAddFilter");
+                await PostBack("Client/Popups/frmImportFilter.aspx?guid=d79&UniqueID=" + UniqueID(rules), "lstType_SettingDropDown=EX-DIR", "txtDirectory_SettingText=/shop/", "__EVENTTARGET=ctl00$MPH$btnSave");
+                await PostFrom("Client/frmImportSettings.aspx", rules, "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave");
+                _web.WithConfig(() => Assert.Equal(ImportFilterMatchBehaviorType.ExclusiveMatching, ConfigSiteSettings.GetOne(79).importFilterList.Single(f => f.guid == "d79").matchBehavior));
             }
             finally
             {

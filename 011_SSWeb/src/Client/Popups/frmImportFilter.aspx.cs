@@ -257,11 +257,15 @@ namespace SSWeb.Client.Popups
                     break;
 
             }
-            // Match behavior is set only for "IN"; on an "EX" selection it is left unchanged. An
-            // edited filter switched from include to exclude keeps its inclusive behavior.
+            // Match behavior is set to inclusive for "IN"; on an "EX" selection it is reset to the
+            // default behavior of a newly created filter of the same kind.
             if (typeStrings[0] == "IN")
             {
                 importFilter.matchBehavior = RalveLia.Config.ImportFilters.ImportFilterMatchBehaviorType.InclusiveMatchingOnly;
+            }
+            else
+            {
+                importFilter.matchBehavior = CreateNewFilterItem(typeStrings[1]).matchBehavior;
             }
         }
 
