@@ -106,11 +106,11 @@ namespace SSWeb.Client.Popups
 
                 PageAlias.page = EvbeDex.Common.Utilities.Text.TextHelper.CleanUrl(txtPage.Text.Trim());
 
-                // An empty alias removes every entry whose page matches the typed text, including
+                // An empty alias removes every entry whose page matches the cleaned page, including
                 // the one just added, instead of storing a blank alias.
                 if (txtAlias.Text.Trim() == "")
                 {
-                    SiteSettings.pageAliasList = SiteSettings.pageAliasList.Where(p => p.page.Trim() != txtPage.Text.Trim()).ToList();
+                    SiteSettings.pageAliasList = SiteSettings.pageAliasList.Where(p => p.page.Trim() != PageAlias.page.Trim()).ToList();
                 }
                 else
                 {
