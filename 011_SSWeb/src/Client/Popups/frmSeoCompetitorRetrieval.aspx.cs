@@ -55,6 +55,8 @@ namespace SSWeb.Client.Popups
         [WebMethod]
         public static int GetProgress(int siteId)
         {
+            if (siteId != Authentication.ActiveAccount.SiteID)
+                throw new HttpException(403, "Forbidden");
             var status = ServiceCommunication.GetSeoCompetitorProcessingStatus(siteId);
             if (status.finished)
             {

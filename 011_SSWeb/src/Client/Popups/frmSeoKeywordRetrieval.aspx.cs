@@ -119,6 +119,8 @@ namespace SSWeb.Client.Popups
                 var siteUrl = "";
                 if (parms.Any()) int.TryParse(parms[0], out siteId);
                 if (parms.Count() > 1) siteUrl = parms[1];
+                if (siteId != Authentication.ActiveAccount.SiteID)
+                    throw new HttpException(403, "Forbidden");
 
                 // Get the status of the processing for this site
                 SeoRelatedKeywordProcessingStatus processingStatus;
