@@ -104,7 +104,7 @@ namespace SSWeb.Client.Popups
         /// <summary>
         /// Web method to tell the current keyword retrieval processing status.
         /// </summary>
-        /// <param name="data">The data to get the status for in the form of "siteId, siteUrl"</param>
+        /// <param name="data">The data to get the status for in the form of "siteId,siteUrl"</param>
         /// <returns>Percent complete</returns>
         [WebMethod]
         public static int GetProgress(string data)
@@ -322,8 +322,8 @@ namespace SSWeb.Client.Popups
 
             SetVisibility();
 
-            // The argument string is "siteId, url"; GetProgress splits it on the comma.
-            var script = string.Format("KeywordRetrievalCallback('{0}, {1}');", CurrentUser.SiteID, HttpUtility.JavaScriptStringEncode(txtSiteUrl.Text));
+            // The argument string is "siteId,url"; GetProgress splits it on the comma.
+            var script = string.Format("KeywordRetrievalCallback('{0},{1}');", CurrentUser.SiteID, HttpUtility.JavaScriptStringEncode(txtSiteUrl.Text));
             ScriptManager.RegisterStartupScript(Page, GetType(), "KeywordRetrieval", script, true);
             ScriptManager.RegisterStartupScript(Page, GetType(), "ResizeScript", "DoResize();", true);
         }
