@@ -79,7 +79,7 @@ namespace SSWeb.Client
 
             // The name box is filled only on the first load of an existing report, so a typed name
             // is not overwritten on postback.
-            if (IsPostBack || !IsEditMode)
+            if (IsPostBack || !IsEditMode || WorkingCustomReport == null)
                 return;
             SetValues();
         }
