@@ -80,7 +80,7 @@ namespace SSWeb.Client
             {
                 SetLists();
 
-                if (IsAddMode)
+                if (IsAddMode || EditReport == null)
                     SetFieldsForNew();
                 else
                     SetFields();
