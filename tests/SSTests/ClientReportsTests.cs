@@ -169,6 +169,12 @@ namespace SSTests
             string list = await site.Web.Client.GetStringAsync("Client/frmFavoriteReports.aspx");
             Assert.Contains("My pages", list);
             Assert.Contains("My pages", await site.Web.Client.GetStringAsync(page + "?FavoriteReportId=" + favorite.guid));
+            // Saving it again from its edit page keeps the SEO collection it was made with.
+            ConfigUser owner = site.Owner;
+            owner.FavoriteReports.Single().seoCollectionGuid = "c41";
+            owner.Save();
+            await site.PostBack(page + "?FavoriteReportId=" + favorite.guid, save, "txtName_SettingText=My pages");
+            Assert.Equal("c41", site.Owner.FavoriteReports.Single().seoCollectionGuid);
             await site.PostBack("Client/frmFavoriteReports.aspx", "__EVENTTARGET=ctl00$MPH$DeleteButton", "ctl00_MPH_HyperGrid1_CB_" + favorite.guid + "=on");
             Assert.Empty(site.Owner.FavoriteReports);
         }

@@ -807,6 +807,7 @@ namespace SSWeb.Client
         /// </summary>
         private void FillSeoKeywordList()
         {
+            lstSeoKeyword.Items.Clear();
             // Add keywords
             var enabledKeywords = SiteSeoSettings.EnabledKeywords
                                                  .Where(k => Collection != null && Collection.keywordIds.Contains(k.id))
@@ -823,6 +824,7 @@ namespace SSWeb.Client
         }
         private void FillSeoCompetitorList(bool includeCurrentSite)
         {
+            lstSeoCompetitor.Items.Clear();
             // When the report asks for it, the collection's own site is listed first, so it sits
             // ahead of the competitors. Its name is HTML-encoded and shortened to 18 characters.
             if (includeCurrentSite)
@@ -848,6 +850,7 @@ namespace SSWeb.Client
         {
             // Search engines are listed in the order of SiteSeoSearchEngines, filtered to the
             // site's enabled ids.
+            lstSeoSearchEngine.Items.Clear();
             var enabledEngines = this.SiteSeoSearchEngines.Where(s => this.SiteSeoSettings.EnabledSearchEngineIds.Contains(s.id));
             foreach (SeoSearchEngine engine in enabledEngines)
             {
@@ -858,6 +861,7 @@ namespace SSWeb.Client
         }
         private void FillGroupByList()
         {
+            this.lstGroupBy.Items.Clear();
             this.lstGroupBy.Items.Add(new ListItem(GlobalStrings.Daily, "daily"));
             this.lstGroupBy.Items.Add(new ListItem(GlobalStrings.Weekly, "weekly"));
             this.lstGroupBy.Items.Add(new ListItem(GlobalStrings.Monthly, "monthly"));
@@ -1255,7 +1259,8 @@ namespace SSWeb.Client
             }
 
             // Save all of the options
-            favReport.seoCollectionGuid = this.lstSeoCollection.SelectedValue ?? "";
+            if (isAddMode)
+                favReport.seoCollectionGuid = this.lstSeoCollection.SelectedValue ?? "";
             // The row values are always numbers written by FillRowOptions, with 0 meaning all
             // rows.
             favReport.rowCount = int.Parse(lstRows.SelectedValue);
