@@ -516,7 +516,7 @@ namespace SSWeb.Client
 					visibleRows = from error in errors
 								  where
 									  (mmd.SearchQuery == "" || GetLocalPath(error.url, true, SiteSettings).ToLower().Contains(mmd.SearchQuery.ToLower()))
-									  && error.isDismissed == false
+									  && (error.isDismissed == false || mmd.Status == "All" || mmd.Status == "Dismissed")
 									  && (mmd.Status == "All" || mmd.Status == "Dismissed" && error.isDismissed || mmd.Status == "High" && error.errorPriority == ErrorPriority.High || mmd.Status == "Medium" && error.errorPriority == ErrorPriority.Medium || mmd.Status == "Low" && error.errorPriority == ErrorPriority.Low)
 									  && (mmd.Type == "All" || mmd.Type == error.errorType.ToString())
 									  && (mmd.Group == "" || (mmd.Group == "link" && IsLink(error)) || (mmd.Group == "performance" && IsPerformance(error)) || (mmd.Group == "seo" && IsSeo(error)))
@@ -572,16 +572,16 @@ namespace SSWeb.Client
 				// several times per error.
 				var tuningErrorGridRows = visibleRows as TuningErrorGridRow[] ?? visibleRows.ToArray();
 				virtualCount = tuningErrorGridRows.Count();
-				// Paging happens before sorting, so the sort below orders only the rows inside the
-				// window. Example: VisibleRow 100 gives startRow 50 and endRow 175, so Take keeps
+				// Sorting happens before paging, so the window holds the right rows of the whole
+				// ordered list. Example: VisibleRow 100 gives startRow 50 and endRow 175, so Take keeps
 				// at most 125 rows.
-				visibleRows = tuningErrorGridRows.Skip(startRow).Take(endRow - startRow).ToArray();
-				lastUpdate = DateTime.UtcNow.Ticks;
-
 				// The sort string is parsed at run time by System.Linq.Dynamic, so the field it
 				// names must be a property of TuningErrorGridRow. An unknown field throws, and the
 				// catch then returns null with a count of zero.
-				return visibleRows.AsQueryable().OrderBy(mmd.GetSortString(), new object[]{}).ToList();
+				visibleRows = tuningErrorGridRows.AsQueryable().OrderBy(mmd.GetSortString(), new object[]{}).Skip(startRow).Take(endRow - startRow).ToArray();
+				lastUpdate = DateTime.UtcNow.Ticks;
+
+				return visibleRows.ToList();
 			}
 			catch
 			{
@@ -600,6 +600,8 @@ namespace SSWeb.Client
 			// Fetches every row, from 0 to int.MaxValue, so selection ranges can reach rows
 			// outside the loaded window. The order follows the saved sort.
 			var rows = GetGridDataSource(sessionKey, out vc, out lu, 0, int.MaxValue, TuningErrorMetaData.GetLocalInstance());
+			if (rows == null)
+				return new List<string>();
 			if (all)
 				return rows.Select(p => p.Id.ToString()).ToList();
 
