@@ -196,7 +196,7 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
                                 if (tempFooterColumnController == 0)
                                 {
                                     writer.Write("<td align=\"left\" style=\"background-color: #EEE; color: #444; border: solid 1px #DDD; font-weight: bold; border-left:none; padding: 3px 9px;\">");
-                                    writer.Write("<b>" + tempFooterTotalTitles[tempFooterRowController] + "</b>");
+                                    writer.Write("<b>" + (tempFooterRowController < tempFooterTotalTitles.Length ? tempFooterTotalTitles[tempFooterRowController] : string.Empty) + "</b>");
                                     writer.Write("</td>");
 
                                 }
@@ -234,11 +234,11 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
                     writer.Write("<h2 style='width:800px; background-color: #666666; border-radius: 5px 5px 0 0; color: #FFFFFF; font-size: 14px; line-height: 2.3; padding: 0 10px; font-style: normal; margin: 0;'>");
                     if (tempReportParts.OriginalReportItems.Properties.orderBy != null)
                     {
-                        writer.Write(tempReportParts.OriginalReportItems.Properties.reportName + " <small>" + GlobalStrings.SubReportSuffix + ' ' + HttpUtility.HtmlEncode(tempReportParts.OriginalReportItems.Properties.orderBy) + "</small>  -  " + tempReportParts.OriginalReportItems.Properties.siteName);
+                        writer.Write(HttpUtility.HtmlEncode(tempReportParts.OriginalReportItems.Properties.reportName) + " <small>" + GlobalStrings.SubReportSuffix + ' ' + HttpUtility.HtmlEncode(tempReportParts.OriginalReportItems.Properties.orderBy) + "</small>  -  " + HttpUtility.HtmlEncode(tempReportParts.OriginalReportItems.Properties.siteName));
                     }
                     else
                     {
-                        writer.Write(tempReportParts.OriginalReportItems.Properties.reportName);
+                        writer.Write(HttpUtility.HtmlEncode(tempReportParts.OriginalReportItems.Properties.reportName));
                     }
                     writer.Write("</h2>");
 
