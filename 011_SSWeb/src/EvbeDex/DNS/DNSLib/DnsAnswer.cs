@@ -246,14 +246,15 @@ namespace EvbeDex.DNS.DNSLib
 				if(answer.type == ResourceRecordType.TXT)
 				{
 					index = answer.rDataIndex;
-					length = dnsPacket[index];
 					textStrings.Clear();
 
-					if(index++ < (answer.rDataIndex + answer.rDataLength))
+					while(index < (answer.rDataIndex + answer.rDataLength))
 					{
+						length = dnsPacket[index++];
 						temp = new byte[length];
 						Array.Copy(dnsPacket,index,temp,0,length);
 						textStrings.Add(Encoding.ASCII.GetString(temp));
+						index += length;
 					}
 					txtRecords.Add(new TxtRecord((string[])textStrings.ToArray(typeof(string))));
 				}
