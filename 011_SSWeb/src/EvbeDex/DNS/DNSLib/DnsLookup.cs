@@ -64,9 +64,15 @@ namespace EvbeDex.DNS.DNSLib
 						s.SendTo(queryData, point);
 						s.ReceiveFrom(reply, ref point);
 					}
+					else
+						throw;
+				}
+				finally
+				{
+					s.Close();
 				}
 			}
-			catch {}
+			catch { throw; }
 			
 			return reply;
 		}
