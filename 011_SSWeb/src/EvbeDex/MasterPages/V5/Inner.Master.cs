@@ -183,9 +183,9 @@ namespace EvbeDex.MasterPages.V5
                     type = type == "failure" ? "error" : type;
                     string stripedTipText = Regex.Replace(tiptext, @"<(.|\n)*?>", string.Empty);
 
-                    // The stripped text goes inside a double-quoted JS string without any
-                    // escaping.
-                    string inner = String.Format ("{{ elem:'div.tiptext', type: \"{0}\", text: \"{1}\" }}", type, stripedTipText);
+                    // The stripped text goes inside a double-quoted JS string, escaped for
+                    // script first.
+                    string inner = String.Format ("{{ elem:'div.tiptext', type: \"{0}\", text: \"{1}\" }}", XSSHelper.SanitizeForScript(type), XSSHelper.SanitizeForScript(stripedTipText));
                     // Uses the top window's notifier when there is one, so a message raised in a
                     // frame shows once at top level.
                     string hook = String.Format ("if (top.notifier) {{ top.notifier.spawn({0}); }} else {{ notifier.spawn({0}); }}", inner);
