@@ -31,7 +31,7 @@ namespace EvbeDex.MasterPages.V5
                     type = type == "failure" ? "error" : type;
                     string stripedTipText = Regex.Replace(tiptext, @"<(.|\n)*?>", string.Empty);
 
-                    string inner = String.Format ("{{ elem:'div.tiptext', type: \"{0}\", text: \"{1}\" }}", type, stripedTipText);
+                    string inner = String.Format ("{{ elem:'div.tiptext', type: \"{0}\", text: \"{1}\" }}", type, HttpUtility.JavaScriptStringEncode(stripedTipText));
                     string hook = String.Format ("if (top.notifier) {{ top.notifier.spawn({0}); }} else {{ notifier.spawn({0}); }}", inner);
                     ScriptManager.RegisterStartupScript(this.Page, this.GetType(), "NotificationHook", hook, true);
                 }
