@@ -168,7 +168,6 @@ namespace EvbeDex.MasterPages.V5
                 
             }
             
-            base.OnLoad(e);
         }
 
         /// <summary>
@@ -462,11 +461,11 @@ function DoAlertsPopup() {{ GenericPopup('{0}', 'AlertsPopup', 'width=600,height
                 else
                 {
                     var cSet = ConfigSite.GetOne(Authentication.ActiveAccount.SiteID).GetSiteSettings();
-                    if(cSet.LogFileEnabled)
+                    if(cSet == null || cSet.LogFileEnabled)
                         redirect = WebPath.VirtualAppPath + DefaultEntryPage;
                     else if(cSet.SeoEnabled)
                         redirect = WebPath.VirtualAppPath + "Client/frmSeoCampaignsOverview.aspx";
-                    else if(cSet.siteTuning.enabled != null && cSet.siteTuning.enabled.Value)
+                    else if(cSet.siteTuning != null && cSet.siteTuning.enabled != null && cSet.siteTuning.enabled.Value)
                         redirect = WebPath.VirtualAppPath + "Client/frmSiteTuning.aspx";
                     else
                         redirect = WebPath.VirtualAppPath + DefaultEntryPage;
