@@ -26,7 +26,7 @@ namespace EvbeDex.MasterPages.V5
                 var type = regex.Match(tiptext).Value;
                 var plainText = Regex.Replace(tiptext, "<(.|\n)*?>", string.Empty); //strip out html
 
-                var notifyLiteral = string.Format("{{ elem:'div.tiptext', type: \"{0}\", text: \"{1}\" }}", type == "failure" ? "error" : type, plainText);
+                var notifyLiteral = string.Format("{{ elem:'div.tiptext', type: \"{0}\", text: \"{1}\" }}", HttpUtility.JavaScriptStringEncode(type == "failure" ? "error" : type), HttpUtility.JavaScriptStringEncode(plainText));
                 var script = string.Format("if (top.notifier) {{ top.notifier.spawn({0}); }} else {{ notifier.spawn({0}); }}", notifyLiteral);
 
                 ScriptManager.RegisterStartupScript(Page, GetType(), "NotificationHook", script, true);
