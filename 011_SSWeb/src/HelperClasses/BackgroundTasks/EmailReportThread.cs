@@ -355,14 +355,18 @@ namespace SSWeb.HelperClasses.BackgroundTasks
                                                                   Password = user.Password.Trim()
                                                               }
                                       };
-            rpt.DoSend();
-
-            // Cultures are restored only on normal return; an exception from DoSend leaves the
-            // override in place for the thread.
-            if (schReport.LanguageOverride.HasValue())
+            try
             {
-                Thread.CurrentThread.CurrentCulture = origCulture;
-                Thread.CurrentThread.CurrentUICulture = origCultureUi;
+                rpt.DoSend();
+            }
+            finally
+            {
+                // Cultures are restored whether DoSend returns normally or throws.
+                if (schReport.LanguageOverride.HasValue())
+                {
+                    Thread.CurrentThread.CurrentCulture = origCulture;
+                    Thread.CurrentThread.CurrentUICulture = origCultureUi;
+                }
             }
         }
 
