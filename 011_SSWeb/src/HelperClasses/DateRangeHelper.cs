@@ -103,9 +103,8 @@ namespace SSWeb.HelperClasses
                         startDate = new DateTime(startDate.Year - 1, 12, 1);
                     else
                         startDate = new DateTime(startDate.Year, startDate.Month - 1, 1);
-                    // The end is midnight at the start of the month's last day, not the end of
-                    // that day.
-                    endDate = new DateTime(startDate.Year, startDate.Month, DateTime.DaysInMonth(startDate.Year, startDate.Month));
+                    // The end is the last millisecond of the month's last day.
+                    endDate = new DateTime(startDate.Year, startDate.Month, DateTime.DaysInMonth(startDate.Year, startDate.Month)).AddDays(1).AddMilliseconds(-1);
                     break;
                 case "LASTQUARTER":
                     for (int i = 0; i < quarters.Length; i++)
@@ -130,9 +129,8 @@ namespace SSWeb.HelperClasses
                     startDate = currentDate;
                     endDate = currentDate.AddMilliseconds(-1);
                     startDate = new DateTime(startDate.Year - 1, 1, 1);
-                    // The end is midnight on December 31, so the rest of that day is outside the
-                    // range.
-                    endDate = new DateTime(startDate.Year, 12, 31);
+                    // The end is the last millisecond of December 31.
+                    endDate = new DateTime(startDate.Year, 12, 31).AddDays(1).AddMilliseconds(-1);
                     break;
                 default:
                     // Unknown names give the seven days before today, with today left out.
