@@ -80,7 +80,7 @@ namespace SSWeb.HelperClasses.Email {
 
                 sb.AppendFormat("{0} \r\n", title);
                 if (ReportRequestData.TheReportSettings != null) {
-                    sb.AppendFormat("{1}: {0} \r\n", ActiveAccount.SiteName, GlobalStrings.SiteName);
+                    sb.AppendFormat("{1}: {0} \r\n", ActiveAccount?.SiteName, GlobalStrings.SiteName);
                     // A single date range line would be misleading when the report spans several
                     // ranges. DoSend always resets this flag to false, so the line is currently
                     // always written.
@@ -162,7 +162,7 @@ namespace SSWeb.HelperClasses.Email {
             // Custom reports are identified by their item id alone. All other report types also
             // pass the date range, sorting, grouping, filters and chart settings.
             if (ReportRequestData.ReportType == ReportTypes.Custom) {
-                var reportInputs = new ReportInputs { ReportType = ReportInputs.ReportTypes.CustomReport, ReportId = ReportRequestData.TheReportSettings.ReportItemId, siteID = CurrentSite.ID };
+                var reportInputs = new ReportInputs { ReportType = ReportInputs.ReportTypes.CustomReport, ReportId = ReportRequestData.TheReportSettings.ReportItemId, siteID = CurrentSite != null ? CurrentSite.ID : -1 };
 
                 EmailReportGenerator.GeneratedEmailReport generatedReports;
 
