@@ -39,6 +39,9 @@ namespace SSWeb.HelperClasses
         /// </summary>
         private bool IsMultipleDateRanges;
 
+        // results of a query run during this send, reused when requestGuid is "synchronous"
+        private QueryDataReturn[] synchronousResults;
+
         // variables caller can optionally set
         private RalveLia.Config.ConfigUser _currentUser = null;
         /// <summary>
@@ -92,6 +95,7 @@ namespace SSWeb.HelperClasses
         public void DoSend()
         {
             this.IsMultipleDateRanges = false;
+            this.synchronousResults = null;
 
             this.renderer = new ReportRenderer(this.page, this.CurrentUser, this.CurrentSite);
 
@@ -439,13 +443,18 @@ namespace SSWeb.HelperClasses
             QueryDataReturn[] results;
             // A request GUID means the service already ran the query, so its results are fetched
             // directly. Otherwise the query runs now and the GUID is set to "synchronous".
-            if (this.reportRequestData.requestGuid.HasValue())
+            if (this.reportRequestData.requestGuid == "synchronous" && this.synchronousResults != null)
+            {
+                results = this.synchronousResults;
+            }
+            else if (this.reportRequestData.requestGuid.HasValue())
             {
                 results = ServiceCommunication.GetReportRequestResults(CurrentUser.SiteID, this.reportRequestData.requestGuid);
             }
             else
             {
                 results = DoReportRetrieval(this.CurrentUser.SiteID, this.reportRequestData);
+                this.synchronousResults = results;
                 this.reportRequestData.requestGuid = "synchronous";
             }
             renderer.WriteReportResults(reportBodySB, results, reportRequestData);
@@ -608,6 +617,9 @@ namespace SSWeb.HelperClasses
 
             if (CCAddress.Trim().Length > 0)
             { messagex.CC = CCAddress; }
+
+            if (BCCAddress.Trim().Length > 0)
+            { messagex.BCC = BCCAddress; }
 
             // A site From address overrides the global one; empty counts as unset.
             if (siteSettings.EmailReportFromAddress == null || siteSettings.EmailReportFromAddress.Length == 0)
