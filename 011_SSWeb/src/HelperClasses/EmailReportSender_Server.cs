@@ -251,6 +251,8 @@ namespace SSWeb.HelperClasses
 			theMessage.To = toAddress;
 			if (ccAddress.Trim().Length > 0)
 				theMessage.CC = ccAddress;
+			if (bccAddress.Trim().Length > 0)
+				theMessage.BCC = bccAddress;
 			theMessage.From = wsSettings.FromEmailAddress;
 
 			if (renderer.SaveToEmailReportLog)
