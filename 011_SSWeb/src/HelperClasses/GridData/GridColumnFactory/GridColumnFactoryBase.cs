@@ -216,6 +216,7 @@ namespace SSWeb.HelperClasses.GridData.GridColumnFactory
         private HGLinkColumn CreateLinkColumn(string headerText, string dataField)
         {
             var c = new HGLinkColumn();
+            c.HeaderText = headerText;
             c.DashOnEmpty = true;
             // The cell value itself is used as the URL and opens in a new window.
             c.NavigateTarget = "_blank";
