@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Text.RegularExpressions;
 using RalveLia.Config;
 using RalveLia.Config.V3;
 using EvbeDex.Common;
@@ -112,8 +113,9 @@ namespace SSWeb.HelperClasses
 				otherValues.AppendFormat(",'{0}'", rri.settings.InteractiveFileName.Replace("'", "''").Trim());
 
 			// Get OrderBy for the report
-			if (rri.settings.orderBy.Length > 0)
-				orderBys.AppendFormat("order by {0}", rri.settings.orderBy);
+			var orderBy = IsSafeOrderBy(rri.settings.orderBy) ? rri.settings.orderBy : (ri.DefaultSort ?? "");
+			if (orderBy.Length > 0)
+				orderBys.AppendFormat("order by {0}", orderBy);
 
 			// Do some fixups
 			if (ri.ReportID.StartsWith("ACT_") || ri.ReportID.ToUpper(System.Globalization.CultureInfo.InvariantCulture) == "INT_DAILYACTIVITY")
@@ -127,6 +129,11 @@ namespace SSWeb.HelperClasses
 			                               DateTimeHelper.ToString(rri.settings.stopDate), maxRows, otherValues, wheres, orderBys);
 
 			return finalQuery;
+		}
+
+		private static bool IsSafeOrderBy(string orderBy)
+		{
+			return orderBy != null && Regex.IsMatch(orderBy, @"^[\w\s,\.\[\]]*$");
 		}
 	}
 }

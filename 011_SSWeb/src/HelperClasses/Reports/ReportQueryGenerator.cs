@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Text;
+using System.Text.RegularExpressions;
 using RalveLia.Config.ConfigFiles;
 using RalveLia.Config.V3;
 using EvbeDex.Common; using EvbeDex.Common.Utilities;
@@ -50,7 +51,7 @@ namespace SSWeb.HelperClasses.Reports
             ConfigSite site = ConfigSite.GetOne(_siteId);
             ConfigUser user = ConfigUser.GetOne(_siteId, _userName, false);
             // sorting
-            if (_rri.TheReportSettings.OrderBy == "") _rri.TheReportSettings.OrderBy = ri.DefaultSort;
+            if (_rri.TheReportSettings.OrderBy == "" || !Regex.IsMatch(_rri.TheReportSettings.OrderBy ?? "", @"^[\w\s,\.\[\]]*$")) _rri.TheReportSettings.OrderBy = ri.DefaultSort;
             //parameterize query
             QueryText = FormatQuery(user, site, ri);
             // add other things that may not be returned via previous queries

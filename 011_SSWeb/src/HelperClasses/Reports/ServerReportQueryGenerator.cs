@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Text;
+using System.Text.RegularExpressions;
 using RalveLia.Config.V3;
 using EvbeDex.Common; using EvbeDex.Common.Utilities;
 using SSWeb.HelperClasses.Files;
@@ -37,7 +38,7 @@ namespace SSWeb.HelperClasses.Reports
             if (_rri.TheReportItem != null) ri = _rri.TheReportItem;
             else if (_rri.TheReportSettings.ReportItemId != "") ri = ConfigFileLoader.ReportConfig.GetReportItem(_rri.TheReportSettings.ReportItemId);
             // sorting
-            if (_rri.TheReportSettings.OrderBy == "") _rri.TheReportSettings.OrderBy = ri.DefaultSort;
+            if (_rri.TheReportSettings.OrderBy == "" || !Regex.IsMatch(_rri.TheReportSettings.OrderBy ?? "", @"^[\w\s,\.\[\]]*$")) _rri.TheReportSettings.OrderBy = ri.DefaultSort;
             //parameterize query
             QueryText = FormatQuery(ri);
             // add other things that may not be returned via previous queries
