@@ -507,7 +507,7 @@ namespace SSWeb.HelperClasses
 									// The bandwidth value is scaled by 1024 before BytesToMBytes,
 									// and the result is printed with one decimal and the megabyte
 									// suffix. A null cell becomes 0.
-									double tmpVal = Convert.ToDouble(r[colInfo.ColumnName] ?? 0);
+									double tmpVal = Convert.IsDBNull(r[colInfo.ColumnName]) ? 0 : Convert.ToDouble(r[colInfo.ColumnName]);
 									tmpVal = MathFunctions.BytesToMBytes(tmpVal * 1024);
 									if (Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || Renderer.DeliveryFormat == ReportDeliveryFormat.Website)
 										tmpTable.AppendFormat("<td class='{1}'>{0:N1} {2}</td>\r\n", tmpVal, strClass, GlobalStrings.Abrev_MegaByte);
