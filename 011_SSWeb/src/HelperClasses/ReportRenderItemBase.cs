@@ -394,12 +394,12 @@ namespace SSWeb.HelperClasses
                 // A zero total always gets colour 0. Other values map to 1..Length-1, scaled
                 // across the range from the lower bound to the top value. Values outside that
                 // range are clamped.
-                if (System.Convert.ToInt32(val) == 0)
+                if (val == 0)
                     colorAssignments[key] = 0;
                 else
                 {
-                    // Convert.ToInt32 overflows when a bucket total exceeds int.MaxValue.
-                    var tmp = (int)Math.Floor((double)(((Convert.ToInt32(val) - maxVal) * (colors.Length - 1)) / (minVal - maxVal + 1)));
+                    // Bucket totals are used as 64-bit values here.
+                    var tmp = (int)Math.Floor((double)(((val - maxVal) * (colors.Length - 1)) / (minVal - maxVal + 1)));
 
                     if (tmp + 1 < 1)
                         colorAssignments[key] = 1;
