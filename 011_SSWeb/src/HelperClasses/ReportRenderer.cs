@@ -201,10 +201,9 @@ namespace SSWeb.HelperClasses
                 if (rri.SaveToEmailReportLog)
                     Log.Trace(ex.ToString() , "EmailReports_detailed.log", -100, "Debugging", 0);
 
-                    // The inner details are turned into HTML line breaks, so this message is meant
-                    // to be shown as HTML.
-                    throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support." + "<br><br>" +
-                        ex.ToString().Replace(Environment.NewLine, "<br>"));
+                    // This message may be shown to the user, so the original details are kept
+                    // only as the inner exception.
+                    throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support.", ex);
             }
 
             if (rri.SaveToEmailReportLog)

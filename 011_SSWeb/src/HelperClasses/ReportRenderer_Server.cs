@@ -165,9 +165,9 @@ namespace SSWeb.HelperClasses
 					HelperClasses.Utility.Log.Trace(e.ToString(), "EmailReports_detailed.log", -100, "Debugging", 0);
 				}
 
-				// The inner exception text is HTML-formatted with line breaks as br tags so it can
-				// be shown in a page.
-				throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support.<br><br>" + e.ToString().Replace("\r\n", "<br>"));
+				// This message may be shown to the user, so the original details are kept
+				// only as the inner exception.
+				throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support.", e);
 			}
 
 			if (rri.SaveToEmailReportLog)

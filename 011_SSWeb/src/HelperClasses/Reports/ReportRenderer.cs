@@ -218,7 +218,7 @@ namespace SSWeb.HelperClasses.Reports
             catch (Exception ex)
             {
                 if (rri.SaveToEmailReportLog) Log.EmailReports.AddException(ex, (LogLevels)1000);
-                throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support.<br><br>" + ex.ToString().Replace("\r\n", "<br>"));
+                throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support.", ex);
             }
             if (rri.SaveToEmailReportLog) Log.EmailReports.Add("      -- returning data from ReportRenderer.GenerateReportItem()", (LogLevels)(-1000));
             toReturn.Append(sbTempItem + " \r\n");

@@ -150,11 +150,9 @@ namespace SSWeb.HelperClasses.Reports
             {
                 if (rri.SaveToEmailReportLog)
                     Log.EmailReports.AddException(e, EvbeDex.Common.Logging.LogLevels.Error);
-                // The message is meant for HTML display, so line breaks in the exception text
-                // become <br> tags; the original exception is only kept as text, not as
-                // InnerException.
-                throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support.<br><br>" + 
-                                     e.ToString().Replace("\r\n", "<br>"));
+                // This message may be shown to the user, so the original details are kept
+                // only as the inner exception.
+                throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support.", e);
             }
 
             // A trailing space and line break separate this item from the next one in the
