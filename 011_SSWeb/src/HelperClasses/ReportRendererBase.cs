@@ -61,9 +61,9 @@ namespace SSWeb.HelperClasses
             repHeaderHtml.Append("<div class=\"ReportOptionsTitleBar\">");
 
             repHeaderHtml.Append("<div class=\"ReportOptionSection\"><table class=\"ReportOptionSection\">");
-            // The title and site name are inserted without HTML encoding. Only the option values
+            // The site name is inserted without HTML encoding. The title and the option values
             // below are encoded.
-            repHeaderHtml.AppendFormat("<tr><td class=\"ReportTitle\">{0}</td><td class=\"ReportSubTitle\">({1})</td></tr>", reportTitle, siteName);
+            repHeaderHtml.AppendFormat("<tr><td class=\"ReportTitle\">{0}</td><td class=\"ReportSubTitle\">({1})</td></tr>", HttpUtility.HtmlEncode(reportTitle), siteName);
             repHeaderHtml.Append("</table></div>");
 
             if (reportSummaryList.Count > 0) {

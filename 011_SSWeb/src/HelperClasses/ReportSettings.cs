@@ -147,8 +147,7 @@ namespace SSWeb.HelperClasses
             {
                 ReportSettings curReportSetting = baseSettings.Clone();
                 curReportSetting.SeoSearchEngineId = searchEngine.id;
-                // The engine name goes into a title format string, so it is HTML-encoded first.
-                curReportSetting.nameOverride = String.Format(nameFormat, HttpUtility.HtmlEncode(searchEngine.name));
+                curReportSetting.nameOverride = String.Format(nameFormat, searchEngine.name);
                 reportSettings.Add(curReportSetting);
             }
 
@@ -183,7 +182,7 @@ namespace SSWeb.HelperClasses
             for (int i = 0; i < keywords.Length && i < seoSettings.maxKeywords; i++)
             {
                 ReportSettings curReportSetting = baseSettings.Clone();
-                curReportSetting.nameOverride = String.Format(nameFormat, siteName, HttpUtility.HtmlEncode(keywords[i].searchPhrase));
+                curReportSetting.nameOverride = String.Format(nameFormat, siteName, keywords[i].searchPhrase);
                 curReportSetting.KeywordId = keywords[i].id;
                 curReportSetting.CompetitorId = baseSettings.CompetitorId;
                 reportSettings.Add(curReportSetting);
@@ -227,7 +226,7 @@ namespace SSWeb.HelperClasses
                 ReportSettings curReportSetting = baseSettings.Clone();
                 curReportSetting.KeywordId = keywords[i].id;
                 curReportSetting.SeoSearchEngineId = baseSettings.SeoSearchEngineId;
-                curReportSetting.nameOverride = String.Format(nameFormat, searchEnginename, HttpUtility.HtmlEncode(keywords[i].searchPhrase));
+                curReportSetting.nameOverride = String.Format(nameFormat, searchEnginename, keywords[i].searchPhrase);
                 reportSettings.Add(curReportSetting);
             }
 
@@ -271,7 +270,7 @@ namespace SSWeb.HelperClasses
                 // Column 0 is headed by the grouping period and column 2 by the competitor name.
                 curReportSetting.columnHeaderOverrideDict[0] = GetGroupByHeaderText(curReportSetting.GroupBy);
                 curReportSetting.columnHeaderOverrideDict[2] = competitor.name;
-                curReportSetting.nameOverride = String.Format(nameFormat, HttpUtility.HtmlEncode(keywords[i].searchPhrase));
+                curReportSetting.nameOverride = String.Format(nameFormat, keywords[i].searchPhrase);
                 reportSettings.Add(curReportSetting);
             }
 
@@ -302,7 +301,7 @@ namespace SSWeb.HelperClasses
             // The first section always covers the collection's own site. With no matching
             // collection or site, it has CompetitorId 0 and an empty name.
             ReportSettings curReportSetting = baseSettings.Clone();
-            curReportSetting.nameOverride = String.Format(nameFormat, HttpUtility.HtmlEncode(siteName));
+            curReportSetting.nameOverride = String.Format(nameFormat, siteName);
             curReportSetting.CompetitorId = siteID;
             reportSettings.Add(curReportSetting);
 
