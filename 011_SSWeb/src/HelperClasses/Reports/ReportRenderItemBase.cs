@@ -141,10 +141,11 @@ namespace SSWeb.HelperClasses.Reports
             var bandwidth = yVal.ContainsInvariant("bandwidth");
             // Parsed map configs are cached per path for the life of the process. A config that is
             // still missing after loading is cached as null and then tried again on the next call.
-            var cmf = MapConfigFiles.GetValueOrDefault(configPath);
-            if (cmf == null)
+            MapConfigFile cmf;
+            using (MapConfigFiles.FullLock())
             {
-                using (MapConfigFiles.FullLock())
+                cmf = MapConfigFiles.GetValueOrDefault(configPath);
+                if (cmf == null)
                 {
                     cmf = MapConfigFile.Load(configPath);
                     MapConfigFiles[configPath] = cmf;

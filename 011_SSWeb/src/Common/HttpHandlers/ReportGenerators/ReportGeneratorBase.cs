@@ -180,11 +180,11 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
 			var configFilePath = Path.Combine(WebPath.PhysicalAppPath, "App_Data", "Reports", "Maps", mapID + "Config.xml");
 
 			MapConfigFile configFile;
-			// Config files are cached by full path. The lock is taken only on a cache miss, and
-			// the file is then loaded and stored.
-			if ((configFile = MapConfigFiles.GetValueOrDefault(configFilePath)) == null)
+			// Config files are cached by full path. The cache is read, and on a miss the file is
+			// loaded and stored, under the lock.
+			using (MapConfigFiles.FullLock())
 			{
-				using (MapConfigFiles.FullLock())
+				if ((configFile = MapConfigFiles.GetValueOrDefault(configFilePath)) == null)
 				{
 					configFile = MapConfigFile.Load(configFilePath);
 					MapConfigFiles[configFilePath] = configFile;
