@@ -331,7 +331,7 @@ namespace SSWeb.HelperClasses.Reports
         {
             var groupString = GroupStringForTitle(groupBy);
             var stringBuilder = new StringBuilder();
-            stringBuilder.Append($"<h2 class='report-name'>{reportTitle} <small>{groupString}</small></h2>");
+            stringBuilder.Append($"<h2 class='report-name'>{HttpUtility.HtmlEncode(reportTitle)} <small>{groupString}</small></h2>");
             stringBuilder.Append("<h3 class='report-params'>");
             if (reportSummaryList.Count > 0)
             {

@@ -311,8 +311,7 @@ namespace SSWeb.HelperClasses.Reports
 			{
 				var customReportRequest = baseSettings.Clone();
 				customReportRequest.SeoSearchEngineId = searchEngine.id;
-				// The engine name is HTML-encoded before it is placed in the title.
-				customReportRequest.NameOverride = string.Format(sReportNameDynamic, HttpUtility.HtmlEncode(searchEngine.name));
+				customReportRequest.NameOverride = string.Format(sReportNameDynamic, searchEngine.name);
 				// When no collection matches, the GUID is set to an empty string rather than left
 				// as the base value.
 				customReportRequest.SeoCollectionGuid = matchingCollection == null ? "" : matchingCollection.guid;
@@ -355,7 +354,7 @@ namespace SSWeb.HelperClasses.Reports
 			for (int i = 0; i < keywords.Length && i < seoSettings.maxKeywords; i++)
 			{
 				var customReportRequest = baseSettings.Clone();
-				customReportRequest.NameOverride = string.Format(sReportNameDynamic, baseSiteName, HttpUtility.HtmlEncode(keywords[i].searchPhrase));
+				customReportRequest.NameOverride = string.Format(sReportNameDynamic, baseSiteName, keywords[i].searchPhrase);
 				customReportRequest.KeywordId = keywords[i].id;
 				customReportRequest.CompetitorId = baseSettings.CompetitorId;
 				lstReports.Add(customReportRequest);
@@ -396,7 +395,7 @@ namespace SSWeb.HelperClasses.Reports
 				var customReportRequest = baseSettings.Clone();
 				customReportRequest.KeywordId = keywords[i].id;
 				customReportRequest.SeoSearchEngineId = baseSettings.SeoSearchEngineId;
-				customReportRequest.NameOverride = string.Format(sReportNameDynamic, searchEngineName, HttpUtility.HtmlEncode(keywords[i].searchPhrase));
+				customReportRequest.NameOverride = string.Format(sReportNameDynamic, searchEngineName, keywords[i].searchPhrase);
 				lstReports.Add(customReportRequest);
 			}
 
@@ -435,7 +434,7 @@ namespace SSWeb.HelperClasses.Reports
 				customReportRequest.ColumnHeaderOverrideDict = new Dictionary<int, string>();
 				customReportRequest.ColumnHeaderOverrideDict[0] = GetGroupByHeaderText(customReportRequest.GroupBy);
 				customReportRequest.ColumnHeaderOverrideDict[2] = selectedCompetitor.name;
-				customReportRequest.NameOverride = string.Format(sReportNameDynamic, HttpUtility.HtmlEncode(keywords[i].searchPhrase));
+				customReportRequest.NameOverride = string.Format(sReportNameDynamic, keywords[i].searchPhrase);
 				lstReports.Add(customReportRequest);
 			}
 
@@ -465,7 +464,7 @@ namespace SSWeb.HelperClasses.Reports
 			// in which case the name is empty and the ID is 0. The count is 1 plus the smaller of
 			// the competitor count and maxCompetitors.
 			var base_customReportRequest = baseSettings.Clone();
-			base_customReportRequest.NameOverride = string.Format(sReportNameDynamic, HttpUtility.HtmlEncode(baseSiteName));
+			base_customReportRequest.NameOverride = string.Format(sReportNameDynamic, baseSiteName);
 			base_customReportRequest.CompetitorId = baseSiteId;
 			lstReports.Add(base_customReportRequest);
 
