@@ -305,7 +305,7 @@ namespace SSWeb.HelperClasses.Reports
 			// Query uses the USER REMOTE SITE SETTINGS for search engines
 			var searchEngines = ServiceCommunication.GetSeoSearchEngines(site.ServerID).Where(s => seoSettings.EnabledSearchEngineIds.Contains(s.id)).ToArray();
 			var competitorMatches = seoSettings.competitors.Where(c => c.id == baseSettings.CompetitorId).ToArray();
-			var matchingCollection = seoSettings.collections.FirstOrDefault(p => p.siteId == competitorMatches[0].id);
+			var matchingCollection = competitorMatches.Length == 0 ? null : seoSettings.collections.FirstOrDefault(p => p.siteId == competitorMatches[0].id);
 
 			foreach (var searchEngine in searchEngines)
 			{
@@ -427,7 +427,7 @@ namespace SSWeb.HelperClasses.Reports
 				customReportRequest.KeywordId = keywords[i].id;
 				customReportRequest.CompetitorName = selectedCompetitor.name;
 				customReportRequest.KeywordText = keywords[i].searchPhrase;
-				customReportRequest.SearchEngineName = selectedSearchEngine.name;
+				customReportRequest.SearchEngineName = selectedSearchEngine == null ? "" : selectedSearchEngine.name;
 				customReportRequest.SeoMaxRanking = seoSettings.maxRankingToRetrieve;
 				// Each report gets a new dictionary, so the one shared by the clones is never
 				// edited. Key 0 holds the period header and key 2 the competitor name.
