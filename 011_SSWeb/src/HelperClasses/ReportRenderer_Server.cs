@@ -107,7 +107,7 @@ namespace SSWeb.HelperClasses
 					}
 					else
 					{
-						imgReport.AppendFormat(ResourceManager.GetGlobalResourceString("@ReportItem_NoData") + "\r\n");
+						imgReport.AppendFormat(ResourceManager.GetGlobalResourceString("@ReportItem_NoData") + "\r\n", ResourceManager.GetGlobalResourceString(rri.ri.TitleResourceName));
 					}
 
 				}

@@ -87,7 +87,8 @@ namespace SSWeb.HelperClasses.Reports
                     else
                     {
                         // Plain text delivery format.
-                        sbReportItem.AppendFormat(GlobalStrings.ReportItem_NoData + "\r\n");
+                        sbReportItem.AppendFormat(GlobalStrings.ReportItem_NoData + "\r\n",
+                            ResourceManager.GetGlobalResourceString(rri.TheReportItem.TitleResourceName));
                     }
                 }
                 else
