@@ -50,7 +50,8 @@ namespace SSWeb.HelperClasses.Reports
                         if (!finalData.Columns.Contains(column.ColumnName))
                         {
                             finalData.Columns.Add(column.ColumnName, column.DataType, column.Expression);
-                            finalFooter.Columns.Add(column.ColumnName, column.DataType, column.Expression);
+                            if (!finalFooter.Columns.Contains(column.ColumnName))
+                                finalFooter.Columns.Add(column.ColumnName, column.DataType, column.Expression);
                         }
                     }
                 }
@@ -102,10 +103,9 @@ namespace SSWeb.HelperClasses.Reports
                             // into the matched row.
                             if (column.DataType == typeof(long))
                             {
-                                // The merged value is added even when it is null, which makes the
-                                // cast throw. The footer code below handles null safely.
+                                // A null merged value counts as zero, as in the footer code below.
                                 if (consolidationPerformed && column.ColumnName.ToLowerInvariant() != "date")
-                                    foundExistingRow[column.ColumnName] = (long)(foundExistingRow[column.ColumnName]) + (long)tmpRow[column.ColumnName];
+                                    foundExistingRow[column.ColumnName] = (foundExistingRow[column.ColumnName] == DBNull.Value ? 0L : (long)foundExistingRow[column.ColumnName]) + (tmpRow[column.ColumnName] == DBNull.Value ? 0L : (long)tmpRow[column.ColumnName]);
                                 // Nulls count as zero in the footer. For example, 5 + null + 7
                                 // gives 12.
                                 long temp = 0;
@@ -123,8 +123,8 @@ namespace SSWeb.HelperClasses.Reports
                             else if (column.DataType == typeof(double))
                             {
                                 if (consolidationPerformed && column.ColumnName.ToLower() != "date")
-                                    foundExistingRow[column.ColumnName] = (double)(foundExistingRow[column.ColumnName]) +
-                                                                          (double)tmpRow[column.ColumnName];
+                                    foundExistingRow[column.ColumnName] = (foundExistingRow[column.ColumnName] == DBNull.Value ? 0d : (double)foundExistingRow[column.ColumnName]) +
+                                                                          (tmpRow[column.ColumnName] == DBNull.Value ? 0d : (double)tmpRow[column.ColumnName]);
 
                                 double temp = 0;
                                 double temp2 = 0;
