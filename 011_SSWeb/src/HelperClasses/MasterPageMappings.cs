@@ -78,8 +78,11 @@ namespace SSWeb.HelperClasses
 			
 			string masterPage = "";
 
-			if (hash.TryGetValue(relativePath, out masterPage))
-				return masterPage;
+			lock (cacheLocker)
+			{
+				if (hash.TryGetValue(relativePath, out masterPage))
+					return masterPage;
+			}
 
 			lock (cacheLocker)
 			{

@@ -103,10 +103,13 @@ namespace SSWeb.HelperClasses.Security
             url = url.ToLowerInvariant();
 
             string value;
-            // Exact hits, including results cached by earlier lookups, are read without taking the
-            // lock.
-            if (dictionary.TryGetValue(url, out value))
-                return value;
+            // Exact hits, including results cached by earlier lookups, are read under the lock,
+            // since other requests may be adding entries.
+            using(CacheLocker.FullLock())
+            {
+                if (dictionary.TryGetValue(url, out value))
+                    return value;
+            }
 
             // If we don't have it, try to figure it out.
 

@@ -103,9 +103,12 @@ namespace SSWeb.HelperClasses.Security
             url = url.ToLowerInvariant();
 
             string[] value;
-            // Exact hits and previously resolved paths return without locking.
-            if (dictionary.TryGetValue(url, out value))
-                return value;
+            // Exact hits and previously resolved paths are read under the lock, since other requests may be adding entries.
+            using(CacheLocker.FullLock())
+            {
+                if (dictionary.TryGetValue(url, out value))
+                    return value;
+            }
 
             // If we don't have it, try to figure it out.
 
