@@ -129,8 +129,7 @@ namespace SSWeb.HelperClasses.Seo
         }
 
         /// <summary>
-        /// Every field is wrapped in quotes. Quotes inside values are not escaped, so a value
-        /// containing a quote produces a malformed field.
+        /// Every field is wrapped in quotes. Quotes inside values are doubled.
         /// </summary>
         public string GetExportText(char separator)
         {
@@ -139,7 +138,7 @@ namespace SSWeb.HelperClasses.Seo
             {
                 if (i > 0)
                     sb.Append(separator);
-                sb.AppendFormat("\"{0}\"", _columnHeaders[i]);
+                sb.AppendFormat("\"{0}\"", (_columnHeaders[i] ?? "").Replace("\"", "\"\""));
             }
             sb.Append("\r\n");
 
@@ -149,7 +148,7 @@ namespace SSWeb.HelperClasses.Seo
                 {
                     if (i > 0)
                         sb.Append(separator);
-                    sb.AppendFormat("\"{0}\"", tmpRow[i]);
+                    sb.AppendFormat("\"{0}\"", (tmpRow[i] ?? "").Replace("\"", "\"\""));
                 }
                 sb.Append("\r\n");
             }
