@@ -42,8 +42,8 @@ namespace SSWeb.HelperClasses.ServerReporting
         }
         
         /// <summary>
-        /// The total is only recalculated while the overall state is Processing; in every other
-        /// state the stored value is returned.
+        /// The total is only recalculated while the overall state is Queued or Processing; in every
+        /// other state the stored value is returned.
         /// </summary>
         public ReportRequestStatus Status
         {
@@ -51,7 +51,8 @@ namespace SSWeb.HelperClasses.ServerReporting
             {
                 // if all servers have finished working on the report, individual statuses will no 
                 // longer be queued or working, so we compute our overall report status based on them
-                if (_totalStatus.processingState == ReportRequestProcessingState.Processing)
+                if (_totalStatus.processingState == ReportRequestProcessingState.Queued ||
+                    _totalStatus.processingState == ReportRequestProcessingState.Processing)
                     UpdateTotalStatus();
 
                 return _totalStatus;
@@ -92,6 +93,12 @@ namespace SSWeb.HelperClasses.ServerReporting
             // Truncated to a whole number, so 100 and 33 give 66; an empty server list makes
             // Average throw.
             _totalStatus.percentComplete = (uint)percentages.Average(u => u);
+
+            if (_serverStatusList.All(s => s.status.processingState != ReportRequestProcessingState.Queued &&
+                                           s.status.processingState != ReportRequestProcessingState.Processing))
+                _totalStatus.processingState = ReportRequestProcessingState.Completed;
+            else if (_serverStatusList.Any(s => s.status.processingState == ReportRequestProcessingState.Processing))
+                _totalStatus.processingState = ReportRequestProcessingState.Processing;
         }
     }
 }
