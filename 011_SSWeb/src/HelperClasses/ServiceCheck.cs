@@ -82,7 +82,10 @@ namespace SSWeb.HelperClasses
 
 		public static bool IsServerActive(int serverId)
 		{
-			return ServerStatuses.GetValueOrDefault(serverId);
+			using (ServerStatuses.FullLock())
+			{
+				return ServerStatuses.GetValueOrDefault(serverId);
+			}
 		}
 
 		public static bool IsServerActive(string serverIp)
