@@ -170,6 +170,11 @@ namespace SSWeb.HelperClasses
                     {
                         theme = sitesettings.Skin;
                     }
+
+                    if (theme == "Use Site Default")
+                        theme = sitesettings.Skin;
+                    if (theme == "Use Server Default")
+                        theme = AppConfigFile.Settings.Skin;
                 }
                 else
                 {
