@@ -26,8 +26,9 @@ namespace SSWeb.HelperClasses.TableRendering
 			string val = base.GetCellValue( row, encode );
 			if ( val.IsNullOrEmpty() )
 				val = GlobalStrings.NA;
-			if ( _pathAliasDict.ContainsKey( val ) )
-				val = _pathAliasDict[ val ];
+			string key = val.Trim().ToLowerInvariant();
+			if ( _pathAliasDict.ContainsKey( key ) )
+				val = _pathAliasDict[ key ];
 			return val;
 		}
 	}
