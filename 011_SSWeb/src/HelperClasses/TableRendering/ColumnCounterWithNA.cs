@@ -20,7 +20,7 @@ namespace SSWeb.HelperClasses.TableRendering {
             this.ShowAverage = true;
         }
 
-        protected override string GetCellValue(DataRow row, bool encode)
+        public override string GetCellValue(DataRow row, bool encode)
         {
             string strCellValue;
 

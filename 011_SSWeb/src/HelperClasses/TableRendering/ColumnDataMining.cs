@@ -111,7 +111,7 @@ namespace SSWeb.HelperClasses.TableRendering
 		
 		}
 		
-		protected override string GetCellValue(System.Data.DataRow row, bool encode)
+		public override string GetCellValue(System.Data.DataRow row, bool encode)
 		{
 			// Formatted with thousands separators, e.g. 1234 becomes "1,234".
 			return _rowCounter.ToString("N0");

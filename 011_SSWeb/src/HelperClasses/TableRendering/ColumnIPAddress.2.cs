@@ -76,7 +76,7 @@ namespace SSWeb.HelperClasses.TableRendering
 				sb.AppendFormat("<td class='{0}'>{1}</td>\r\n", GetCssString(), GetCellValue(row, true));
 		}
 
-		protected override string GetCellValue(DataRow row, bool encode)
+		public override string GetCellValue(DataRow row, bool encode)
 		{
 			string ret;
 			bool copyCompleted = CopyValueAndCheckForSpecialText(val(row).ToString(), out ret);

@@ -105,7 +105,7 @@ namespace SSWeb.HelperClasses.TableRendering
                 url = "http://" + url;
             return HttpUtility.HtmlAttributeEncode(url);
         }
-        protected override string GetCellValue(System.Data.DataRow row, bool encode)
+        public override string GetCellValue(System.Data.DataRow row, bool encode)
         {
             string strValue;
 
