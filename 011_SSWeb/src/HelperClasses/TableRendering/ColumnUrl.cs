@@ -101,7 +101,7 @@ namespace SSWeb.HelperClasses.TableRendering
 					}
 
 					if ( Renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml )
-						sb.AppendFormat( "<td class='{0} url'><div><a href='{2}' target='_blank' class='ReportLink'>{1}</a></div></td>\r\n", GetCssString( true ), CellValue, theURL );
+						sb.AppendFormat( "<td class='{0} url'><div><a href='{2}' target='_blank' class='ReportLink'>{1}</a></div></td>\r\n", GetCssString( true ), CellValue, XSSHelper.SanitizeForAHref( theURL ) );
 					else
 						sb.AppendFormat( "<td class='{0} url'><div class='a'><a href='{2}' relhref='{3}' class='icon opendown'></a></div><div>{1}</div></td>\r\n",
 							GetCssString( true ),
