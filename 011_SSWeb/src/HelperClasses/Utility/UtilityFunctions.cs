@@ -31,6 +31,6 @@ public static class UtilityFunctions
             _versionForHelp = Assembly.GetExecutingAssembly().GetName().Version.ToString(3);
         }
         string text2 = $"default.aspx?p={text}&v={_versionForHelp}&lang={Thread.CurrentThread.CurrentCulture}";
-        return new Uri(new Uri(ConfigFileLoader.ContentBaseHelpUrl), text2).ToString();
+        return new Uri(new Uri(ConfigFileLoader.ContentBaseHelpUrl.TrimEnd('/') + "/"), text2).ToString();
     }
 }
