@@ -342,8 +342,8 @@ Public Class xmlSafe
     ''' three replacements.
     ''' </summary>
     Public Shared Function toXML(ByVal tmpString As String) As String
-        If tmpString.IndexOf("'") > -1 Then
-            tmpString = Replace(tmpString, "'", "&amp;")
+        If tmpString.IndexOf("&") > -1 Then
+            tmpString = Replace(tmpString, "&", "&amp;")
         End If
         If tmpString.IndexOf("<") > -1 Then
             tmpString = Replace(tmpString, "<", "&lt;")
@@ -355,14 +355,14 @@ Public Class xmlSafe
     End Function
 
     Public Shared Function fromXML(ByVal tmpString As String) As String
-        If tmpString.IndexOf("&amp;") > -1 Then
-            tmpString = Replace(tmpString, "&amp;", "'")
-        End If
         If tmpString.IndexOf("&lt;") > -1 Then
             tmpString = Replace(tmpString, "&lt;", "<")
         End If
         If tmpString.IndexOf("&gt;") > -1 Then
             tmpString = Replace(tmpString, "&gt;", ">")
+        End If
+        If tmpString.IndexOf("&amp;") > -1 Then
+            tmpString = Replace(tmpString, "&amp;", "&")
         End If
         Return tmpString
     End Function

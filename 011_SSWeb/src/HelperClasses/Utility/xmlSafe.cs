@@ -17,12 +17,12 @@ namespace SSWeb.HelperClasses.Utility
 
 		public static string toXML(string tmpString)
 		{
-			return tmpString.Replace("'", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;");
+			return tmpString.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;");
 		}
 
 		public static string fromXML(string tmpString)
 		{
-			return tmpString.Replace("&amp;", "'").Replace("&lt;", "<").Replace("&gt;", ">");
+			return tmpString.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&amp;", "&");
 		}
 	}
 }
