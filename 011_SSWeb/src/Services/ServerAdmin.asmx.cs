@@ -478,7 +478,7 @@ namespace SSWeb.Services
             result.LicenseKey = settings.LicenseKey;
             result.MaxThreadsToResolveAtOnce = settings.MaxThreadsToResolveAtOnce;
             result.PageExtensions = new ArrayList(settings.PageExtensions);
-            result.ProblemEmailAddress = settings.FromEmailAddress;
+            result.ProblemEmailAddress = settings.ProblemEmailAddress;
             result.ProblemSMTPServer = settings.DefaultSMTPServer;
             result.RowOptionsList = settings.RowOptionsList;
             result.RalveLiaAdmin = settings.RalveLiaAdmin;
