@@ -1241,7 +1241,11 @@ Public Class SiteAdmin
         End Try
 
         Try
-            temp = Me.internalMoveSite(SiteID, DestServerID, DestSmarterLogPath, DestLogFilePath, DestExportPath, DestExportPathURL)
+            If CopyFiles Then
+                temp = Me.internalMoveSite(SiteID, DestServerID, DestSmarterLogPath, DestLogFilePath, DestExportPath, DestExportPathURL)
+            Else
+                temp = Me.moveSiteConfigOnly(SiteID, DestServerID, DestSmarterLogPath, DestLogFilePath, DestExportPath, DestExportPathURL)
+            End If
 
             ' The cases are tested in order against the prefix of the returned text. "ERROR..."
             ' gives -3, "OK..." gives 1, and anything else, such as a raw status from a server
@@ -1371,6 +1375,29 @@ Public Class SiteAdmin
             Utility.Log.Trace(String.Format("Moving {0} - Exception: {1}", siteID, ex.ToString), "MoveLog.log", 1, "", -1)
             result = "ERROR: " + ex.Message
             Return result
+        End Try
+    End Function
+
+    Private Function moveSiteConfigOnly(ByVal siteID As Integer, ByVal MoveServerID As Integer, ByVal MoveSmarterLogPath As String, ByVal MoveLogFilePath As String, ByVal newLogFileExportPath As String, ByVal newLogFileExportPathURL As String) As String
+        Try
+            Dim cs As ConfigSite = ConfigSite.GetOne(siteID)
+            If cs Is Nothing Then Return "ERROR: Site does not exist"
+            Dim css As ConfigSiteSettings = cs.GetSiteSettings()
+            If css.CurrentAction <> "" Then Return "ERROR: Site already performing action: " & css.CurrentAction
+            If ConfigServer.GetOne(MoveServerID) Is Nothing Then Return "ERROR: Destination server doesn't exist"
+
+            css.ServerID = MoveServerID
+            css.SmarterLogPath = MoveSmarterLogPath
+            css.LogFilePath = MoveLogFilePath
+            css.LogFileExportPath = newLogFileExportPath
+            css.LogFileExportPathURL = newLogFileExportPathURL
+            css.Save()
+            cs.ServerID = MoveServerID
+            cs.Save()
+            ServiceCommunication.updateOneSite(siteID)
+            Return "OK: Site configuration moved"
+        Catch ex As Exception
+            Return "ERROR: " + ex.Message
         End Try
     End Function
 End Class

@@ -945,7 +945,9 @@ namespace SSWeb.Services
 
             try
             {
-                result = internalMoveSite(SiteID, DestServerID, DestSmarterLogPath, DestConfigLogPaths, DestExportPath, DestExportPathURL);
+                result = CopyFiles
+                    ? internalMoveSite(SiteID, DestServerID, DestSmarterLogPath, DestConfigLogPaths, DestExportPath, DestExportPathURL)
+                    : moveSiteConfigOnly(SiteID, DestServerID, DestSmarterLogPath, DestConfigLogPaths, DestExportPath, DestExportPathURL);
 
                 switch ((result ?? "").Split(':')[0])
                 {
@@ -975,6 +977,43 @@ namespace SSWeb.Services
                 gr.ResultCode = -1;
                 gr.Message = result;
                 return gr;
+            }
+        }
+
+        private string moveSiteConfigOnly(
+            int siteID,
+            int MoveServerID,
+            string MoveSmarterLogPath,
+            List<ConfigLogLocation> NewLogPaths,
+            string newLogFileExportPath,
+            string newLogFileExportPathURL)
+        {
+            try
+            {
+                var site = ConfigSite.GetOne(siteID);
+                if (site == null)
+                    return "ERROR: Site does not exist";
+                var siteSettings = site.GetSiteSettings();
+                if (siteSettings.CurrentAction != "")
+                    return "ERROR: Site already performing action: " + siteSettings.CurrentAction;
+                if (ConfigServer.GetOne(MoveServerID) == null)
+                    return "ERROR: Destination server doesn't exist";
+
+                site.ServerID = MoveServerID;
+                site.Save();
+                siteSettings.ServerID = MoveServerID;
+                siteSettings.SmarterLogPath = MoveSmarterLogPath;
+                if (NewLogPaths != null && NewLogPaths.Count > 0)
+                    siteSettings.LogLocations = NewLogPaths;
+                siteSettings.LogFileExportPath = newLogFileExportPath;
+                siteSettings.LogFileExportPathURL = newLogFileExportPathURL;
+                siteSettings.Save();
+                ServiceCommunication.UpdateOneSite(siteID);
+                return "OK: Site configuration moved";
+            }
+            catch (Exception ex)
+            {
+                return "ERROR: " + ex.Message;
             }
         }
 
