@@ -449,10 +449,11 @@ namespace SSWeb.Services
                                 {
                                     continue;
                                 }
-                                // Each user here is saved with no field changed.
+                                // Each user here is saved with the new report range days.
                                 uas = s.GetUsers();
                                 foreach (ConfigUser ua in uas)
                                 {                                    
+                                    ua.DefaultReportRangeDays = Convert.ToInt32(f.val);
                                     ua.Save();
                                 }
                                 break;
