@@ -77,6 +77,14 @@ namespace SSTests
                 // A section named in the address becomes the current one; the shell's update postback loads its panel.
                 string reports = await (await ClientSite.PostBack(_web.Client, "Default.aspx?section=UserCustomReports", "__EVENTTARGET=ctl00$lnkUpdate")).Content.ReadAsStringAsync();
                 Assert.Contains("Weekly pages", reports);
+                // The panel sorts by name: a window of one row holds the first report by name, not the first saved.
+                await ClientSite.PostBack(_web.Client, "Client/frmCustomReport.aspx", "__EVENTTARGET=ctl00$MPH$menuItems", "__EVENTARGUMENT=ctl00$MPH$menuItems$btnSave",
+                    "txtName_SettingText=Daily pages");
+                var request = new StringContent("{\"key\":\"CustomReportsView\",\"sessionKey\":\"k2\",\"startRow\":0,\"endRow\":1,\"selectStart\":\"\",\"selectEnd\":\"\",\"activeRow\":0}",
+                    Encoding.UTF8, "application/json");
+                string grid = await (await _web.Client.PostAsync("Services/svcLocalGrid.asmx/GetData", request)).Content.ReadAsStringAsync();
+                Assert.Contains("Daily pages", grid);
+                Assert.DoesNotContain("Weekly pages", grid);
                 string events = await (await ClientSite.PostBack(_web.Client, "Default.aspx?section=UserEvents", "__EVENTTARGET=ctl00$lnkUpdate")).Content.ReadAsStringAsync();
                 Assert.Contains("Alerts/frmAlerts.aspx?level=user", events);
             }

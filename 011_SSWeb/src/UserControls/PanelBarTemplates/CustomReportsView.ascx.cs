@@ -345,15 +345,15 @@ namespace SSWeb.UserControls.PanelBarTemplates
             List<CustomReport> allcustomreports = confUser.CustomReports.Where(s => (s.name.IndexOfInvariant(mmd.SearchQuery) != -1)).ToList();
             virtualCount = allcustomreports.Count();
                        
-            // Paging runs over the filtered list before rows are projected and sorted. For
+            // Rows of the filtered list are projected and sorted before paging runs. For
             // example, rows 50 to 175 give Skip(50).Take(125). A negative span would make Take
             // return nothing.
-            return (allcustomreports.Skip(startRow).Take(endRow - startRow).ToArray()).Select(s => new CustomReportGridRow()
+            return allcustomreports.Select(s => new CustomReportGridRow()
             {
                 CustomReportID = s.guid,
                 Name = s.name.StartsWith("@") ? s.name.GetGlobalResourceStringNoReplaceIfNotPresent() : s.name,
                 Items = s.reportItems.Length,              
-            }).AsQueryable().OrderBy(mmd.GetSortString()).ToList();
+            }).AsQueryable().OrderBy(mmd.GetSortString()).Skip(startRow).Take(endRow - startRow).ToList();
         }
         #endregion
     }
