@@ -474,7 +474,7 @@ namespace SSWeb.UserControls.PanelBarTemplates
                (s.GetServer().Name.ContainsInvariantSafe(mmd.SearchQuery))
                select s;
             virtualCount = data.Count();
-            cs = data.Skip(startRow).Take(endRow - startRow).ToArray();
+            cs = data.ToArray();
             IEnumerable<SiteGridRow> gridRows =
                 (from s in cs
                 select new SiteGridRow
@@ -561,7 +561,7 @@ namespace SSWeb.UserControls.PanelBarTemplates
                 }
             }
 
-            return gridRows.AsQueryable().OrderBy(mmd.GetSortString()).ToList();
+            return gridRows.AsQueryable().OrderBy(mmd.GetSortString()).Skip(startRow).Take(endRow - startRow).ToList();
         }
         private static void CreateColumns(SuperHyperGrid superHyperGrid, string sessionKey, SiteMetaData mmd)
         {
