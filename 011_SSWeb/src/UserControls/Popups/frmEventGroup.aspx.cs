@@ -104,7 +104,12 @@ namespace SSWeb.UserControls.Popups
 					// Before deleting, events in the group are moved to the default group, which
 					// is created first if it does not exist; the default group itself is never
 					// deleted.
-					var defaultEvGroup = EventGroupHandler.GetByFolderName(Authentication.CurrentUser, EventAccessHelper.AccessLevel, "@DefaultEventGroup") ?? CreateEventGroup("@DefaultEventGroup", true);
+					var defaultEvGroup = EventGroupHandler.GetByFolderName(Authentication.CurrentUser, EventAccessHelper.AccessLevel, "@DefaultEventGroup");
+					if (defaultEvGroup == null)
+					{
+						defaultEvGroup = new EventGroupEntity {EventGroupName = "@DefaultEventGroup", IsDefaultGroup = true};
+						defaultEvGroup.Save(Authentication.CurrentUser, EventAccessHelper.AccessLevel);
+					}
 					RemapEventGroup(currentEventGroup.EventGroupName, defaultEvGroup.EventGroupName);
 					EventGroupHandler.Delete(Authentication.CurrentUser, EventAccessHelper.AccessLevel, currentEventGroup.GUID);
 				}
