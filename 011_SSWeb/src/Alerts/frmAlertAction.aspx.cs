@@ -306,7 +306,7 @@ namespace SSWeb.Alerts
 				// TimeSpan inputs are rendered as a dropdown of prefilled choices; every other
 				// input type becomes a text box.
 				case ConditionInputType.TimeSpan:
-				case ConditionInputType.SELECTPREFILL: // mended: the profile input (SELECTPREFILL, a list prefill) came as an empty text box
+				case ConditionInputType.SELECTPREFILL: // a list prefill (the alert profile input): a dropdown too
 					genControl = BuildDropDownList("input_" + i.Key, i.PrefillKey, sVal,e);
 					break;
 				default:

@@ -283,7 +283,7 @@ namespace SSWeb.Alerts
                 {
                     foreach (EvbeDex.Events.EventAction eventAction in eventHook.GetActionsClone())
                     {
-                        if (eventAction.Key == "AlertAction") // mended: compared ResourceID ("@EventAction_Alert"), which never is "AlertAction"
+                        if (eventAction.Key == "AlertAction") // the action's key; its ResourceID is "@EventAction_Alert"
                         {
                             // The match on the GUID is exact and case-sensitive, so it relies on
                             // the checked-row id having the same form as the stored input value.
