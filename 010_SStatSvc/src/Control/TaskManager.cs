@@ -209,24 +209,24 @@ namespace SStatSvc.Control
         public void StopProcessingSite(int siteID)
         {
             Queue temp = new Queue();
-            ArrayList temp2 = new ArrayList();
+            ArrayList siteTasks = new ArrayList();
             lock (TaskManagerLocker)
             {
                 foreach (TaskThread t in CurrentTasks)
                 {
                     if (t.SiteID == siteID)
                     {
-                        temp2.Add(t);
+                        siteTasks.Add(t);
                     }
                 }
-                foreach (TaskThread r in temp2)
+                foreach (TaskThread r in siteTasks)
                 {
                     // Running tasks for the site are stopped and removed. Its pending tasks are
                     // then dropped while the rest keep their order.
                     r.StopProcessing();
                     CurrentTasks.Remove(r);
                 }
-                temp2.Clear();
+                siteTasks.Clear();
                 foreach (TaskThread t in PendingTasks)
                 {
                     if (t.SiteID != siteID)

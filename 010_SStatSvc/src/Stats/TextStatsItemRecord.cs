@@ -33,8 +33,8 @@ namespace SStatSvc.Stats
         {
             // Characters plus one length byte, plus five four-byte values for the hourly part,
             // giving 13 for a three-character value.
-            int temp2 = Value.Length + 1 + 4 + 4 + 4 + 4 + 4;	// For the string plus hours
-            writer.Write(temp2);
+            int recordLength = Value.Length + 1 + 4 + 4 + 4 + 4 + 4;	// For the string plus hours
+            writer.Write(recordLength);
             writer.Write(Value);
 
             SaveHourlyData(writer);

@@ -34,8 +34,8 @@ namespace SStatSvc.Stats
         {
             // One more four-byte field than the plain text record, for the spider ID written ahead
             // of the value.
-            int temp2 = Value.Length + 1 + 4 + 4 + 4 + 4 + 4 + 4;	// For the string, the spider ID, plus hours
-            writer.Write(temp2);
+            int recordLength = Value.Length + 1 + 4 + 4 + 4 + 4 + 4 + 4;	// For the string, the spider ID, plus hours
+            writer.Write(recordLength);
 
             writer.Write(SpiderID);
             writer.Write(Value);

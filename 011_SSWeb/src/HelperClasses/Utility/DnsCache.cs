@@ -48,11 +48,11 @@ public class DnsCache
             }
         }
         string hostName;
-        bool flag = false;
+        bool fromCache = false;
         try
         {
-            flag = TryResolveFromCache(item, out hostName);
-            if (!flag)
+            fromCache = TryResolveFromCache(item, out hostName);
+            if (!fromCache)
             {
                 hostName = Dns.GetHostEntry(item).HostName;
             }
@@ -63,7 +63,7 @@ public class DnsCache
             // the cache is cleared.
             hostName = "Failed while trying to resolve";
         }
-        if (!flag)
+        if (!fromCache)
         {
             AddToCache(item, hostName);
         }

@@ -153,20 +153,20 @@ public static class MiscFunctions
     /// </summary>
     public static int GetMaxRowOption()
     {
-        string[] array = AppConfigFile.Settings.RowOptionsList.Split(',');
+        string[] rowOptions = AppConfigFile.Settings.RowOptionsList.Split(',');
         int result = 0;
-        bool flag = true;
-        string[] array2 = array;
-        foreach (string text in array2)
+        bool isFirst = true;
+        string[] array2 = rowOptions;
+        foreach (string rowOption in array2)
         {
-            if (flag)
+            if (isFirst)
             {
-                result = int.Parse(text);
-                flag = false;
+                result = int.Parse(rowOption);
+                isFirst = false;
             }
-            else if (int.Parse(text) > result)
+            else if (int.Parse(rowOption) > result)
             {
-                result = int.Parse(text);
+                result = int.Parse(rowOption);
             }
         }
         return result;
