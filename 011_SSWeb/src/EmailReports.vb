@@ -301,33 +301,33 @@ Public Class BackgroundTasks
                     tmpTempTime = objConfigSettings.EmailReportsSendInterval * 60
 
                     For i = 0 To tmpTempTime - 1
-                        Dim xx As Integer = 0
-                        xx = 0
+                        Dim sleepCount As Integer = 0
+                        sleepCount = 0
 
                         Do
                             Thread.Sleep(10000)
                             If abortThread Then Exit While
 
-                            xx = xx + 1
-                        Loop Until xx > 5
+                            sleepCount = sleepCount + 1
+                        Loop Until sleepCount > 5
                     Next
 
                 Catch ex As Exception
                     ' After an error, logs it and waits 2 × 6 × 10 s = 120 s before the next
                     ' cycle.
                     Log.Trace(ex)
-                    Dim x As Integer = 0
+                    Dim pauseCount As Integer = 0
                     Do
-                        Dim kk As Integer = 0
-                        kk = 0
+                        Dim sleepCount As Integer = 0
+                        sleepCount = 0
                         Do
                             Thread.Sleep(10000)
                             If abortThread Then Exit While
 
-                            kk = kk + 1
-                        Loop Until kk > 5
-                        x = x + 1
-                    Loop Until x > 1
+                            sleepCount = sleepCount + 1
+                        Loop Until sleepCount > 5
+                        pauseCount = pauseCount + 1
+                    Loop Until pauseCount > 1
                 End Try
             End While
         End Sub

@@ -26,7 +26,7 @@ Partial Public Class ReportRenderer
         Dim settings As ConfigSettings = AppConfigFile.Settings
         Dim numCols As Integer = report.tableColumns
         Dim item As New ConfigReportItem
-        Dim tmp, retStr, tmp2 As String
+        Dim chartHtml, retStr, tableHtml As String
         Dim result As DataTable
         Dim bFirstFilter As Boolean
         Dim filterItem As ConfigReportItemFilter
@@ -137,84 +137,84 @@ Partial Public Class ReportRenderer
                 If result.Rows.Count <> 0 Then
                     If reportItem.reportType.StartsWith("Geographic-Country-") Then
                         If user.ShowCharts Then
-                            tmp = generateMap(graph, result, False, reportItem.reportType.Substring("Geographic-Country-".Length), numToShow, True)
+                            chartHtml = generateMap(graph, result, False, reportItem.reportType.Substring("Geographic-Country-".Length), numToShow, True)
                         Else
-                            tmp = ""
+                            chartHtml = ""
                         End If
-                        tmp2 = generateDefaultTable(reportItem, result, numToShow, user, False)
+                        tableHtml = generateDefaultTable(reportItem, result, numToShow, user, False)
                     ElseIf reportItem.reportType.StartsWith("Geographic-Region-") Then
                         If user.ShowCharts Then
-                            tmp = generateMap(graph, result, False, reportItem.reportType.Substring("Geographic-Region-".Length), numToShow, True)
+                            chartHtml = generateMap(graph, result, False, reportItem.reportType.Substring("Geographic-Region-".Length), numToShow, True)
                         Else
-                            tmp = ""
+                            chartHtml = ""
                         End If
-                        tmp2 = generateDefaultTable(reportItem, result, numToShow, user, False)
+                        tableHtml = generateDefaultTable(reportItem, result, numToShow, user, False)
                     Else
                         Select Case reportItem.reportType
                             Case "Default"
                                 If user.ShowCharts Then
-                                    tmp = generateDefaultChart(graph, result, False, reportItem.rows, True)
+                                    chartHtml = generateDefaultChart(graph, result, False, reportItem.rows, True)
                                 Else
-                                    tmp = ""
+                                    chartHtml = ""
                                 End If
-                                tmp2 = generateDefaultTable(reportItem, result, numToShow, user, False)
+                                tableHtml = generateDefaultTable(reportItem, result, numToShow, user, False)
                             Case "Day"
                                 If user.ShowCharts Then
-                                    tmp = generateDayOfWeekChart(graph, result, False, True)
+                                    chartHtml = generateDayOfWeekChart(graph, result, False, True)
                                 Else
-                                    tmp = ""
+                                    chartHtml = ""
                                 End If
-                                tmp2 = generateDefaultTable(reportItem, result, 0, user, False)
+                                tableHtml = generateDefaultTable(reportItem, result, 0, user, False)
                             Case "Date"
                                 If user.ShowCharts Then
-                                    tmp = generateDateChart(graph, result, False, True)
+                                    chartHtml = generateDateChart(graph, result, False, True)
                                 Else
-                                    tmp = ""
+                                    chartHtml = ""
                                 End If
-                                tmp2 = generateDefaultTable(reportItem, result, 0, user, False)
+                                tableHtml = generateDefaultTable(reportItem, result, 0, user, False)
                             Case "Hourly"
                                 If user.ShowCharts Then
-                                    tmp = generateHourlyChart(graph, result, False, True)
+                                    chartHtml = generateHourlyChart(graph, result, False, True)
                                 Else
-                                    tmp = ""
+                                    chartHtml = ""
                                 End If
-                                tmp2 = generateDefaultTable(reportItem, result, 0, user, False)
+                                tableHtml = generateDefaultTable(reportItem, result, 0, user, False)
 
                             Case "Path"
                                 If user.ShowCharts Then
-                                    tmp = generateDefaultChart(graph, result, False, reportItem.rows, True)
+                                    chartHtml = generateDefaultChart(graph, result, False, reportItem.rows, True)
                                 Else
-                                    tmp = ""
+                                    chartHtml = ""
                                 End If
-                                tmp2 = generateDefaultTable(reportItem, result, numToShow, user, False)
+                                tableHtml = generateDefaultTable(reportItem, result, numToShow, user, False)
                             Case "ByEngine"
-                                tmp = ""
-                                tmp2 = generateByEngineTable(reportItem, result, numToShow, user, False)
+                                chartHtml = ""
+                                tableHtml = generateByEngineTable(reportItem, result, numToShow, user, False)
                             Case "Month"
                                 If user.ShowCharts Then
-                                    tmp = generateMonthChart(graph, result, False, True)
+                                    chartHtml = generateMonthChart(graph, result, False, True)
                                 Else
-                                    tmp = ""
+                                    chartHtml = ""
                                 End If
-                                tmp2 = generateDefaultTable(reportItem, result, numToShow, user, False)
+                                tableHtml = generateDefaultTable(reportItem, result, numToShow, user, False)
                             Case "Pie"
                                 If user.ShowCharts Then
-                                    tmp = generateDefaultChart(graph, result, False, -1, True)
+                                    chartHtml = generateDefaultChart(graph, result, False, -1, True)
                                 Else
-                                    tmp = ""
+                                    chartHtml = ""
                                 End If
-                                tmp2 = generateDefaultTable(reportItem, result, numToShow, user, False)
+                                tableHtml = generateDefaultTable(reportItem, result, numToShow, user, False)
                             Case "Visitor"
-                                tmp = ""
-                                tmp2 = generateDefaultTable(reportItem, result, numToShow, user, False)
+                                chartHtml = ""
+                                tableHtml = generateDefaultTable(reportItem, result, numToShow, user, False)
                         End Select
                     End If
                 Else
-                    tmp = ""
-                    tmp2 = "<div class='tiptext'><font size=2>&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;" & reportItem.reportItemName & " returned no data for the date range.</Font></div>"
+                    chartHtml = ""
+                    tableHtml = "<div class='tiptext'><font size=2>&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;" & reportItem.reportItemName & " returned no data for the date range.</Font></div>"
                 End If
-                arrReportItemContents(strContentsIndex, 0) = tmp
-                arrReportItemContents(strContentsIndex, 1) = tmp2
+                arrReportItemContents(strContentsIndex, 0) = chartHtml
+                arrReportItemContents(strContentsIndex, 1) = tableHtml
                 arrReportItemContents(strContentsIndex, 2) = reportItem.reportItemName
 
                 strContentsIndex += 1
@@ -363,7 +363,7 @@ Partial Public Class ReportRenderer
         Dim key As String = GetImageEnding()
 
         'For the email reports:
-        'name of the tmp chart file's file name
+        'name of the chartHtml chart file's file name
         strTmpChartName = WebSiteConstants.PhysicalChartImagesPath & "chartwsu" & key & ".jpg"
 
         ' Create the renderer targeting a Bitmap object
