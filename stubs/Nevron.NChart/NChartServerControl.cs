@@ -111,7 +111,7 @@ namespace Nevron.NChartServer
                 if (codec.FormatID == format.Guid)
                 {
                     EncoderParameters parameters = new EncoderParameters(1);
-                    parameters.Param[0] = new EncoderParameter(System.Drawing.Imaging.Encoder.Quality, (long)quality);
+                    parameters.Param[0] = new EncoderParameter(System.Drawing.Imaging.Encoder.Quality, quality);
                     bitmap.Save(stream, codec, parameters);
                     return;
                 }

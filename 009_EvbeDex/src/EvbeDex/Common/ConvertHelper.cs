@@ -18,7 +18,7 @@ namespace EvbeDex.Common
 			if (ip.AddressFamily != AddressFamily.InterNetwork)
 				return 0;
 			byte[] b = ip.GetAddressBytes();
-			return (long)((uint)b[0] | ((uint)b[1] << 8) | ((uint)b[2] << 16) | ((uint)b[3] << 24));
+			return (uint)b[0] | ((uint)b[1] << 8) | ((uint)b[2] << 16) | ((uint)b[3] << 24);
 		}
 	}
 }

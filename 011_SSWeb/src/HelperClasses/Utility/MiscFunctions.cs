@@ -156,8 +156,7 @@ public static class MiscFunctions
         string[] rowOptions = AppConfigFile.Settings.RowOptionsList.Split(',');
         int result = 0;
         bool isFirst = true;
-        string[] array2 = rowOptions;
-        foreach (string rowOption in array2)
+        foreach (string rowOption in rowOptions)
         {
             if (isFirst)
             {
