@@ -12,7 +12,7 @@ namespace RalveLia.Config {
 		/// ID used whenever an old offset or old ID has no mapping; it is the ID given for offset
 		/// 0.
 		/// </summary>
-		public static int GetDefaultID() { return 85; }
+		public static int GetDefaultID() { return TimeZoneImporter.DefaultIndex; }
 
 		/// <summary>
 		/// Every zone of the time zone list, with its current offset (daylight saving included).

@@ -447,7 +447,7 @@ namespace SStatSvc.Control
           {
             // Only transient failures on the passive data connection are retried. Every other
             // failure falls through to the common log-and-quit path below.
-            bool isRetryable = ((args.reply.replyCode >= 400) && (args.reply.replyCode < 500)) || ((args.reply.replyCode == 5000)); //connection closed
+            bool isRetryable = ((args.reply.replyCode >= 400) && (args.reply.replyCode < 500)) || ((args.reply.replyCode == FtpControlSession.ConnectionClosedCode)); //connection closed
             if (isRetryable)
             {
               //reject the download, but let go of what could turn into hundreds of MB's of data:

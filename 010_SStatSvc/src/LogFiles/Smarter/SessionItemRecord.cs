@@ -380,7 +380,7 @@ namespace SStatSvc.LogFiles.Smarter
                         if (lookup.QueryStringItems.ItemCount % 10000 == 0 && lookup.QueryStringItems.ItemCount > 20000 && lookup.QueryStringItems.LastItemCount != lookup.QueryStringItems.ItemCount)
                         {
                             lookup.QueryStringItems.LastItemCount = lookup.QueryStringItems.ItemCount;
-                            string[] ignoreItems = lookup.QueryStringItems.IdentifyRandomQueryItems(25000);
+                            string[] ignoreItems = lookup.QueryStringItems.IdentifyRandomQueryItems(LookupFile_QueryItem.DefaultRandomElementThreshold);
                             foreach (string ignore in ignoreItems)
                             {
                                 // GetIndex runs only when the name is not already listed. Each
