@@ -158,7 +158,7 @@ namespace SStatSvc.Queries
 		/// </summary>
 		public static String GetSpiderFilter(StatsQuery query)
 		{
-			String text = (String)query.qi.GetVariable("SpiderFilter");
+			String text = query.qi.GetVariable("SpiderFilter");
 			if(text == null)
 			{
 				text = "";
@@ -217,7 +217,7 @@ namespace SStatSvc.Queries
 			}
 
 			// Build filter list
-            String[] Filters = ((String)query.qi.GetVariable("Filters")).Split('\n');
+            String[] Filters = query.qi.GetVariable("Filters").Split('\n');
 			for(int i=0; i<Filters.Length; i++)
 			{
 				Filters[i] = Filters[i].Trim();

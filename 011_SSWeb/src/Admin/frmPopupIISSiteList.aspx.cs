@@ -29,7 +29,7 @@ namespace SSWeb.Admin {
 
 		private void Page_Load(object sender, System.EventArgs e) {
 			if (!IsPostBack) {
-				serverAddress = (string)Request.QueryString["serverAddress"];
+				serverAddress = Request.QueryString["serverAddress"];
 				// If no serverAddress is given, the local machine is used.
 				if (serverAddress == null) serverAddress = "127.0.0.1";
 				FillIISSiteList();

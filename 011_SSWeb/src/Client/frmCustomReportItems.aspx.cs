@@ -123,8 +123,8 @@ namespace SSWeb.Client
 			dtCustomReportItems.Columns.Add("DeleteLink");
 			dtCustomReportItems.Columns.Add("NavLinks");
 
-			((DataGrid)HoverGridResults).Columns[0].HeaderText = PageString("Move");
-			((DataGrid)HoverGridResults).Columns[1].HeaderText = PageString("Name");
+			HoverGridResults.Columns[0].HeaderText = PageString("Move");
+			HoverGridResults.Columns[1].HeaderText = PageString("Name");
 
 			foreach (CustomReportRequest crr in crrs)
 			{
@@ -151,8 +151,8 @@ namespace SSWeb.Client
 				dtCustomReportItems.Rows.Add(tempRow);
 			}
 
-			((BaseDataList)HoverGridResults).DataSource = dtCustomReportItems; 
-			((System.Web.UI.Control)HoverGridResults).DataBind();
+			HoverGridResults.DataSource = dtCustomReportItems; 
+			HoverGridResults.DataBind();
 		}
 
 		private void DeleteReportItem(string guid)

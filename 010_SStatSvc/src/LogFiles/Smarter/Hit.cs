@@ -452,7 +452,7 @@ namespace SStatSvc.LogFiles.Smarter
 			byte[] buffer = new byte[recordLength];
 			// The buffer holds exactly recordLength bytes; a truncated stream gives a shorter
 			// array and BlockCopy throws.
-			buffer = reader.ReadBytes((int)recordLength);
+			buffer = reader.ReadBytes(recordLength);
 
 			Buffer.BlockCopy(buffer, offset, intBuffer, 0, 4);
 			dataFlag = intBuffer[0];

@@ -23,7 +23,7 @@ namespace SSWeb.UserControls.Popups
 			// and cached again.
 			get
 			{
-				var tmp = ViewState["CurrentColumns"] as object;
+				var tmp = ViewState["CurrentColumns"];
 				var columns = new List<GridColumnConfig>();
 
 				if (tmp != null)
