@@ -23,11 +23,11 @@ namespace SSWeb.UserControls.Popups
 			// and cached again.
 			get
 			{
-				var tmp = ViewState["CurrentColumns"];
+				var savedColumns = ViewState["CurrentColumns"];
 				var columns = new List<GridColumnConfig>();
 
-				if (tmp != null)
-					columns = (List<GridColumnConfig>)tmp;
+				if (savedColumns != null)
+					columns = (List<GridColumnConfig>)savedColumns;
 
 				// A saved list that is empty is treated as missing and replaced, so the page never
 				// works from zero columns.
@@ -79,8 +79,8 @@ namespace SSWeb.UserControls.Popups
 				SetupType mode = SetupType.Unknown;
 				// A missing type parameter counts as empty, so the mode comes back Unknown rather
 				// than throwing; the match ignores case.
-				var tmp = (Request.QueryString["type"] ?? string.Empty).ToLowerInvariant();
-				if (tmp == "sites") mode = SetupType.Sites;
+				var typeName = (Request.QueryString["type"] ?? string.Empty).ToLowerInvariant();
+				if (typeName == "sites") mode = SetupType.Sites;
 				return mode;
 			}
 		}
@@ -180,16 +180,16 @@ namespace SSWeb.UserControls.Popups
 		public void SaveSelectedColumns()
 		{
 			// Save off selected columns
-			var tmp = new List<GridColumnConfig>();
+			var columns = new List<GridColumnConfig>();
 			foreach (var item in CurrentColumns)
 			{
 				// Browsers post only the checked boxes, so a missing form key means the column is
 				// unchecked.
 				item.Selected = Request.Form[string.Format("chk_column_{0}", item.ID)] != null;
-				tmp.Add(item);
+				columns.Add(item);
 			}
 
-			CurrentColumns = tmp;
+			CurrentColumns = columns;
 		}
 		#endregion
 
