@@ -45,7 +45,7 @@ Public Class BrowseForm
 
         If Not IsPostBack Then
             If Not Request.QueryString("path") Is Nothing Then
-                Me.Path = CStr(Request.QueryString("path"))
+                Me.Path = Request.QueryString("path")
                 FullPathLabel.Text = Me.Path.Replace("\", "\ ")
             End If
             ServerIP = Request.QueryString("server")

@@ -64,15 +64,15 @@ Namespace SSWeb
                     i = WinXPMenuIn.TopGroup.Items.Add()
                     i.Image = "MENU-home.gif"
                     If IsLicenseActivated Then
-                        i.URL = CStr(SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/Admin/frmSiteManagement.aspx")
+                        i.URL = SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/Admin/frmSiteManagement.aspx"
                     Else
-                        i.URL = CStr(SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/Admin/frmLicensing.aspx")
+                        i.URL = SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/Admin/frmLicensing.aspx"
                     End If
                 Else
                     WinXPMenuIn.TopGroup.CssClass = "mainmenu"
                     i = WinXPMenuIn.TopGroup.Items.Add()
                     i.Image = "MENU-home.gif"
-                    i.URL = CStr(SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/Client/frmCustomerWelcome.aspx")
+                    i.URL = SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/Client/frmCustomerWelcome.aspx"
                 End If
 
                 WinXPMenuIn.TopGroup.CssClass = "mainmenu"
@@ -103,7 +103,7 @@ Namespace SSWeb
                     i = newGroup.Items.Add()
                     i.ID = "i_ActivateProduct"
                     i.Label = "Activate Product"
-                    i.URL = CStr(SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/Admin/frmLicensing.aspx")
+                    i.URL = SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/Admin/frmLicensing.aspx"
                     AddMenuBreak(newGroup)
                     AddMenuBreak(newGroup)
                 End If
@@ -116,7 +116,7 @@ Namespace SSWeb
                     i = newGroup.Items.Add()
                     i.ID = "i_HelpGettingStarted"
                     i.Label = "Getting Started"
-                    i.URL = CStr(SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/SidebarFrames.aspx?enablehelp=true")
+                    i.URL = SSWeb.Utility.WebSiteConstants.VirtualAppPathNS & "/SidebarFrames.aspx?enablehelp=true"
                     i.URLTarget = "_top"
                     AddMenuBreak(newGroup)
                 End If

@@ -208,11 +208,11 @@ Namespace SSWeb
             ' One leading "*" is dropped and a "." is added if missing. For example, "*jpg"
             ' becomes "jpg" and then ".jpg", "*.jpg" becomes ".jpg", and "aspx" becomes ".aspx".
             ' There is no duplicate check, so an extension already listed is added again.
-            If CStr(txtDynamicAdd.Text).StartsWith("*") Then
-                txtDynamicAdd.Text = CStr(txtDynamicAdd.Text).Substring(1)
+            If txtDynamicAdd.Text.StartsWith("*") Then
+                txtDynamicAdd.Text = txtDynamicAdd.Text.Substring(1)
             End If
 
-            If Not CStr(txtDynamicAdd.Text).StartsWith(".") Then
+            If Not txtDynamicAdd.Text.StartsWith(".") Then
                 txtDynamicAdd.Text = "." & txtDynamicAdd.Text
             End If
 
