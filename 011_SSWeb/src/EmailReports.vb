@@ -177,7 +177,7 @@ Public Class BackgroundTasks
             Log.Trace("Starting Email reports Thread", "EmailTracing_Server.log")
 
 
-            Dim tmpTempTime As Integer
+            Dim waitMinutes As Integer
             Dim objConfigSettings As ConfigSettings
             While Not abortThread
                 Try
@@ -298,9 +298,9 @@ Public Class BackgroundTasks
                     ' Each count waits 6 × 10 s = 60 s, so an interval of 24 waits about 1440
                     ' minutes. The wait starts after the reports finish. Exit While ends the
                     ' worker on abort.
-                    tmpTempTime = objConfigSettings.EmailReportsSendInterval * 60
+                    waitMinutes = objConfigSettings.EmailReportsSendInterval * 60
 
-                    For i = 0 To tmpTempTime - 1
+                    For i = 0 To waitMinutes - 1
                         Dim sleepCount As Integer = 0
                         sleepCount = 0
 
