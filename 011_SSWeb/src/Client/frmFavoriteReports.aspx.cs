@@ -93,7 +93,7 @@ namespace SSWeb.Client
 
 			// Transform the reports to something that the grid can deal with
 			var gridDataSource = from frr in reports
-			                     select new cf<string, string>(frr.guid, frr.friendlyName);
+			                     select new IdNamePair<string, string>(frr.guid, frr.friendlyName);
 
 			// Figure out which sort to use
 			if (HyperGrid1.SortString.IsNullOrEmpty())

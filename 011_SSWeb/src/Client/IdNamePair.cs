@@ -3,9 +3,9 @@ namespace SSWeb.Client
     /// <summary>
     /// A grid row of an id and the name shown for it
     /// </summary>
-    public class cf<TId, TName>
+    public class IdNamePair<TId, TName>
     {
-        public cf(TId id, TName displayName)
+        public IdNamePair(TId id, TName displayName)
         {
             ID = id;
             DisplayName = displayName;
