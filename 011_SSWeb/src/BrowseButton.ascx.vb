@@ -75,12 +75,12 @@ Public Class BrowseButton
                                     "    {4}" & _
                                     "    nWindow = window.open(""{1}Components/BrowseForm.aspx?path=""+caldate+""&server=""+server+""&formloc=""+formloc, ""PopupCalendar"", ""toolbar=0,width=250,height=300,resizable=1""); {4}" & _
                                     "  {3}{4}" & _
-                                    "</SCRIPT>{4}", Me.UniqueID.Replace(CChar(":"), CChar("_")), WebSiteConstants.VirtualAppPath, "{", "}", System.Environment.NewLine)
+                                    "</SCRIPT>{4}", Me.UniqueID.Replace(CChar(":"), CChar("_")).Replace(CChar("$"), CChar("_")), WebSiteConstants.VirtualAppPath, "{", "}", System.Environment.NewLine)
         If ServerIP = "" Then
             BrowseButtonLabel.Text = ""
         Else
             BrowseButtonLabel.Text = String.Format("<a href=""#"" id=""{2}_DateDropdownButton"" onclick=""show_browse{2}('{0}.{2}_BrowseLocation', {0}.{2}_BrowseLocation.value, '" & ServerIP & "'); return false;""  name=""{2}_DateDropdownButton"" class=""button"">Browse</A>", _
-                                               FormName, WebSiteConstants.VirtualAppPath, Me.UniqueID.Replace(CChar(":"), CChar("_")))
+                                               FormName, WebSiteConstants.VirtualAppPath, Me.UniqueID.Replace(CChar(":"), CChar("_")).Replace(CChar("$"), CChar("_")))
         End If
 
     End Sub

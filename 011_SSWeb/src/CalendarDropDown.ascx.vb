@@ -28,9 +28,9 @@ Public Class CalendarDropDown
                                   "    caldate = caldate.replace(""/"","".""); {4}" & _
                                   "    nWindow = window.open(""{1}Calendar/frmPopupCalendar.aspx?date=""+caldate+""&formloc=""+formloc, ""PopupCalendar"", ""toolbar=0,width=255,height=250,resizable=0""); {4}" & _
                                   "  {3}{4}" & _
-                                  "</SCRIPT>{4}", Me.UniqueID.Replace(CChar(":"), CChar("_")), WebSiteConstants.VirtualAppPath, "{", "}", System.Environment.NewLine)
+                                  "</SCRIPT>{4}", Me.UniqueID.Replace(CChar(":"), CChar("_")).Replace(CChar("$"), CChar("_")), WebSiteConstants.VirtualAppPath, "{", "}", System.Environment.NewLine)
 
-        lblDate.Text = String.Format("<a onclick=""show_calendar{2}('{0}.{2}_txtDate', {0}.{2}_txtDate.value)""  onmouseover='document[""{2}_DateDropdownButtonImg""].src = ""{1}images/BTN-calenderdrop-h.gif""; return true;'  onmouseout='document[""{2}_DateDropdownButtonImg""].src = ""{1}images/BTN-calenderdrop-n.gif""; return true;'  name=""{2}_DateDropdownButton""><IMG align=""absmiddle"" name=""{2}_DateDropdownButtonImg"" src=""{1}images/BTN-calenderdrop-n.gif"" border=""0""></A>", FormName, WebSiteConstants.VirtualAppPath, Me.UniqueID.Replace(CChar(":"), CChar("_")))
+        lblDate.Text = String.Format("<a onclick=""show_calendar{2}('{0}.{2}_txtDate', {0}.{2}_txtDate.value)""  onmouseover='document[""{2}_DateDropdownButtonImg""].src = ""{1}images/BTN-calenderdrop-h.gif""; return true;'  onmouseout='document[""{2}_DateDropdownButtonImg""].src = ""{1}images/BTN-calenderdrop-n.gif""; return true;'  name=""{2}_DateDropdownButton""><IMG align=""absmiddle"" name=""{2}_DateDropdownButtonImg"" src=""{1}images/BTN-calenderdrop-n.gif"" border=""0""></A>", FormName, WebSiteConstants.VirtualAppPath, Me.UniqueID.Replace(CChar(":"), CChar("_")).Replace(CChar("$"), CChar("_")))
         DateValue = DateValue
     End Sub
 
