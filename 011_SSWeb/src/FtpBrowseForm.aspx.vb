@@ -22,6 +22,7 @@ Public Class FtpBrowseForm
         'CODEGEN: This method call is required by the Web Form Designer
         'Do not modify it using the code editor.
         InitializeComponent()
+        Me.RegisterRequiresViewStateEncryption()
     End Sub
 
 #End Region

@@ -202,6 +202,41 @@ Public Class WebRootTests
     End Sub
 
     <Fact>
+    Public Sub FtpBrowsePopupOpensAFolderAndKeepsThePasswordOutOfThePage()
+        Dim root As String = Path.Combine(web.Root, "ftproot")
+        Directory.CreateDirectory(Path.Combine(root, "logs", "sub"))
+        File.WriteAllText(Path.Combine(root, "logs", "sub", "ex1.log"), "one")
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & port & " -u user -P secretpw -d " & root) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Try
+            For i As Integer = 0 To 99
+                Try
+                    Using c As New TcpClient("127.0.0.1", port)
+                    End Using
+                    Exit For
+                Catch ex As SocketException
+                    Threading.Thread.Sleep(100)
+                End Try
+            Next
+            Dim page As String = "Components/FtpBrowseForm.aspx?path=/logs&FtpServer=127.0.0.1&FtpPort=" & port & "&FtpUsername=user&FtpPassword=secretpw&formloc=Form1.FtpDirectory"
+            Dim html As String = web.Client.GetStringAsync(page).Result
+            Assert.Contains("<option value=""/logs/sub"">[sub]</option>", html)
+            Dim state As String = Regex.Match(html, "id=""__VIEWSTATE"" value=""([^""]*)""").Groups(1).Value
+            Assert.DoesNotContain("secretpw", Text.Encoding.UTF8.GetString(Convert.FromBase64String(state)))
+
+            ' Picking a folder posts the page back, which lists that folder.
+            Dim opened As HttpResponseMessage = web.PostBack(page, New Dictionary(Of String, String) From {{"ListBox1", "/logs/sub"}})
+            Assert.Equal(HttpStatusCode.OK, opened.StatusCode)
+            Assert.Contains("<option value=""/logs/sub/"">ex1.log</option>", opened.Content.ReadAsStringAsync().Result)
+        Finally
+            ftp.Kill()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AdministratorSignsInAndLandsOnLicensingWhileUnactivated()
         Dim client As HttpResponseMessage = web.Client.GetAsync("Client/Reports/frmEmailThisReport.aspx").Result
         Assert.Equal(HttpStatusCode.Redirect, client.StatusCode)
