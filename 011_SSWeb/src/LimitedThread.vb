@@ -17,6 +17,7 @@ Public Class LimitedThread
     Private onaborted As ThreadStart = Nothing
     Private Shared TimedThreadList As New ArrayList(100)
     Private Shared ControllerThread As Thread = Nothing
+    Private Shared ReadOnly ControllerLock As New Object()
 
     Public Sub New(ByVal start As ThreadStart)
         internalStart = start
@@ -41,11 +42,16 @@ Public Class LimitedThread
     ''' new controller.
     ''' </summary>
     Private Shared Sub ControlLoop()
-        While RunningThreads > 0
+        Do
             Thread.Sleep(15)
             CleanThreads()
-        End While
-        ControllerThread = Nothing
+            SyncLock ControllerLock
+                If RunningThreads <= 0 Then
+                    ControllerThread = Nothing
+                    Return
+                End If
+            End SyncLock
+        Loop
     End Sub
     Private Shared Sub CleanThreads()
         Dim removalList As New ArrayList()
@@ -72,17 +78,19 @@ Public Class LimitedThread
     End Sub
 
     Public Sub Start()
-        If ControllerThread Is Nothing Then
-            ControllerThread = New Thread(AddressOf ControlLoop)
-            ControllerThread.Name = "LimitedThread Controller"
-            ControllerThread.Start()
-        End If
         ' Blocks the caller until fewer than MaxThreads are counted as running.
-        Do While RunningThreads >= MaxThreads
+        Do While Interlocked.Increment(RunningThreads) > MaxThreads
+            Interlocked.Decrement(RunningThreads)
             Thread.Sleep(1)
         Loop
+        SyncLock ControllerLock
+            If ControllerThread Is Nothing Then
+                ControllerThread = New Thread(AddressOf ControlLoop)
+                ControllerThread.Name = "LimitedThread Controller"
+                ControllerThread.Start()
+            End If
+        End SyncLock
         InnerThread.Start()
-        Interlocked.Increment(RunningThreads)
         ' Only timed when MSBeforeAbort > 0. The one-argument constructor leaves -1, so such
         ' threads are never aborted.
         If internalAbortTime > 0 Then

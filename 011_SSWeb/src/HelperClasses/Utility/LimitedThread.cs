@@ -23,6 +23,7 @@ namespace SSWeb.HelperClasses.Utility
         private int internalAbortTime = -1;
         private static System.Collections.ArrayList TimedThreadList = new System.Collections.ArrayList(100);
         private static System.Threading.Thread ControllerThread = null;
+        private static readonly object ControllerLock = new object();
         private ThreadStart onaborted;
 
         private LimitedThread()
@@ -47,12 +48,19 @@ namespace SSWeb.HelperClasses.Utility
 
         private static void ControlLoop()
         {
-            while (RunningThreads > 0)
+            while (true)
             {
                 System.Threading.Thread.Sleep(15);
                 CleanThreads();
+                lock (ControllerLock)
+                {
+                    if (RunningThreads <= 0)
+                    {
+                        ControllerThread = null;
+                        return;
+                    }
+                }
             }
-            ControllerThread = null;
         }
 
        static void CleanThreads()
@@ -85,22 +93,23 @@ namespace SSWeb.HelperClasses.Utility
 
         public void Start()
         {
-            if (ControllerThread == null)
-            {
-                ControllerThread = new Thread(ControlLoop);
-                ControllerThread.Name = "LimitedThread Controller";
-                ControllerThread.Start();
-            }
             // Polls every millisecond instead of blocking; the count only drops when a DoWork
             // finally block runs.
-            while (RunningThreads >= MaxThreads)
+            while (System.Threading.Interlocked.Increment(ref RunningThreads) > MaxThreads)
             {
+                System.Threading.Interlocked.Decrement(ref RunningThreads);
                 Thread.Sleep(1);
             }
+            lock (ControllerLock)
+            {
+                if (ControllerThread == null)
+                {
+                    ControllerThread = new Thread(ControlLoop);
+                    ControllerThread.Name = "LimitedThread Controller";
+                    ControllerThread.Start();
+                }
+            }
             InnerThread.Start();
-            // The count rises after the thread starts, so a very short job can decrement before
-            // this increment.
-            System.Threading.Interlocked.Increment(ref RunningThreads);
             if (internalAbortTime > 0)
             {
                 // The start time is set after InnerThread.Start, so the limit counts from here,
