@@ -19,18 +19,17 @@ Partial Public Class frmPopupList
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        BottomButtons.Text = "<a href=""#"" class=""button"" id=okay onclick=""close_form_ok('" & Value.Replace("""", "\""").Replace("'", "\'") & "')"">OK</a> " & _
-            "<a href=""#"" class=""button"" id=cancel onclick=""close_form_cancel()"">Cancel</a> "
-
         If Not IsPostBack Then
 
-            Dim v As String = Session("CurrentSEOPhraseList").ToString()
+            Dim v As String = Convert.ToString(Session("CurrentSEOPhraseList"))
             Dim keystr As String
 
-            Dim keys As String() = v.Split(";"c)
-            For Each keystr In keys
-                ListBox1.Items.Add(keystr.Replace("@@SC@@", ";"))
-            Next
+            If Session("CurrentSEOPhraseList") IsNot Nothing Then
+                Dim keys As String() = v.Split(";"c)
+                For Each keystr In keys
+                    ListBox1.Items.Add(keystr.Replace("@@SC@@", ";"))
+                Next
+            End If
 
 
             If Not Request.QueryString("value") Is Nothing Then
@@ -38,6 +37,9 @@ Partial Public Class frmPopupList
             End If
 
         End If
+
+        BottomButtons.Text = "<a href=""#"" class=""button"" id=okay onclick=""close_form_ok('" & Value.Replace("""", "\""").Replace("'", "\'") & "')"">OK</a> " & _
+            "<a href=""#"" class=""button"" id=cancel onclick=""close_form_cancel()"">Cancel</a> "
     End Sub
 
     Public Property Value() As String

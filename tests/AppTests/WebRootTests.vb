@@ -195,6 +195,7 @@ Public Class WebRootTests
     <InlineData("Calendar/frmPopupCalendar.aspx?date=2024-03-05&formloc=Form1.txtDate", "March")>
     <InlineData("Components/BrowseForm.aspx?path=/logs&server=none", "Unable to communicate with service to get folder list")>
     <InlineData("Components/frmShowMenu.aspx?MenuItem=Reports", "Client/Reports/frmTopQueriesByPage.aspx")>
+    <InlineData("Components/frmPopupList.aspx?value=word&formloc=Form1.txtWord", "close_form_ok(")>
     Public Sub PageWithoutTheMenuOpens(ByVal page As String, ByVal expected As String)
         Dim response As HttpResponseMessage = web.Client.GetAsync(page).Result
         Assert.Equal(HttpStatusCode.OK, response.StatusCode)
