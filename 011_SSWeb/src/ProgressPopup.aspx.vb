@@ -35,6 +35,7 @@ Public Class ProgressPopup
         Dim dots As String = "<img height=18 align=absmiddle src=""" & SSWeb.Utility.WebSiteConstants.VirtualAppPath & "images/waiting.gif"">"
 
         Dim scraperList As arraylist = CType(Session(sessvar), ArrayList)
+        If scraperList Is Nothing Then scraperList = New ArrayList
         Dim names As ArrayList = New ArrayList
         Dim percents As ArrayList = New ArrayList
         Dim stext As ArrayList = New ArrayList

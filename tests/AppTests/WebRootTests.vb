@@ -196,6 +196,7 @@ Public Class WebRootTests
     <InlineData("Components/BrowseForm.aspx?path=/logs&server=none", "Unable to communicate with service to get folder list")>
     <InlineData("Components/frmShowMenu.aspx?MenuItem=Reports", "Client/Reports/frmTopQueriesByPage.aspx")>
     <InlineData("Components/frmPopupList.aspx?value=word&formloc=Form1.txtWord", "close_form_ok(")>
+    <InlineData("Components/ProgressPopup.aspx?sessvar=SEOScrapers", "id=""ClosePanel""")>
     Public Sub PageWithoutTheMenuOpens(ByVal page As String, ByVal expected As String)
         Dim response As HttpResponseMessage = web.Client.GetAsync(page).Result
         Assert.Equal(HttpStatusCode.OK, response.StatusCode)
