@@ -350,7 +350,7 @@ Partial Public Class ReportRenderer
             templateBuilder.Append("<BR><table cellspacing=0 cellpadding=0>" & vbNewLine)
 
             'must build the table in the correct order
-            If numCols = 1 Then
+            If numCols >= 1 Then
                 For intIdx As Integer = 0 To UBound(arrColumns)
                     ' Add a space between each Table
                     templateBuilder.Append("<tr><td>&nbsp;</td></tr>")
@@ -414,7 +414,7 @@ Partial Public Class ReportRenderer
                 If imageName <> "" Then
                     'Get the image to do a string from it
                     Dim oMyImage As New FileStream(WebSiteConstants.PhysicalChartImagesPath & imageName, FileMode.Open)
-                    Dim oBytes(CInt(oMyImage.Length)) As Byte
+                    Dim oBytes(CInt(oMyImage.Length) - 1) As Byte
                     Dim imageData As String
                     oMyImage.Read(oBytes, 0, CInt(oMyImage.Length))
                     oMyImage.Close()

@@ -335,7 +335,7 @@ Partial Public Class ReportRenderer
             body.Append("<body><P align=center><font class='tiptext'>" & msgSubject & "<br>Report Range: " & startDate & " to " & endDate & ".</font>" & vbCrLf)
             body.Append("<BR><table cellspacing=0 cellpadding=0>" & vbCrLf)
 
-            If tColumnsToShow = 1 Then
+            If tColumnsToShow >= 1 Then
                 Dim k As Integer
                 For k = 0 To UBound(allReports, 1)
                     body.Append("<tr><td>&nbsp;</td></tr>")

@@ -94,6 +94,9 @@ Public Class EmailReportsTests
             ' The chart goes with the mail as an image part that the page names by its Content-ID.
             Dim chart = System.Text.RegularExpressions.Regex.Match(text, "<img src='cid:(chartwsu_[-0-9a-f]+\.jpg)'>").Groups(1).Value
             Assert.Matches("(?i)content-id: <" & chart & ">", text)
+            ' The image part holds the chart file byte for byte.
+            Dim image = System.Text.RegularExpressions.Regex.Match(String.Join(vbLf, mail), "(?is)content-id: <" & chart & ">.*?\n\n([A-Za-z0-9+/=\n]+)").Groups(1).Value
+            Assert.Equal(File.ReadAllBytes(SSWeb.Utility.WebSiteConstants.PhysicalChartImagesPath & chart), Convert.FromBase64String(image))
         Finally
             ServiceWorker.StopService()
             smtp.Kill()
