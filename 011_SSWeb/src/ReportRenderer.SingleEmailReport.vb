@@ -398,7 +398,7 @@ Partial Public Class ReportRenderer
                 tmpStr = allReports(j, 0)
                 If tmpStr <> "" Then
                     Dim imageFile As New FileStream(WebSiteConstants.PhysicalChartImagesPath & tmpStr, FileMode.Open)
-                    Dim buffer(imageFile.Length) As Byte
+                    Dim buffer(imageFile.Length - 1) As Byte
                     imageFile.Read(buffer, 0, CInt(imageFile.Length))
                     imageFile.Close()
 
