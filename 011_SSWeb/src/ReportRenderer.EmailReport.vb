@@ -251,7 +251,7 @@ Partial Public Class ReportRenderer
                 objData.Clear()
             End If
         Next
-        If arrColumns(0, 1) <> "" Then
+        If intIndex > 0 AndAlso arrColumns(0, 1) <> "" Then
 
             templateBuilder.Append("<html><head><title>" & report.subReportName & "</title>" & vbNewLine)
             Dim styleSheet As String = ""

@@ -228,7 +228,7 @@ Partial Public Class ReportRenderer
 
         site = ConfigSite.GetOne(user.SiteID)
 
-        If (arrReportItemContents(0, 1) <> "") Then
+        If intSizeReportItems > 0 AndAlso (arrReportItemContents(0, 1) <> "") Then
             sb.Append("<html><head><title>" & report.subReportName & "</title>")
             printCSSText = ""
             'Perform a try catch to see if the user has themes enabled or not.
@@ -288,6 +288,26 @@ Partial Public Class ReportRenderer
                     sb.Append("<tr><td>" & arrReportItemContents(intI, 1) & "</td></tr>")
                     sb.Append("</table></td></tr>")
 
+                Next intI
+            ElseIf numCols > 1 Then
+                For intI = 0 To UBound(arrReportItemContents, 1)
+                    If intI Mod numCols = 0 Then
+                        sb.Append("<tr><td colspan=" & numCols & ">&nbsp;</td></tr><tr>")
+                    End If
+                    sb.Append("<td valign='top'>")
+                    sb.Append("<table cellspacing=0 cellpadding=0 border=0 class='datatable' width='100%'>")
+                    sb.Append("<tr><td width='100%'>")
+                    sb.Append("<table class='datatablealtheader' cellpadding='4' cellSpacing='0' align='center' width='100%'>" & vbNewLine)
+                    sb.Append("<tr><th align=left class=datatable>" & arrReportItemContents(intI, 2) & "</th></tr>" & vbNewLine)
+                    sb.Append("</table></td></tr>" & vbNewLine)
+                    If arrReportItemContents(intI, 0) <> "" Then
+                        sb.Append("<tr><td><img src='" & arrReportItemContents(intI, 0) & "'></td></tr>")
+                    End If
+                    sb.Append("<tr><td>" & arrReportItemContents(intI, 1) & "</td></tr>")
+                    sb.Append("</table></td>")
+                    If intI Mod numCols = numCols - 1 OrElse intI = UBound(arrReportItemContents, 1) Then
+                        sb.Append("</tr>")
+                    End If
                 Next intI
             End If
             sb.Append("</table>")

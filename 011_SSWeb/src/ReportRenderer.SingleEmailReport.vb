@@ -299,7 +299,7 @@ Partial Public Class ReportRenderer
         Dim tmpStr As String
         ' The message is only built when the first report produced HTML. Otherwise the failure is
         ' logged and False is returned without sending.
-        If allReports(0, 1) <> "" Then
+        If numReportItems > 0 AndAlso allReports(0, 1) <> "" Then
             body.Append("<html><head><title>" & report.subReportName & "</title>")
 
             Dim fileText As String = ""

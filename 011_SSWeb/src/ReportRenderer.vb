@@ -288,7 +288,7 @@ Partial Public Class ReportRenderer
 
             Next
 
-        ElseIf numOfCols = 2 Then
+        ElseIf numOfCols >= 2 Then
             ' Two columns
 
             numItems = report.reportItems.Length
