@@ -344,7 +344,9 @@ Partial Public Class ReportRenderer
 
 			g.DrawImage(mapstream, New Rectangle(0, 0, newWidth, newHeight), 0, 0, mapstream.Width, mapstream.Height, GraphicsUnit.Pixel, ia)
 
-			g.FillRectangle(New SolidBrush(Color.White), 0, newHeight, newWidth, 20)
+			Using whiteBrush As New SolidBrush(Color.White)
+				g.FillRectangle(whiteBrush, 0, newHeight, newWidth, 20)
+			End Using
 
 			Dim c1 As Int32 = 0
 			Dim iColor As Color
@@ -353,8 +355,10 @@ Partial Public Class ReportRenderer
 
 				' Each legend swatch sits at 10 + 560 * index / colourCount, so with 5 colours the
 				' swatches start at x = 10, 122, 234, 346 and 458.
-				g.FillRectangle(New SolidBrush(iColor), 10 + CInt(((newWidth - 20) * c1) / iDataColors.Length), newHeight + 5, 15, 10)
-				g.DrawRectangle(New Pen(Color.Black), 10 + CInt(((newWidth - 20) * c1) / iDataColors.Length), newHeight + 5, 15, 10)
+				Using swatchBrush As New SolidBrush(iColor), swatchPen As New Pen(Color.Black)
+					g.FillRectangle(swatchBrush, 10 + CInt(((newWidth - 20) * c1) / iDataColors.Length), newHeight + 5, 15, 10)
+					g.DrawRectangle(swatchPen, 10 + CInt(((newWidth - 20) * c1) / iDataColors.Length), newHeight + 5, 15, 10)
+				End Using
 				Dim ext As String = ""
 				If c1 = 0 Then
 					' The first legend entry always reads "0". Its unit is chosen from the largest
@@ -370,7 +374,9 @@ Partial Public Class ReportRenderer
 					End If
 					Dim startNum As Integer = ((MinResult - MaxResult + 1) * c1) / iDataColors.Length
 					Dim endNum As Integer = ((MinResult - MaxResult + 1) * (c1 + 1)) / iDataColors.Length - 1
-					g.DrawString("0" & ext, New Font("arial", 10, GraphicsUnit.Pixel), New SolidBrush(Color.Black), 10 + CInt(((newWidth - 20) * c1) / iDataColors.Length) + 20, newHeight + 5)
+					Using labelFont As New Font("arial", 10, GraphicsUnit.Pixel), labelBrush As New SolidBrush(Color.Black)
+						g.DrawString("0" & ext, labelFont, labelBrush, 10 + CInt(((newWidth - 20) * c1) / iDataColors.Length) + 20, newHeight + 5)
+					End Using
 				Else
 					Dim startNum As Integer
 					Dim endNum As Integer
@@ -413,7 +419,9 @@ Partial Public Class ReportRenderer
 						End If
 					End If
 
-					g.DrawString(String.Format("{0:N0} - {1:N0}{2}", startNum, endNum, ext), New Font("arial", 10, GraphicsUnit.Pixel), New SolidBrush(Color.Black), 10 + CInt(((newWidth - 20) * c1) / iDataColors.Length) + 20, newHeight + 5)
+					Using labelFont As New Font("arial", 10, GraphicsUnit.Pixel), labelBrush As New SolidBrush(Color.Black)
+						g.DrawString(String.Format("{0:N0} - {1:N0}{2}", startNum, endNum, ext), labelFont, labelBrush, 10 + CInt(((newWidth - 20) * c1) / iDataColors.Length) + 20, newHeight + 5)
+					End Using
 				End If
 				c1 += 1
 

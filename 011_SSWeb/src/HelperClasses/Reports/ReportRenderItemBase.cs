@@ -249,13 +249,13 @@ namespace SSWeb.HelperClasses.Reports
                         //Draw the image
                         using (var g = Graphics.FromImage(picHold))
                         {
-                            var f = new Font("arial", 8, GraphicsUnit.Point);
-                            var fb = new Font("arial", 8, FontStyle.Bold, GraphicsUnit.Point);
+                            using var f = new Font("arial", 8, GraphicsUnit.Point);
+                            using var fb = new Font("arial", 8, FontStyle.Bold, GraphicsUnit.Point);
                             g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBilinear;
                             g.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit;
                             g.DrawImage(img, new Rectangle(0, 0, size.Width, size.Height), 0, 0, img.Width, img.Height, GraphicsUnit.Pixel, attr);
                             // Fills the legend strip with white before the legend is drawn on it.
-                            g.FillRectangle(new SolidBrush(Color.White), 0, size.Height, size.Width, 20);
+                            g.FillRectangle(Brushes.White, 0, size.Height, size.Width, 20);
 
                             //Draw the legend
                             const int boxWidth = 15;
@@ -281,9 +281,10 @@ namespace SSWeb.HelperClasses.Reports
                                     var mSize = g.MeasureString(num, f);
                                     float x1 = x - mSize.Width;
                                     float x2 = x1 - (boxWidth + 4);
-                                    g.DrawString(num, f, new SolidBrush(Color.Black), x1, y);
-                                    g.FillRectangle(new SolidBrush(clr), x2, y, boxWidth, boxHeight);
-                                    g.DrawRectangle(new Pen(Color.Black), x2, y, boxWidth, boxHeight);
+                                    g.DrawString(num, f, Brushes.Black, x1, y);
+                                    using (var brush = new SolidBrush(clr))
+                                        g.FillRectangle(brush, x2, y, boxWidth, boxHeight);
+                                    g.DrawRectangle(Pens.Black, x2, y, boxWidth, boxHeight);
                                     x = (int)(x2 - 10);
                                 }
                             }
@@ -291,7 +292,8 @@ namespace SSWeb.HelperClasses.Reports
                             var tSize = g.MeasureString(yValName, fb);
                             // The value name goes to the left of the leftmost legend entry drawn.
                             // If no entry was drawn, it is right-aligned near the image edge.
-                            g.DrawString(yValName, fb, new SolidBrush(Color.FromArgb(51, 51, 51)), x - tSize.Width - 6, y);
+                            using (var brush = new SolidBrush(Color.FromArgb(51, 51, 51)))
+                                g.DrawString(yValName, fb, brush, x - tSize.Width - 6, y);
 
                             //Output the picture to the filesystem
                             string rf = Guid.NewGuid() + ".png";
