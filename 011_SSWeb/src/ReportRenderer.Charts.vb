@@ -258,6 +258,7 @@ Namespace SSWeb
         End Function
         Public Shared Function generateDefaultChart(ByVal graph As ConfigReportGraph, ByVal tmpDT As DataTable, ByVal email As Boolean, Optional ByVal numToShow As Integer = -1, Optional ByVal print As Boolean = False) As String
             Dim nccs As New Nevron.NChartServer.NChartServerControl
+            Try
             nameServicePlaceholders(tmpDT)
             ' This writes to the caller's graph object, so the 600x300 default becomes 580x200 for
             ' any later use of the same object.
@@ -334,14 +335,17 @@ Namespace SSWeb
                 ' ever added.
                 seriesCount += 1
             Next
-            ' The control is disposed only after SaveChart has produced the output file name.
+            ' The control is disposed after SaveChart has produced the output file name, or when an error occurs.
             outputFile = SaveChart(nccs, email)
-            nccs.Dispose()
             Return outputFile
+            Finally
+                nccs.Dispose()
+            End Try
         End Function
 
         Public Shared Function generatePieChart(ByVal graph As ConfigReportGraph, ByVal tmpDT As DataTable, ByVal email As Boolean, Optional ByVal numToShow As Integer = -1, Optional ByVal print As Boolean = False, Optional ByVal sort As Boolean = True) As String
             Dim nccs As New NChartServerControl
+            Try
             ' This writes to the caller's graph object, so the 600x300 default becomes 580x200 for
             ' any later use of the same object.
             If graph.graphHeight = 300 And graph.graphWidth = 600 Then
@@ -418,8 +422,10 @@ Namespace SSWeb
             chart.LightModel.EnableLighting = True
             chart.LightModel.SetPredefinedScheme(Nevron.GraphicsCore.LightScheme.Predefined08)
             outputFile = SaveChart(nccs, email)
-            nccs.Dispose()
             Return outputFile
+            Finally
+                nccs.Dispose()
+            End Try
         End Function
 
 	End Class
