@@ -38,7 +38,7 @@ Partial Public Class ReportRenderer
 
         Dim existingSeries As New Hashtable
 
-
+        Try
         'Set the width if height and width are at defaults
         If graph.graphHeight = 300 And graph.graphWidth = 600 Then
             graph.graphHeight = 200
@@ -82,9 +82,9 @@ Partial Public Class ReportRenderer
                 reportSeries.Legend.Mode = SeriesLegendMode.SeriesName
                 reportSeries.DataLabels.Mode = DataLabelsMode.None
 
-                ' Always reads exactly rows 0 to 6. A table with fewer than seven rows throws, and
+                ' Reads rows 0 to 6, or fewer when the table is shorter, and
                 ' any extra rows are ignored.
-                For j = 0 To 6
+                For j = 0 To Math.Min(6, tmpDT.Rows.Count - 1)
                     CType(reportSeries, NSeries).Add(tmpDT.Rows(j).Item(graphItem.yCordField), tmpDT.Rows(j).Item(graphItem.xCordField).ToString())
 
                     ' Axis labels come only from the first item. If that item is skipped, no
@@ -103,8 +103,10 @@ Partial Public Class ReportRenderer
 
         'Save the chart
         filename = SaveChart(ChartControl, email)
-        ' Disposed only after SaveChart has written the image.
+        ' Disposed after SaveChart has written the image, or when an error occurs.
+        Finally
         ChartControl.Dispose()
+        End Try
 
         Return filename
     End Function
@@ -136,6 +138,7 @@ Partial Public Class ReportRenderer
 
         Dim existingSeries As New Hashtable
 
+        Try
         'Set the width if height and width are at defaults
         If graph.graphHeight = 300 And graph.graphWidth = 600 Then
             graph.graphHeight = 200
@@ -199,7 +202,9 @@ Partial Public Class ReportRenderer
 
         'Save the chart
         filename = SaveChart(ChartControl, email)
+        Finally
         ChartControl.Dispose()
+        End Try
 
         Return filename
     End Function
@@ -230,6 +235,7 @@ Partial Public Class ReportRenderer
         colors = System.Collections.Specialized.CollectionsUtil.CreateCaseInsensitiveHashtable()
         Dim existingSeries As New Hashtable
 
+        Try
         'Set the width if height and width are at defaults
         If graph.graphHeight = 300 And graph.graphWidth = 600 Then
             graph.graphHeight = 200
@@ -289,7 +295,9 @@ Partial Public Class ReportRenderer
 
         'Save the chart
         filename = SaveChart(ChartControl, email)
+        Finally
         ChartControl.Dispose()
+        End Try
 
         Return filename
     End Function
@@ -320,6 +328,7 @@ Partial Public Class ReportRenderer
         colors = System.Collections.Specialized.CollectionsUtil.CreateCaseInsensitiveHashtable()
         Dim existingSeries As New Hashtable
 
+        Try
         'Set the width if height and width are at defaults
         If graph.graphHeight = 300 And graph.graphWidth = 600 Then
             graph.graphHeight = 200
@@ -382,7 +391,9 @@ Partial Public Class ReportRenderer
 
         'Save the chart
         filename = SaveChart(ChartControl, email)
+        Finally
         ChartControl.Dispose()
+        End Try
 
         Return filename
     End Function
