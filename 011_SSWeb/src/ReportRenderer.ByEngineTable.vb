@@ -42,6 +42,9 @@ Partial Public Class ReportRenderer
         ' A rows value of -1 means use numToShow, and 0 means show every row. Both are written
         ' back into rptItem.
         If rptItem.rows = -1 Then rptItem.rows = numToShow
+        If tmpDT Is Nothing Then
+            Return ""
+        End If
         If rptItem.rows = 0 Then
             rptItem.rows = tmpDT.Rows.Count
         End If
@@ -137,7 +140,7 @@ Partial Public Class ReportRenderer
             End If
             If item.doTotal Then
                 bDoTotal = True
-                totalCols.Add(item.datafield)
+                totalCols.Add(dc.ColumnName)
             End If
             dt.Columns.Add(dc)
 
@@ -202,14 +205,16 @@ Partial Public Class ReportRenderer
                             sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & actualRowCount & "&nbsp;</td>" & vbCrLf)
                             actualRowCount += 1
                         ElseIf (dt.Columns(colCount).Expression <> "") Then
-                            If (Not IsDBNull(dr(colCount))) Then
+                            If dt.Columns(colCount).DataType Is GetType(String) Then
+                                sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & HttpUtility.HtmlEncode(Convert.ToString(dr.Item(reportCols(colCount)))) & "&nbsp;</td>" & vbCrLf)
+                            ElseIf (Not IsDBNull(dr.Item(reportCols(colCount)))) Then
                                 ' An expression such as 0/0 gives NaN, which is shown as "-". A
                                 ' DBNull value is shown as 0.0 instead.
-                                If dr(colCount).ToString() = "NaN" Then
+                                If dr.Item(reportCols(colCount)).ToString() = "NaN" Then
                                     Dim number As Double = 0
                                     sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>-&nbsp;</td>" & vbCrLf)
                                 Else
-                                    Dim number As Double = dr(colCount)
+                                    Dim number As Double = dr.Item(reportCols(colCount))
                                     ' N1 gives one decimal, e.g. 1234.56 becomes 1,234.6 under
                                     ' en-US culture.
                                     sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & number.ToString("N1") & "&nbsp;</td>" & vbCrLf)
@@ -219,7 +224,7 @@ Partial Public Class ReportRenderer
                                 sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & num.ToString("N1") & "&nbsp;</td>" & vbCrLf)
                             End If
                         ElseIf reportCols(colCount) = "Hour" Then
-                            Dim hourObj As DateTime = CDate(dr(colCount))
+                            Dim hourObj As DateTime = CDate(dr.Item(reportCols(colCount)))
                             sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & hourObj.ToShortTimeString() & "&nbsp;</td>" & vbCrLf)
                         ElseIf reportCols(colCount) = "Month" Then
                             sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & HttpUtility.HtmlEncode(Convert.ToString(dr.Item(reportCols(colCount)))) & "&nbsp;</td>" & vbCrLf)

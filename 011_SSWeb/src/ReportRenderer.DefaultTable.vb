@@ -112,10 +112,6 @@ Partial Public Class ReportRenderer
                 resolveIPs = True
                 columnToResolve = tmpTableItem.datafield
             End If
-            If tmpTableItem.doTotal Then
-                addTotals = True
-                totals.Add(tmpTableItem.datafield)
-            End If
 
 
             If tmpTableItem.expression = "" Then
@@ -151,6 +147,10 @@ Partial Public Class ReportRenderer
                 tmpColumn.ExtendedProperties("canResolve") = newColumn.ExtendedProperties("canResolve")
                 tmpDT.Columns.Add(tmpColumn)
 
+            End If
+            If tmpTableItem.doTotal Then
+                addTotals = True
+                totals.Add(newColumn.ColumnName)
             End If
             newDT.Columns.Add(newColumn)
         Next
@@ -242,7 +242,9 @@ Partial Public Class ReportRenderer
                         counterValue = counterValue + 1
                     Else
                         If newDT.Columns(colCounter).Expression <> "" Then
-                            If Not IsDBNull(tmpRow(newDT.Columns(colCounter).ColumnName)) Then
+                            If newDT.Columns(colCounter).DataType Is GetType(String) Then
+                                fullOutput.Append("<td " & rowColor & " align='" & newDT.Columns(colCounter).ExtendedProperties("Alignment") & "'>&nbsp;" & HttpUtility.HtmlEncode(Convert.ToString(tmpRow(newDT.Columns(colCounter).ColumnName))) & "&nbsp;</td>" & vbCrLf)
+                            ElseIf Not IsDBNull(tmpRow(newDT.Columns(colCounter).ColumnName)) Then
                                 ' An expression such as 0/0 yields NaN, which shows as "-". A null
                                 ' value shows as 0.0.
                                 If tmpRow(newDT.Columns(colCounter).ColumnName).ToString = "NaN" Then
