@@ -123,18 +123,18 @@ Public Class Gen_Functions
     End Sub
 
 
-    Public Shared Function totalColumns(ByVal dt As DataTable, ByVal colName As String) As Integer
+    Public Shared Function totalColumns(ByVal dt As DataTable, ByVal colName As String) As Double
         Dim dr As DataRow
-        Dim i As Integer = 0
+        Dim i As Double = 0
         For Each dr In dt.Rows
             i += dr(colName)
         Next
         Return i
     End Function
 
-    Public Shared Function totalColumns(ByVal drRow() As DataRow, ByVal colName As String) As Integer
+    Public Shared Function totalColumns(ByVal drRow() As DataRow, ByVal colName As String) As Double
         Dim dr As DataRow
-        Dim i As Integer = 0
+        Dim i As Double = 0
         For Each dr In drRow
             i += dr(colName)
         Next

@@ -39,14 +39,14 @@ Partial Public Class ReportRenderer
             helpLink = CustomPage.HelpString & "?page=" & Replace(rptItem.reportItemName, " ", "%20")
         End If
 
-        ' A rows value of -1 means use numToShow, and 0 means show every row. Both are written
-        ' back into rptItem.
-        If rptItem.rows = -1 Then rptItem.rows = numToShow
+        ' A rows value of -1 means use numToShow, and 0 means show every row.
+        Dim rowsToShow As Integer = rptItem.rows
+        If rowsToShow = -1 Then rowsToShow = numToShow
         If tmpDT Is Nothing Then
             Return ""
         End If
-        If rptItem.rows = 0 Then
-            rptItem.rows = tmpDT.Rows.Count
+        If rowsToShow = 0 Then
+            rowsToShow = tmpDT.Rows.Count
         End If
 
         Dim actualColCount As Integer, searchEngineString As String
@@ -189,13 +189,13 @@ Partial Public Class ReportRenderer
             Next
 
             sb.Append("</tr>" & vbCrLf)
-            ' Rank numbering and the row limit restart for each engine. Rows past rptItem.rows are
+            ' Rank numbering and the row limit restart for each engine. Rows past rowsToShow are
             ' still looped over but not written.
             actualRowCount = 1
             rowCount = 1
             Dim rowClass As String = ""
             For Each dr In tmpDR
-                If rptItem.rows >= rowCount Then
+                If rowsToShow >= rowCount Then
                     sb.Append("<tr valign=top>" & vbCrLf)
                     ' Shading alternates, starting with the first row shaded. rowClass is declared
                     ' inside the engine loop, so each table starts the same way.
@@ -246,7 +246,7 @@ Partial Public Class ReportRenderer
                             ' Column width divided by font size gives the characters per line
                             ' passed to splitString, e.g. width 200 and font size 10 gives 20.
                             Dim num As Integer = (dt.Columns(colCount).ExtendedProperties("Width") / settings.StandardFontSize)
-                            sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & splitString(HttpUtility.HtmlEncode(HttpUtility.UrlDecode(CStr(dr.Item(reportCols(colCount))))), num) & "&nbsp;</td>" & vbCrLf)
+                            sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & splitString(HttpUtility.HtmlEncode(HttpUtility.UrlDecode(Convert.ToString(dr.Item(reportCols(colCount))))), num) & "&nbsp;</td>" & vbCrLf)
                         Else
                             sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>" & HttpUtility.HtmlEncode(Convert.ToString(dr.Item(reportCols(colCount)))) & "&nbsp;</td>" & vbCrLf)
                         End If
@@ -265,9 +265,9 @@ Partial Public Class ReportRenderer
                     If (colCount = 0 And bShowRank) Then
                         sb.Append("<td class='innerdatatable'>&nbsp;</td>" & vbCrLf)
                     ElseIf dt.Columns(colCount).ExtendedProperties("doTotal") = True Then
-                        ' The total is held as an Integer, so it prints with no decimals.
-                        Dim num As Integer = totals(dt.Columns(colCount).ColumnName)
-                        sb.Append("<td class='innerdatatable' align=" & dt.Columns(colCount).ExtendedProperties("Alignment") & ">" & num.ToString("N0") & "</td>" & vbCrLf)
+                        ' The total is held as a Double, so a fractional total keeps its decimals.
+                        Dim num As Double = totals(dt.Columns(colCount).ColumnName)
+                        sb.Append("<td class='innerdatatable' align=" & dt.Columns(colCount).ExtendedProperties("Alignment") & ">" & num.ToString("#,##0.##") & "</td>" & vbCrLf)
                     Else
                         If Not bNAFound Then
                             sb.Append("<td class='innerdatatable' align='left'>Total(s)</td>" & vbCrLf)

@@ -62,11 +62,12 @@ Partial Public Class ReportRenderer
 
         ' -1 means use numToShow and 0 means every row. The order matters: a numToShow of 0 falls
         ' through to the second check and also shows all rows.
-        If rptItem.rows = -1 Then
-            rptItem.rows = numToShow
+        Dim rowsToShow As Integer = rptItem.rows
+        If rowsToShow = -1 Then
+            rowsToShow = numToShow
         End If
-        If rptItem.rows = 0 Then
-            rptItem.rows = tmpDT.Rows.Count
+        If rowsToShow = 0 AndAlso Not tmpDT Is Nothing Then
+            rowsToShow = tmpDT.Rows.Count
         End If
 
         Dim places As Integer = 0
@@ -227,7 +228,7 @@ Partial Public Class ReportRenderer
         ' Rows past the limit are skipped, but the loop still walks every row. counter only counts
         ' rows that are rendered.
         For Each tmpRow In tmpDT.Rows
-            If rptItem.rows >= counter Then
+            If rowsToShow >= counter Then
                 fullOutput.Append("<tr valign=top>" & vbCrLf)
                 ' Rows alternate styles, and the first data row gets datatablealt.
                 If rowColor = "" Then
@@ -260,9 +261,8 @@ Partial Public Class ReportRenderer
                                 fullOutput.Append("<td " & rowColor & " align='" & newDT.Columns(colCounter).ExtendedProperties("Alignment") & "'>" & tmpDouble.ToString("N1") & "&nbsp;</td>" & vbCrLf)
                             End If
                         ElseIf rptCols(colCounter) = "Hour" Then
-                            ' This reads the source row by position, not by name, and shows only
-                            ' the time part.
-                            Dim tmpDate As Date = tmpRow(colCounter)
+                            ' This reads the source row by name and shows only the time part.
+                            Dim tmpDate As Date = tmpRow(rptCols(colCounter))
                             fullOutput.Append("<td " & rowColor & " align='" & newDT.Columns(colCounter).ExtendedProperties("Alignment") & "'>&nbsp;" & tmpDate.ToShortTimeString & "&nbsp;</td>" & vbCrLf)
                         ElseIf rptCols(colCounter) = "Day" Then
                             ' The service gives the day as a UTC file time.
@@ -309,17 +309,17 @@ Partial Public Class ReportRenderer
                                 ElseIf colCounter = 0 Then
                                     ' URL-decoding first makes %-escapes readable, and the decoded
                                     ' text is still HTML-encoded before output.
-                                    tmpDisplay = splitString(HttpUtility.HtmlEncode(HttpUtility.UrlDecode(tmpRow(rptCols(colCounter)))), tmpMax)
+                                    tmpDisplay = splitString(HttpUtility.HtmlEncode(HttpUtility.UrlDecode(Convert.ToString(tmpRow(rptCols(colCounter))))), tmpMax)
 
                                 Else
-                                    tmpDisplay = splitString(HttpUtility.HtmlEncode(HttpUtility.UrlDecode(tmpRow(rptCols(colCounter)))), tmpMax)
+                                    tmpDisplay = splitString(HttpUtility.HtmlEncode(HttpUtility.UrlDecode(Convert.ToString(tmpRow(rptCols(colCounter))))), tmpMax)
                                 End If
                                 ' Only columns marked FULL become links, and the "No Referrer"
                                 ' placeholder never does. The href uses the raw stored value, not
                                 ' the wrapped display text.
                                 If newDT.Columns(colCounter).ExtendedProperties("Clickable").ToString.ToUpper = "FULL" AndAlso Not tmpDisplay.ToUpper = "NO REFERRER" Then
 
-                                    If tmpDisplay.ToUpper.StartsWith("HTTP://") Then
+                                    If tmpDisplay.ToUpper.StartsWith("HTTP://") OrElse tmpDisplay.ToUpper.StartsWith("HTTPS://") Then
                                         tmpDisplay = "&nbsp;<a href=""" & HttpUtility.HtmlEncode(Convert.ToString(tmpRow(rptCols(colCounter)))) & """ target=""_blank"">" & tmpDisplay & "</a>&nbsp;"
                                     Else
                                         tmpDisplay = "&nbsp;<a href=""http://" & HttpUtility.HtmlEncode(Convert.ToString(tmpRow(rptCols(colCounter)))) & """ target=""_blank"">" & tmpDisplay & "</a>&nbsp;"
@@ -356,11 +356,11 @@ Partial Public Class ReportRenderer
                     fullOutput.Append("<td class='innerdatatable'>&nbsp;</td>" & vbCrLf)
                 Else
                     If newDT.Columns(colCounter).ExtendedProperties("doTotal") = True Then
-                        Dim tmpTotal As Int32
+                        Dim tmpTotal As Double
                         fullOutput.Append("<td class='innerdatatable' align=" & newDT.Columns(colCounter).ExtendedProperties("Alignment") & ">")
-                        ' The total is converted to Int32 before formatting with N0.
-                        tmpTotal = totalsHash(newDT.Columns(colCounter).ColumnName)
-                        fullOutput.Append(tmpTotal.ToString("N0") & "</td>" & vbCrLf)
+                        ' The total is converted to Double before formatting with group separators.
+                        tmpTotal = CDbl(totalsHash(newDT.Columns(colCounter).ColumnName))
+                        fullOutput.Append(tmpTotal.ToString("#,##0.##") & "</td>" & vbCrLf)
                     Else
                         If Not alreadyFound Then
                             fullOutput.Append("<td class='innerdatatable' align='left'>&nbsp;Total(s)</td>" & vbCrLf)

@@ -20,7 +20,7 @@ Partial Public Class WebRootTests
         Directory.CreateDirectory(logs)
         File.WriteAllLines(Path.Combine(logs, "ex1.log"), {"#Fields: date time c-ip cs-method cs-uri-stem sc-status sc-bytes",
             day.ToString("yyyy-MM-dd ") & "13:00:00 192.168.1.10 GET /index.htm 200 1024",
-            day.ToString("yyyy-MM-dd ") & "13:01:00 192.168.1.10 GET /about.htm 200 2048",
+            day.ToString("yyyy-MM-dd ") & "13:01:00 192.168.1.10 GET /about.htm 200 2560",
             day.ToString("yyyy-MM-dd ") & "14:00:00 192.168.1.11 GET /about.htm 200 1024"})
         ' Countries come from the GeoIP data file beside the service.
         Dim geo As String = Path.Combine(Path.GetDirectoryName(GetType(SSQuery).Assembly.Location), "GeoIPCity.dat")
@@ -50,6 +50,8 @@ Partial Public Class WebRootTests
             Dim counts As String = "&nbsp;</td>\s*<td[^>]*>&nbsp;3&nbsp;</td>\s*<td[^>]*>&nbsp;3&nbsp;</td>\s*<td[^>]*>&nbsp;2&nbsp;</td>"
             Assert.Matches("&nbsp;" & Regex.Escape(day.ToShortDateString()) & counts, traffic)
             Assert.Matches("&nbsp;" & CInt(day.DayOfWeek) & counts, traffic)
+            ' The totals keep the fraction of the day's 4.5 KB.
+            Assert.Matches("Total\(s\)</td>\s*<td[^>]*>3</td>\s*<td[^>]*>3</td>\s*<td[^>]*>2</td>\s*<td[^>]*>" & Regex.Escape(4.5.ToString()) & "</td>", traffic)
             ' Each of the four items has its chart: daily, day of week, top pages, protocol status.
             Dim charts As MatchCollection = Regex.Matches(traffic, "<img src='/ChartImages/(chartwsu_[-0-9a-f]+\.jpg)'>")
             Assert.Equal(4, charts.Count)
