@@ -237,6 +237,9 @@ Partial Public Class ReportRenderer
                             Case "Visitor"
                                 chartImage = ""
                                 tableHtml = generateDefaultTable(curItem, objData, numToShow, user, True)
+                            Case Else
+                                chartImage = ""
+                                tableHtml = ""
                         End Select
                     End If
                 End If

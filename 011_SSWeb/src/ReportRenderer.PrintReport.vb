@@ -207,6 +207,9 @@ Partial Public Class ReportRenderer
                             Case "Visitor"
                                 chartHtml = ""
                                 tableHtml = generateDefaultTable(reportItem, result, numToShow, user, False)
+                            Case Else
+                                chartHtml = ""
+                                tableHtml = ""
                         End Select
                     End If
                 Else

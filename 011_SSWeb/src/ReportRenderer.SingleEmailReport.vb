@@ -283,6 +283,9 @@ Partial Public Class ReportRenderer
                         Case "Visitor"
                             imageName = ""
                             tableData = generateDefaultTable(rI, thisData, numToShow, user, True)
+                        Case Else
+                            imageName = ""
+                            tableData = ""
                     End Select
                 End If
             Else

@@ -111,7 +111,7 @@ Partial Public Class ReportRenderer
             If tempDataTable Is Nothing Then
                 DataTableArray(index, 0) = ""
                 DataTableArray(index, 1) = "<div class='tiptext'><font size=2>" & tempTable.reportItemName & " returned no data for the date range.</font></div>"
-                DataTableArray(index, 2) = ""
+                DataTableArray(index, 2) = "<table>"
                 index += 1
             Else
 
@@ -222,6 +222,10 @@ Partial Public Class ReportRenderer
                                 chartdata = ""
                                 tabledata = generateDefaultTable(tempTable, tempDataTable, numToShow, user, False)
 
+                            Case Else
+                                chartdata = ""
+                                tabledata = ""
+
                         End Select
                     End If
 
@@ -298,13 +302,13 @@ Partial Public Class ReportRenderer
                 sb.Append(DataTableArray(i, 2))
 
                 If report.reportItems.Length - i <> 1 Then
-                    sb.Append("<tr><td align='center'><img src='" & DataTableArray(i, 0) & "'><BR></td><td align='center'><img src='" & DataTableArray(i + 1, 0) & "'><BR></td></tr>")
+                    sb.Append("<tr><td align='center'>" & IIf(DataTableArray(i, 0) <> "", "<img src='" & DataTableArray(i, 0) & "'>", "") & "<BR></td><td align='center'>" & IIf(DataTableArray(i + 1, 0) <> "", "<img src='" & DataTableArray(i + 1, 0) & "'>", "") & "<BR></td></tr>")
                     ' Second column
 
                     sb.Append("<tr><td align='center' valign='top'>" & DataTableArray(i, 1) & "<BR></td><td align='center' valign='top'>" & DataTableArray(i + 1, 1) & "<BR></td></tr>")
                 Else
                     ' This handles when we have an odd number of reports. We'll put the single one on its own row.
-                    sb.Append("<tr><td align='center' valign='top' colspan=2><img src='" & DataTableArray(i, 0) & "'><BR></td></tr>")
+                    sb.Append("<tr><td align='center' valign='top' colspan=2>" & IIf(DataTableArray(i, 0) <> "", "<img src='" & DataTableArray(i, 0) & "'>", "") & "<BR></td></tr>")
                     sb.Append("<tr><td align='center' valign='top' colspan=2>" & DataTableArray(i, 1) & "<BR></td></tr>")
                 End If
 
