@@ -53,12 +53,13 @@ Public Class ReportXmlCache
                 ' A change to either the data file or the schema file triggers a reload.
                 If xmlSchemaTimeStamp <> lastReportConfigXsdTimeStamp Or xmlDataTimeStamp <> lastReportConfigXmlTimeStamp Then
                     SyncLock _Locker
-                        ClearReports()
                         ' The schema is read before the data so that columns take their types from
                         ' the XSD rather than being inferred.
-                        _dsReportConfig = New DataSet("SSReportConfig")
-                        _dsReportConfig.ReadXmlSchema(xmlSchemaFilePath)
-                        _dsReportConfig.ReadXml(xmlDataFilePath)
+                        Dim newReportConfig As New DataSet("SSReportConfig")
+                        newReportConfig.ReadXmlSchema(xmlSchemaFilePath)
+                        newReportConfig.ReadXml(xmlDataFilePath)
+                        ClearReports()
+                        _dsReportConfig = newReportConfig
                         lastReportConfigXsdTimeStamp = xmlSchemaTimeStamp
                         lastReportConfigXmlTimeStamp = xmlDataTimeStamp
                     End SyncLock
@@ -82,10 +83,11 @@ Public Class ReportXmlCache
                     SyncLock _Locker
                         ' Only the item DataSet is reset; the report-name lists do not depend on
                         ' it.
+                        Dim newReportItemConfig As New DataSet("SSReportItemConfig")
+                        newReportItemConfig.ReadXmlSchema(xmlSchemaFilePath)
+                        newReportItemConfig.ReadXml(xmlDataFilePath)
                         ClearReportItems()
-                        _dsReportItemConfig = New DataSet("SSReportItemConfig")
-                        _dsReportItemConfig.ReadXmlSchema(xmlSchemaFilePath)
-                        _dsReportItemConfig.ReadXml(xmlDataFilePath)
+                        _dsReportItemConfig = newReportItemConfig
                         lastReportItemConfigXsdTimeStamp = xmlSchemaTimeStamp
                         lastReportItemConfigXmlTimeStamp = xmlDataTimeStamp
                     End SyncLock
@@ -105,10 +107,11 @@ Public Class ReportXmlCache
                     Dim dr() As DataRow = dt.Select("ReportType='ReportItem'")
                     ' With no matching rows this gives an empty array, not Nothing, so the list is
                     ' not rebuilt on every call.
-                    ReDim _reportItemNames(dr.Length - 1)
+                    Dim names(dr.Length - 1) As String
                     For i As Integer = 0 To dr.Length - 1
-                        _reportItemNames(i) = CStr(dr(i)("ReportName"))
+                        names(i) = CStr(dr(i)("ReportName"))
                     Next
+                    _reportItemNames = names
 
                 End SyncLock
             End If
@@ -122,10 +125,11 @@ Public Class ReportXmlCache
                     Dim ds As DataSet = ReportXmlCache.dsReportConfig
                     Dim dt As DataTable = ds.Tables("ReportDefinition")
                     Dim dr() As DataRow = dt.Select("ReportType='Standard'")
-                    ReDim _standardReportNames(dr.Length - 1)
+                    Dim names(dr.Length - 1) As String
                     For i As Integer = 0 To dr.Length - 1
-                        _standardReportNames(i) = CStr(dr(i)("ReportName"))
+                        names(i) = CStr(dr(i)("ReportName"))
                     Next
+                    _standardReportNames = names
 
                 End SyncLock
             End If
@@ -139,7 +143,7 @@ Public Class ReportXmlCache
                 SyncLock _Locker
                     Dim ds As DataSet = ReportXmlCache.dsReportConfig
                     Dim dt As DataTable = ds.Tables("SubReport")
-                    _subReportNameLookup = New Hashtable()
+                    Dim lookup As New Hashtable()
                     For Each reportItemName As String In ReportItems()
                         ' Single quotes are doubled for the Select filter literal, e.g. Visitor's
                         ' Path becomes 'Visitor''s Path'.
@@ -153,8 +157,9 @@ Public Class ReportXmlCache
                         ' The value is the pipe-joined sub-report names, e.g. "A|B". Every report
                         ' item gets a key, with an empty string when it has no sub-reports.
                         If reportNameList.EndsWith("|") Then reportNameList = reportNameList.Substring(0, reportNameList.Length - 1)
-                        _subReportNameLookup(reportItemName) = reportNameList
+                        lookup(reportItemName) = reportNameList
                     Next
+                    _subReportNameLookup = lookup
                 End SyncLock
             End If
             Return _subReportNameLookup
