@@ -546,6 +546,12 @@ Namespace SSWeb
                 End Try
 
                 Return result
+            Else
+                result.Servers = New ServerInfo() {}
+                result.Result = True
+                result.ResultCode = 1
+                result.Message = String.Empty
+                Return result
             End If
 
         End Function
@@ -741,6 +747,24 @@ Namespace SSWeb
             'Find the Server...
             Try
                 server = ConfigServer.GetOne(ServerID)
+                If ServerName.IndexOf(" ") > -1 Then
+                    result.Result = False
+                    result.ResultCode = -1
+                    result.Message = "The servers name cannot contain spaces."
+                    Return result
+                End If
+                If Not IsValidIP(ServerIP) Then
+                    result.Result = False
+                    result.ResultCode = -2
+                    result.Message = "The IP was invalid, please enter a valid IP Address."
+                    Return result
+                End If
+                If ServerIP <> server.IP AndAlso ConfigServer.ServerIPExists(ServerIP) Then
+                    result.Result = False
+                    result.ResultCode = -5
+                    result.Message = "Server IP already exists on MRS"
+                    Return result
+                End If
                 server.IP = ServerIP
                 server.Name = ServerName
                 server.Save()

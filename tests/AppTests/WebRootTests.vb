@@ -140,6 +140,7 @@ Public Class WebRootTests
         Try
             Assert.Equal("true", Value(Invoke("ServerAdmin", "AddServer", "ServerID", "7", "ServerIP", "127.0.0.7", "ServerName", "seven"), "Result"))
             Assert.Equal("-5", Value(Invoke("ServerAdmin", "AddServer", "ServerID", "8", "ServerIP", "127.0.0.7", "ServerName", "eight"), "ResultCode"))
+            Assert.Equal("-2", Value(Invoke("ServerAdmin", "UpdateServer", "ServerID", "7", "ServerIP", "seven", "ServerName", "seven"), "ResultCode"))
             Assert.Contains("127.0.0.7", Invoke("ServerAdmin", "GetServers").ToString())
             Invoke("ServerAdmin", "AddServer", "ServerID", "1", "ServerIP", "127.0.0.1", "ServerName", "local")
             Dim ping As XElement = Invoke("ServerAdmin", "PingServer", "ServerID", "1")

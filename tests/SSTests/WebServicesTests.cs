@@ -224,6 +224,7 @@ namespace SSTests
 
             Assert.Equal("true", WebRootFixture.Value(_web.Call("ServerAdmin", "AddServer", With("ServerID", "2", "ServerIP", "127.0.0.2", "ServerName", "Second")), "Result"));
             Assert.Contains("Second", _web.Call("ServerAdmin", "GetServers", Auth).ToString());
+            Assert.Equal("-2", WebRootFixture.Value(_web.Call("ServerAdmin", "UpdateServer", With("ServerID", "2", "ServerIP", "second", "ServerName", "Second")), "ResultCode"));
             Assert.Equal("true", WebRootFixture.Value(_web.Call("ServerAdmin", "DeleteServer", With("ServerID", "2")), "Result"));
             Assert.DoesNotContain("Second", _web.Call("ServerAdmin", "GetServers", Auth).ToString());
             Assert.Equal("false", WebRootFixture.Value(_web.Call("ServerAdmin", "PingServer", With("authPassword", "wrong", "ServerID", "1")), "Result"));

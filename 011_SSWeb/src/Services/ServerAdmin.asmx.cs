@@ -716,6 +716,27 @@ namespace SSWeb.Services
             try
             {
                 RalveLia.Config.ConfigServer configServer = RalveLia.Config.ConfigServer.GetOne(ServerID);
+                if (ServerName.IndexOf(" ", System.StringComparison.Ordinal) > -1)
+                {
+                    result.Result = false;
+                    result.ResultCode = -1;
+                    result.Message = "The servers name cannot contain spaces.";
+                    return result;
+                }
+                if (!IsValidIP(ServerIP))
+                {
+                    result.Result = false;
+                    result.ResultCode = -2;
+                    result.Message = "The IP was invalid, please enter a valid IP Address.";
+                    return result;
+                }
+                if (ServerIP != configServer.IP && RalveLia.Config.ConfigServer.ServerIPExists(ServerIP))
+                {
+                    result.Result = false;
+                    result.ResultCode = -5;
+                    result.Message = "Server IP already exists on MRS";
+                    return result;
+                }
                 configServer.IP = ServerIP;
                 configServer.Name = ServerName;
                 configServer.Save();
