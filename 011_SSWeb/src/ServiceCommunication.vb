@@ -290,9 +290,14 @@ Public Class ServiceCommunication
             del = new RemoteAsyncDelegateSiteUpdate(AddressOf siteList.SiteUpdate)
             reTransmit = del.BeginInvoke(Server.ServiceKey, siteDefaults, siteDetails, Nothing, Nothing)
 
-            ' This wait has no time limit and ends only when the remote call completes or fails.
+            ' This wait ends when the remote call completes or fails, or after 5 minutes, like the
+            ' full site update in reTransmit.
+            Dim updateStarted As DateTime = DateTime.Now
             Do While Not (reTransmit.IsCompleted)
                 System.Threading.Thread.Sleep(5)
+                If DateTime.Now.Subtract(updateStarted).TotalMinutes >= 5 Then
+                    Throw New Exception("5 Minute timeout reached sending site to " & Server.Name & " (" & Server.IP & ")")
+                End If
             Loop
             del.EndInvoke(reTransmit)
 
@@ -723,9 +728,9 @@ Public Class ServiceCommunication
 
     Public Shared Function ExecuteQueryWithCache(ByVal ServerIPOrName As String, ByVal Query As String) As System.Data.DataTable
         Dim output As DataTable
-        ' The key holds only the lower-cased query text, not the server. The same text run against
-        ' different servers, or differing only in case, shares one cached table.
-        Dim cache As String = "Query: " + Query.ToLower
+        ' The key holds the lower-cased server and query text. The same text run against the same
+        ' server, even differing only in case, shares one cached table.
+        Dim cache As String = "Query: " + ServerIPOrName.ToLower + ": " + Query.ToLower
 
         ' This needs HttpContext.Current, so it only works during a web request. Calling it from
         ' the background thread throws.

@@ -59,10 +59,10 @@ namespace SSWeb.HelperClasses {
         }
 
         /// <summary>
-        /// Runs a query, keeping its answer in the web cache for five minutes; the key holds the query text
+        /// Runs a query, keeping its answer in the web cache for five minutes; the key holds the server and the query text
         /// </summary>
         public static QueryDataReturn ExecuteQueryWithCache(string serverIp, string query, string[] otherVariables = null) {
-            var key = "Query: " + query.ToLowerInvariant() + (otherVariables == null ? "" : "|" + string.Join("|", otherVariables));
+            var key = "Query: " + serverIp.ToLowerInvariant() + ": " + query.ToLowerInvariant() + (otherVariables == null ? "" : "|" + string.Join("|", otherVariables));
             var output = HttpContext.Current == null ? null : HttpContext.Current.Cache[key] as QueryDataReturn;
             if (output == null) {
                 output = ExecuteQuery(serverIp, query, otherVariables);
@@ -113,8 +113,12 @@ namespace SSWeb.HelperClasses {
                 var siteList = (ISiteList)Activator.GetObject(typeof(ISiteList), string.Format("tcp://{0}:50003/SiteList", server.IP));
                 var del = new RemoteAsyncDelegateSiteUpdate(siteList.SiteUpdate);
                 var ar = del.BeginInvoke(server.ServiceKey, GetDefaultSettings(), "OK: " + settings, seoSettings, settings.siteTuning, null, null);
-                while (!ar.IsCompleted)
+                var started = DateTime.Now;
+                while (!ar.IsCompleted) {
                     Thread.Sleep(5);
+                    if (DateTime.Now.Subtract(started).TotalMinutes >= 5)
+                        throw new Exception(string.Format("5 Minute timeout reached sending site to {0} ({1})", server.Name, server.IP));
+                }
                 del.EndInvoke(ar);
             } catch (Exception ex) {
                 Log.ServiceCommunication.AddException(ex, LogLevels.Fatal);
