@@ -1350,8 +1350,8 @@ Public Class SiteAdmin
             css.LogFileExportPath = newLogFileExportPath
             css.LogFileExportPathURL = newLogFileExportPathURL
             ' This save marks the site "Moving" and stores the targets before move_begin_moving
-            ' runs. If that call returns a non-OK status, CurrentAction stays "Moving" and step 2
-            ' refuses later moves until it is cleared.
+            ' runs. If that call returns a non-OK status, CurrentAction is cleared again so step 2
+            ' accepts later moves.
             css.Save()
 
             Utility.Log.Trace(String.Format("Moving {0} - Step 6", siteID), "MoveLog.log", 1, "", -1)
@@ -1359,6 +1359,8 @@ Public Class SiteAdmin
             ' destination's own IP, just stored in MoveDestIP.
             dt = ServiceCommunication.ExecuteQuery(d.IP, String.Format("select * from move_begin_moving({0}, '{1}')", siteID, css.MoveDestIP), Utility.WebSiteConstants.QueryTimeout * 60 * 1000)
             If dt.Rows(0)("Status") <> "OK" Then
+                css.CurrentAction = ""
+                css.Save()
                 result = CStr(dt.Rows(0)("Status"))
                 Return result
             End If
