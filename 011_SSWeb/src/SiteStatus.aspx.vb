@@ -265,6 +265,10 @@ Public Class frmSiteStatus
         End If
 
         Dim m_siteSettings As ConfigSiteSettings = ConfigSiteSettings.GetOne(CType(Request.QueryString("SiteID"), Integer))
+        If m_siteSettings Is Nothing Then
+            Refresh()
+            Exit Sub
+        End If
 
         'if site status was moving
         If m_siteSettings.CurrentAction.ToLower = "moving" Then

@@ -398,6 +398,11 @@ namespace SSWeb.Admin
 
 			// Check the current site action
 			RalveLia.Config.ConfigSiteSettings dws = RalveLia.Config.ConfigSiteSettings.GetOne(Convert.ToInt32(Request.QueryString["SiteID"]));
+			if (dws == null)
+			{
+				RefreshPage();
+				return;
+			}
 			if (dws.CurrentAction.ToLower() == "moving")
 			{
 				RalveLia.Config.ConfigSite cs = RalveLia.Config.ConfigSite.GetOne(dws.SiteID);
