@@ -66,7 +66,7 @@ Public Class TextBoxWithStatic
     End Property
     Public Property Enabled() As Boolean
         Get
-            Return Me.txtValue.Enabled
+            Return Me.txtValue.Visible
         End Get
         Set(ByVal Value As Boolean)
             Me.txtValue.Visible = Value
