@@ -56,11 +56,16 @@ Partial Public Class frmDiagnosticsConfigFiles
     Private Sub CheckNowButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckNowButton.Click
         ' Options stay hidden while a check runs and reappear only once a finished run is shown.
         optionsRow.Visible = False
-        diagThread.DoXml = CheckXML.Checked
-        diagThread.DoHistory = CheckSiteHistory.Checked
-        diagThread.DoZip = CheckZipFiles.Checked
-        ' Does nothing if a check is already running.
-        diagThread.EnsureStarted()
+        SyncLock diagThread
+            ' The options of a check that is already running are left as they are.
+            If diagThread.PercentComplete = 100 Then
+                diagThread.DoXml = CheckXML.Checked
+                diagThread.DoHistory = CheckSiteHistory.Checked
+                diagThread.DoZip = CheckZipFiles.Checked
+            End If
+            ' Does nothing if a check is already running.
+            diagThread.EnsureStarted()
+        End SyncLock
 
         Dim sb As New StringBuilder
         If diagThread.PercentComplete = 100 Then
@@ -129,6 +134,7 @@ Partial Public Class frmDiagnosticsConfigFiles
         End Function
 
         Public Sub EnsureStarted()
+            SyncLock Me
             ' Only one check thread runs at a time.
             If Not thd Is Nothing AndAlso thd.IsAlive Then
                 Exit Sub
@@ -146,6 +152,7 @@ Partial Public Class frmDiagnosticsConfigFiles
             thd.Priority = ThreadPriority.BelowNormal
             thd.Name = "ConfigFilesDiagnostic"
             thd.Start()
+            End SyncLock
         End Sub
 
         Public Sub Go()
@@ -155,7 +162,9 @@ Partial Public Class frmDiagnosticsConfigFiles
             Dim siteSettings As ConfigSiteSettings = Nothing
 
             Dim rowsComplete As Double = 0
-            sb = New StringBuilder
+            ' Built privately; a copy is published as each server and site is reached and the whole
+            ' once complete, so readers never see it while it grows.
+            Dim sb As New StringBuilder
 
             Try
                 sites = ConfigSite.GetAll()
@@ -173,6 +182,7 @@ Partial Public Class frmDiagnosticsConfigFiles
                 ' gives 2*50/4 = 25%, and the last one gives 50%.
                 PercentComplete = CInt((rowsComplete * 50) / servers.Length)
                 CurrentSite = "Server: " & server.Name
+                Me.sb = New StringBuilder(sb.ToString())
                 ' Stops the scan early when the application is shutting down.
                 If [Global].IsApplicationEnding Then
                     Exit For
@@ -218,8 +228,9 @@ Partial Public Class frmDiagnosticsConfigFiles
                     Dim serverFound As Boolean = False
                     rowsComplete += 1
                     ' With 10 sites, the third one gives 50 + 3*50/10 = 65%.
-                    PercentComplete = CInt(50 + (rowsComplete * 50) / totalRows)
+                    PercentComplete = CInt(50 + (rowsComplete * 50) / sites.Length)
                     CurrentSite = site.Name
+                    Me.sb = New StringBuilder(sb.ToString())
 
                     If [Global].IsApplicationEnding Then
                         Exit For
@@ -336,6 +347,7 @@ Partial Public Class frmDiagnosticsConfigFiles
             If sb.ToString() = "" Then
                 sb.Append("<li>No errors found.</li>")
             End If
+            Me.sb = sb
             ' Set last, because the page treats 100 as finished and then trusts Results to be
             ' final.
             PercentComplete = 100 'Nothing running

@@ -19,6 +19,7 @@ namespace SSWeb.Admin
     {
         private Thread _thd;
         private StringBuilder _sb = new StringBuilder();
+        private string _results = "";
         private ConfigServer[] _servers = new ConfigServer[] { };
         private ConfigSite[] _sites = new ConfigSite[] { };
         public string CurrentSite = "";
@@ -38,7 +39,7 @@ namespace SSWeb.Admin
         /// </summary>
         public string Results
         {
-            get { return _sb.ToString(); }
+            get { return _results; }
         }
         /// <summary>
         /// Does nothing while a previous run is still alive, so repeated polls never start a second
@@ -46,6 +47,8 @@ namespace SSWeb.Admin
         /// </summary>
         public void EnsureStarted()
         {
+            lock (this)
+            {
             if (_thd != null && _thd.IsAlive)
             {
                 return;
@@ -54,6 +57,7 @@ namespace SSWeb.Admin
             CurrentSite = "";
             PercentComplete = 0;
             _sb = new StringBuilder();
+            _results = "";
 
             // A background thread does not keep the process alive when the application shuts down,
             // and below-normal priority keeps the scan from competing with requests.
@@ -64,6 +68,7 @@ namespace SSWeb.Admin
                 Name = "ConfigFilesDiagnostic",
             };
             _thd.Start();
+            }
         }
         /// <summary>
         /// Progress runs 0 to 50 across servers and 50 to 100 across sites, then is forced to 100
@@ -75,7 +80,7 @@ namespace SSWeb.Admin
 
             _sb = new StringBuilder();
 
-            int numSites = LoadSiteList();
+            LoadSiteList();
 
             foreach (var server in _servers)
             {
@@ -83,6 +88,7 @@ namespace SSWeb.Admin
                 {
                     break;
                 }
+                _results = _sb.ToString();
             }
 
             // The site pass reuses the counter from zero so its percentage restarts at the 50
@@ -93,10 +99,11 @@ namespace SSWeb.Admin
                 foreach (var site in _sites)
                 {
 
-                    if (CheckSiteSettingFiles(numSites, site, ref siteCount))
+                    if (CheckSiteSettingFiles(_sites.Length, site, ref siteCount))
                     {
                         break;
                     }
+                    _results = _sb.ToString();
                 }
             }
 
@@ -106,6 +113,7 @@ namespace SSWeb.Admin
             {
                 _sb.Append("No errors found.\r\n\r\n");
             }
+            _results = _sb.ToString();
             PercentComplete = 100;
             CurrentSite = "";
         }

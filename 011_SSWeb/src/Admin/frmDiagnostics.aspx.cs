@@ -11,8 +11,7 @@ namespace SSWeb.Admin
     {
         #region Public Properties
         /// <summary>
-        /// One static instance serves every request and user, so a second start overwrites the
-        /// options and scope of the first before EnsureStarted runs.
+        /// One static instance serves every request and user; a start while a check runs joins it.
         /// </summary>
         public static DiagnosticThread DiagThread = new DiagnosticThread();
         public int? PassedSiteID
@@ -57,14 +56,21 @@ namespace SSWeb.Admin
         #region Button event handlers
         private void btnStartCheck_Click(object sender, EventArgs e)
         {
-            DiagThread.DoXml = chkXML.Checked;
-            DiagThread.DoHistory = chkSiteHistory.Checked;
-            DiagThread.DoZip = chkZipFiles.Checked;
-            // A missing query value becomes 0, which GetScopeString reads as no limit; with
-            // neither ID passed the check covers all sites.
-            DiagThread.LimitToSite = PassedSiteID.GetValueOrDefault();
-            DiagThread.LimitToServer = PassedServerID.GetValueOrDefault();
-            DiagThread.EnsureStarted();
+            lock (DiagThread)
+            {
+                // The options and scope of a check that is already running are left as they are.
+                if (DiagThread.PercentComplete == 100)
+                {
+                    DiagThread.DoXml = chkXML.Checked;
+                    DiagThread.DoHistory = chkSiteHistory.Checked;
+                    DiagThread.DoZip = chkZipFiles.Checked;
+                    // A missing query value becomes 0, which GetScopeString reads as no limit; with
+                    // neither ID passed the check covers all sites.
+                    DiagThread.LimitToSite = PassedSiteID.GetValueOrDefault();
+                    DiagThread.LimitToServer = PassedServerID.GetValueOrDefault();
+                }
+                DiagThread.EnsureStarted();
+            }
 
             Timer1.Enabled = true;
             // Called once directly so the status and any early results show on this postback
