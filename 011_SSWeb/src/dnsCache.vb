@@ -17,12 +17,15 @@ Public Class dnsCache
     Public Sub SaveInfo()
         Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
         Dim fs As New System.IO.FileStream(savePath, FileMode.Create, FileAccess.Write, FileShare.None)
-        ' Holding SyncRoot keeps resolver threads from changing the table while it is being
-        ' written.
-        SyncLock ipList.SyncRoot
-            bf.Serialize(fs, ipList)
-        End SyncLock
-        fs.Close()
+        Try
+            ' Holding SyncRoot keeps resolver threads from changing the table while it is being
+            ' written.
+            SyncLock ipList.SyncRoot
+                bf.Serialize(fs, ipList)
+            End SyncLock
+        Finally
+            fs.Close()
+        End Try
     End Sub
     Public Sub GetInfo()
         Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
@@ -30,12 +33,15 @@ Public Class dnsCache
         ' SerializationException.
         bf.Binder = New CacheBinder()
         Dim fs As New System.IO.FileStream(savePath, FileMode.Open, FileAccess.Read, FileShare.Read)
-        SyncLock ipList.SyncRoot
-            ' The table is replaced. Resolvers created before this call keep a reference to the
-            ' previous table.
-            ipList = DirectCast(bf.Deserialize(fs), Hashtable)
-        End SyncLock
-        fs.Close()
+        Try
+            SyncLock ipList.SyncRoot
+                ' The table is replaced. Resolvers created before this call keep a reference to the
+                ' previous table.
+                ipList = DirectCast(bf.Deserialize(fs), Hashtable)
+            End SyncLock
+        Finally
+            fs.Close()
+        End Try
     End Sub
     Public Sub StartFilter()
         ' filterThread must already be constructed; the name is set before Start because it cannot
@@ -138,10 +144,10 @@ Public Class dnsCache
                 Dim oThread As New Thread(AddressOf doWork)
                 oThread.Name = ipAdd.ToString()
                 ' Waits in 50 ms steps while the running count is at MaxThreadsToResolveAtOnce.
-                While intThreadCount >= configSettings.MaxThreadsToResolveAtOnce
+                While Threading.Thread.VolatileRead(intThreadCount) >= configSettings.MaxThreadsToResolveAtOnce
                     Threading.Thread.Sleep(50)
                 End While
-                intThreadCount += 1
+                Interlocked.Increment(intThreadCount)
                 oThread.Start()
                 threadList.Add(oThread)
             Next
@@ -190,8 +196,8 @@ Public Class dnsCache
                     results.Add(IP, ex)
                 Finally
                     ' Runs in Finally, so failed lookups also free a thread slot.
-                    intThreadCount -= 1
-                    intClosedThreadCount += 1
+                    Interlocked.Decrement(intThreadCount)
+                    Interlocked.Increment(intClosedThreadCount)
                 End Try
             End SyncLock
         End Sub
