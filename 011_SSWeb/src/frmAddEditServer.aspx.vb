@@ -171,7 +171,7 @@ Public Class frmAddEditServer
             iCount += 1
         Else
             If Not IsValidIP(txtServerIP.Text) Then
-                sb.Append("Invalid IP: " & txtServerIP.Text & " <br>")
+                sb.Append("Invalid IP: " & Server.HtmlEncode(txtServerIP.Text) & " <br>")
                 iCount += 1
             End If
         End If
