@@ -525,7 +525,9 @@ Public Class frmAddEditSite
                 lblServerName.Text = cServer.Name & " (" & cServer.ID & ")"
                 chkStripAfterSemi.Checked = cSiteSet.StripAfterSemicolon
 
-                SelectValue(Me.lstSiteAdmin, userOwner.UserName)
+                If (Not userOwner Is Nothing) Then
+                    SelectValue(Me.lstSiteAdmin, userOwner.UserName)
+                End If
 
                 Dim aListItem As ListItem = lstLogFormat.Items.FindByValue(cSiteSet.LogFileFormat)
                 ' A stored format missing from the list falls back to the first item. In edit mode
@@ -670,7 +672,10 @@ Public Class frmAddEditSite
                 cSite.ServerID = serverID
                 cSite.Save()
 
-                addAdminUser(ownerFirstName, ownerLastName, ownerUserName, ownerPassword, siteID)
+                Dim ownerResult As String = addAdminUser(ownerFirstName, ownerLastName, ownerUserName, ownerPassword, siteID)
+                If (ownerResult <> "OK") Then
+                    Throw New Exception(ownerResult)
+                End If
                 Return "OK: Site added"
             Catch ex As Exception
                 ' Cleanup after a failed save. Each removal has its own Try, so a failed removal
@@ -683,7 +688,7 @@ Public Class frmAddEditSite
                 End Try
 
                 Try
-                    ServiceCommunication.ExecuteQueryOnSite(lblSiteID.Text, "delete from config_sites_no_delete where siteID=" & lblSiteID.Text)
+                    ServiceCommunication.ExecuteQueryOnSite(siteID.ToString, "delete from config_sites_no_delete where siteID=" & siteID.ToString)
                     ConfigSite.Delete(siteID)
 
                 Catch ex2 As Exception
@@ -1064,7 +1069,8 @@ Public Class frmAddEditSite
 
                 'Auto-detect is impossible from FTP
                 If (lstLogFormat.SelectedValue = "auto") Then
-                    sbErrors.Append("The log type of log files downloaded from an FTP server cannot be auto-detected.<br>")
+                    sbErrors.Append("The log type of log files downloaded from an FTP server cannot be auto-detected.  If you continue, RalveLia will assume the logs are going to be W3C Extended logs.<br>")
+                    lstLogFormat.SelectedValue = "W3Cex"
                     isError = True
                 End If
 
@@ -1250,6 +1256,9 @@ Public Class frmAddEditSite
                     'This means that the user was successfully created
                     oCurOwner.IsSiteOwner = False
                     oCurOwner.Save()
+                Else
+                    ErrorText = "The new site owner could NOT be created.  " & strTemp
+                    Exit Sub
                 End If
             Catch ex As Exception
                 ErrorText = "An error occurred during saving the user information."
