@@ -45,7 +45,7 @@ Public Class frmAllServerDetail
 
 
         Dim data As DataTable = GetStatus(servers)
-        Dim view As DataView = data.DefaultView
+        Dim view As New DataView(data)
         view.Sort = Me.SortString
         dgResults.DataSource = view
         ' The count comes from the current configuration, not from the table. A cached table can
