@@ -260,6 +260,7 @@ Public Class frmAllServiceSettings
 
         Dim r As DataRow
 
+        If data Is Nothing Then Response.Redirect("frmAllServiceSettings.aspx")
         For Each r In data.Rows
             Dim dr As DataRow = tbl.NewRow
             dr("serverid") = r("serverid")
@@ -351,6 +352,7 @@ Public Class frmAllServiceSettings
         Dim sTextControlTemplate As String = "txt:{0}:{1}"
 
         Dim r As DataRow
+        If data Is Nothing Then Response.Redirect("frmAllServiceSettings.aspx")
         For Each r In data.Rows
             Dim dr As DataRow = tbl.NewRow
             dr("serverid") = r("serverid")
@@ -377,7 +379,7 @@ Public Class frmAllServiceSettings
         data = tbl
         ' The redirect makes the next request a fresh GET, which reloads the settings from every
         ' server through btnGo_Click.
-        Response.Redirect("frmAllServiceSettings.aspx")
+        Response.Redirect("frmAllServiceSettings.aspx?Save=" & Server.UrlEncode(Me.ErrorText))
     End Sub
     Private Sub btnGo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGo.Click
 

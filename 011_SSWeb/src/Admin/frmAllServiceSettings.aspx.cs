@@ -242,6 +242,8 @@ namespace SSWeb.Admin
             // Posted grid fields are named "txt:<serverid>:<column>"; priority uses
             // "lst:<serverid>:Priority".
             const string prefix = "txt:{0}:{1}";
+            if (data == null)
+                Response.Redirect("frmAllServiceSettings.aspx");
             foreach (DataRow dr in data.Rows)
             {
                 DataRow newDataRow = tblTemp.NewRow();
@@ -333,6 +335,8 @@ namespace SSWeb.Admin
             const string prefix = "txt:{0}:{1}";
             // Rebuilds every row from the posted fields whatever the status; SaveData then skips
             // servers that were not "ok" at load.
+            if (data == null)
+                Response.Redirect("frmAllServiceSettings.aspx");
             foreach (DataRow dr in data.Rows)
             {
                 DataRow newdr = tblTemp.NewRow();
