@@ -52,6 +52,10 @@ Public Class frmDeleteServer
 
     Private Sub ShowServer(ByVal ServerID As Integer)
         Dim server As RalveLia.Config.ConfigServer = RalveLia.Config.ConfigServer.GetOne(ServerID)
+        If server Is Nothing Then
+            ErrorText = "The server could not be found."
+            Exit Sub
+        End If
         lblServerID.Text = server.ID.ToString()
         lblServerIP.Text = server.IP
         lblServerName.Text = server.Name
