@@ -154,7 +154,7 @@ Partial Public Class frmExportMyLogs
             Dim sds As DataTable
             Dim strQuery As String
 
-            strQuery = String.Format("select * from export_log({0} '{1}' '{2}', '{3}')", cfgSite.ID, EvbeDex.Common.DateTimeHelper.ToString(CDate(calStartDate.DateValue)), EvbeDex.Common.DateTimeHelper.ToString(CDate(calEndDate.DateValue)), LogType.SelectedItem.Value)
+            strQuery = String.Format("select * from export_log({0}, '{1}', '{2}', '{3}')", cfgSite.ID, EvbeDex.Common.DateTimeHelper.ToString(CDate(calStartDate.DateValue)), EvbeDex.Common.DateTimeHelper.ToString(CDate(calEndDate.DateValue)), LogType.SelectedItem.Value)
 
             sds = ServiceCommunication.ExecuteQuery(cfgSite.GetServer.IP, strQuery, SSWeb.Utility.WebSiteConstants.QueryTimeout * 60 * 1000)
 
