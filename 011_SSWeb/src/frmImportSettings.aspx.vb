@@ -168,7 +168,7 @@ Public Class frmImportSettings
 
             ' hide main panels and display the first one
             HideAllPanels()
-            ' ShowPage1 always makes Next visible again, so the check below has to come after it.
+            ' ShowPage1 may make Next visible again, so the check below has to come after it.
             ShowPage1()
             If currentAction <> "Step 1 of 3" Then
                 btnPage1Next.Visible = False
@@ -265,7 +265,8 @@ Public Class frmImportSettings
         Me.ChoosePanel.Visible = True
         TipText = TipText_Page1
 
-        Me.btnPage1Next.Visible = True
+        Dim currentSetting As RalveLia.Config.ConfigSiteSettings = RalveLia.Config.ConfigSiteSettings.GetOne(CInt([Global].CurrentUser.siteID))
+        Me.btnPage1Next.Visible = Not (currentSetting.CurrentAction.ToLower = "reimporting" Or currentSetting.CurrentAction.ToLower = "moving")
     End Sub
 
     ''' <summary>
