@@ -148,6 +148,10 @@ Public Class frmMoveSite
         Dim objConfigServer As RalveLia.Config.ConfigServer = oConfigSite.GetServer()
         ' This needs a selected item in the destination list, whose value is a server ID added by
         ' ShowSite.
+        If lstDestinationServer.SelectedItem Is Nothing Then
+            ErrorText = "No destination server is available. Please configure another server via server management."
+            Exit Sub
+        End If
         Dim objConfig_DestinationServer As RalveLia.Config.ConfigServer = RalveLia.Config.ConfigServer.GetOne(System.Convert.ToInt32(lstDestinationServer.SelectedItem.Value))
 
         ' Both servers are checked again here because the destination list is built without

@@ -81,6 +81,11 @@ namespace SSWeb.Admin
             var services = new Services.SiteAdmin();
 
             var currentServer = SiteSettings.GetServer();
+            if (lstDestinationServer.SelectedItem == null)
+            {
+                ResultFailure = Strings.Admin.frmMoveSite.Error_TwoServersMustExistToMove;
+                return;
+            }
             var destinationServer = ConfigServer.GetOne(Convert.ToInt32(lstDestinationServer.SelectedItem.Value));
             // The localhost check is repeated here because the dropdown value and current server
             // are re-read on postback; trimming catches padded IP entries that the load-time check
