@@ -78,7 +78,7 @@ Namespace SSWeb
                                     ' The second test reads the box by its exact name. An
                                     ' unchecked or missing box gives Nothing, which never equals
                                     ' "ON".
-                                    If (reportNameInput.IndexOf("Daily") > -1 AndAlso Request.Form("chkCustDaily" & reportName) = "ON") Then
+                                    If (reportNameInput = "chkCustDaily" & reportName AndAlso Request.Form("chkCustDaily" & reportName) = "ON") Then
                                         ' Frequency is a day count: 1 is daily, 7 is weekly and 30
                                         ' is monthly. buildForm maps the same three values back to
                                         ' columns, so a new value must be added in both places.
@@ -96,7 +96,7 @@ Namespace SSWeb
                                         aScheduledReports.Add(ascheduledreport)
                                         addedScheduledReport = True
                                     End If
-                                    If (reportNameInput.IndexOf("Weekly") > -1 AndAlso Request.Form("chkCustWeekly" & reportName) = "ON") Then
+                                    If (reportNameInput = "chkCustWeekly" & reportName AndAlso Request.Form("chkCustWeekly" & reportName) = "ON") Then
                                         ascheduledreport.Frequency = 7
                                         ascheduledreport.Day = DateTime.Today
                                         ascheduledreport.Custom = True
@@ -108,7 +108,7 @@ Namespace SSWeb
                                         aScheduledReports.Add(ascheduledreport)
                                         addedScheduledReport = True
                                     End If
-                                    If (reportNameInput.IndexOf("Monthly") > -1 AndAlso Request.Form("chkCustMonthly" & reportName) = "ON") Then
+                                    If (reportNameInput = "chkCustMonthly" & reportName AndAlso Request.Form("chkCustMonthly" & reportName) = "ON") Then
                                         ascheduledreport.Frequency = 30
                                         ascheduledreport.Day = DateTime.Today
                                         ascheduledreport.Custom = True
@@ -125,7 +125,7 @@ Namespace SSWeb
                                 If (reportNameInput.IndexOf(reportName) > -1) Then
                                     Dim ascheduledreport As New ConfigScheduledReport
                                     ascheduledreport.SubReportName = report.subReportName
-                                    If (reportNameInput.IndexOf("Daily") > -1 AndAlso Request.Form("chkStdDaily" & reportName) = "ON") Then
+                                    If (reportNameInput = "chkStdDaily" & reportName AndAlso Request.Form("chkStdDaily" & reportName) = "ON") Then
                                         ascheduledreport.Frequency = 1
                                         ascheduledreport.Day = Today
                                         ascheduledreport.Custom = False
@@ -138,7 +138,7 @@ Namespace SSWeb
                                         aScheduledReports.Add(ascheduledreport)
                                         addedScheduledReport = True
                                     End If
-                                    If (reportNameInput.IndexOf("Weekly") > -1 AndAlso Request.Form("chkStdWeekly" & reportName) = "ON") Then
+                                    If (reportNameInput = "chkStdWeekly" & reportName AndAlso Request.Form("chkStdWeekly" & reportName) = "ON") Then
                                         ascheduledreport.Frequency = 7
                                         ascheduledreport.Day = Today
                                         ascheduledreport.Custom = False
@@ -151,7 +151,7 @@ Namespace SSWeb
                                         aScheduledReports.Add(ascheduledreport)
                                         addedScheduledReport = True
                                     End If
-                                    If (reportNameInput.IndexOf("Monthly") > -1 AndAlso Request.Form("chkStdMonthly" & reportName) = "ON") Then
+                                    If (reportNameInput = "chkStdMonthly" & reportName AndAlso Request.Form("chkStdMonthly" & reportName) = "ON") Then
                                         ascheduledreport.Frequency = 30
                                         ascheduledreport.Day = Today
                                         ascheduledreport.Custom = False
