@@ -467,6 +467,7 @@ Namespace SSWeb
 			Dim itemFilterArray As New ArrayList
 			Dim reportItemFilters() As ConfigReportItemFilter
 			Dim item As ListItem
+			Dim found As Boolean = False
 
 			If lbFilters.SelectedIndex = -1 Then
                 ErrorText = "Please select a filter to edit."
@@ -483,8 +484,15 @@ Namespace SSWeb
                     editReport.ReportName = i.ReportName
                     'Save current value to view state
                     ViewState("__OldFilter__") = editReport
+                    found = True
                 End If
             Next
+
+            If Not found Then
+                getDefaultFilters()
+                ErrorText = "The selected filter no longer exists. Please select another filter."
+                Return
+            End If
 
             Try
                 For Each item In lstDefault.Items
