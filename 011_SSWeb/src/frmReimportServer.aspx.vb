@@ -75,7 +75,11 @@ Public Class frmReimportServer
 
         Dim TempServer As ConfigServer
         ' The ID comes back from lblServerID, which ShowSite filled on the first request and view
-        ' state keeps on postback. If loading failed, the label is empty and CInt throws.
+        ' state keeps on postback. If loading failed, the label is empty.
+        If lblServerID.Text = "" Then
+            ErrorText = ErrorText_Server
+            Exit Sub
+        End If
         TempServer = ConfigServer.GetOne(CInt(lblServerID.Text))
         arSites = TempServer.GetSites()
         ' Every site of the server gets the action "reimporting" and is saved. With no sites,

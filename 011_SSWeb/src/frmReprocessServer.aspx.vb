@@ -81,6 +81,11 @@ Public Class frmReprocessServer
     ''' </summary>
     Private Sub btnYes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnYes.Click
 
+        If lblServerID.Text = "" Then
+            ErrorText = ErrorText_Server
+            Exit Sub
+        End If
+
         Dim tmpServer As ConfigServer = ConfigServer.GetOne(CInt(lblServerID.Text))
 
         ' Each site's settings are marked and saved one at a time. A server with no sites saves

@@ -174,6 +174,8 @@ namespace SSTests
             _web.WithConfig(() => { new ConfigServer { ID = 8, Name = "Other", IP = "127.0.0.8" }.Save(); new ConfigSite { ID = 76, Name = "zeta.example", ServerID = 8 }.Save(); new ConfigSiteSettings { SiteID = 76, ServerID = 8 }.Save(); });
             try
             {
+                // Confirmed without a server, the page stays.
+                Assert.Equal(HttpStatusCode.OK, (await WebUiStartTests.Site.PostBack(_client, "Admin/frmReprocessServer.aspx", "__EVENTTARGET=ctl00$MPH$OKButton")).StatusCode);
                 await PostBack("Admin/frmReprocessServer.aspx?ServerID=8", "__EVENTTARGET=ctl00$MPH$OKButton");
                 _web.WithConfig(() => Assert.Equal("reprocessing", ConfigSiteSettings.GetOne(76).CurrentAction));
                 await PostBack("Admin/Popups/frmCancelReprocessLogs.aspx?SiteID=76", "__EVENTTARGET=ctl00$MPH$btnOk");

@@ -75,8 +75,11 @@ namespace SSWeb.Admin {
 			}
 		}
 		private void OKButton_Click(object sender, System.EventArgs e) {
-			// The label text must hold a valid integer. If loading failed, it is empty and
-			// Convert.ToInt32 throws.
+			// The label holds the server ID that ShowSite loaded; it is empty when loading failed.
+			if (lblServerID.Text == "") {
+				ErrorText = PageString("ErrorLoading");
+				return;
+			}
 			ConfigServer svr = ConfigServer.GetOne(Convert.ToInt32(lblServerID.Text));
 			ConfigSite[] sites = svr.GetSites();
 			foreach (ConfigSite site in sites) {
