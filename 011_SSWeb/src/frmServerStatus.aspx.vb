@@ -109,7 +109,8 @@ Public Class frmServerStatus
 
             Next
         Catch ex As Exception
-
+            Me.ErrorText = ErrorText_SiteInfo
+            SSWeb.Utility.Log.Trace(ex.Message, "SSLog.log", 1, "", -1)
         End Try
 
         Try
@@ -133,6 +134,9 @@ Public Class frmServerStatus
                 Next
             End If
 
+            If Not SortString Is Nothing Then
+                dtResultsEvents.DefaultView.Sort = SortString
+            End If
             dgResults.DataSource = dtResultsEvents
             dgResults.Columns(0).FooterText = CStr(iTotalRows) & " row(s)"
             dgResults.DataBind()
@@ -153,6 +157,8 @@ Public Class frmServerStatus
     ''' </summary>
     Private Sub lstRows_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lstRows.SelectedIndexChanged
         Me.CurrentPage = 0
+        Me.ErrorText = ""
+        PopulateSites()
     End Sub
     Private Property CurrentPage() As Integer
         Get
