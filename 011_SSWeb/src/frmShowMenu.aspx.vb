@@ -21,7 +21,8 @@ Public Class frmShowMenu
         Try
             lblResults.Text = LoadMenuItem(Request.QueryString("MenuItem"))
         Catch ex As Exception
-            lblResults.Text = "<font color=Red><b>You must be logged in as a user to use this page.</b></font>"
+            Utility.Log.Trace(ex)
+            lblResults.Text = "<font color=Red><b>The requested menu could not be displayed.</b></font>"
         End Try
     End Sub
 
