@@ -68,11 +68,12 @@ Namespace SSWeb
                 End If
 
                 TipText = TipText_Default
-                ErrorText = ""
                 loadServers()
                 CurrentPage = 0
             End If
 
+            ' Cleared on every request, so a warning of an earlier search doesn't linger.
+            ErrorText = ""
             ' get the help url
             Dim helpUri As String = HelpString & "?page=Securing%20RalveLia"
             ' The config folder probe runs once per session and its result is kept as "True" or
@@ -220,6 +221,15 @@ Namespace SSWeb
                 iRows = 0
             End If
 
+            If SortString IsNot Nothing AndAlso SortString.Length > 0 Then
+                dt.DefaultView.Sort = SortString
+            End If
+
+            If dgResults.AllowPaging AndAlso dgResults.CurrentPageIndex * dgResults.PageSize >= dt.Rows.Count Then
+                CurrentPage = 0
+                dgResults.CurrentPageIndex = 0
+            End If
+
             dgResults.DataSource = dt
             dgResults.Columns(0).FooterText = iRows & " row(s)"
             dgResults.DataBind()
@@ -230,8 +240,6 @@ Namespace SSWeb
                     dgResults.Items(0).Cells(i).Visible = False
                 Next
             End If
-
-            ErrorText = ""
 
             ' Saved to Session so a later visit to this page repeats the same search.
             Dim s As New Search
