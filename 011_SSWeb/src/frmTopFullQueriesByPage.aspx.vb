@@ -301,7 +301,7 @@ Public Class frmTopFullQueriesByPage
         Next
 
         tmpBuff.Append("<table class='datatable' cellSpacing='0' align='center' width='600'><tr>")
-        tmpBuff.Append("<th class='datatable' align='middle' colspan='" & tmpDt.Columns.Count & "'>" & Me.Title & "</th></tr><tr>")
+        tmpBuff.Append("<th class='datatable' align='middle' colspan='" & tmpDt.Columns.Count & "'>" & rptName & "</th></tr><tr>")
         tmpBuff.Append("<tr><td align=center class='datatable' colspan='" & tmpDt.Columns.Count & "'>" & "<img src='" & chartURL & "'></td></tr>")
 
         For Each dc In tmpDt.Columns

@@ -291,8 +291,7 @@ Public Class frmTopQueriesByPage
 
         'Write the beginning of the datatable
         strHTML.Append("<table class='datatable' cellSpacing='0' align='center' width='600'><tr>")
-        ' The header shows the page title, not the rptName argument.
-        strHTML.Append("<th class='datatable' align='middle' colspan='" & DT_Groups.Columns.Count & "'>" & Me.Title & "</th></tr><tr>")
+        strHTML.Append("<th class='datatable' align='middle' colspan='" & DT_Groups.Columns.Count & "'>" & rptName & "</th></tr><tr>")
         strHTML.Append("<tr><td align=center class='datatable' colspan='" & DT_Groups.Columns.Count & "'>" & "<img src='" & chartURL & "'></td></tr>")
         For Each dcol In DT_Groups.Columns
             If dcol.ColumnName = "QueryItem" Then
