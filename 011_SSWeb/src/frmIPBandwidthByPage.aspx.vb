@@ -286,6 +286,7 @@ Public Class frmIPBandwidthByPage
 
 
         Catch ex As Exception
+            lblResultsTable.Text = ""
             'show an error message here
             ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
         End Try

@@ -223,6 +223,7 @@ Public Class frmNumberofVisitsBeforeView
             lblResultsTable.Text = finalStr.ToString
             finalStr.Length = 0
         Catch ex As Exception
+            lblResultsTable.Text = ""
             ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
         End Try
     End Sub

@@ -247,6 +247,7 @@ Partial Public Class frmReferralByFile
             Me.lblResultsTable.Text = templateHTML.ToString()
             templateHTML.Length = 0
         Catch ex As Exception
+            Me.lblResultsTable.Text = ""
             Me.ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
         End Try
 

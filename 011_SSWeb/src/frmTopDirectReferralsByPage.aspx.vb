@@ -300,6 +300,7 @@ Public Class frmTopDirectReferralsByPage
             sqlSB.Length = 0
         Catch ex As Exception
 
+            lblResultsTable.Text = ""
             Me.ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
         End Try
 

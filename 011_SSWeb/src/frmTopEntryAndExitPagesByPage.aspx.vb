@@ -398,13 +398,13 @@ Public Class frmTopEntryAndExitPagesByPage
             ' appended for the markup to be complete.
             tmpFullTable.Append("<tr><td>" & tmpTableName & "</td></tr></table><br>")
 
-            ' The label is set only after both queries succeed, so a failure in the exit query
-            ' leaves the previous results in place.
+            ' The label is set only after both queries succeed.
             lblResultsTable.Text = tmpFullTable.ToString
             tmpFullTable.Length = 0
         Catch exc As Exception
-            ' An exception from either query lands here; the label is not cleared, so earlier
+            ' An exception from either query lands here; the label is cleared, so no earlier
             ' results stay visible beside this message.
+            lblResultsTable.Text = ""
             ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
         End Try
 

@@ -256,6 +256,7 @@ Public Class frmTopFullQueriesByPage
 
         Catch ex As Exception
 
+            lblResultsTable.Text = ""
             ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
 
             Exit Sub

@@ -245,6 +245,7 @@ Public Class frmTopQueriesByPage
             strTableData.Length = 0
 
         Catch ex As Exception
+            lblResultsTable.Text = ""
             'db isn't communicating
             ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
             Exit Sub

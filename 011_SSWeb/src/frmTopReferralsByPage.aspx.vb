@@ -307,6 +307,8 @@ Public Class frmTopReferralsByPage
 			lblResultsTable.Text = tmpSQL.ToString()
 			tmpSQL.Length = 0
 		Catch ex As Exception
+			lblResultsTable.Text = ""
+			System.Diagnostics.Trace.WriteLine(ex.ToString())
 			ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
 
 		End Try

@@ -283,6 +283,7 @@ Public Class frmTopReferrersTo404File
             sbDisplay.Length = 0
 
         Catch ex As Exception
+            lblResultsTable.Text = ""
             ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
 
         End Try

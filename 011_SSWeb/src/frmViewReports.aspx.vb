@@ -257,6 +257,7 @@ Public Class frmViewReports
                 html.Length = 0
             End If
         Catch ex As Exception
+            lblResultsTable.Text = ""
             ErrorText = "The statistics service is down at this time. In the meantime you may use any of the functions in the Config Area. Please contact support for assistance."
             Log.Trace("View Report: " & ex.ToString, "ViewReportsExceptions.log", 1, "", -1)
             pnlDate.Visible = False
