@@ -156,7 +156,7 @@ Public Class frmTopReferrersTo404File
         lstFiles.Items.Clear()
         ' SELECTNUM is set to 0 here, while generateReport passes the chosen row count in its
         ' place.
-        Dim sqlString As String = "Select URIStemText,Views,Visits From fURIStemText404Errors(#!SITEID!#, #!STARTDATE!#, #!ENDDATE!#, #!SELECTNUM!#) where URIStemText not like '%system32/cmd.exe' and URIStemText not like '%/root.exe' Order by Hits desc"
+        Dim sqlString As String = "Select URIStemText,Views,Visits,Hits From fURIStemText404Errors(#!SITEID!#, #!STARTDATE!#, #!ENDDATE!#, #!SELECTNUM!#) where URIStemText not like '%system32/cmd.exe' and URIStemText not like '%/root.exe' Order by Hits desc"
 
         'Replace the variables in the string
         sqlString = sqlString.Replace("#!STARTDATE!#", "'" + fStartDate + "'")
