@@ -381,6 +381,9 @@ Public Class frmMySettings
                 TempUser.FirstName = srtFName
                 TempUser.LastName = strLName
                 TempUser.SecurityLevel = strSecLevel
+                TempUser.ShowCharts = chkShowCharts.Checked
+                TempUser.ResolveIPs = chkResolveIPs.Checked
+                TempUser.AutoGenReports = chkGenReports.Checked
 
                 '--------------- Check for already existing user
                 For Each user As RalveLia.Config.ConfigUser In Query_ExistingUsers
