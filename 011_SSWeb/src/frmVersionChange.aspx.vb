@@ -163,6 +163,7 @@ Public Class frmVersionChange
     Private Class ThreadOps
         Private Shared first As Boolean = True
         Protected Shared results As New Hashtable
+        Private Shared ReadOnly statusLock As New Object
 
         Public Shared Function GetStatus(ByVal arr() As RalveLia.Config.ConfigServer) As DataTable
             Dim ServerResults As DataTable = New DataTable("data")
@@ -176,6 +177,7 @@ Public Class frmVersionChange
             ServerResults.Columns.Add("BuildDate", GetType(Date))
 
             'We will collect version info from each server via a thread
+            SyncLock statusLock
             results = New Hashtable
             Dim threads As ArrayList = New ArrayList
 
@@ -266,6 +268,7 @@ Public Class frmVersionChange
             Next
 
             Return ServerResults
+            End SyncLock
         End Function
 
         Protected Shared Sub DoWork()
