@@ -91,27 +91,31 @@ Public Class frmVersionInfo
 
         ' An empty table gets one blank row so the grid still renders. TotalRows stays 0, so the
         ' footer reads "0 row(s)".
-        If FullTable.Rows.Count = 0 Then
+        Dim dt As DataTable = FullTable
+        If dt.Rows.Count = 0 Then
             ' I expect this can never be 0 -- at a minimum we need to list the load balancer server (even if it isn't configured yet)
-            FullTable.Rows.Add(FullTable.NewRow())
+            dt = dt.Clone()
+            dt.Rows.Add(dt.NewRow())
         Else
-            TotalRows = FullTable.Rows.Count
+            TotalRows = dt.Rows.Count
         End If
 
-
-        dgResults.DataSource = FullTable
+        Dim dv As New DataView(dt)
+        If Me.SortString <> "" Then dv.Sort = Me.SortString
+        dgResults.DataSource = dv
+        dgResults.CurrentPageIndex = CurrentPage
         dgResults.Columns(0).FooterText = TotalRows & " row(s)"
         dgResults.DataBind()
     End Sub
     Protected WithEvents dgResults As System.Web.UI.WebControls.DataGrid
 
     ''' <summary>
-    ''' Page_Load runs PopulateServers before postback events fire, so DataSource already holds the
-    ''' DataTable here.
+    ''' Page_Load runs PopulateServers before postback events fire, so DataSource already holds a
+    ''' DataView of the DataTable here.
     ''' </summary>
     Private Sub dgResults_SortCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridSortCommandEventArgs) Handles dgResults.SortCommand
-        Dim dt As DataTable = CType(dgResults.DataSource, DataTable)
-        Dim dv As DataView = dt.DefaultView
+        Dim dt As DataTable = CType(dgResults.DataSource, DataView).Table
+        Dim dv As New DataView(dt)
         ' Assigning the same expression twice toggles to descending. For example, "ServerName"
         ' becomes "ServerName desc" on the second click and goes back to ascending on the third,
         ' because "ServerName desc" no longer equals "ServerName".
@@ -157,8 +161,7 @@ Public Class frmVersionInfo
     Private Sub btnRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRefresh.Click
         Cache.Remove(FullTableKey)
         UpdateFullTable()
-        Me.dgResults.DataSource = Cache(FullTableKey)
-        Me.dgResults.DataBind()
+        PopulateServers()
     End Sub
     Protected WithEvents btnRefresh As System.Web.UI.WebControls.LinkButton
     Protected WithEvents btnDeploy As System.Web.UI.WebControls.LinkButton
@@ -178,6 +181,8 @@ Public Class frmVersionInfo
 
         Protected Shared results As New Hashtable
 
+        Private Shared ReadOnly statusLock As New Object
+
         ''' <summary>
         ''' Starts one thread per server, waits up to 65 seconds, aborts any still running, then
         ''' builds one row per server in the order of arr. Servers with no stored result get null
@@ -188,6 +193,7 @@ Public Class frmVersionInfo
             ' it starts a  bunch of threads to go out and gather the information about each server.
             ' The answer set will be a datatable, "sorted" by whatever format I desire.
 
+            SyncLock statusLock
             results = New Hashtable
             Dim data As New DataTable("data")
             data.Columns.Add("ServerID", GetType(Integer))
@@ -291,6 +297,7 @@ Public Class frmVersionInfo
             Next
 
             Return data
+            End SyncLock
         End Function
 
         ''' <summary>
