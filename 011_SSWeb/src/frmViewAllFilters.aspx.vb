@@ -140,6 +140,8 @@ Public Class frmViewAllFilters
                         Else
                             If objGlobalFilter.Filter.EndsWith("*") Then
                                 sb.Append("<td align=center " & altBg & ">" & "BEGINS WITH</td>")
+                            Else
+                                sb.Append("<td align=center " & altBg & ">" & "&nbsp;</td>")
                             End If
                         End If
                     Else
@@ -238,11 +240,13 @@ Public Class frmViewAllFilters
                             If objReportItemFilter.FilterQuery.EndsWith("*") Then
                                 sb.Append("<td align=center " & altBg & ">" & "CONTAINS</td>")
                             Else
-                                sb.Append("<td align=center " & altBg & ">" & "BEGINS WITH</td>")
+                                sb.Append("<td align=center " & altBg & ">" & "ENDS WITH</td>")
                             End If
                         Else
                             If objReportItemFilter.FilterQuery.EndsWith("*") Then
-                                sb.Append("<td align=center " & altBg & ">" & "ENDS WITH</td>")
+                                sb.Append("<td align=center " & altBg & ">" & "BEGINS WITH</td>")
+                            Else
+                                sb.Append("<td align=center " & altBg & ">" & "&nbsp;</td>")
                             End If
                         End If
                     Else
