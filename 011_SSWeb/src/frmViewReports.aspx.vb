@@ -65,7 +65,7 @@ Public Class frmViewReports
 
         If Not IsPostBack Then
             'default the start and end dates for the calendars display
-            If Session("StartDate") = "" And Session("StartDate") <> New Date(1900, 1, 1).Date.ToShortDateString Then
+            If Session("StartDate") = "" Or Session("StartDate") = New Date(1900, 1, 1).Date.ToShortDateString Then
                 calStartDate.DateValue = DateAdd(DateInterval.Day, -configUserRow.DefaultReportRangeDays, dteTodaysDate)
                 calEndDate.DateValue = Date.Today
             Else
@@ -202,9 +202,9 @@ Public Class frmViewReports
         Else
             Dim actMaxRows As Integer = getMaxRowOption()
 
-            'check to see if the defaultrows value is more than the max rows for the report.  If it is then
+            'check to see if the selected rows value is more than the max rows for the report.  If it is then
             'change it to be inline with the max report number
-            If defaultRows < actMaxRows Then
+            If numRows < actMaxRows Then
                 defaultRows = numRows
             Else
                 defaultRows = actMaxRows
