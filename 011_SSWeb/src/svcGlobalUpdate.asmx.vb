@@ -72,9 +72,8 @@ Namespace SSWeb
                     ret.Result = False
                     Return ret
                 End If
-                ' Each integer field is checked before anything is written, so one bad value
-                ' rejects the whole request with no site touched. Boolean fields are not checked
-                ' here; the worker converts them.
+                ' Each integer and boolean field is checked before anything is written, so one bad
+                ' value rejects the whole request with no site touched.
                 For Each f As DomainSettingFieldStruct In fields
                     ' Names match after Trim and ToUpper, so " logMaxDays" hits the LOGMAXDAYS
                     ' case. Unknown names fall through silently in both this loop and the worker.
@@ -122,6 +121,15 @@ Namespace SSWeb
                                 ret.Result = False
                                 Return ret
                             End If
+                        Case "SHOWCHARTS", "RESOLVEIPS", "AUTOGENREPORTS"
+                            'check the value
+                            Dim b As Boolean
+                            If f.val IsNot Nothing AndAlso Not Boolean.TryParse(f.val, b) Then
+                                ret.ResultCode = -2
+                                ret.Message = f.name.Trim & " must be true or false"
+                                ret.Result = False
+                                Return ret
+                            End If
                     End Select
                 Next
                 ' Status is reset inside the lock, before the thread starts. A second call that
@@ -149,24 +157,30 @@ Namespace SSWeb
         ''' order it was given. Progress and outcome are reported only through the shared status.
         ''' </summary>
         Private Sub UpdateFunction()
-            status.finishedCount = 0
-            status.isRunning = True
-            status.Message = "Starting update process"
-            status.Result = True
-            status.ResultCode = 0
-            status.totalUpdateCount = 0
+            SyncLock statusLocker
+                status.finishedCount = 0
+                status.isRunning = True
+                status.Message = "Starting update process"
+                status.Result = True
+                status.ResultCode = 0
+                status.totalUpdateCount = 0
+            End SyncLock
             ' Kept outside the Try so the Catch can name the site that was being processed when
             ' the exception was thrown.
             Dim curDomainName As String = ""
             Try
                 Dim sites() As RalveLia.Config.ConfigSite = RalveLia.Config.ConfigSite.GetAll
-                status.totalUpdateCount = sites.Length
+                SyncLock statusLocker
+                    status.totalUpdateCount = sites.Length
+                End SyncLock
                 For Each site As RalveLia.Config.ConfigSite In sites
                     curDomainName = site.Name & " " & site.ID
                     ' The count is raised before the site is processed, so "Now updating X.  3/10"
                     ' means the third of ten sites is in progress, not finished.
-                    status.finishedCount += 1
-                    status.Message = "Now updating " & curDomainName & ".  " & status.finishedCount & "/" & status.totalUpdateCount
+                    SyncLock statusLocker
+                        status.finishedCount += 1
+                        status.Message = "Now updating " & curDomainName & ".  " & status.finishedCount & "/" & status.totalUpdateCount
+                    End SyncLock
                     For Each f As DomainSettingFieldStruct In fields
                         Select Case f.name.Trim.ToUpper
                             ' Each field loads and saves the site settings separately. Sending two
@@ -211,8 +225,7 @@ Namespace SSWeb
                                     Next
                                 End If
                             ' Convert.ToBoolean accepts "true" or "false" in any case. Any other
-                            ' text throws into the Catch, which ends the run with earlier sites
-                            ' already changed.
+                            ' text was refused by the web method before the run started.
                             Case "SHOWCHARTS"
                                 For Each u As RalveLia.Config.ConfigUser In site.GetUsers
                                     u.ShowCharts = Convert.ToBoolean(f.val)
@@ -231,17 +244,21 @@ Namespace SSWeb
                         End Select
                     Next
                 Next
-                status.isRunning = False
-                status.Message = "Completed"
-                status.Result = True
-                status.ResultCode = 0
+                SyncLock statusLocker
+                    status.isRunning = False
+                    status.Message = "Completed"
+                    status.Result = True
+                    status.ResultCode = 0
+                End SyncLock
             Catch ex As Exception
                 ' Sites handled before the failing one keep their new values. Sites after it are
                 ' never reached.
-                status.isRunning = False
-                status.Message = "Exception during update: Site " & curDomainName & " - " & ex.ToString
-                status.Result = True
-                status.ResultCode = 0
+                SyncLock statusLocker
+                    status.isRunning = False
+                    status.Message = "Exception during update: Site " & curDomainName & " - " & ex.ToString
+                    status.Result = False
+                    status.ResultCode = -1
+                End SyncLock
             End Try
         End Sub
 

@@ -178,6 +178,9 @@ Public Class WebRootTests
             Assert.Equal("Completed", Value(status, "Message"))
             Assert.Equal("1", Value(status, "finishedCount"))
             Assert.Equal("40", Value(Invoke("SiteAdmin", "GetSite", "SiteID", id), "LogDaysBeforeDelete"))
+            Dim notBoolean As New StringContent(envelope.Replace("<name>LogMaxDays</name><val>40</val>", "<name>ShowCharts</name><val>yes</val>"), Text.Encoding.UTF8, "text/xml")
+            notBoolean.Headers.Add("SOAPAction", """" & ns & "/UpdateAllDomainSettings""")
+            Assert.Equal("-2", Value(XElement.Parse(web.Client.PostAsync("svcGlobalUpdate.asmx", notBoolean).Result.Content.ReadAsStringAsync().Result), "ResultCode"))
             Invoke("SiteAdmin", "DeleteSite", "SiteID", id, "DeleteFiles", "false")
         Finally
             ServiceWorker.StopService()

@@ -28,8 +28,7 @@ namespace SSWeb.Services
     public class svcGlobalUpdate : System.Web.Services.WebService
     {
         /// <summary>
-        /// Guards status and fields for the web methods; UpdateFunction itself writes status
-        /// without taking this lock.
+        /// Guards status and fields; the web methods and UpdateFunction take it around every use.
         /// </summary>
         private static readonly object statusLocker = new object();
         /// <summary>
@@ -163,10 +162,10 @@ namespace SSWeb.Services
                 // Validate inputs
                 foreach (DomainSettingFieldStruct f in fields)
                 {
-                    // Only these five fields are range-checked here; a value that is not a number
-                    // throws from Convert.ToInt32 instead of returning a result code. Other names
-                    // pass unchecked, and names matched by no case in UpdateFunction are ignored
-                    // there.
+                    // The five integer fields are range-checked here and the three boolean fields
+                    // must read true or false; a value that is not a number throws from
+                    // Convert.ToInt32 instead of returning a result code. Other names pass
+                    // unchecked, and names matched by no case in UpdateFunction are ignored there.
                     switch (f.name.Trim().ToUpper())
                     {
                         case "SMARTERLOGMAXMONTHS":
@@ -215,6 +214,18 @@ namespace SSWeb.Services
                             {
                                 res.ResultCode = -2;
                                 res.Message = "DefaultReportRangeDays must be greater than 0";
+                                res.Result = false;
+                                return res;
+                            }
+                            break;
+                        case "SHOWCHARTS":
+                        case "RESOLVEIPS":
+                        case "AUTOGENREPORTS":
+                            bool b;
+                            if (f.val != null && !bool.TryParse(f.val, out b))
+                            {
+                                res.ResultCode = -2;
+                                res.Message = f.name.Trim() + " must be true or false";
                                 res.Result = false;
                                 return res;
                             }
@@ -379,12 +390,15 @@ namespace SSWeb.Services
         /// </summary>
         private void UpdateFunction()
         {
-            status.finishedCount = 0;
-            status.isRunning = true;
-            status.Message = "Starting update process";
-            status.Result = true;
-            status.ResultCode = 0;
-            status.totalUpdateCount = 0;
+            using (statusLocker.FullLock())
+            {
+                status.finishedCount = 0;
+                status.isRunning = true;
+                status.Message = "Starting update process";
+                status.Result = true;
+                status.ResultCode = 0;
+                status.totalUpdateCount = 0;
+            }
 
             string name = "";
             try
@@ -392,12 +406,16 @@ namespace SSWeb.Services
                 ConfigSite[] sites = ConfigSite.GetAll();
                 // finishedCount is bumped before a site is processed, so it counts the site now in
                 // progress. With 3 sites, the message for the first reads 1/3.
-                status.totalUpdateCount = sites.Length;
+                using (statusLocker.FullLock())
+                    status.totalUpdateCount = sites.Length;
                 foreach (ConfigSite s in sites)
                 {
                     name = s.Name + " " + s.ID;
-                    status.finishedCount++;
-                    status.Message = "Now updating " + name + ".  " + status.finishedCount + "/" + status.totalUpdateCount;
+                    using (statusLocker.FullLock())
+                    {
+                        status.finishedCount++;
+                        status.Message = "Now updating " + name + ".  " + status.finishedCount + "/" + status.totalUpdateCount;
+                    }
                     // Fields are applied in the order given, each with its own load and save, so
                     // one site can be loaded and saved several times.
                     foreach (DomainSettingFieldStruct f in svcGlobalUpdate.fields)
@@ -494,22 +512,28 @@ namespace SSWeb.Services
                 }
 
 
-                svcGlobalUpdate.status.isRunning = false;
-                svcGlobalUpdate.status.Message = "Completed";
-                svcGlobalUpdate.status.Result = true;
-                svcGlobalUpdate.status.ResultCode = 0;
+                using (statusLocker.FullLock())
+                {
+                    svcGlobalUpdate.status.isRunning = false;
+                    svcGlobalUpdate.status.Message = "Completed";
+                    svcGlobalUpdate.status.Result = true;
+                    svcGlobalUpdate.status.ResultCode = 0;
+                }
                 
             }
             catch (Exception ex)
             {
-                svcGlobalUpdate.status.isRunning = false;
-                // ex is the full exception text, stack trace included, and it is returned to any
-                // caller who polls with valid credentials.
-                svcGlobalUpdate.status.Message = "Exception during update: Site " + name + " - " + ex;
-                svcGlobalUpdate.status.Result = false;
-                // ResultCode stays 0 on failure as well, so callers must test Result to tell
-                // failure from success.
-                svcGlobalUpdate.status.ResultCode = 0;
+                using (statusLocker.FullLock())
+                {
+                    svcGlobalUpdate.status.isRunning = false;
+                    // ex is the full exception text, stack trace included, and it is returned to any
+                    // caller who polls with valid credentials.
+                    svcGlobalUpdate.status.Message = "Exception during update: Site " + name + " - " + ex;
+                    svcGlobalUpdate.status.Result = false;
+                    // ResultCode stays 0 on failure as well, so callers must test Result to tell
+                    // failure from success.
+                    svcGlobalUpdate.status.ResultCode = 0;
+                }
             }
         }
     }
