@@ -292,9 +292,12 @@ Public Class frmGeneralSettings
     End Function
 
     Private Sub btnConfirm_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnConfirm.Click
-        save()
+        ErrorText = ""
         pnlMain.Visible = True
         pnlConfirmations.Visible = False
+        btnSave.Visible = True
+        If ValidateForm("Edit") Then Exit Sub
+        save()
         ' When the save worked, this replaces the message set by SaveToXML with the generic saved
         ' message.
         If ErrorText = "" Then
@@ -353,6 +356,7 @@ Public Class frmGeneralSettings
     Private Sub btnConfirmNo_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnConfirmNo.Click
         pnlMain.Visible = True
         pnlConfirmations.Visible = False
+        btnSave.Visible = True
     End Sub
 End Class
 End Namespace
