@@ -149,9 +149,6 @@ Public Class BackgroundTasks
         End Sub
 
         Private Shared Sub doWork()
-            Dim min As Integer = Now.ToUniversalTime.Minute
-            Dim tmpTovH As Integer = 60 - min
-
             Dim i As Integer = 0
             Dim k As Integer = 0
             ' Runs one pass only (Exit While). That is 5 × 6 sleeps of 10 ms, about 300 ms of

@@ -211,7 +211,6 @@ Partial Public Class ReportRenderer
                                 ' An expression such as 0/0 gives NaN, which is shown as "-". A
                                 ' DBNull value is shown as 0.0 instead.
                                 If dr.Item(reportCols(colCount)).ToString() = "NaN" Then
-                                    Dim number As Double = 0
                                     sb.Append("<td " & rowClass & " align='" & dt.Columns(colCount).ExtendedProperties("Alignment") & "'>-&nbsp;</td>" & vbCrLf)
                                 Else
                                     Dim number As Double = dr.Item(reportCols(colCount))

@@ -249,7 +249,6 @@ Partial Public Class ReportRenderer
                                 ' An expression such as 0/0 yields NaN, which shows as "-". A null
                                 ' value shows as 0.0.
                                 If tmpRow(newDT.Columns(colCounter).ColumnName).ToString = "NaN" Then
-                                    Dim tmpDouble As Double = 0
                                     fullOutput.Append("<td " & rowColor & " align='" & newDT.Columns(colCounter).ExtendedProperties("Alignment") & "'>-&nbsp;</td>" & vbCrLf)
                                 Else
                                     Dim tmpDouble As Double = CDbl(tmpRow(newDT.Columns(colCounter).ColumnName))

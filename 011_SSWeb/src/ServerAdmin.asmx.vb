@@ -648,7 +648,6 @@ Namespace SSWeb
                             newServer.IP = ServerIP
                         End If
                         Try
-                            Dim somethin As Integer = Convert.ToInt32(ServerID)
                             newServer.ID = ServerID
                         Catch ex As Exception
                             result.Result = False

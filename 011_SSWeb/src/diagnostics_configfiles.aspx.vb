@@ -156,7 +156,6 @@ Partial Public Class frmDiagnosticsConfigFiles
         End Sub
 
         Public Sub Go()
-            Dim totalRows As Double = 0
             Dim server As ConfigServer
             Dim site As ConfigSite
             Dim siteSettings As ConfigSiteSettings = Nothing
@@ -169,9 +168,7 @@ Partial Public Class frmDiagnosticsConfigFiles
             Try
                 sites = ConfigSite.GetAll()
                 servers = ConfigServer.GetAll()
-                ' Only sites are counted here. Servers take 0-50% of progress and sites take
-                ' 50-100%.
-                totalRows = sites.Length
+                ' Servers take 0-50% of progress and sites take 50-100%.
             Catch ex As Exception
                 sb.Append("<li>The file Config\AppSettings.xml is corrupted or contains invalid data.</li>")
             End Try

@@ -119,7 +119,6 @@ Public Class frmAllServerDetail
         Dim sg As StatusGetter
         Dim Status As String
         Dim ret As New DataTable("data")
-        Dim HighSort As Int64
 
         ' The status table is cached under one application-wide key for two minutes from creation.
         ' TimeSpan.Zero means reads do not extend it. btnRefresh_Click removes the same key, so

@@ -241,13 +241,9 @@ Public Class frmIPBandwidthByPage
         EndString = DateTimeHelper.ToString(tmpSD)
 
         Dim conf As ConfigUser = ConfigUser.GetOne([Global].CurrentUser.siteID, [Global].CurrentUser.userName, [Global].CurrentUser.isAdmin)
-        Dim tmpRV As DataView
-        Dim ogRV As DataView
         Dim rowCount As Integer = 0
 
         sql = "select * from ftopipbandwidthbypage(#!SITEID!#, #!STARTDATE!#, #!ENDDATE!#, #!SELECTNUM!#, #!PAGE!#) Order by Bandwidth desc, TotalBandwidth desc"
-        tmpRV = New DataView()
-        ogRV = New DataView()
         rowCount = 0
 
         Dim sb As New StringBuilder()
@@ -354,8 +350,6 @@ Public Class frmIPBandwidthByPage
     ''' </summary>
     Private Function generateNoDataTable(ByVal rptName As String, ByVal chartURL As String) As String
         Dim tmpDT As New DataTable()
-        Dim newDR As DataRow
-        Dim tmpCol As DataColumn
         Dim i As Integer = 0
         Dim rowCount As Integer = CInt(lstRows.SelectedItem.Value)
         Dim _sb As New StringBuilder()

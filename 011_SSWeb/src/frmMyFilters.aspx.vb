@@ -68,7 +68,6 @@ Namespace SSWeb
 			Dim loggedInUser As LoggedInUserInfo = [Global].CurrentUser
 			Dim user As ConfigUser = ConfigUser.GetOne(CInt(loggedInUser.siteID), loggedInUser.userName, loggedInUser.isAdmin)
 			Title = "My Report Item Filters"
-			Dim pubUrlEventCount As Integer = 0
 			' The menu is rebuilt on every request, including postbacks. The lists and panels are
 			' built only on the first request and rely on view state after that.
 			MENU_Functions.BuildDynamicMenu(WinXpMenu, Me, lblAltMenu)

@@ -237,9 +237,6 @@ Public Class frmNumberofVisitsBeforeView
         Dim dr As DataRow
         Dim dc As DataColumn
         Dim ct As Integer
-        Dim grpTtl As String
-        Dim sum1 As Single
-        Dim sum2 As Single
         Dim finalStr As New System.Text.StringBuilder
         Dim finalDT As New DataTable("Default")
         Dim drFin As DataRow
@@ -298,10 +295,7 @@ Public Class frmNumberofVisitsBeforeView
         Dim dr As DataRow
         Dim dc As DataColumn
         Dim ct, maxitem As Integer
-        Dim grpTtl As String
         Dim dt As New DataTable
-        Dim sum1 As Single
-        Dim sum2 As Single
         ct = 0
         ' CInt throws on a non-numeric row count. The caller's Try then shows the service notice.
         maxitem = CInt(lstRows.SelectedItem.Value)

@@ -372,7 +372,6 @@ Partial Public Class frmReferralByFile
     Private Function buildGraphTable(ByVal dt As System.Data.DataTable, Optional ByVal empty As Boolean = False) As System.Data.DataTable
         'builds a table to pass to the chart builder
 
-        Dim row As System.Data.DataRow
         Dim tmpDT As New DataTable("Default")
         Dim tmpRow As DataRow
         Dim cntr As Integer
