@@ -507,7 +507,7 @@ Namespace SSWeb
             Dim result As New ServerInfoArrayResult
             Dim servers As ConfigServer()
             Dim server As ConfigServer
-            Dim forumArrayList As New ArrayList
+            Dim serverInfoList As New ArrayList
 
             'Authentication
             Try
@@ -530,11 +530,11 @@ Namespace SSWeb
                     si.IP = server.IP
                     si.Name = server.Name
                     si.ServerID = server.ID
-                    forumArrayList.Add(si)
+                    serverInfoList.Add(si)
                 Next
 
                 Try
-                    result.Servers = CType(forumArrayList.ToArray(GetType(ServerInfo)), ServerInfo())
+                    result.Servers = CType(serverInfoList.ToArray(GetType(ServerInfo)), ServerInfo())
                     result.Result = True
                     result.ResultCode = 1
                     result.Message = String.Empty

@@ -38,15 +38,15 @@ Partial Public Class frmReferralByFile
         Dim enteredDt As System.DateTime = CType(Me.Session("statsStartDate"), System.DateTime)
         Dim statsEndDate As System.DateTime = CType(Me.Session("statsEndDate"), System.DateTime)
         Dim configSite As ConfigSiteSettings
-        Dim outageLevelCode As String
+        Dim currentAction As String
         'gets the users current action to determine if we can show this page
         configSite = ConfigSiteSettings.GetOne(CInt([Global].CurrentUser.siteID))
         'if config action has any value then checks whether data is available
         If Not configSite.CurrentAction = "" AndAlso Not configSite.CurrentAction.ToLower = "paused" Then
             ' Lower-casing makes the action match regardless of case. Empty and "paused" never
             ' reach this Select, and each listed state ends the load before any list is filled.
-            outageLevelCode = configSite.CurrentAction.ToLower
-            Select Case outageLevelCode
+            currentAction = configSite.CurrentAction.ToLower
+            Select Case currentAction
                 Case "moving"
                     Me.ErrorText = "The site is currently being moved. In the meantime you may use any of the functions in the Config area. Please contact support for assistance."
                     Exit Sub
@@ -264,7 +264,7 @@ Partial Public Class frmReferralByFile
         Dim tmpDT As New DataTable("Default")
         Dim tmpColItem As DataColumn = New DataColumn
         Dim tmpRow As DataRow
-        Dim cntr, xmt As Integer
+        Dim cntr, maxChar As Integer
         cntr = 0
         tmpDT.Columns.Add("Rank", GetType(String))
         tmpDT.Columns.Add("Referrer", GetType(String))
@@ -293,12 +293,12 @@ Partial Public Class frmReferralByFile
             End If
         Next
         tmpDataString.Append("</tr>")
-        xmt = 91
+        maxChar = 91
         For Each row In tmpDT.Rows
             tmpDataString.Append("<tr><td align=center class=datatable>" & row("Rank").ToString & "</td>")
             ' The referrer is URL-decoded before it is HTML-encoded. Escaped characters then read
             ' normally, and any markup the decoding produces is still escaped.
-            tmpDataString.Append("<td align=Left class=datatable>" & Gen_Functions.splitString(System.Web.HttpUtility.HtmlEncode(System.Web.HttpUtility.UrlDecode(CStr(row("Referrer")))), xmt) & "</td>")
+            tmpDataString.Append("<td align=Left class=datatable>" & Gen_Functions.splitString(System.Web.HttpUtility.HtmlEncode(System.Web.HttpUtility.UrlDecode(CStr(row("Referrer")))), maxChar) & "</td>")
             tmpDataString.Append("<td align=center class=datatable>" & row("Visits").ToString & "</td>")
             tmpDataString.Append("<td align=center class=datatable>" & row("%").ToString & "</td></tr>")
         Next
@@ -313,12 +313,12 @@ Partial Public Class frmReferralByFile
         'builds the table data used when no data is returned from the call wraps it in the table tags
         Dim tmpColItem As DataColumn
         Dim tmpRow As DataRow
-        Dim xmt, cntr As Integer
+        Dim rowCount, cntr As Integer
         Dim tmpDT As New System.Data.DataTable
         cntr = 0
         ' This parses the row-count selection with CInt, so a non-numeric value throws here,
         ' unlike the Val call in generateReport.
-        xmt = CInt(Me.lstRows.SelectedItem.Value)
+        rowCount = CInt(Me.lstRows.SelectedItem.Value)
         Dim tmpDataString As New System.Text.StringBuilder
         tmpDT.Columns.Add("Rank", GetType(String))
         tmpDT.Columns.Add("Referrer", GetType(String))

@@ -121,9 +121,9 @@ Public Class frmSiteSettings
         End Select
         'get userdata for current user
         Dim dsData As LoggedInUserInfo = [Global].CurrentUser
-        Dim scUr As ConfigUser = ConfigUser.GetOne(CInt(dsData.siteID), dsData.userName, dsData.isAdmin)
+        Dim currentUser As ConfigUser = ConfigUser.GetOne(CInt(dsData.siteID), dsData.userName, dsData.isAdmin)
         ' Make sure we are saving for an administrator
-        If scUr.IsSiteOwner = False Then
+        If currentUser.IsSiteOwner = False Then
             Exit Sub
         End If
         ' Now we can save

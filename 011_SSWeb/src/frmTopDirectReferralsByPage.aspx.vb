@@ -433,10 +433,10 @@ Public Class frmTopDirectReferralsByPage
     ''' </summary>
     Private Function buildGraphTable(ByVal dt As DataTable, Optional ByVal empty As Boolean = False) As DataTable
 
-        Dim spotIndt As Integer = 0
+        Dim rowIndex As Integer = 0
         Dim graphDT As DataTable = New DataTable("Default")
 
-        spotIndt = 0
+        rowIndex = 0
 
 
         If empty Then
@@ -448,9 +448,9 @@ Public Class frmTopDirectReferralsByPage
 
             ' An empty result still gets ten ranked rows with zero visits, so the chart renders
             ' with a full axis instead of failing on no data.
-            For spotIndt = 0 To 9
+            For rowIndex = 0 To 9
                 Dim test As DataRow = graphDT.NewRow
-                test.Item("Rank") = spotIndt + 1
+                test.Item("Rank") = rowIndex + 1
                 test.Item("Referrer") = "N/A"
                 test.Item("Visits") = 0
                 test.Item("%") = 0
@@ -470,12 +470,12 @@ Public Class frmTopDirectReferralsByPage
 
         ' Charts at most the first ten rows. Rank 1 is the highest only because the query orders
         ' by Visits descending.
-        For spotIndt = 0 To 9
-            If dt.Rows.Count - 1 >= spotIndt Then
+        For rowIndex = 0 To 9
+            If dt.Rows.Count - 1 >= rowIndex Then
                 Dim test As DataRow = graphDT.NewRow
-                test.Item("Rank") = spotIndt + 1
-                test.Item("Referrer") = dt.Rows(spotIndt).Item("Referrer")
-                test.Item("Visits") = dt.Rows(spotIndt).Item("Visits")
+                test.Item("Rank") = rowIndex + 1
+                test.Item("Referrer") = dt.Rows(rowIndex).Item("Referrer")
+                test.Item("Visits") = dt.Rows(rowIndex).Item("Visits")
                 graphDT.Rows.Add(test)
             End If
         Next

@@ -158,13 +158,13 @@ Public Class frmMySettings
                     End Try
 
                 Case "EditUser" 'We'll be loading another site user (if administrator) or the site owner here
-                    Dim s_Password As String
-                    Dim PersistentChars As String
+                    Dim encodedUserName As String
+                    Dim decodedUserName As String
 
-                    s_Password = Request.QueryString("UserName").Replace(" ", "+")
-                    Dim cryptoTest As New CryptographyHelper(0)
-                    cryptoTest.SetKey(New Random(CInt([Global].CurrentUser.siteID)))
-                    PersistentChars = cryptoTest.DecodeFromBase64(s_Password)
+                    encodedUserName = Request.QueryString("UserName").Replace(" ", "+")
+                    Dim crypto As New CryptographyHelper(0)
+                    crypto.SetKey(New Random(CInt([Global].CurrentUser.siteID)))
+                    decodedUserName = crypto.DecodeFromBase64(encodedUserName)
 
                     lstSecLevel.Enabled = True
                     TipText = TipText_OtherUser
@@ -187,9 +187,9 @@ Public Class frmMySettings
                             lstRows.Items.Add(li)
                         Next
 
-                        cUser = RalveLia.Config.ConfigUser.GetOne(s.siteID, PersistentChars, s.isAdmin)
+                        cUser = RalveLia.Config.ConfigUser.GetOne(s.siteID, decodedUserName, s.isAdmin)
 
-                        If Not s.isAdmin And Not (s.userName = PersistentChars) Then 'We aren't editing our settings, but we aren't an admin either
+                        If Not s.isAdmin And Not (s.userName = decodedUserName) Then 'We aren't editing our settings, but we aren't an admin either
                             Title = "User Settings"
                         End If
 
@@ -331,15 +331,15 @@ Public Class frmMySettings
             siteID = s.siteID
 
             If action = "EditUser" Then 'Saving changes to a site user or the site owner.  We need to get the decoded username to save correctly
-                Dim s_Password As String
-                Dim PersistentChars As String
+                Dim encodedUserName As String
+                Dim decodedUserName As String
 
-                s_Password = Request.QueryString("UserName").Replace(" ", "+")
-                Dim cryptoTest As New CryptographyHelper(0)
-                cryptoTest.SetKey(New Random(CInt([Global].CurrentUser.siteID)))
-                PersistentChars = cryptoTest.DecodeFromBase64(s_Password)
+                encodedUserName = Request.QueryString("UserName").Replace(" ", "+")
+                Dim crypto As New CryptographyHelper(0)
+                crypto.SetKey(New Random(CInt([Global].CurrentUser.siteID)))
+                decodedUserName = crypto.DecodeFromBase64(encodedUserName)
 
-                cUser = RalveLia.Config.ConfigUser.GetOne(s.siteID, PersistentChars, s.isAdmin)
+                cUser = RalveLia.Config.ConfigUser.GetOne(s.siteID, decodedUserName, s.isAdmin)
                 cUser.DefaultReportRangeDays = CInt(strDateRange)
                 cUser.DefaultRowCount = CInt(strRows)
 

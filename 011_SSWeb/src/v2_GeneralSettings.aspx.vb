@@ -157,7 +157,7 @@ Public Class frmGeneralSettings
         End Try
     End Sub
     Private Sub SaveToXML()
-        Dim sage As Boolean = False
+        Dim changeSidebar As Boolean = False
         Dim ret As Boolean
         Dim sReturnedValues As String
         Try
@@ -207,7 +207,7 @@ Public Class frmGeneralSettings
             s.AllowMarketing = AllowMarketing.Checked
             ' Must be compared before SidebarEnabled is overwritten on the next lines.
             If s.SidebarEnabled <> EnableSidebarHelp.Checked Then
-                sage = True
+                changeSidebar = True
             End If
             s.SidebarEnabled = EnableSidebarHelp.Checked
             s.DefaultSmarterLogDir = DefaultSmarterLogDirText.Text
@@ -224,7 +224,7 @@ Public Class frmGeneralSettings
                 End If
                 ' A changed sidebar setting switches the browser to the frame page that matches
                 ' the new state. Response.Redirect ends the current response.
-                If sage = True Then
+                If changeSidebar = True Then
                     If s.SidebarEnabled Then
                         Response.Redirect("../StartSidebarFrames.htm")
                     Else
