@@ -89,8 +89,8 @@ namespace ALSARO.WebControls.Navigation {
         // The readyState check keeps handlers inert until the page has fully loaded and the script
         // functions exist.
         string mouseout = "if (document.readyState == 'complete') aspnm_groupMsOut('" + ClientSideID + "', '";
-        mouseout += (string)GroupNode.ParentNode.Attributes["ClientSideID"].Value + "', '";
-        mouseout += (string)GroupNode.ParentNode.ParentNode.Attributes["ClientSideID"].Value + "', ";
+        mouseout += GroupNode.ParentNode.Attributes["ClientSideID"].Value + "', '";
+        mouseout += GroupNode.ParentNode.ParentNode.Attributes["ClientSideID"].Value + "', ";
         mouseout += Menu.ExpandDelay + ", ";
         mouseout += getCollapseEffect() + ");";
         // A disabled menu still renders its groups but gets no hover handlers.

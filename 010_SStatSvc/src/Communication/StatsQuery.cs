@@ -459,10 +459,8 @@ namespace SStatSvc.Communication
 					statsitem.OpenForReading(dt);
 
 					TextStatsItemRecord item1;
-					// ReadOne returning null marks the end of the day's records. The cast goes
-					// through object because the record base type is converted to
-					// TextStatsItemRecord.
-					while((item1 = (TextStatsItemRecord)(object)statsitem.ReadOne()) != null)
+					// ReadOne returning null marks the end of the day's records.
+					while((item1 = (TextStatsItemRecord)statsitem.ReadOne()) != null)
 					{
 						// Blank values are replaced before the where check. This means the filter
 						// tests the replacement text, and all blanks are summed under a single

@@ -432,7 +432,7 @@ namespace SStatSvc.Stats
 
 			if (theHit.ProtocolStatus < 400 && !isExcluded)
 			{
-				statinfo.IsPageView = LogFiles.Smarter.Hit.IsPageView(entry.URIStem, (SStatSvc.Config.SiteSettings)details);
+				statinfo.IsPageView = LogFiles.Smarter.Hit.IsPageView(entry.URIStem, details);
 			}
 			else
 			{

@@ -186,7 +186,7 @@ namespace SSWeb.Alerts
             if (!_list.ContainsKey(eventNum))
                 return new Event("", "", "", "", EventRequirements.None);
 
-            return (Event)_list[eventNum];
+            return _list[eventNum];
         }
 
         /// <summary>

@@ -44,7 +44,7 @@ namespace SSWeb.Client
 		
 		private CustomReport GetCustomReport(string guid)
 		{
-			System.Collections.ArrayList crs = (ArrayList)StatUser.CustomReports.Clone();
+			System.Collections.ArrayList crs = StatUser.CustomReports.Clone();
 			foreach (CustomReport cr in crs)
 			{
 				if (cr.guid == guid)

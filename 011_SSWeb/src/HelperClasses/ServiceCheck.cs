@@ -91,7 +91,7 @@ namespace SSWeb.HelperClasses
 		public static bool IsServerActive(string serverIp)
 		{
 			var server = ConfigServer.GetOneByIP(serverIp);
-			return server != null && IsServerActive((int)server.ID);
+			return server != null && IsServerActive(server.ID);
 		}
 
 		private static void PingServers()
@@ -114,7 +114,7 @@ namespace SSWeb.HelperClasses
 				// the same time.
 				using (ServerStatuses.FullLock())
 				{
-					ServerStatuses[(int)server.ID] = available;
+					ServerStatuses[server.ID] = available;
 				}
 			}
 		}

@@ -157,8 +157,8 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
                                 if (ctr % Config.ServerSettings.Settings.QueryRecordsBeforeSleep == 0)
                                     System.Threading.Thread.Sleep(Config.ServerSettings.Settings.QuerySleepTime);
 
-                                writer.Write((int)(pair.Value));
-                                writer.Write((string)pair.Key);
+                                writer.Write(pair.Value);
+                                writer.Write(pair.Key);
                             }
 
                             // The entry must be closed and the zip finished before the copy,
