@@ -612,8 +612,8 @@ namespace SSWeb.HelperClasses.Reports
                 for (int colCounter = 0; colCounter < columnInfos.Length; colCounter++)
                 {
                     var cInfo = columnInfos[colCounter];
-                    var tmpOne = colCounter == columnInfos.Length - 1;
-                    var flag = first;
+                    var isLast = colCounter == columnInfos.Length - 1;
+                    var isFirst = first;
                     // "rank" is removed from the column's CSS classes so footer cells do not take
                     // on rank styling.
                     var cCss1 = cCss + " " + cInfo.GetCssString(!first).Replace("rank", "");
@@ -629,7 +629,7 @@ namespace SSWeb.HelperClasses.Reports
                                 tmpTable.AppendFormat("<td class='{2} al' colspan={1}>{0}</td>\r\n", title, cSpan, cCss1);
                             else if (renderer.DeliveryFormat == ReportDeliveryFormat.EmailPlainText)
                             {
-                                if (!flag)
+                                if (!isFirst)
                                     tmpTable.Append(", ");
                                 tmpTable.AppendFormat("{0}", title);
                             }
@@ -661,7 +661,7 @@ namespace SSWeb.HelperClasses.Reports
                                 tmpTable.AppendFormat("<td class='{1}'>{0}</td>\r\n", avgString, cCss1);
                             else if (renderer.DeliveryFormat == ReportDeliveryFormat.EmailPlainText)
                             {
-                                if (!flag)
+                                if (!isFirst)
                                     tmpTable.Append(", ");
                                 tmpTable.AppendFormat("{0}", avgString);
                             }
@@ -676,7 +676,7 @@ namespace SSWeb.HelperClasses.Reports
                             else if (renderer.DeliveryFormat == ReportDeliveryFormat.EmailPlainText)
                             {
                                 var e = cellVal;
-                                if (!flag)
+                                if (!isFirst)
                                     tmpTable.Append(", ");
                                 tmpTable.AppendFormat("{0}", e);
                             }
@@ -693,7 +693,7 @@ namespace SSWeb.HelperClasses.Reports
                                 tmpTable.AppendFormat("<td class='{1} al'>{0}</td>\r\n", title, cCss1);
                             else if (renderer.DeliveryFormat == ReportDeliveryFormat.EmailPlainText)
                             {
-                                if (!flag)
+                                if (!isFirst)
                                     tmpTable.Append(", ");
                                 tmpTable.AppendFormat("{0}", title);
                             }
@@ -716,7 +716,7 @@ namespace SSWeb.HelperClasses.Reports
                         // gets the "rc" class.
                         for (int i1 = 1; i1 < cInfo.VisibleColumns; i1++)
                         {
-                            if (tmpOne && i1 == (cInfo.VisibleColumns - 1))
+                            if (isLast && i1 == (cInfo.VisibleColumns - 1))
                                 cCss1 += " rc";
                             if (renderer.DeliveryFormat == ReportDeliveryFormat.EmailHtml || renderer.DeliveryFormat == ReportDeliveryFormat.Web)
                                 tmpTable.AppendFormat("<td class='{0}'>&nbsp;</td>\r\n", cCss1);

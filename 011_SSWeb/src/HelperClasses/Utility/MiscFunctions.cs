@@ -57,11 +57,11 @@ public static class MiscFunctions
             using SmtpClient smtpClient = new SmtpClient();
             // The server setting may be "host" or "host:port", e.g. "mail:587" sets port 587; any
             // other shape keeps the default port.
-            string[] array = settings.DefaultSMTPServer.Split(':');
-            smtpClient.Host = array[0];
-            if (array.Length == 2)
+            string[] hostAndPort = settings.DefaultSMTPServer.Split(':');
+            smtpClient.Host = hostAndPort[0];
+            if (hostAndPort.Length == 2)
             {
-                smtpClient.Port = int.Parse(array[1]);
+                smtpClient.Port = int.Parse(hostAndPort[1]);
             }
             // SmtpClient timeouts are in milliseconds, so this is 30 seconds.
             smtpClient.Timeout = 30000;

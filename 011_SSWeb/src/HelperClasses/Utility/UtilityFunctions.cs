@@ -13,24 +13,24 @@ public static class UtilityFunctions
 
     public static string GetHelpUrl()
     {
-        string text;
+        string userLevel;
         if (Authentication.SystemAdminLoggedIn || Authentication.ActiveAccount.SecurityLevel == AuthenticationSecurityLevel.SystemAdmin)
         {
-            text = "SA";
+            userLevel = "SA";
         }
         else if (Authentication.ActiveAccount.SecurityLevel == AuthenticationSecurityLevel.DomainAdmin)
         {
-            text = "DA";
+            userLevel = "DA";
         }
         else
         {
-            text = "U";
+            userLevel = "U";
         }
         if (string.IsNullOrEmpty(_versionForHelp))
         {
             _versionForHelp = Assembly.GetExecutingAssembly().GetName().Version.ToString(3);
         }
-        string text2 = $"default.aspx?p={text}&v={_versionForHelp}&lang={Thread.CurrentThread.CurrentCulture}";
-        return new Uri(new Uri(ConfigFileLoader.ContentBaseHelpUrl.TrimEnd('/') + "/"), text2).ToString();
+        string relativeUrl = $"default.aspx?p={userLevel}&v={_versionForHelp}&lang={Thread.CurrentThread.CurrentCulture}";
+        return new Uri(new Uri(ConfigFileLoader.ContentBaseHelpUrl.TrimEnd('/') + "/"), relativeUrl).ToString();
     }
 }

@@ -420,11 +420,11 @@ namespace SStatSvc.LogFiles.Smarter.Lookups
 				}
 			}
 
-			foreach(string str2 in table.Keys)
+			foreach(string name in table.Keys)
 			{
-				if((long)table[str2] >= triggerCount)
+				if((long)table[name] >= triggerCount)
 				{
-					list.Add(str2);
+					list.Add(name);
 				}
 			}
 
