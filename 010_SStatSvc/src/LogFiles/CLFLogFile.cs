@@ -71,7 +71,7 @@ namespace SStatSvc.LogFiles
 					return null;
 				}
 
-				// swap \0 with space -- Bug #1952698
+				// swap \0 with space
 				line=line.Replace('\0',' ');
 
 				//string is empty - read the next one to see if we have a multiline.
@@ -81,7 +81,7 @@ namespace SStatSvc.LogFiles
 						//we've hit the end of the file, exiting
 						return null;
 					}
-					// swap \0 with space -- Bug #1952698
+					// swap \0 with space
 					newline=newline.Replace('\0',' ');
 	
 					line+="\r\n"+newline;

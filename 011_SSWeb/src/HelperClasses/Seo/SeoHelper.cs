@@ -217,7 +217,7 @@ namespace SSWeb.HelperClasses.Seo
                 }
             }
 
-            // rarely this could come back with more than 200 records.  Take top 200 - issue 6520
+            // rarely this could come back with more than 200 records.  Take top 200
             suggestedCompetitors = suggestedCompetitors.OrderByDescending(s => s.Score).ToList();
             // The list was just sorted by score descending, so the 200 highest scores are kept. A
             // shorter list is kept whole.
