@@ -148,9 +148,9 @@ namespace SSWeb.HelperClasses.Reports
             try
             {
                 rri.SaveToEmailReportLog = SaveToEmailReportLog;
-                if (rri.SaveToEmailReportLog) Log.EmailReports.Add("      -- Done querying, rendering objects", (LogLevels)(-1000));
+                if (rri.SaveToEmailReportLog) Log.EmailReports.Add("      -- Done querying, rendering objects", LogLevels.ExtremeDebug);
                 rri.RenderObjects();
-                if (rri.SaveToEmailReportLog) Log.EmailReports.Add("      -- Done rendering objects, drawing", (LogLevels)(-1000));
+                if (rri.SaveToEmailReportLog) Log.EmailReports.Add("      -- Done rendering objects, drawing", LogLevels.ExtremeDebug);
                 var reportHeaderName = rri.TheReportSettings.NameOverride;
                 if (!reportHeaderName.HasValue()) reportHeaderName = ResourceManager.GetGlobalResourceString(rri.TheReportItem.TitleResourceName);
                 string headerHtml = GetReportItemHeaderHtml(GetReportSummaryList(rri), reportHeaderName, rri.TheReportSettings.GroupBy);
@@ -217,10 +217,10 @@ namespace SSWeb.HelperClasses.Reports
             }
             catch (Exception ex)
             {
-                if (rri.SaveToEmailReportLog) Log.EmailReports.AddException(ex, (LogLevels)1000);
+                if (rri.SaveToEmailReportLog) Log.EmailReports.AddException(ex, LogLevels.FatalError);
                 throw new Exception("There was a problem retrieving the information from the remote web server. Please contact support.", ex);
             }
-            if (rri.SaveToEmailReportLog) Log.EmailReports.Add("      -- returning data from ReportRenderer.GenerateReportItem()", (LogLevels)(-1000));
+            if (rri.SaveToEmailReportLog) Log.EmailReports.Add("      -- returning data from ReportRenderer.GenerateReportItem()", LogLevels.ExtremeDebug);
             toReturn.Append(sbTempItem + " \r\n");
             return toReturn.ToString();
         }
