@@ -200,7 +200,6 @@ namespace SSWeb.Alerts
             if (this.systemLevel) hook.Owner = "";
             else if (this.siteLevel) hook.Owner = Global.CurrentUser.SiteID.ToString();
             else hook.Owner = Global.CurrentUser.UserName;
-            hook.RepeatFrequency = hook.RepeatFrequency;
             hook.Repeating = false;
             EventRoot.AddEventHook(hook);
             return true;
