@@ -1411,7 +1411,7 @@ namespace ALSARO.WebControls.Navigation  {
 			// The start group takes its orientation from MenuStyle. A nested group keeps its own
 			// orientation and defaults to vertical only when none is set. FreeStyle leaves every
 			// group untouched.
-			if(((XmlNode)(group.GroupNode)) == ((XmlNode)StartGroupNode))
+			if(group.GroupNode == StartGroupNode)
 			{                 
 				if(MenuStyle == ASPnetMenuStyle.ClassicVertical)
 					group.Orientation = "vertical";
@@ -1457,7 +1457,7 @@ namespace ALSARO.WebControls.Navigation  {
 			// Subgroups are rendered inside a "<ClientID>subgs" div. The non-IE4 client scripts
 			// move that div to the top of the form or body by this ID, so the ID format must stay
 			// in step with those scripts.
-			if(((XmlNode)groupNode) == StartGroupNode)
+			if(groupNode == StartGroupNode)
 			{
 				if(!isBrowserIE4)
 				{						
@@ -1488,7 +1488,7 @@ namespace ALSARO.WebControls.Navigation  {
 			    }
 
 			// Must mirror the opening branch above so that begin and end tags balance.
-			if(((XmlNode)groupNode) == StartGroupNode)
+			if(groupNode == StartGroupNode)
 			{
 				if(isBrowserMacIE)
 					output.Write("<table style='display:none'><tr><td></td></tr></table>");   

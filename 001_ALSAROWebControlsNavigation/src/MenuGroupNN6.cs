@@ -118,8 +118,8 @@ namespace ALSARO.WebControls.Navigation
 				// The parent node is the item that owns this group, and its parent is the group
 				// holding that item. Both need a ClientSideID attribute, because a missing one
 				// gives a null node and Value then throws.
-				string onMouseOutEvent  = "aspnm_groupMsOut('" + ClientSideID + "', '" + ((XmlNode) GroupNode.ParentNode.Attributes["ClientSideID"]).Value + "', '";
-				onMouseOutEvent += ((XmlNode) GroupNode.ParentNode.ParentNode.Attributes["ClientSideID"]).Value 
+				string onMouseOutEvent  = "aspnm_groupMsOut('" + ClientSideID + "', '" + GroupNode.ParentNode.Attributes["ClientSideID"].Value + "', '";
+				onMouseOutEvent += GroupNode.ParentNode.ParentNode.Attributes["ClientSideID"].Value 
 					+ "', " + Menu.ExpandDelay.ToString() + ", event)";
 
 				// The group starts hidden at the page origin. The z-index keeps it above the page

@@ -249,11 +249,11 @@ namespace ALSARO.WebControls.Navigation
 			{
 				output.Write("<td style=\"padding:0;\" width=\"" + ParentGroup.MaxLeftIconWidth + "\"><img id=\"" + leftIconId + "\" src=\"" + LeftIcon + "\" border=\"0\" alt=\"\"");
 				// An explicit size is written only when the node itself sets the attribute.
-				if (((XmlNode) ItemNode).Attributes["LeftIconWidth"] != null) 
+				if (ItemNode.Attributes["LeftIconWidth"] != null) 
 				{
 					output.Write(" width=\"" + LeftIconWidth.ToString() + "\"");
 				}
-				if (((XmlNode) ItemNode).Attributes["LeftIconHeight"] != null) 
+				if (ItemNode.Attributes["LeftIconHeight"] != null) 
 				{
 					output.Write(" height=\"" + LeftIconHeight.ToString() + "\"");
 				}
@@ -300,11 +300,11 @@ namespace ALSARO.WebControls.Navigation
 			if (RightIcon != null) 
 			{
 				output.Write("<td align=\"right\" style=\"padding:0;\" width=\"" + ParentGroup.MaxRightIconWidth + "\"><img id=\"" + rightIconId + "\" src=\"" + RightIcon + "\" border=\"0\" alt=\"\"");
-				if (((XmlNode) ItemNode).Attributes["RightIconWidth"] != null) 
+				if (ItemNode.Attributes["RightIconWidth"] != null) 
 				{
 					output.Write(" width=\"" + RightIconWidth.ToString() + "\"");
 				}
-				if (((XmlNode) ItemNode).Attributes["RightIconHeight"] != null) 
+				if (ItemNode.Attributes["RightIconHeight"] != null) 
 				{
 					output.Write(" height=\"" + RightIconHeight.ToString() + "\"");
 				}
@@ -456,7 +456,7 @@ namespace ALSARO.WebControls.Navigation
 					&& Menu.MenuStyle == ASPnetMenuStyle.FreeStyle) 
 				{
 					// state expand direction
-					expandDirection = ((XmlNode) Util.FindChildGroupNode(ItemNode).Attributes["ExpandDirection"]).Value.ToLower();
+					expandDirection = Util.FindChildGroupNode(ItemNode).Attributes["ExpandDirection"].Value.ToLower();
 				}
 				else if (ItemNode.ParentNode == Menu.StartGroupNode && Menu.MenuStyle == ASPnetMenuStyle.ClassicHorizontal) 
 				{
@@ -476,12 +476,12 @@ namespace ALSARO.WebControls.Navigation
 				// plain number.
 				if (Util.FindChildGroupNode(ItemNode).Attributes["ExpandOffsetX"] != null) 
 				{
-					expandOffsetX = ((XmlNode) Util.FindChildGroupNode(ItemNode).Attributes["ExpandOffsetX"]).Value;
+					expandOffsetX = Util.FindChildGroupNode(ItemNode).Attributes["ExpandOffsetX"].Value;
 				}
 
 				if (Util.FindChildGroupNode(ItemNode).Attributes["ExpandOffsetY"] != null) 
 				{
-					expandOffsetY = ((XmlNode) Util.FindChildGroupNode(ItemNode).Attributes["ExpandOffsetY"]).Value;
+					expandOffsetY = Util.FindChildGroupNode(ItemNode).Attributes["ExpandOffsetY"].Value;
 				}
 
 				// generate expandEffect
@@ -489,7 +489,7 @@ namespace ALSARO.WebControls.Navigation
 
 				// generate event handler code
 				onMouseOverEvent = " aspnm_itemMsOver('" + ClientSideID + "', '";
-				onMouseOverEvent += ((XmlNode) Util.FindChildGroupNode(ItemNode).Attributes["ClientSideID"]).Value + "', '";
+				onMouseOverEvent += Util.FindChildGroupNode(ItemNode).Attributes["ClientSideID"].Value + "', '";
 				onMouseOverEvent += expandDirection + "', ";
 				onMouseOverEvent += expandOffsetX + ", ";
 				onMouseOverEvent += expandOffsetY + ", ";
@@ -515,7 +515,7 @@ namespace ALSARO.WebControls.Navigation
 				// delay and the event.
 				onMouseOutEvent = "aspnm_itemMsOut('" + ClientSideID + "', '";
 				onMouseOutEvent += ParentGroup.ClientSideID + "', '";
-				onMouseOutEvent += ((XmlNode) Util.FindChildGroupNode(ItemNode).Attributes["ClientSideID"]).Value + "', ";
+				onMouseOutEvent += Util.FindChildGroupNode(ItemNode).Attributes["ClientSideID"].Value + "', ";
 				onMouseOutEvent += Menu.ExpandDelay.ToString() + ", event);";
 			}
 

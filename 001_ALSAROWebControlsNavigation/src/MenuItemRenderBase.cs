@@ -261,7 +261,7 @@ namespace ALSARO.WebControls.Navigation
 				// the menu default, and an unrecognised name leaves null.
 				if (Util.FindChildGroupNode(this.ItemNode).Attributes["ExpandEffect"] != null)
 				{
-					switch (((XmlNode)Util.FindChildGroupNode(this.ItemNode).Attributes["ExpandEffect"]).Value.ToLower()) {
+					switch (Util.FindChildGroupNode(this.ItemNode).Attributes["ExpandEffect"].Value.ToLower()) {
 						case "none":
 							effect = "null";
 							break;
