@@ -40,13 +40,13 @@ Public Class BrowseForm
     End Property
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        BottomButtons.Text = "<a href=""#"" class=""button"" id=okay onclick=""close_form_ok('" & Path.Replace("\", "\\").Replace("""", "\""").Replace("'", "\'") & "')"">OK</a> " & _
+        BottomButtons.Text = "<a href=""#"" class=""button"" id=okay onclick=""close_form_ok('" & Server.HtmlEncode(Path.Replace("\", "\\").Replace("""", "\""").Replace("'", "\'")) & "')"">OK</a> " & _
             "<a href=""#"" class=""button"" id=cancel onclick=""close_form_cancel()"">Cancel</a> "
 
         If Not IsPostBack Then
             If Not Request.QueryString("path") Is Nothing Then
                 Me.Path = Request.QueryString("path")
-                FullPathLabel.Text = Me.Path.Replace("\", "\ ")
+                FullPathLabel.Text = Server.HtmlEncode(Me.Path.Replace("\", "\ "))
             End If
             ServerIP = Request.QueryString("server")
             ChangeDir(Path)
@@ -55,8 +55,8 @@ Public Class BrowseForm
 
     Private Sub ListBox1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListBox1.SelectedIndexChanged
         Me.Path = ListBox1.SelectedValue
-        FullPathLabel.Text = Me.Path.Replace("\", "\ ")
-        BottomButtons.Text = "<a href=""#"" class=""button"" id=okay onclick=""close_form_ok('" & Path.Replace("\", "\\").Replace("""", "\""").Replace("'", "\'") & "')"">OK</a> " & _
+        FullPathLabel.Text = Server.HtmlEncode(Me.Path.Replace("\", "\ "))
+        BottomButtons.Text = "<a href=""#"" class=""button"" id=okay onclick=""close_form_ok('" & Server.HtmlEncode(Path.Replace("\", "\\").Replace("""", "\""").Replace("'", "\'")) & "')"">OK</a> " & _
             "<a href=""#"" class=""button"" id=cancel onclick=""close_form_cancel()"">Cancel</a> "
         ChangeDir(Path)
     End Sub

@@ -208,6 +208,13 @@ Public Class WebRootTests
     End Sub
 
     <Fact>
+    Public Sub BrowsePopupKeepsAFolderNameWithADoubleQuoteInItsOkLink()
+        ' The postback renders the OK link with the path that the page was opened with.
+        Dim page As String = web.PostBack("Components/BrowseForm.aspx?path=/my%22logs&server=none", New Dictionary(Of String, String)).Content.ReadAsStringAsync().Result
+        Assert.Contains("onclick=""close_form_ok('/my\&quot;logs')"">OK</a>", page)
+    End Sub
+
+    <Fact>
     Public Sub FtpBrowsePopupOpensAFolderAndKeepsThePasswordOutOfThePage()
         Dim root As String = Path.Combine(web.Root, "ftproot")
         Directory.CreateDirectory(Path.Combine(root, "logs", "sub"))
