@@ -155,9 +155,16 @@ namespace SSTests
                 // The export location is a setting of the site on its server (SiteAdmin's ExportPath).
                 ServiceWorker.AllSiteSettings.First(x => x.SiteID == 26).LogFileExportPath = Path.Combine(web.Root, "export26");
                 const string menu = "__EVENTTARGET=ctl00$MPH$menuItems";
-                string started = await (await WebUiStartTests.Site.PostBack(client, "Client/frmExportLogs.aspx", menu, "__EVENTARGUMENT=ctl00$MPH$menuItems$btnExport",
-                    "startDateRange$start=2020-03-14", "endDateRange$start=2020-03-14", "lstLogType_SettingDropDown=W3Cex")).Content.ReadAsStringAsync();
+                string started, reopened;
+                // The export waits for the site list, so the page opens afresh while it runs.
+                lock (ServiceWorker.AllSiteSettingsLocker)
+                {
+                    started = WebUiStartTests.Site.PostBack(client, "Client/frmExportLogs.aspx", menu, "__EVENTARGUMENT=ctl00$MPH$menuItems$btnExport",
+                        "startDateRange$start=2020-03-14", "endDateRange$start=2020-03-14", "lstLogType_SettingDropDown=W3Cex").Result.Content.ReadAsStringAsync().Result;
+                    reopened = client.GetStringAsync("Client/frmExportLogs.aspx").Result;
+                }
                 Assert.Contains("[Client.frmExportLogs_ProgressExporting]", started);
+                Assert.Contains("[Client.frmExportLogs_ProgressExporting]", reopened);
                 for (int i = 0; i < 100 && !(await client.GetStringAsync("Client/frmExportLogs.aspx")).Contains("[Client.frmExportLogs_ProgressCompleted]"); i++)
                     await Task.Delay(100);
                 HttpResponseMessage zip = await WebUiStartTests.Site.PostBack(client, "Client/frmExportLogs.aspx", "BtnDownloadExport=x");

@@ -212,9 +212,10 @@ namespace SSWeb.Client
         }
         private void InitializeControls()
         {
-            SetVisibility();
             FillLists();
+            // SetValues fills the date pickers that SetVisibility reads while an export runs.
             SetValues();
+            SetVisibility();
         }
 	    #region Visibility
         private void HideStatusControls()
