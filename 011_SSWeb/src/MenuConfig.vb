@@ -369,6 +369,7 @@ Public Class MenuConfig
         Dim currentSub As ALSARO.WebControls.Navigation.MenuGroup
         Dim newSub As ALSARO.WebControls.Navigation.MenuGroup
         Dim previousSubs As New Stack()
+        Dim hiddenDepths As New Stack()
         Dim tr As XmlTextReader = Nothing
 
         previousSubs.Push(parentMenu)
@@ -453,6 +454,10 @@ Public Class MenuConfig
 
                             Case "Menu"
                                 If displayEnabled Then
+                                    ' The hidden Menus open around this one are set aside until
+                                    ' its end tag, so the count holds only those inside it.
+                                    hiddenDepths.Push(currentDepth)
+                                    currentDepth = 0
                                     ' The stack holds only parentMenu while at top level, so this
                                     ' Menu becomes a main bar entry rather than a flyout.
                                     If (previousSubs.Count = 1) Then
@@ -636,6 +641,7 @@ Public Class MenuConfig
                                 Else
                                     previousSubs.Pop() 'Get rid of the top one....
                                     currentSub = CType(previousSubs.Peek, ALSARO.WebControls.Navigation.MenuGroup) 'Now or next one is the current one. (can't get 0 cuz we're working with the top level menu)
+                                    currentDepth = CInt(hiddenDepths.Pop())
                                 End If
                         End Select
 
