@@ -185,6 +185,10 @@ namespace SSTests
             string target = Path.Combine(temp, "stolen.txt");
             Assert.ThrowsAny<Exception>(() => copier.SaveFileTo("bm90IHNpZ25lZA==", target, DateTime.Now, DateTime.Now, new byte[] { 1 }));
             Assert.False(File.Exists(target));
+            // A signed name outside a site's WebLogs/<SiteID> folder is refused as well.
+            File.WriteAllText(Path.Combine(temp, "local.txt"), "x");
+            Assert.ThrowsAny<Exception>(() => new CopyFile().SendFileTo("127.0.0.1", Path.Combine(temp, "local.txt"), target));
+            Assert.False(File.Exists(target));
         }
 
         [Fact]

@@ -29,6 +29,12 @@ namespace SStatSvc.Communication
 				{
 					throw new Exception("Unauthorized to copy " + filename);
 				}
+				// A move sends a site's files into <SmarterLogPath>/WebLogs/<SiteID>; nothing else is written.
+				filename = Path.GetFullPath(filename);
+				string[] folders = filename.Split(Path.DirectorySeparatorChar);
+				int webLogs = Array.LastIndexOf(folders, "WebLogs"), siteID;
+				if (webLogs < 0 || webLogs + 2 >= folders.Length || !int.TryParse(folders[webLogs + 1], out siteID))
+					throw new Exception("Unauthorized to copy " + filename);
 
 				Directory.CreateDirectory(Path.GetDirectoryName(filename));
 
