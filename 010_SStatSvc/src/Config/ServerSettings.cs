@@ -1585,7 +1585,10 @@ namespace SStatSvc.Config
 
 				foreach(string downloadFile in al)
 				{
-					DownloadFile(baseDir + downloadFile, Path.Combine(baseDestPath, downloadFile));
+					string destFile = Path.GetFullPath(Path.Combine(baseDestPath, downloadFile));
+					if (!destFile.StartsWith(baseDestPath, StringComparison.Ordinal))
+						throw new Exception("Manifest file " + downloadFile + " is outside " + baseDestPath);
+					DownloadFile(baseDir + downloadFile, destFile);
 				}
 				
 				ProcessStartInfo psi = new ProcessStartInfo();
