@@ -207,6 +207,15 @@ namespace SSTests
             Assert.Null(Query("fNoSuchFunction")?.TableData);
             Assert.Null(query.ExecuteReturnDataReturn("select * from fTopPages('999999', '2020-03-14', '2020-03-14')", new string[0]).TableData);
             Assert.Contains("At least 3 arguments", Assert.ThrowsAny<Exception>(() => query.ExecuteReturnDataTable("select * from fTopPages('1', '2020-03-14')", new string[0])).Message);
+
+            // The 2.x UI's deploy page sends only the version: the update ends with a logged refusal.
+            bool refused = false;
+            SStatSvc.Utility.Log.LogEntryAddedDelegate seen = (text, level) => refused |= text.Contains("Cannot update!");
+            SStatSvc.Utility.Log.LogEntryAdded += seen;
+            Assert.Equal("OK", query.ExecuteReturnDataTable("select * from version_update('4.0.918.1')", new string[0]).Rows[0]["Status"]);
+            for (int i = 0; i < 100 && !refused; i++) Thread.Sleep(50);
+            SStatSvc.Utility.Log.LogEntryAdded -= seen;
+            Assert.True(refused);
         }
     }
 }

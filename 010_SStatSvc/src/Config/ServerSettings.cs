@@ -1540,7 +1540,7 @@ namespace SStatSvc.Config
 		
 		void DoVersionUpdate()
 		{			
-			string baseDir = (string)qiVersionUpdate.paramValues[1];
+			string baseDir = qiVersionUpdate.paramValues.Count > 1 ? (string)qiVersionUpdate.paramValues[1] : "";
 
 			int indx = baseDir.ToLower().IndexOf("/services");
 			if (indx == -1)
@@ -1556,7 +1556,7 @@ namespace SStatSvc.Config
                 DownloadFile(baseDir + "Updater.exe", Path.Combine(Constants.AssemblyDirectory, "Updater.exe")); 
                 try 
                 {
-                    DownloadFile(baseDir + "Updater.exe", Path.Combine(Constants.AssemblyDirectory, "Updater.pdb")); 
+                    DownloadFile(baseDir + "Updater.pdb", Path.Combine(Constants.AssemblyDirectory, "Updater.pdb")); 
                 }
                 catch(Exception) {}
 				
