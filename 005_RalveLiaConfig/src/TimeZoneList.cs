@@ -89,13 +89,11 @@ namespace RalveLia.Config {
 				case 04: return 3;
 				case 05: return 4;
 				case 06: return 15;
-				// Old IDs 7, 11 and 45 map to large negative values rather than ordinary IDs, so
-				// callers must not assume the result is non-negative.
-				case 07: return -2147483580;
+				case 07: return 13;
 				case 08: return 10;
 				case 09: return 33;
 				case 10: return 20;
-				case 11: return -2147483581;
+				case 11: return 30;
 				case 12: return 25;
 				case 13: return 45;
 				case 14: return 35;
@@ -129,7 +127,7 @@ namespace RalveLia.Config {
 				case 42: return 155;
 				case 43: return 160;
 				case 44: return 165;
-				case 45: return -2147483584;
+				case 45: return 170;
 				case 46: return 175;
 				case 47: return 180;
 				case 48: return 185;

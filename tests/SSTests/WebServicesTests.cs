@@ -186,6 +186,11 @@ namespace SSTests
                 "ExportPath", "", "ExportPathURL", "", "TimeZoneIndex", "-1"));
             Assert.Equal("true", WebRootFixture.Value(updated, "Result"));
             Assert.Equal("two.example", WebRootFixture.Value(_web.Call("SiteAdmin", "GetSite2", With("SiteID", "21")), "DomainName"));
+            // The old UpdateSite takes an ID of the old zone list: 7 is Chihuahua, La Paz, Mazatlan.
+            Assert.Equal("true", WebRootFixture.Value(_web.Call("SiteAdmin", "UpdateSite", With("SiteID", "21", "DomainName", "two.example", "LogDirectory", "/tmp/none", "LogFormat", "W3Cex",
+                "LogWildcard", "*.log", "LogDaysBeforeDelete", "-1", "SmarterLogDirectory", Path.Combine(_web.Root, "data"), "SmarterLogMonthsBeforeDelete", "-1",
+                "ExportPath", "", "ExportPathURL", "", "TimeZoneID", "7")), "Result"));
+            Assert.Equal("13", WebRootFixture.Value(_web.Call("SiteAdmin", "GetSite2", With("SiteID", "21")), "TimeZoneIndex"));
 
             Assert.Equal("true", WebRootFixture.Value(DeleteSite(21), "Result"));
             XElement unknown = _web.Call("SiteAdmin", "GetSite2", With("SiteID", "21"));
