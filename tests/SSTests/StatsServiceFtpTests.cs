@@ -230,8 +230,12 @@ namespace SSTests
 
             string ncsa = export("2024-01-02", "apacheclf");
             Assert.StartsWith("nc240101-240102.zip/nc240101.log\n", ncsa);
-            Assert.Contains("10.0.0.2 - - [1/Jan/2024:11:00:00 ", ncsa);
+            Assert.Contains(string.Format("10.0.0.2 - - [{0:d/MMM/yyyy:HH:mm:ss zz00}] ", new DateTime(2024, 1, 1, 11, 0, 0, DateTimeKind.Utc).ToLocalTime()), ncsa);
             Assert.Contains("] \"GET /about.htm -\" 200 500", ncsa);
+
+            // IIS logs hold the server's local time, as the IIS import reads them.
+            string iis = export("2024-01-01", "iis");
+            Assert.Contains(string.Format("10.0.0.1, -, {0:M/d/yy, HH:mm:ss}, -, -, -, 0, 0, 500, 200, 0, GET, /about.htm, ,", new DateTime(2024, 1, 1, 10, 0, 5, DateTimeKind.Utc).ToLocalTime()), iis);
         }
     }
 }

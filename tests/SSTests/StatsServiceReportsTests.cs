@@ -103,7 +103,7 @@ namespace SSTests
             using (var zip = new ZipFile(Path.Combine(site.LogFileExportPath, (string)check["File"])))
             {
                 string[] lines = new StreamReader(zip.GetInputStream(zip[0])).ReadToEnd().Split('\n');
-                Assert.Contains(lines, l => l.StartsWith("192.168.1.10 - - [14/Mar/2020:10:00:00 ") &&
+                Assert.Contains(lines, l => l.StartsWith(string.Format("192.168.1.10 - - [{0:d/MMM/yyyy:HH:mm:ss} ", new DateTime(2020, 3, 14, 10, 0, 0, DateTimeKind.Utc).ToLocalTime())) &&
                     l.EndsWith("\"GET /docs/a.htm -\" 200 1000 \"http://www.google.com/search?q=stats\" \"Mozilla/5.0 (X11)\""));
                 Assert.Contains(lines, l => l.EndsWith("\"GET /docs/a.htm -\" 200 1000 \"-\" \"Opera/9.80\""));
             }

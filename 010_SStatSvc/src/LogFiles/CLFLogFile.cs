@@ -145,7 +145,7 @@ namespace SStatSvc.LogFiles
 			sb.AppendFormat("{0} - {1} [{2:d/MMM/yyyy:HH:mm:ss zz00}] \"{3} {4}{5}{6} {7}\" {8} {9}{10}",
 				Clean(entry.ClientIP),
 				Clean(entry.UserName),
-				entry.LogTime,
+				DateTime.SpecifyKind(entry.LogTime, DateTimeKind.Utc).ToLocalTime(),
 				ProtocolMethodToString(entry.Method),
 				entry.URIStem,
 				(entry.URIQuery.Length>0?"?":""),

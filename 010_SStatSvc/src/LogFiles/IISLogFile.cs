@@ -174,7 +174,7 @@ namespace SStatSvc.LogFiles
             sb.AppendFormat("{0}, {1}, {2:M/d/yy}, {2:HH:mm:ss}, -, -, {3}, {4}, {5}, {6}, {7}, {8}, {9}, {10}, {11},"
                 , Clean(entry.ClientIP)
                 , Clean(entry.Host)
-                , entry.LogTime
+                , DateTime.SpecifyKind(entry.LogTime, DateTimeKind.Utc).ToLocalTime()
                 , Clean(entry.ServerIP)
                 , Clean(entry.TimeTakenMS.ToString())
                 , Clean(entry.BytesReceived.ToString())
