@@ -74,6 +74,14 @@ namespace SSTests
         }
 
         [Fact]
+        public void PagesNotIndexed_AndIndexedNotHitByPeople_ListOnlyPages()
+        {
+            Assert.Equal(new[] { "/docs/b.htm" }, Rows("fPagesNotIndexed", "Page"));
+            // The spider's /robots.txt is no page.
+            Assert.Empty(Rows("fPagesIndexedNotHitByPeople", "Page"));
+        }
+
+        [Fact]
         public void RegionReport_NamesCountryAndRegionFromTheShippedCodes()
         {
             string geo = Path.Combine(Path.GetDirectoryName(typeof(SSQuery).Assembly.Location), "GeoIPCity.dat");

@@ -265,7 +265,7 @@ namespace SStatSvc.Queries
                             if (Hit.IsDirectoryHit(sRefererLower)) bValid = true;
                         }
                         // Blank keys are skipped. Repeats across days collapse to one key.
-                        if (sRefererLower.HasValue() && !htNormalIndex.ContainsKey(sRefererLower))
+                        if (bValid && sRefererLower.HasValue() && !htNormalIndex.ContainsKey(sRefererLower))
                         {
                             htNormalNotIndex[sRefererLower] = 0;
                         }
@@ -396,7 +396,7 @@ namespace SStatSvc.Queries
                         {
                             if (Hit.IsDirectoryHit(sRefererLower)) bValid = true;
                         }
-                        if (sRefererLower.HasValue() && !htNormalIndex.ContainsKey(sRefererLower))
+                        if (bValid && sRefererLower.HasValue() && !htNormalIndex.ContainsKey(sRefererLower))
                         {
                             htNormalNotIndex[sRefererLower] = 0;
                         }
