@@ -60,6 +60,9 @@ namespace SSTests
                     Thread.Sleep(100);
 
                 Assert.Contains("<nobr id='HighErrors'>2</nobr>", await _client.GetStringAsync("Client/frmSiteTuning.aspx"));
+                // The page's status refresh answers for the signed-in user's site only.
+                Assert.Contains("\"HighErrors\":\"2\"", await (await _client.PostAsync("Client/frmSiteTuning.aspx/UpdateData", new StringContent("{\"siteId\":" + SiteId + "}", System.Text.Encoding.UTF8, "application/json"))).Content.ReadAsStringAsync());
+                Assert.False((await _client.PostAsync("Client/frmSiteTuning.aspx/UpdateData", new StringContent("{\"siteId\":81}", System.Text.Encoding.UTF8, "application/json"))).IsSuccessStatusCode);
                 string errors = await _client.GetStringAsync("Client/frmSiteTuningErrors.aspx");
                 Assert.Contains("/about.htm", errors);
                 Assert.Contains("frmPageDetails.aspx?url=/index.html", errors);

@@ -162,6 +162,8 @@ namespace SSWeb.Client
         [WebMethod]
         public static TuningDetails UpdateData(int siteId)
         {
+            if (siteId != Authentication.ActiveAccount.SiteID)
+                throw new HttpException(403, "Forbidden");
             TuningDetails details = new TuningDetails();
             try
             {
