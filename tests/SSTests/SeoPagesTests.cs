@@ -66,6 +66,10 @@ namespace SSTests
             // ends at once with no suggestion.
             HttpResponseMessage progress = await _client.PostAsync("Client/Popups/frmSeoKeywordRetrieval.aspx/GetProgress", new StringContent("{\"data\":\"" + SiteId + "\"}", Encoding.UTF8, "application/json"));
             Assert.Contains("\"d\":-1", await progress.Content.ReadAsStringAsync());
+            string counts = "Client/frmSeoKeywordEvaluation.aspx/GetSearchCounts";
+            Assert.True((await _client.PostAsync(counts, new StringContent("{\"siteId\":" + SiteId + "}", Encoding.UTF8, "application/json"))).IsSuccessStatusCode);
+            _web.WithConfig(() => new ConfigSite { ID = 83, Name = "other.example", ServerID = 1 }.Save());
+            Assert.False((await _client.PostAsync(counts, new StringContent("{\"siteId\":83}", Encoding.UTF8, "application/json"))).IsSuccessStatusCode);
 
             SaveOneCollection(5);
             string keywords = await _client.GetStringAsync("Client/frmSeoKeywordEvaluation.aspx");
@@ -93,7 +97,7 @@ namespace SSTests
         public void Dispose()
         {
             new SettingsController().DeleteSeoSettings(SiteId);
-            _web.WithConfig(() => ConfigSite.Delete(SiteId));
+            _web.WithConfig(() => { ConfigSite.Delete(SiteId); ConfigSite.Delete(83); });
         }
     }
 }

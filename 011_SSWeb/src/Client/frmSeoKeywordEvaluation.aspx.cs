@@ -240,6 +240,8 @@ namespace SSWeb.Client
 		[WebMethod]
 		public static SearchCountData GetSearchCounts(int siteId)
 		{
+			if (siteId != Authentication.ActiveAccount.SiteID)
+				throw new System.Web.HttpException(403, "Forbidden");
 			SeoRelatedKeywordProcessingStatus relatedKeywordsResult = ServiceCommunication.GetSeoRelatedKeywordProcessingStatus(siteId);
 			SeoSuggestedKeywordSessionItem[] updated = SeoHelper.UpdateSuggestedKeywordSearchCounts(relatedKeywordsResult);
 
