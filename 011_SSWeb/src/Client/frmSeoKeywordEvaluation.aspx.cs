@@ -249,7 +249,7 @@ namespace SSWeb.Client
 			SearchCountDataItem[] dataItems = new SearchCountDataItem[updated.Length];
 			for (int i = 0; i < updated.Length; i++)
 			{
-				if (relatedKeywordsResult.results[i].resultsCount == -1)
+				if (updated[i].SearchCount == -1)
 					result.moreUpdatesPending = true;
 				dataItems[i] = new SearchCountDataItem(updated[i]);
 			}
