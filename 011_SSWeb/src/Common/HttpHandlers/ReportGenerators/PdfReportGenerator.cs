@@ -171,9 +171,10 @@ namespace SSWeb.Common.HttpHandlers.ReportGenerators
             }
             catch (Exception err)
             {
-                // On failure the exception text is written to the response as plain text.
+                // On failure the exception is logged and the client gets a server error without it.
+                RalveLia.Config.Utility.Logging.Log.SSWeb.AddException(err);
                 context.Response.ContentType = "text/plain";
-                context.Response.Write(err);
+                context.Response.StatusCode = 500;
             }
         }
 
