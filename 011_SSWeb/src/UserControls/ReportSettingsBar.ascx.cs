@@ -907,7 +907,7 @@ namespace SSWeb.UserControls
                 // main site entry.
                 for (int i = 0; i < competitors.Length && i < siteSeoSettings.maxCompetitors; i++)
                 {
-                    var theText = TextHelper.SizeDownStringElipses(competitors[i].name, TextColumnsToShow);
+                    var theText = TextHelper.SizeDownStringElipses(HttpUtility.HtmlEncode(competitors[i].name), TextColumnsToShow);
                     SEOSiteMenu.Items.Add(new MenuItem
                     {
                         Checkable = true,
