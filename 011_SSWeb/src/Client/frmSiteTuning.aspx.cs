@@ -241,7 +241,7 @@ namespace SSWeb.Client
             this.resultItems.AddSubHeader(string.Format(GlobalStrings.SiteTuningSeverityFormatter, GlobalStrings.Medium), "<nobr id='MediumErrors'>" + details.MediumErrors + "</nobr>");
             this.resultItems.AddSubHeader(string.Format(GlobalStrings.SiteTuningSeverityFormatter, GlobalStrings.Low), "<nobr id='LowErrors'>" + details.LowErrors + "</nobr>");
 
-            ScriptManager.RegisterStartupScript(this, this.GetType(), "update", "Update();", true);
+            ScriptManager.RegisterStartupScript(this, this.GetType(), "update", string.Format("Update({0});", TheSiteID), true);
         }
 
         /// <summary>

@@ -87,18 +87,19 @@ function SiteInfoCallback(siteIds) {
 }
 
 // Site details and site tuning: the status fields are filled from the page's UpdateData method,
-// again while a scan runs.
+// again while a scan runs, for the site the page names or else the one of its address.
 var UpdateFields = { LogActionControl: 'LogImportStatus', LogSummary: 'LogsImported', SeoSummaryControl: 'SeoStatus', TuningSummaryControl: 'TuningStatus' };
 
-function Update() {
+function Update(siteId) {
     if (!window.PageMethods || !PageMethods.UpdateData) return;
     var m = window.location.search.match(/[?&]SiteID=(\d+)/i);
-    PageMethods.UpdateData(m ? parseInt(m[1], 10) : 0, function (data) {
+    siteId = siteId || (m ? parseInt(m[1], 10) : 0);
+    PageMethods.UpdateData(siteId, function (data) {
         for (var k in data) {
             var el = document.getElementById(UpdateFields[k] || k);
             if (el && typeof data[k] == 'string') el.innerHTML = data[k];
         }
-        if (data.IsDone === false) setTimeout(Update, 10000);
+        if (data.IsDone === false) setTimeout(function () { Update(siteId); }, 10000);
     });
 }
 
