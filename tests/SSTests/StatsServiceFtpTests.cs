@@ -111,6 +111,35 @@ namespace SSTests
             }
         }
 
+        // Two failed transfers of a log end the session; the new session still logs in and fetches it.
+        [Fact]
+        public void FtpDownloadThread_ReconnectsAfterATransferFailsTwice()
+        {
+            File.WriteAllText(Path.Combine(temp, "srv", "logs", "ex240101.log"), "#Fields: date time\n2024-01-01 00:00:01\n");
+            SiteSettings ss = Site(9104);
+            ss.FtpSettings.Enabled = true;
+            ss.FtpSettings.Server = "127.0.0.1";
+            ss.FtpSettings.Port = EvbeDexEventsFtpTests.FreePort();
+            ss.FtpSettings.Directory = "logs";
+            ss.FtpSettings.Username = "anonymous";
+            ss.FtpSettings.Interval = 0;
+            server = EvbeDexEventsFtpTests.StartPeer("-c \"import sys; from pyftpdlib import servers, handlers, authorizers; n = []; retr = handlers.FTPHandler.ftp_RETR; " +
+                "H = type('H', (handlers.FTPHandler,), {'ftp_RETR': lambda self, f: self.respond('426 Transient failure.') if n.append(0) or len(n) <= 2 else retr(self, f)}); " +
+                "H.authorizer = authorizers.DummyAuthorizer(); H.authorizer.add_anonymous(sys.argv[2]); servers.FTPServer(('127.0.0.1', int(sys.argv[1])), H).serve_forever()\" " +
+                ss.FtpSettings.Port + " " + Path.Combine(temp, "srv"), ss.FtpSettings.Port);
+            ServiceWorker.AllSiteSettings = new[] { ss };
+            try
+            {
+                FtpDownloadThread.Start();
+                WaitFor(() => File.Exists(Path.Combine(ss.GetFtpDirectory(), "ex240101.log")));
+            }
+            finally
+            {
+                FtpDownloadThread.Stop();
+                ServiceWorker.tasks.StopProcessingSite(ss.SiteID);
+            }
+        }
+
         // SiteList.dat keeps an FTP site's own log folder and days, which count again once FTP is off.
         [Fact]
         public void FtpSiteKeepsItsLogFolderAndDaysInTheSiteList()
