@@ -225,6 +225,17 @@ Public Class frmImportSettings
                 End If
             Next
 
+            ' File masks are kept as the site's Exact import filters, includes as InclusiveMatchingOnly.
+            For Each aFilter As RalveLia.Config.ImportFilters.ImportFilterBase In currentSetting.importFilterList
+                If aFilter.type = RalveLia.Config.ImportFilters.ImportFilterType.Exact Then
+                    If aFilter.matchBehavior = RalveLia.Config.ImportFilters.ImportFilterMatchBehaviorType.InclusiveMatchingOnly Then
+                        Me.lbDynamicExtensions.Items.Add("Include File: " & aFilter.filterValue)
+                    Else
+                        Me.lbDynamicExtensions.Items.Add("File: " & aFilter.filterValue)
+                    End If
+                End If
+            Next
+
             RandomQuerystringsBox.Text = currentSetting.RandomQuerystrings
         End If
     End Sub
@@ -433,8 +444,9 @@ Public Class frmImportSettings
     End Sub
 
     ''' <summary>
-    ''' Both stored lists are rebuilt from the list box from scratch, so entries removed on step 1
-    ''' drop out. Only items with the four prefixes tested below are written.
+    ''' Both stored lists and the Exact (file) import filters are rebuilt from the list box from
+    ''' scratch, so entries removed on step 1 drop out. Only items with the six prefixes tested
+    ''' below are written.
     ''' </summary>
     Private Sub btnPage3Finish_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPage3Finish.Click
         Dim clsUser As LoggedInUserInfo = [Global].CurrentUser
@@ -450,12 +462,19 @@ Public Class frmImportSettings
         currentSetting.StripAfterSemicolon = chkStripAfterSemi.Checked
         currentSetting.IPExcludeList = ""
         currentSetting.DirectoryExcludeList = ""
+        For intIdx As Integer = currentSetting.importFilterList.Count - 1 To 0 Step -1
+            If currentSetting.importFilterList(intIdx).type = RalveLia.Config.ImportFilters.ImportFilterType.Exact Then
+                currentSetting.importFilterList.RemoveAt(intIdx)
+            End If
+        Next
         currentSetting.RandomQuerystrings = RandomQuerystringsBox.Text
         Dim anItem As ListItem
+        Dim aFilter As RalveLia.Config.ImportFilters.FileImportFilter
         For Each anItem In Me.lbDynamicExtensions.Items
             If anItem.Text.Trim.Length > 0 Then
                 ' The Substring offsets are the prefix lengths: 12 for "ip address: ", 10 for "ip
-                ' range: ", 11 for "directory: " and 19 for "include directory: ".
+                ' range: ", 11 for "directory: ", 19 for "include directory: ", 6 for "file: " and
+                ' 14 for "include file: ".
                 If anItem.Text.Trim.ToLower.StartsWith("ip address: ") Then
                     If currentSetting.IPExcludeList.Length <> 0 Then
                         currentSetting.IPExcludeList += "," + anItem.Text.Trim.Substring(12).Trim
@@ -482,6 +501,15 @@ Public Class frmImportSettings
                     Else
                         currentSetting.DirectoryExcludeList = ">>" + anItem.Text.Trim.Substring(19).Trim + "<<"
                     End If
+                ElseIf anItem.Text.Trim.ToLower.StartsWith("file: ") Then
+                    aFilter = New RalveLia.Config.ImportFilters.FileImportFilter
+                    aFilter.filterValue = anItem.Text.Trim.Substring(6).Trim
+                    currentSetting.importFilterList.Add(aFilter)
+                ElseIf anItem.Text.Trim.ToLower.StartsWith("include file: ") Then
+                    aFilter = New RalveLia.Config.ImportFilters.FileImportFilter
+                    aFilter.matchBehavior = RalveLia.Config.ImportFilters.ImportFilterMatchBehaviorType.InclusiveMatchingOnly
+                    aFilter.filterValue = anItem.Text.Trim.Substring(14).Trim
+                    currentSetting.importFilterList.Add(aFilter)
                 End If
             End If
         Next
