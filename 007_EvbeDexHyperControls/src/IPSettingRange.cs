@@ -30,6 +30,11 @@ namespace EvbeDex.HyperControls
         /// </summary>
         public TextBox TextBox2 = new TextBox();
 
+        /// <summary>
+        /// The separator between the two boxes.
+        /// </summary>
+        private LiteralControl _separator = new LiteralControl(" - ");
+
         #endregion
         #region Properties
 
@@ -78,15 +83,29 @@ namespace EvbeDex.HyperControls
             // and the separator be laid out in this order.
             colSetting.Controls.Clear();
             colSetting.Controls.Add(TextBox);
-            colSetting.Controls.Add(new LiteralControl(" - "));
+            colSetting.Controls.Add(_separator);
             // The ID is derived from this control's ID, so it must be set before CreateControls
             // runs for the client ID to be stable.
             TextBox2.ID = this.ID + "_SettingText2";
             TextBox2.CssClass = "text";
             colSetting.Controls.Add(TextBox2);
-            // Right-hand labels follow the second box, because the cell was cleared above.
-            if (RightLabelResourceID.HasValue()) colSetting.Controls.Add(new LiteralControl(" " + GlobalString(RightLabelResourceID)));
+            // The read-only label and the right-hand labels follow the second box, because the cell
+            // was cleared above; the base's right label literal is kept so later changes show.
+            colSetting.Controls.Add(LabelForReadOnlyMode);
+            colSetting.Controls.Add(RightLabelLiteral);
             if (RightLabelResourceID2.HasValue()) colSetting.Controls.Add(new LiteralControl(" " + GlobalString(RightLabelResourceID2)));
+        }
+
+        /// <summary>
+        /// In read-only mode the second box and the separator are hidden like the first box, and
+        /// the read-only label shows both ends of the range.
+        /// </summary>
+        protected override void Render(HtmlTextWriter output)
+        {
+            TextBox2.Visible = !ReadOnly;
+            _separator.Visible = !ReadOnly;
+            if (ReadOnly) LabelForReadOnlyMode.Text = TextBox.Text + _separator.Text + TextBox2.Text;
+            base.Render(output);
         }
 
         #endregion

@@ -138,6 +138,22 @@ protected override void OnPreRender(EventArgs e) { base.OnPreRender(e); Checked.
             Assert.True(number.Validate("site", out reason));
         }
 
+        // A read-only range shows both ends in place of its boxes, and a right label set after
+        // the controls are made is the one rendered.
+        [Fact]
+        public void ReadOnlyIPRangeShowsItsRangeAndLateRightLabel()
+        {
+            IPSettingRange range = new IPSettingRange { ID = "txtIpRange", ReadOnly = true };
+            typeof(IPSettingRange).GetMethod("OnInit", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(range, new object[] { EventArgs.Empty });
+            range.Text = "10.0.0.1";
+            range.Text2 = "10.0.0.9";
+            range.RightLabelResourceID = "@Hosts";
+            StringWriter writer = new StringWriter();
+            range.RenderControl(new System.Web.UI.HtmlTextWriter(writer));
+            Assert.Matches(">10.0.0.1 - 10.0.0.9</span> <font color=red>\\[@Hosts\\]</font></td>", writer.ToString());
+            Assert.DoesNotContain("<input", writer.ToString());
+        }
+
         // The pager works out its pages from the item count, keeps the current page in range and
         // slices out the current page; the page links are a window around the current page.
         [Fact]
