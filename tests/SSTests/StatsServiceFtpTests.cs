@@ -128,10 +128,16 @@ namespace SSTests
                 "H.authorizer = authorizers.DummyAuthorizer(); H.authorizer.add_anonymous(sys.argv[2]); servers.FTPServer(('127.0.0.1', int(sys.argv[1])), H).serve_forever()\" " +
                 ss.FtpSettings.Port + " " + Path.Combine(temp, "srv"), ss.FtpSettings.Port);
             ServiceWorker.AllSiteSettings = new[] { ss };
+            // An older local copy of 66,000 bytes is resumed: each attempt starts from a copy of it.
+            string local = Path.Combine(Directory.CreateDirectory(ss.GetFtpDirectory()).FullName, "ex240101.log");
+            File.WriteAllText(local, new string('x', 66000));
             try
             {
                 FtpDownloadThread.Start();
-                WaitFor(() => File.Exists(Path.Combine(ss.GetFtpDirectory(), "ex240101.log")));
+                WaitFor(() => History(ss).Entries.Count == 1);
+                Assert.Equal(File.ReadAllText(Path.Combine(temp, "srv", "logs", "ex240101.log")), File.ReadAllText(local));
+                // The failed transfers leave no temp file behind.
+                Assert.Empty(Directory.GetFiles(ss.GetFtpDirectory(), "*.tmp"));
             }
             finally
             {

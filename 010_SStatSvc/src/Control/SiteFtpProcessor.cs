@@ -431,6 +431,8 @@ namespace SStatSvc.Control
     {
       string reply = "";
       string msg = "";
+      // A failed transfer's temp file, partly written or a copy of the local file, is removed.
+      FileHelper.SafeDeleteFile(lastLocalFilePath);
 
       switch (args.failedCommand)
       {
