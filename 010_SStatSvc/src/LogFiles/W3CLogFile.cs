@@ -60,13 +60,14 @@ namespace SStatSvc.LogFiles
 			}
 		}
 		public override void Close(){
-			if(sr!=null){
-				sr.Close();
-				sr=null;
-			}
+			// The writer goes first: its buffered lines are flushed before the shared stream closes.
 			if(sw!=null){
 				sw.Close();
 				sw=null;
+			}
+			if(sr!=null){
+				sr.Close();
+				sr=null;
 			}
 			if(fs!=null){
 				fs.Close();
