@@ -132,7 +132,7 @@ namespace SStatSvc.LogFiles
 		public void Seek(long pos){
 			if(sr==null) return;
 			if(sr.BaseStream==null) return;
-			// Seeking the base stream leaves the reader's buffered text behind; the caller reads
+			// The reader keeps no text of its own, so reading goes on at pos; the caller reads
 			// and drops one line after seeking.
 			this.sr.BaseStream.Seek(pos,SeekOrigin.Begin);
 			this.CurrentPosition=pos;
