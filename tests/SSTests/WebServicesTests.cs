@@ -322,7 +322,8 @@ namespace SSTests
                 string soap = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"><soap:Body>" +
                     "<UpdateAllDomainSettings xmlns=\"http://tempuri.org/SSWeb/svcGlobalUpdate\"><AuthUserName>admin</AuthUserName><AuthPassword>admin</AuthPassword>" +
                     "<fields><DomainSettingFieldStruct><name>SmarterLogMaxMonths</name><val>7</val></DomainSettingFieldStruct>" +
-                    "<DomainSettingFieldStruct><name>DefaultReportRangeDays</name><val>14</val></DomainSettingFieldStruct></fields></UpdateAllDomainSettings></soap:Body></soap:Envelope>";
+                    "<DomainSettingFieldStruct><name>DefaultReportRangeDays</name><val>14</val></DomainSettingFieldStruct>" +
+                    "<DomainSettingFieldStruct><name>AccuracyThreshold</name><val>3</val></DomainSettingFieldStruct></fields></UpdateAllDomainSettings></soap:Body></soap:Envelope>";
                 var request = new HttpRequestMessage(HttpMethod.Post, "Services/svcGlobalUpdate.asmx") { Content = new StringContent(soap, System.Text.Encoding.UTF8, "text/xml") };
                 request.Headers.Add("SOAPAction", "\"http://tempuri.org/SSWeb/svcGlobalUpdate/UpdateAllDomainSettings\"");
                 string answer = _web.Client.SendAsync(request).Result.Content.ReadAsStringAsync().Result;
@@ -331,6 +332,7 @@ namespace SSTests
                     Thread.Sleep(100);
                 Assert.Equal("7", WebRootFixture.Value(_web.Call("SiteAdmin", "GetSite2", With("SiteID", "24")), "SmarterLogMonthsBeforeDelete"));
                 _web.WithConfig(() => Assert.Equal(14, ConfigUser.GetOne(24, "owner24").DefaultReportRangeDays));
+                _web.WithConfig(() => Assert.Equal(3, ConfigSiteSettings.GetOne(24).AccuracyThreshold));
             }
             finally
             {

@@ -448,6 +448,15 @@ namespace SSWeb.Services
                                 }
                                 css.Save();                               
                                 break;                            
+                            case "ACCURACYTHRESHOLD":
+                                if (Convert.ToInt32(f.val) < 1 || Convert.ToInt32(f.val) > 10)
+                                {
+                                    continue;
+                                }
+                                ConfigSiteSettings css2 = s.GetSiteSettings();
+                                css2.AccuracyThreshold = Convert.ToInt32(f.val);
+                                css2.Save();
+                                break;
                             case "DEFAULTROWCOUNT":
                                 if (Convert.ToInt32(f.val) < 1)
                                 {
