@@ -180,6 +180,9 @@ namespace SSTests
                 _web.WithConfig(() => Assert.Equal("reprocessing", ConfigSiteSettings.GetOne(76).CurrentAction));
                 await PostBack("Admin/Popups/frmCancelReprocessLogs.aspx?SiteID=76", "__EVENTTARGET=ctl00$MPH$btnOk");
                 _web.WithConfig(() => Assert.Equal("paused", ConfigSiteSettings.GetOne(76).CurrentAction));
+                // The status page of a site whose server is gone says so, on a postback too.
+                _web.WithConfig(() => ConfigServer.Delete(8));
+                Assert.Contains("Error_FailedToGetServerIP", await PostBack("Admin/frmSiteStatus.aspx?SiteID=76", "__EVENTTARGET=ctl00$MPH$Skintextimagebutton1"));
             }
             finally
             {

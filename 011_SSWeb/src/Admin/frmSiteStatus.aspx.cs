@@ -73,6 +73,9 @@ namespace SSWeb.Admin
 
 		private void Page_Load(object sender, System.EventArgs e)
 		{			
+			ResultSuccess = "";
+			ErrorText = "";
+
 			// Runs on every request, postbacks included, before any button handler. The start,
 			// pause and disable handlers call it again after changing the site so the labels show
 			// the new state.
@@ -83,9 +86,6 @@ namespace SSWeb.Admin
 			DomainTitle = cs.Name;
 
 			SiteNameTitle.Text = DomainTitle;
-
-			ResultSuccess = "";
-			ErrorText = "";
 
 			cs = null;
 
