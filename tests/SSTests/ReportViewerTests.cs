@@ -78,6 +78,18 @@ namespace SSTests
         }
 
         [Fact]
+        public async Task AdministratorActingForADeletedUserGetsTheDefaultRows()
+        {
+            var admin = new System.Net.Http.HttpClient(new System.Net.Http.HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = site.Web.Client.BaseAddress };
+            await AdminPagesTests.PostBack(admin, "Login.aspx", "txtUsername=admin", "txtPassword=admin", "btnLogin=x");
+            new ConfigUser { SiteID = 41, UserName = "viewer41", Password = "pw" }.Save();
+            await AdminPagesTests.PostBack(admin, "Admin/Popups/frmImpersonateUser.aspx?SiteID=41", "txtUserName_SettingText=viewer41", "__EVENTTARGET=ctl00$MPH$btnOk");
+            // The user is deleted while the administrator acts for it: the pages act for the site's owner.
+            ConfigUser.Delete(41, "viewer41");
+            Assert.Matches("relhref='/about.htm'.*\\s*<td[^>]*>1</td>", await admin.GetStringAsync("Client/frmViewReports.aspx?ReportType=ReportItem&subReportName=Top_Pages&rows=-1"));
+        }
+
+        [Fact]
         public async Task FavoriteSavedFromTheViewerOpens()
         {
             const string viewer = "Client/frmViewReports.aspx?ReportType=ReportItem&subReportName=Top_Pages";

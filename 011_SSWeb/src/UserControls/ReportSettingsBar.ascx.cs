@@ -398,12 +398,12 @@ namespace SSWeb.UserControls
             //number of rows to show in the report
             var rows = (user != null) ? user.DefaultRowCount : 10;
 
-            // With -1, the user's default row count is used only if it appears in the configured
-            // options. Otherwise the first option is used.
+            // With -1, the user's default row count (10 without a user) is used only if it appears
+            // in the configured options. Otherwise the first option is used.
             if (numRows == -1)
             {
                 //get defaults from config file if the number submitted is -1
-                rows = rowOptions.Any(s => s == user.DefaultRowCount.ToString()) ? user.DefaultRowCount : Convert.ToInt32(rowOptions[0]);
+                rows = rowOptions.Any(s => s == rows.ToString()) ? rows : Convert.ToInt32(rowOptions[0]);
 
             } else if ( numRows == 0) 
             {
