@@ -57,8 +57,10 @@ Public Class ThreadHelper
             If Date.Now > maxEndTime Then 'Taking too long, so it probably hung on a thread
                 For Each t In allThreads
                     'Bail if we have to wait too long on the log OR if the timeout is exceeded on a thread - something must be wrong
-                    t.Abort()
-                    timedOut.Add(t.Name)
+                    If t.IsAlive Then
+                        t.Abort()
+                        timedOut.Add(t.Name)
+                    End If
                 Next
                 Exit While
             End If
@@ -73,12 +75,15 @@ Public Class ThreadHelper
         End While
 
         Dim strArr As String()
-        For Each st In errors
-            strArr = st.Split(New Char() {"|"c})
-            Dim row As DataRow = data.NewRow()
-            row("ServerID") = strArr(0)
-            row("ServerName") = strArr(1)
-            row("status") = "Timed Out"
+        For Each st In timedOut
+            strArr = st.Split(New Char() {"|"c}, 2)
+            SyncLock data.Rows.SyncRoot
+                Dim row As DataRow = data.NewRow()
+                row("ServerID") = strArr(0)
+                row("ServerName") = strArr(1)
+                row("status") = "Timed Out"
+                data.Rows.Add(row)
+            End SyncLock
         Next
         Return data
     End Function
@@ -123,9 +128,10 @@ Public Class ThreadHelper
                 row("status") = "Settings failed to be retrieved or saved"
             Finally
                 ' Each worker thread adds its own row, so additions to the shared table are
-                ' serialized.
+                ' serialized. A thread aborted at the time limit adds none: GetTheInfo adds its
+                ' "Timed Out" row.
                 SyncLock data.Rows.SyncRoot
-                    data.Rows.Add(row)
+                    If (Thread.CurrentThread.ThreadState And ThreadState.AbortRequested) = 0 Then data.Rows.Add(row)
                 End SyncLock
             End Try
         Catch ex As Exception

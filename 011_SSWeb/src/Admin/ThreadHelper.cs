@@ -81,12 +81,14 @@ namespace SSWeb.Admin
 				// have we timed out
 				if(DateTime.Now > timeoutTime)
 				{
-					// On timeout every thread is aborted and listed, including those that had
-					// already finished.
+					// On timeout the threads still running are aborted and listed.
 					foreach(System.Threading.Thread thread2 in threadList)
 					{
-						thread2.Abort();
-						timedOut.Add(thread2.Name);
+						if(thread2.IsAlive)
+						{
+							thread2.Abort();
+							timedOut.Add(thread2.Name);
+						}
 					}
 					break;
 				}
@@ -106,13 +108,17 @@ namespace SSWeb.Admin
 			}
 
 			string[] split;
-			foreach(string thing in errors)
+			foreach(string thing in timedOut)
 			{
-				split = thing.Split('|');
-				DataRow row = data.NewRow();
-				row["ServerID"] = split[0];
-				row["ServerName"] = split[1];
-				row["status"] = page.PageString("TimedOut");
+				split = thing.Split(new char[] {'|'},2);
+				lock(data.Rows.SyncRoot)
+				{
+					DataRow row = data.NewRow();
+					row["ServerID"] = split[0];
+					row["ServerName"] = split[1];
+					row["status"] = page.PageString("TimedOut");
+					data.Rows.Add(row);
+				}
 			}
 				
 			return data;
@@ -163,9 +169,11 @@ namespace SSWeb.Admin
 				}
 				finally
 				{
+					// A thread aborted at the time limit adds no row; GetTheInfo adds its timed-out row.
 					lock(data.Rows.SyncRoot)
 					{
-						data.Rows.Add(row);
+						if((System.Threading.Thread.CurrentThread.ThreadState & System.Threading.ThreadState.AbortRequested) == 0)
+							data.Rows.Add(row);
 					}
 				}
 			}
