@@ -459,7 +459,9 @@ Partial Public Class ReportRenderer
                 End If
                 msg.SendMessage(email, 10)
                 g_strReturnVal = "OK: Sent Email"
-            Catch
+            Catch ex As Exception
+                Log.Trace("!!!!!ERROR: Email report for site: " & user.SiteID & " User Name: " & user.UserName & " not sent: " & ex.Message, "EmailReportExceptions.log", 1, "", -1)
+                g_strReturnVal = "ERROR: Email report for site: " & user.SiteID & " User Name: " & user.UserName & " not sent"
             Finally
                 msg.Disconnect()
                 If objData IsNot Nothing Then

@@ -97,6 +97,12 @@ Public Class EmailReportsTests
             ' The image part holds the chart file byte for byte.
             Dim image = System.Text.RegularExpressions.Regex.Match(String.Join(vbLf, mail), "(?is)content-id: <" & chart & ">.*?\n\n([A-Za-z0-9+/=\n]+)").Groups(1).Value
             Assert.Equal(File.ReadAllBytes(SSWeb.Utility.WebSiteConstants.PhysicalChartImagesPath & chart), Convert.FromBase64String(image))
+            ' No SMTP server answers at the site's address: the report is not sent, and the result says so.
+            Dim settings = ConfigSiteSettings.GetOne(4)
+            settings.SMTPServer = "127.0.0.2"
+            settings.Save()
+            Dim yesterday = CStr(Date.UtcNow.Date.AddDays(-1))
+            Assert.StartsWith("ERROR: Email report for site: 4", SSWeb.ReportRenderer.generateEmailReport(1, ConfigReport.GetReport("Referrals", False, user), user, yesterday, yesterday, 4, user.DefaultRowCount, 1))
         Finally
             ServiceWorker.StopService()
             smtp.Kill()
